@@ -1,0 +1,156 @@
+' Stand-in for Autodesk.Revit.DB.Element (Revit API, not available here): an element of the
+' in-memory model; its whole state lives in its ElementRecord.
+Imports System.Globalization
+Imports RevitStandIn
+
+Namespace Autodesk.Revit.DB
+
+    Partial Public Class Element
+
+        Friend Record As ElementRecord
+        Private _document As Document
+
+        Protected Friend Sub New()
+        End Sub
+
+        Friend Sub Attach(document As Document, record As ElementRecord)
+            _document = document
+            Me.Record = record
+        End Sub
+
+        Public ReadOnly Property Document As Document
+            Get
+                Return _document
+            End Get
+        End Property
+
+        Public ReadOnly Property Id As ElementId
+            Get
+                Return New ElementId(Record.Id)
+            End Get
+        End Property
+
+        Public ReadOnly Property UniqueId As String
+            Get
+                Return Record.UniqueId
+            End Get
+        End Property
+
+        Public Overridable Property Name As String
+            Get
+                Return Record.Name
+            End Get
+            Set(value As String)
+                _document.AssertModifiable()
+                Record.Name = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Category As Category
+            Get
+                If Record.Category = BuiltInCategory.INVALID Then Return Nothing
+                Return _document.Settings.Categories.Item(Record.Category)
+            End Get
+        End Property
+
+        Public ReadOnly Property LevelId As ElementId
+            Get
+                Return New ElementId(Record.LevelId)
+            End Get
+        End Property
+
+        Public Function GetTypeId() As ElementId
+            Return New ElementId(Record.TypeId)
+        End Function
+
+        Public Function ChangeTypeId(typeId As ElementId) As ElementId
+            _document.AssertModifiable()
+            Record.TypeId = typeId.IntegerValue
+            Return Id
+        End Function
+
+        Public ReadOnly Property Parameters As ParameterSet
+            Get
+                Dim result As New ParameterSet()
+                For Each p In Record.Parameters
+                    result.Insert(New Parameter(Me, p))
+                Next
+                Return result
+            End Get
+        End Property
+
+        Public ReadOnly Property Parameter(name As String) As Parameter
+            Get
+                Return FindParameter(Function(p) p.Name = name)
+            End Get
+        End Property
+
+        Public ReadOnly Property Parameter(parameterId As BuiltInParameter) As Parameter
+            Get
+                Return FindParameter(Function(p) p.BuiltIn = parameterId)
+            End Get
+        End Property
+
+        Public ReadOnly Property Parameter(guid As Guid) As Parameter
+            Get
+                Dim text = guid.ToString()
+                Return FindParameter(Function(p) String.Equals(p.Guid, text, StringComparison.OrdinalIgnoreCase))
+            End Get
+        End Property
+
+        Private Function FindParameter(match As Predicate(Of ParameterRecord)) As Parameter
+            Dim found = Record.Parameters.Find(match)
+            If found Is Nothing Then Return Nothing
+            Return New Parameter(Me, found)
+        End Function
+
+        ' ---- state helpers of the stand-in ----
+
+        Friend Function GetProperty(name As String) As String
+            Dim p = Record.Properties.Find(Function(r) r.Name = name)
+            Return If(p Is Nothing, Nothing, p.Value)
+        End Function
+
+        Friend Sub SetProperty(name As String, value As String)
+            Dim p = Record.Properties.Find(Function(r) r.Name = name)
+            If value Is Nothing Then
+                If p IsNot Nothing Then Record.Properties.Remove(p)
+            ElseIf p Is Nothing Then
+                Record.Properties.Add(New PropertyRecord With {.Name = name, .Value = value})
+            Else
+                p.Value = value
+            End If
+        End Sub
+
+        Friend Function GetDoubleProperty(name As String, defaultValue As Double) As Double
+            Dim text = GetProperty(name)
+            If text Is Nothing Then Return defaultValue
+            Return Double.Parse(text, CultureInfo.InvariantCulture)
+        End Function
+
+        Friend Sub SetDoubleProperty(name As String, value As Double)
+            SetProperty(name, value.ToString("R", CultureInfo.InvariantCulture))
+        End Sub
+
+        Friend Function GetElementProperty(name As String) As Element
+            Dim text = GetProperty(name)
+            If text Is Nothing Then Return Nothing
+            Return _document.GetElement(New ElementId(Integer.Parse(text, CultureInfo.InvariantCulture)))
+        End Function
+    End Class
+
+    Public Class ElementType
+        Inherits Element
+
+        Public ReadOnly Property FamilyName As String
+            Get
+                Return If(GetProperty("FamilyName"), "")
+            End Get
+        End Property
+    End Class
+
+    Public Class Instance
+        Inherits Element
+    End Class
+
+End Namespace

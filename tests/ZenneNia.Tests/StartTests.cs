@@ -11,7 +11,7 @@ namespace ZenneNia.Tests
   {
     private static (int exitCode, string output) RunHost(string arguments)
     {
-      string host = Path.Combine(TestModel.RepoRoot, "stubs", "RevitHost", "bin", "RevitHost.exe");
+      string host = Path.Combine(TestModel.HostBin, "RevitHost.exe");
       var start = new ProcessStartInfo("mono", "\"" + host + "\" " + arguments) { UseShellExecute = false, RedirectStandardOutput = true };
       using (Process process = Process.Start(start))
       {

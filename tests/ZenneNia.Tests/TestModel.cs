@@ -1,5 +1,7 @@
 using System;
 using System.IO;
+using System.Linq;
+using System.Reflection;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using RevitStandIn;
@@ -9,17 +11,14 @@ namespace ZenneNia.Tests
   /// <summary>Opens the host stand-in's sample models the way the host does.</summary>
   internal static class TestModel
   {
-    public static string RepoRoot
+    public static string RepoRoot => Metadata("RepoRoot");
+
+    /// <summary>The host stand-in's folder, with the add-ins in its Addins folder.</summary>
+    public static string HostBin => Metadata("HostBin");
+
+    private static string Metadata(string key)
     {
-      get
-      {
-        string folder = AppDomain.CurrentDomain.BaseDirectory;
-        while (!File.Exists(Path.Combine(folder, "ZenneNia.sln")))
-        {
-          folder = Path.GetDirectoryName(folder);
-        }
-        return folder;
-      }
+      return typeof(TestModel).Assembly.GetCustomAttributes<AssemblyMetadataAttribute>().Single(a => a.Key == key).Value;
     }
 
     public static string Sample(string name)

@@ -274,7 +274,7 @@ namespace ZenneNia.NetworkLicense.Classes
                     return false;
                 }
             }
-            return true;
+            return false;
         }
     }
 }

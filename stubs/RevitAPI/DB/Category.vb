@@ -31,12 +31,34 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        ''' <summary>"OST_MechanicalEquipment" gives "Mechanical Equipment".</summary>
+        ''' <summary>The name Revit shows; else "OST_MechanicalEquipment" gives "Mechanical Equipment".</summary>
         Friend Shared Function NameFor(builtIn As BuiltInCategory) As String
+            Dim shown As String = Nothing
+            If ShownNames.TryGetValue(builtIn, shown) Then Return shown
             Dim text = [Enum].GetName(GetType(BuiltInCategory), builtIn)
             If text.StartsWith("OST_") Then text = text.Substring(4)
             Return Regex.Replace(text, "(?<=[a-z])(?=[A-Z])", " ")
         End Function
+        Private Shared ReadOnly ShownNames As New Dictionary(Of BuiltInCategory, String) From {
+            {BuiltInCategory.OST_GenericModel, "Generic Models"}, {BuiltInCategory.OST_GenericAnnotation, "Generic Annotations"},
+            {BuiltInCategory.OST_IOSModelGroups, "Model Groups"}, {BuiltInCategory.OST_CLines, "Reference Planes"},
+            {BuiltInCategory.OST_CurtainWallPanels, "Curtain Panels"}, {BuiltInCategory.OST_CurtaSystem, "Curtain Systems"},
+            {BuiltInCategory.OST_Curtain_Systems, "Curtain Systems"}, {BuiltInCategory.OST_ShaftOpening, "Shaft Openings"},
+            {BuiltInCategory.OST_SpecialityEquipment, "Specialty Equipment"}, {BuiltInCategory.OST_RvtLinks, "RVT Links"},
+            {BuiltInCategory.OST_StructuralFoundation, "Structural Foundations"}, {BuiltInCategory.OST_StructuralFramingSystem, "Structural Beam Systems"},
+            {BuiltInCategory.OST_StructuralTruss, "Structural Trusses"}, {BuiltInCategory.OST_StructuralStiffener, "Structural Stiffeners"},
+            {BuiltInCategory.OST_DetailComponents, "Detail Items"}, {BuiltInCategory.OST_MEPSpaces, "Spaces"},
+            {BuiltInCategory.OST_Loads, "Structural Loads"}, {BuiltInCategory.OST_InternalLoads, "Structural Internal Loads"},
+            {BuiltInCategory.OST_LoadCases, "Structural Load Cases"}, {BuiltInCategory.OST_DuctCurves, "Ducts"},
+            {BuiltInCategory.OST_DuctFitting, "Duct Fittings"}, {BuiltInCategory.OST_DuctTerminal, "Air Terminals"},
+            {BuiltInCategory.OST_DuctAccessory, "Duct Accessories"}, {BuiltInCategory.OST_FlexDuctCurves, "Flex Ducts"},
+            {BuiltInCategory.OST_Wire, "Wires"}, {BuiltInCategory.OST_PipeCurves, "Pipes"}, {BuiltInCategory.OST_PipeFitting, "Pipe Fittings"},
+            {BuiltInCategory.OST_FlexPipeCurves, "Flex Pipes"}, {BuiltInCategory.OST_PipeAccessory, "Pipe Accessories"},
+            {BuiltInCategory.OST_HVAC_Zones, "HVAC Zones"}, {BuiltInCategory.OST_CableTrayFitting, "Cable Tray Fittings"},
+            {BuiltInCategory.OST_ConduitFitting, "Conduit Fittings"}, {BuiltInCategory.OST_CableTray, "Cable Trays"},
+            {BuiltInCategory.OST_Conduit, "Conduits"}, {BuiltInCategory.OST_Rebar, "Structural Rebar"},
+            {BuiltInCategory.OST_AreaRein, "Structural Area Reinforcement"}, {BuiltInCategory.OST_PathRein, "Structural Path Reinforcement"},
+            {BuiltInCategory.OST_StructConnections, "Structural Connections"}}
     End Class
 
     Partial Public Class Categories

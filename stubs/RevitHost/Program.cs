@@ -34,6 +34,10 @@ namespace RevitHost
 
       Application.EnableVisualStyles();
       UIApplication uiApplication = Session.CreateApplication();
+      // Revit raises Idling now and then while it waits for the user, never while a command runs.
+      Application.Idle += (sender, e) => RaiseIdling(uiApplication);
+      var idleTimer = new Timer { Interval = 250 };
+      idleTimer.Start();
       UIDocument uiDocument = uiApplication.OpenAndActivateDocument(options.Model);
       uiDocument.Selection.SetElementIds(options.Select.Select(id => new ElementId(id)).ToList());
       Session.SetPickAnswers(options.Pick);
@@ -44,13 +48,17 @@ namespace RevitHost
       string addinFolder = Path.Combine(Path.GetDirectoryName(typeof(Program).Assembly.Location), "Addins");
       foreach (string manifest in Directory.Exists(addinFolder) ? Directory.GetFiles(addinFolder, "*.addin") : new string[0])
       {
-        LoadManifest(manifest, controlled, applications, commands);
+        LoadManifest(manifest, uiApplication, controlled, applications, commands);
       }
       foreach (PushButtonData button in Session.GetPushButtons(controlled))
       {
-        commands.RemoveAll(c => c.ClassName == button.ClassName);
-        commands.Add(new CommandEntry(button.Name, button.Text, button.AssemblyName, button.ClassName));
+        // A button's command runs as its manifest entry, else as the application of its assembly.
+        CommandEntry listed = commands.FirstOrDefault(c => c.ClassName == button.ClassName)
+          ?? commands.FirstOrDefault(c => c.IsApplication && SamePath(c.AssemblyPath, button.AssemblyName));
+        commands.RemoveAll(c => !c.IsApplication && c.ClassName == button.ClassName);
+        commands.Add(new CommandEntry(button.Name, button.Text, button.AssemblyName, button.ClassName, listed?.AddInId ?? Guid.Empty));
       }
+      commands.RemoveAll(c => c.IsApplication);
 
       int exitCode = 0;
       if (options.Command != null)
@@ -64,7 +72,7 @@ namespace RevitHost
         else
         {
           exitCode = Run(entry, uiApplication) == Result.Succeeded ? 0 : 1;
-          RunOpenForms();
+          RunOpenForms(uiApplication, idleTimer);
         }
       }
       else
@@ -77,6 +85,7 @@ namespace RevitHost
         uiDocument.Document.SaveAs(options.Save);
         Console.WriteLine("Saved " + options.Save);
       }
+      Session.CloseActiveDocument(uiApplication);
       foreach (IExternalApplication application in applications)
       {
         application.OnShutdown(controlled);
@@ -85,7 +94,7 @@ namespace RevitHost
     }
 
     /// <summary>Reads a Revit add-in manifest: starts its applications and lists its commands.</summary>
-    private static void LoadManifest(string manifest, UIControlledApplication controlled, List<IExternalApplication> applications, List<CommandEntry> commands)
+    private static void LoadManifest(string manifest, UIApplication uiApplication, UIControlledApplication controlled, List<IExternalApplication> applications, List<CommandEntry> commands)
     {
       foreach (XElement addin in XDocument.Load(manifest).Root.Elements("AddIn"))
       {
@@ -95,16 +104,19 @@ namespace RevitHost
           assembly = Path.Combine(Path.GetDirectoryName(manifest), assembly);
         }
         string className = (string)addin.Element("FullClassName");
+        Guid addInId = Guid.TryParse((string)addin.Element("AddInId"), out Guid id) ? id : Guid.Empty;
         if ((string)addin.Attribute("Type") == "Application")
         {
           var application = (IExternalApplication)Assembly.LoadFrom(assembly).CreateInstance(className, false);
+          Session.SetActiveAddInId(uiApplication, addInId);
           Result result = application.OnStartup(controlled);
           Console.WriteLine("Started " + (string)addin.Element("Name") + ": " + result);
           applications.Add(application);
+          commands.Add(new CommandEntry(null, null, assembly, className, addInId) { IsApplication = true });
         }
         else
         {
-          commands.Add(new CommandEntry(null, (string)addin.Element("Text"), assembly, className));
+          commands.Add(new CommandEntry(null, (string)addin.Element("Text"), assembly, className, addInId));
         }
       }
     }
@@ -116,8 +128,10 @@ namespace RevitHost
       string message = "";
       var elements = new ElementSet();
       Result result;
+      commandRunning = true;
       try
       {
+        Session.SetActiveAddInId(uiApplication, entry.AddInId);
         result = command.Execute(Session.CreateCommandData(uiApplication), ref message, elements);
       }
       catch (Exception e)
@@ -125,42 +139,82 @@ namespace RevitHost
         result = Result.Failed;
         message = e.ToString();
       }
+      finally
+      {
+        commandRunning = false;
+      }
       Console.WriteLine(entry.Name + ": " + result + (string.IsNullOrEmpty(message) ? "" : " - " + message));
       return result;
     }
 
-    /// <summary>Keeps the message loop going while a command's modeless forms are open.</summary>
-    private static void RunOpenForms()
+    private static bool commandRunning;
+    private static bool raisingIdling;
+
+    /// <summary>Raises Idling while the host waits (not while a command runs, nor inside a handler).</summary>
+    private static void RaiseIdling(UIApplication uiApplication)
     {
-      if (Application.OpenForms.Count == 0)
+      if (commandRunning || raisingIdling)
+      {
+        return;
+      }
+      raisingIdling = true;
+      try
+      {
+        Session.RaiseIdling(uiApplication);
+      }
+      catch (Exception e)
+      {
+        Console.WriteLine("Idling: " + e);
+      }
+      finally
+      {
+        raisingIdling = false;
+      }
+    }
+
+    /// <summary>Keeps the message loop (and Idling) going while a command's modeless forms are open or
+    /// an Idling handler may still show one; ends once no form has been open for four timer ticks.</summary>
+    private static void RunOpenForms(UIApplication uiApplication, Timer idleTimer)
+    {
+      if (Application.OpenForms.Count == 0 && !Session.HasIdlingHandlers(uiApplication))
       {
         return;
       }
       var context = new ApplicationContext();
-      foreach (Form form in Application.OpenForms.Cast<Form>().ToList())
+      int ticksWithoutForms = 0;
+      EventHandler tick = (sender, e) =>
       {
-        form.FormClosed += (sender, e) =>
+        ticksWithoutForms = Application.OpenForms.Count == 0 ? ticksWithoutForms + 1 : 0;
+        if (ticksWithoutForms >= 4)
         {
-          if (Application.OpenForms.Count == 0)
-          {
-            context.ExitThread();
-          }
-        };
-      }
+          context.ExitThread();
+        }
+      };
+      idleTimer.Tick += tick;
       Application.Run(context);
+      idleTimer.Tick -= tick;
+    }
+
+    private static bool SamePath(string a, string b)
+    {
+      return string.Equals(Path.GetFullPath(a), Path.GetFullPath(b), StringComparison.Ordinal);
     }
   }
 
   public class CommandEntry
   {
-    public CommandEntry(string name, string text, string assemblyPath, string className)
+    public CommandEntry(string name, string text, string assemblyPath, string className, Guid addInId)
     {
       ClassName = className;
       Name = name ?? className.Substring(className.LastIndexOf('.') + 1);
       Text = text ?? Name;
       AssemblyPath = assemblyPath;
+      AddInId = addInId;
     }
 
+    /// <summary>The manifest's AddInId: Revit's ActiveAddInId while the command runs.</summary>
+    public Guid AddInId { get; }
+    public bool IsApplication { get; set; }
     public string Name { get; }
     public string Text { get; }
     public string AssemblyPath { get; }

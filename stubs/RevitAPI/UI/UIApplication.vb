@@ -1,5 +1,7 @@
-' Stand-in for Autodesk.Revit.UI.UIApplication, UIDocument and Selection (Revit API, not available here).
+' Stand-in for Autodesk.Revit.UI.UIApplication and UIDocument (Revit API, not available here).
 Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.UI.Events
+Imports RevitStandIn
 
 Namespace Autodesk.Revit.UI
 
@@ -23,8 +25,36 @@ Namespace Autodesk.Revit.UI
             End Get
         End Property
 
+        Public ReadOnly Property ActiveAddInId As AddInId
+            Get
+                Return _application.ActiveAddInId
+            End Get
+        End Property
+
+        ''' <summary>Raised by the host while it waits for the user (see Session.RaiseIdling).</summary>
+        Public Event Idling As EventHandler(Of IdlingEventArgs)
+
+        ''' <summary>Raised before a dialog shows; a handler may answer it instead of the user.</summary>
+        Public Event DialogBoxShowing As EventHandler(Of DialogBoxShowingEventArgs)
+
+        Friend ReadOnly Property HasIdlingHandlers As Boolean
+            Get
+                Return IdlingEvent IsNot Nothing
+            End Get
+        End Property
+
+        Friend Sub OnIdling()
+            RaiseEvent Idling(Me, New IdlingEventArgs())
+        End Sub
+
+        Friend Sub OnDialogBoxShowing(e As DialogBoxShowingEventArgs)
+            RaiseEvent DialogBoxShowing(Me, e)
+        End Sub
+
         Public Function OpenAndActivateDocument(fileName As String) As UIDocument
-            _active = New UIDocument(_application.OpenDocumentFile(fileName))
+            Dim document = _application.OpenDocumentFile(fileName)
+            Session.OpenDocuments.Add(document)
+            _active = New UIDocument(document)
             Return _active
         End Function
     End Class
@@ -42,6 +72,13 @@ Namespace Autodesk.Revit.UI
             End Get
         End Property
 
+        ''' <summary>The host's application (Revit has one per session).</summary>
+        Public ReadOnly Property Application As UIApplication
+            Get
+                Return Session.Application
+            End Get
+        End Property
+
         Public ReadOnly Property Selection As Selection.Selection
             Get
                 Return New Selection.Selection(_document)
@@ -50,34 +87,24 @@ Namespace Autodesk.Revit.UI
 
         Public Sub RefreshActiveView()
         End Sub
-    End Class
 
-End Namespace
-
-Namespace Autodesk.Revit.UI.Selection
-
-    ''' <summary>The current selection; it belongs to the document, so every UIDocument of it shares it.</summary>
-    Partial Public Class Selection
-        Private ReadOnly _document As Document
-
-        Friend Sub New(document As Document)
-            _document = document
-        End Sub
-
-        Public Function GetElementIds() As ICollection(Of ElementId)
-            Return New List(Of ElementId)(_document.SelectedIds)
-        End Function
-
-        Public Sub SetElementIds(elementIds As ICollection(Of ElementId))
-            _document.SelectedIds.Clear()
-            _document.SelectedIds.AddRange(elementIds)
+        ''' <summary>Prints the elements shown. Element types and elements of other documents appear in no
+        ''' view: for those Revit's "no good view" dialog comes up (DialogBoxShowing can answer it).</summary>
+        Public Sub ShowElements(elements As ElementSet)
+            Dim ids As New List(Of String)
+            Dim shown = elements.Size > 0
+            For Each e As Element In elements
+                If TypeOf e Is ElementType OrElse e.Document IsNot _document OrElse _document.GetElement(e.Id) Is Nothing Then shown = False
+                ids.Add(e.Id.ToString())
+            Next
+            If shown Then
+                Console.WriteLine("Shown elements: " & String.Join(", ", ids))
+            Else
+                Dim dialog As New TaskDialog("Revit") With {.Id = "TaskDialog_No_Good_View_Found",
+                    .MainInstruction = "There is no open view that shows any of the highlighted elements."}
+                dialog.Show()
+            End If
         End Sub
     End Class
 
-End Namespace
-
-Namespace Autodesk.Revit.DB
-    Partial Public Class Document
-        Friend ReadOnly SelectedIds As New List(Of ElementId)
-    End Class
 End Namespace

@@ -29,4 +29,18 @@ Namespace Autodesk.Revit.Exceptions
         End Sub
     End Class
 
+    Public Class ArgumentNullException
+        Inherits ArgumentException
+        Public Sub New(parameterName As String)
+            MyBase.New("The input argument """ & parameterName & """ of function cannot be null.")
+        End Sub
+    End Class
+
+    Public Class ArgumentOutOfRangeException
+        Inherits ArgumentException
+        Public Sub New(parameterName As String)
+            MyBase.New("The input argument """ & parameterName & """ is out of range.")
+        End Sub
+    End Class
+
 End Namespace

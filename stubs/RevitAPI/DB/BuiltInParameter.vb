@@ -4,6 +4,7 @@
 Namespace Autodesk.Revit.DB
     Public Enum BuiltInParameter
         INVALID = -1
+        WALL_ATTR_WIDTH_PARAM = -1001000
         WALL_USER_HEIGHT_PARAM = -1001105
         ALL_MODEL_MARK = -1001203
         ALL_MODEL_COST = -1001205

@@ -7,8 +7,10 @@ Namespace Autodesk.Revit.DB
     Partial Public Class Category
         Private ReadOnly _builtIn As BuiltInCategory
         Private ReadOnly _name As String
+        Private ReadOnly _document As Document
 
-        Friend Sub New(builtIn As BuiltInCategory, name As String)
+        Friend Sub New(document As Document, builtIn As BuiltInCategory, name As String)
+            _document = document
             _builtIn = builtIn
             _name = name
         End Sub
@@ -22,6 +24,36 @@ Namespace Autodesk.Revit.DB
         Public ReadOnly Property Name As String
             Get
                 Return _name
+            End Get
+        End Property
+
+        ''' <summary>Subcategories (walls' and floors' cut and projection lines) have their main category as parent.</summary>
+        Public ReadOnly Property Parent As Category
+            Get
+                Dim main As BuiltInCategory
+                Select Case _builtIn
+                    Case BuiltInCategory.OST_WallsCutOutlines, BuiltInCategory.OST_WallsProjectionOutlines : main = BuiltInCategory.OST_Walls
+                    Case BuiltInCategory.OST_FloorsCut, BuiltInCategory.OST_FloorsProjection : main = BuiltInCategory.OST_Floors
+                    Case Else : Return Nothing
+                End Select
+                Return _document.Settings.Categories.Item(main)
+            End Get
+        End Property
+
+        ''' <summary>Model categories take bound (project and shared) parameters; lines, reference planes and subcategories do not.</summary>
+        Public ReadOnly Property AllowsBoundParameters As Boolean
+            Get
+                Select Case _builtIn
+                    Case BuiltInCategory.OST_Lines, BuiltInCategory.OST_CLines, BuiltInCategory.OST_ReferenceLines
+                        Return False
+                End Select
+                Return Parent Is Nothing
+            End Get
+        End Property
+
+        Public ReadOnly Property CanAddSubcategory As Boolean
+            Get
+                Return Parent Is Nothing
             End Get
         End Property
 
@@ -71,7 +103,7 @@ Namespace Autodesk.Revit.DB
             _document = document
             For Each value As BuiltInCategory In [Enum].GetValues(GetType(BuiltInCategory))
                 If value <> BuiltInCategory.INVALID AndAlso Not _items.ContainsKey(value) Then
-                    _items(value) = New Category(value, Category.NameFor(value))
+                    _items(value) = New Category(document, value, Category.NameFor(value))
                 End If
             Next
         End Sub
@@ -101,6 +133,38 @@ Namespace Autodesk.Revit.DB
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _items.Values.GetEnumerator()
+        End Function
+    End Class
+
+    Partial Public Class CategorySet
+        Implements IEnumerable
+
+        Private ReadOnly _items As New List(Of Category)
+
+        Public Function Insert(item As Category) As Boolean
+            If Contains(item) Then Return False
+            _items.Add(item)
+            Return True
+        End Function
+
+        Public Function Contains(item As Category) As Boolean
+            Return _items.Exists(Function(c) c.Id = item.Id)
+        End Function
+
+        Public ReadOnly Property Size As Integer
+            Get
+                Return _items.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property IsEmpty As Boolean
+            Get
+                Return _items.Count = 0
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _items.GetEnumerator()
         End Function
     End Class
 

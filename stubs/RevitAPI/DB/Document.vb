@@ -15,6 +15,10 @@ Namespace Autodesk.Revit.DB
         Private _pathName As String
         Private _isFamilyDocument As Boolean
         Private _settings As Settings
+        Private ReadOnly _displayUnitSystem As DisplayUnit
+        Private ReadOnly _units As List(Of UnitRecord)
+        Private _activeViewId As Integer
+        Private _familyRecord As ElementRecord
         Friend OpenTransactions As Integer
 
         Private Shared _elementClasses As Dictionary(Of String, Type)
@@ -24,6 +28,9 @@ Namespace Autodesk.Revit.DB
             _pathName = If(pathName, "")
             _title = If(model.Title, Path.GetFileNameWithoutExtension(_pathName))
             _isFamilyDocument = model.IsFamilyDocument
+            _displayUnitSystem = model.DisplayUnitSystem
+            _units = model.Units
+            _activeViewId = model.ActiveViewId
             _settings = New Settings(Me)
             For Each record In model.Elements
                 AddElement(record)
@@ -65,6 +72,62 @@ Namespace Autodesk.Revit.DB
                 Return _settings
             End Get
         End Property
+
+        Public ReadOnly Property DisplayUnitSystem As DisplayUnit
+            Get
+                Return _displayUnitSystem
+            End Get
+        End Property
+
+        Public Function GetUnits() As Units
+            Return New Units(_displayUnitSystem, _units)
+        End Function
+
+        ''' <summary>The view the model file names as active, else the first view.</summary>
+        Public ReadOnly Property ActiveView As View
+            Get
+                Dim view = TryCast(GetElement(New ElementId(_activeViewId)), View)
+                If view IsNot Nothing Then Return view
+                For Each e In Elements.Values
+                    view = TryCast(e, View)
+                    If view IsNot Nothing Then Return view
+                Next
+                Return Nothing
+            End Get
+        End Property
+
+        Public ReadOnly Property ProjectInformation As ProjectInfo
+            Get
+                For Each e In Elements.Values
+                    If TypeOf e Is ProjectInfo Then Return DirectCast(e, ProjectInfo)
+                Next
+                Return Nothing
+            End Get
+        End Property
+
+        ''' <summary>Opens the family's own document: its parameters are the family record's family parameters.</summary>
+        Public Function EditFamily(loadedFamily As Family) As Document
+            If _isFamilyDocument Then Throw New Autodesk.Revit.Exceptions.InvalidOperationException("This document is a family document.")
+            If loadedFamily Is Nothing Then Throw New Autodesk.Revit.Exceptions.ArgumentNullException("loadedFamily")
+            Dim familyDocument As New Document(_application, New ModelRecord With {.Title = loadedFamily.Name, .IsFamilyDocument = True}, "")
+            familyDocument._familyRecord = loadedFamily.Record
+            Return familyDocument
+        End Function
+
+        Public ReadOnly Property FamilyManager As FamilyManager
+            Get
+                If _familyRecord Is Nothing Then Return Nothing
+                Return New FamilyManager(_familyRecord)
+            End Get
+        End Property
+
+        Public Function Delete(elementIds As ICollection(Of ElementId)) As ICollection(Of ElementId)
+            Dim deleted As New List(Of ElementId)
+            For Each id In elementIds
+                If Elements.ContainsKey(id.IntegerValue) Then deleted.AddRange(Delete(id))
+            Next
+            Return deleted
+        End Function
 
         Public Function GetElement(id As ElementId) As Element
             If id Is Nothing Then Return Nothing
@@ -126,7 +189,8 @@ Namespace Autodesk.Revit.DB
         ' ---- model plumbing of the stand-in ----
 
         Friend Function ToRecord() As ModelRecord
-            Dim model As New ModelRecord With {.Title = _title, .IsFamilyDocument = _isFamilyDocument}
+            Dim model As New ModelRecord With {.Title = _title, .IsFamilyDocument = _isFamilyDocument,
+                .DisplayUnitSystem = _displayUnitSystem, .ActiveViewId = _activeViewId, .Units = _units}
             For Each e In Elements.Values
                 model.Elements.Add(e.Record)
             Next

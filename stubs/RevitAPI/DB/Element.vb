@@ -1,5 +1,6 @@
 ' Stand-in for Autodesk.Revit.DB.Element (Revit API, not available here): an element of the
 ' in-memory model; its whole state lives in its ElementRecord.
+Imports System.Drawing
 Imports System.Globalization
 Imports RevitStandIn
 
@@ -67,6 +68,43 @@ Namespace Autodesk.Revit.DB
             _document.AssertModifiable()
             Record.TypeId = typeId.IntegerValue
             Return Id
+        End Function
+
+        ''' <summary>Whether the element's class takes a type: elements whose record names one.</summary>
+        Public Function CanHaveTypeAssigned() As Boolean
+            Return Record.TypeId <> -1
+        End Function
+
+        ''' <summary>A type fits when it is an element type of the element's category (and, for a family instance, a family symbol).</summary>
+        Public Function IsValidType(typeId As ElementId) As Boolean
+            If Not CanHaveTypeAssigned() Then Return False
+            Dim type = TryCast(_document.GetElement(typeId), ElementType)
+            If type Is Nothing OrElse type.Record.Category <> Record.Category Then Return False
+            Return Not (TypeOf Me Is FamilyInstance) OrElse TypeOf type Is FamilySymbol
+        End Function
+
+        ''' <summary>The view an annotation or detail element belongs to ("OwnerViewId" property), else invalid.</summary>
+        Public ReadOnly Property OwnerViewId As ElementId
+            Get
+                Dim text = GetProperty("OwnerViewId")
+                Return New ElementId(If(text Is Nothing, -1, Integer.Parse(text, CultureInfo.InvariantCulture)))
+            End Get
+        End Property
+
+        Public ReadOnly Property ViewSpecific As Boolean
+            Get
+                Return OwnerViewId.IntegerValue <> -1
+            End Get
+        End Property
+
+        ''' <summary>Model elements of a category can be hidden; types, views and category-less elements cannot.</summary>
+        Public Function CanBeHidden(view As View) As Boolean
+            Return Record.Category <> BuiltInCategory.INVALID AndAlso Not TypeOf Me Is ElementType AndAlso Not TypeOf Me Is View
+        End Function
+
+        Public Function IsHidden(view As View) As Boolean
+            If view Is Nothing Then Throw New Autodesk.Revit.Exceptions.ArgumentNullException("view")
+            Return view.HiddenIds().Contains(Record.Id)
         End Function
 
         Public ReadOnly Property Parameters As ParameterSet
@@ -139,17 +177,32 @@ Namespace Autodesk.Revit.DB
         End Function
     End Class
 
-    Public Class ElementType
+    Partial Public Class ElementType
         Inherits Element
+
+        ''' <summary>A preview of the requested size: the type's family and name written on a plain tile.</summary>
+        Public Function GetPreviewImage(size As Size) As Bitmap
+            Dim image As New Bitmap(Math.Max(1, size.Width), Math.Max(1, size.Height))
+            Using g = Graphics.FromImage(image)
+                g.Clear(Color.White)
+                g.DrawRectangle(Pens.Gray, 0, 0, image.Width - 1, image.Height - 1)
+                Using font As New Font(FontFamily.GenericSansSerif, 8)
+                    g.DrawString(FamilyName & vbLf & Name, font, Brushes.Black, New RectangleF(2, 2, image.Width - 4, image.Height - 4))
+                End Using
+            End Using
+            Return image
+        End Function
 
         Public ReadOnly Property FamilyName As String
             Get
+                Dim symbol = TryCast(Me, FamilySymbol)
+                If symbol IsNot Nothing AndAlso symbol.Family IsNot Nothing Then Return symbol.Family.Name
                 Return If(GetProperty("FamilyName"), "")
             End Get
         End Property
     End Class
 
-    Public Class Instance
+    Partial Public Class Instance
         Inherits Element
     End Class
 

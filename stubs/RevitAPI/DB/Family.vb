@@ -33,6 +33,23 @@ Namespace Autodesk.Revit.DB
             SetProperty("FamilyPlacementType", value.ToString())
         End Sub
 
+        ''' <summary>The category of the family's instances.</summary>
+        Public ReadOnly Property FamilyCategory As Category
+            Get
+                Return Category
+            End Get
+        End Property
+
+        Public ReadOnly Property Symbols As FamilySymbolSet
+            Get
+                Dim result As New FamilySymbolSet()
+                For Each symbolId In GetFamilySymbolIds()
+                    result.Insert(DirectCast(Document.GetElement(symbolId), FamilySymbol))
+                Next
+                Return result
+            End Get
+        End Property
+
         Public Function GetFamilySymbolIds() As ISet(Of ElementId)
             Dim ids As New HashSet(Of ElementId)
             Dim idText = Id.IntegerValue.ToString(CultureInfo.InvariantCulture)
@@ -67,6 +84,121 @@ Namespace Autodesk.Revit.DB
                 Return Document.GetElement(New ElementId(Record.HostId))
             End Get
         End Property
+
+        ''' <summary>The instance this nested instance belongs to ("SuperComponentId" property).</summary>
+        Public ReadOnly Property SuperComponent As Element
+            Get
+                Return GetElementProperty("SuperComponentId")
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class AnnotationSymbol
+        Inherits FamilyInstance
+    End Class
+
+    Public Enum FamilyHostingBehavior
+        None = 0
+        Wall = 1
+        Floor = 2
+        Ceiling = 3
+        Roof = 4
+        Face = 5
+    End Enum
+
+    Partial Public Class FamilySymbolSet
+        Implements IEnumerable
+
+        Private ReadOnly _items As New List(Of FamilySymbol)
+
+        Public Function Insert(item As FamilySymbol) As Boolean
+            If _items.Exists(Function(s) s.Id = item.Id) Then Return False
+            _items.Add(item)
+            Return True
+        End Function
+
+        Public ReadOnly Property Size As Integer
+            Get
+                Return _items.Count
+            End Get
+        End Property
+
+        Public ReadOnly Property IsEmpty As Boolean
+            Get
+                Return _items.Count = 0
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _items.GetEnumerator()
+        End Function
+    End Class
+
+    ''' <summary>The parameters of a family document (Document.EditFamily).</summary>
+    Partial Public Class FamilyManager
+        Private ReadOnly _family As RevitStandIn.ElementRecord
+
+        Friend Sub New(family As RevitStandIn.ElementRecord)
+            _family = family
+        End Sub
+
+        Public ReadOnly Property Parameters As FamilyParameterSet
+            Get
+                Dim result As New FamilyParameterSet()
+                For Each p In _family.FamilyParameters
+                    result.Add(New FamilyParameter(p))
+                Next
+                Return result
+            End Get
+        End Property
+
+        Public ReadOnly Property Parameter(parameterId As BuiltInParameter) As FamilyParameter
+            Get
+                Dim found = _family.FamilyParameters.Find(Function(p) p.BuiltIn = parameterId)
+                Return If(found Is Nothing, Nothing, New FamilyParameter(found))
+            End Get
+        End Property
+
+        Public ReadOnly Property Parameter(parameterName As String) As FamilyParameter
+            Get
+                Dim found = _family.FamilyParameters.Find(Function(p) New InternalDefinition(p).Name = parameterName)
+                Return If(found Is Nothing, Nothing, New FamilyParameter(found))
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class FamilyParameter
+        Friend ReadOnly Record As RevitStandIn.ParameterRecord
+
+        Friend Sub New(record As RevitStandIn.ParameterRecord)
+            Me.Record = record
+        End Sub
+
+        Public ReadOnly Property Definition As Definition
+            Get
+                Return New InternalDefinition(Record)
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class FamilyParameterSet
+        Implements IEnumerable
+
+        Private ReadOnly _items As New List(Of FamilyParameter)
+
+        Friend Sub Add(item As FamilyParameter)
+            _items.Add(item)
+        End Sub
+
+        Public ReadOnly Property Size As Integer
+            Get
+                Return _items.Count
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _items.GetEnumerator()
+        End Function
     End Class
 
     Public NotInheritable Class FamilyUtils

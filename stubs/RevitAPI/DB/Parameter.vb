@@ -51,6 +51,55 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
+        Public ReadOnly Property Id As ElementId
+            Get
+                Return New ElementId(Record.BuiltIn)
+            End Get
+        End Property
+
+        ''' <summary>The project's display unit for this parameter's unit type.</summary>
+        Public ReadOnly Property DisplayUnitType As DisplayUnitType
+            Get
+                Dim unit = Definition.UnitType
+                If unit = UnitType.UT_Undefined Then Throw New Autodesk.Revit.Exceptions.InvalidOperationException("The parameter has no unit.")
+                Return _element.Document.GetUnits().GetFormatOptions(unit).DisplayUnits
+            End Get
+        End Property
+
+        ''' <summary>The value as Revit shows it: a measure in the project's display unit, Yes/No, an element's name, or the text.</summary>
+        Public Function AsValueString() As String
+            Select Case Record.Storage
+                Case StorageType.Double
+                    If Record.Value = "" Then Return Nothing
+                    Return UnitFormatUtils.Format(_element.Document.GetUnits(), Definition.UnitType, AsDouble(), False, False)
+                Case StorageType.Integer
+                    If Record.Value = "" Then Return Nothing
+                    If Definition.ParameterType = ParameterType.YesNo Then Return If(AsInteger() <> 0, "Yes", "No")
+                    Return AsInteger().ToString(CultureInfo.CurrentCulture)
+                Case StorageType.ElementId
+                    Dim target = _element.Document.GetElement(AsElementId())
+                    Return If(target Is Nothing, Nothing, target.Name)
+                Case StorageType.String
+                    Return Record.Value
+            End Select
+            Return Nothing
+        End Function
+
+        ''' <summary>Sets a number or measure from text in the project's display unit.</summary>
+        Public Function SetValueString(valueString As String) As Boolean
+            Select Case Record.Storage
+                Case StorageType.Double
+                    Dim value As Double
+                    If Not UnitFormatUtils.TryParse(_element.Document.GetUnits(), Definition.UnitType, valueString, value) Then Return False
+                    Return [Set](value)
+                Case StorageType.Integer
+                    Dim value As Integer
+                    If Not Integer.TryParse(valueString, NumberStyles.Integer, CultureInfo.CurrentCulture, value) Then Return False
+                    Return [Set](value)
+            End Select
+            Return False
+        End Function
+
         Public ReadOnly Property HasValue As Boolean
             Get
                 Return Record.Value <> ""
@@ -111,7 +160,55 @@ Namespace Autodesk.Revit.DB
 
         Public ReadOnly Property Name As String
             Get
+                If String.IsNullOrEmpty(Record.Name) AndAlso Record.BuiltIn <> BuiltInParameter.INVALID Then Return LabelUtils.GetLabelFor(Record.BuiltIn)
                 Return Record.Name
+            End Get
+        End Property
+
+        Public ReadOnly Property UnitType As UnitType
+            Get
+                If Record.Unit = "" Then Return UnitType.UT_Undefined
+                Return DirectCast([Enum].Parse(GetType(UnitType), Record.Unit), UnitType)
+            End Get
+        End Property
+
+        Public ReadOnly Property ParameterType As ParameterType
+            Get
+                If Record.Type <> "" Then Return DirectCast([Enum].Parse(GetType(ParameterType), Record.Type), ParameterType)
+                Select Case Record.Storage
+                    Case StorageType.String : Return ParameterType.Text
+                    Case StorageType.Integer : Return ParameterType.Integer
+                    Case StorageType.Double
+                        Select Case UnitType
+                            Case UnitType.UT_Length : Return ParameterType.Length
+                            Case UnitType.UT_Area : Return ParameterType.Area
+                            Case UnitType.UT_Volume : Return ParameterType.Volume
+                            Case UnitType.UT_Angle : Return ParameterType.Angle
+                        End Select
+                        Return ParameterType.Number
+                End Select
+                Return ParameterType.Invalid
+            End Get
+        End Property
+
+        Public ReadOnly Property ParameterGroup As BuiltInParameterGroup
+            Get
+                Return Record.Group
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A definition read from a shared parameter file.</summary>
+    Partial Public Class ExternalDefinition
+        Inherits Definition
+
+        Friend Sub New(record As ParameterRecord)
+            MyBase.New(record)
+        End Sub
+
+        Public ReadOnly Property GUID As Guid
+            Get
+                Return New Guid(Record.Guid)
             End Get
         End Property
     End Class

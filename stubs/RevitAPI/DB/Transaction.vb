@@ -94,12 +94,118 @@ Namespace Autodesk.Revit.DB
             Return StartCore(transactionName)
         End Function
 
+        ''' <summary>Commits; a failures preprocessor set in the options sees the failures first and may roll back.</summary>
         Public Function Commit() As TransactionStatus
+            Dim preprocessor = _failureOptions.Preprocessor
+            If preprocessor IsNot Nothing AndAlso GetStatus() = TransactionStatus.Started Then
+                Dim accessor As New FailuresAccessor(DocumentOf())
+                If preprocessor.PreprocessFailures(accessor) = FailureProcessingResult.ProceedWithRollBack Then Return EndCore(False)
+            End If
             Return EndCore(True)
         End Function
 
         Public Function RollBack() As TransactionStatus
             Return EndCore(False)
+        End Function
+
+        Private _failureOptions As New FailureHandlingOptions()
+
+        Public Function GetFailureHandlingOptions() As FailureHandlingOptions
+            Return _failureOptions
+        End Function
+
+        Public Sub SetFailureHandlingOptions(options As FailureHandlingOptions)
+            If options Is Nothing Then Throw New Autodesk.Revit.Exceptions.ArgumentNullException("options")
+            _failureOptions = options
+        End Sub
+    End Class
+
+    Public Enum FailureProcessingResult
+        [Continue] = 0
+        ProceedWithCommit = 1
+        WaitForUserInput = 2
+        ProceedWithRollBack = 3
+    End Enum
+
+    Public Enum FailureSeverity
+        None = 0
+        Warning = 1
+        [Error] = 2
+        DocumentCorruption = 3
+    End Enum
+
+    Public Interface IFailuresPreprocessor
+        Function PreprocessFailures(failuresAccessor As FailuresAccessor) As FailureProcessingResult
+    End Interface
+
+    Public Class FailureHandlingOptions
+        Friend Preprocessor As IFailuresPreprocessor
+        Friend ClearAfterRollback As Boolean
+
+        Friend Sub New()
+        End Sub
+
+        Public Function SetFailuresPreprocessor(preprocessor As IFailuresPreprocessor) As FailureHandlingOptions
+            Me.Preprocessor = preprocessor
+            Return Me
+        End Function
+
+        Public Function SetClearAfterRollback(clearAfterRollback As Boolean) As FailureHandlingOptions
+            Me.ClearAfterRollback = clearAfterRollback
+            Return Me
+        End Function
+    End Class
+
+    ''' <summary>The failures of a transaction being committed; the stand-in's model posts none.</summary>
+    Public Class FailuresAccessor
+        Private ReadOnly _document As Document
+        Private ReadOnly _messages As New List(Of FailureMessageAccessor)
+
+        Friend Sub New(document As Document)
+            _document = document
+        End Sub
+
+        Public Function GetDocument() As Document
+            Return _document
+        End Function
+
+        Public Function GetFailureMessages() As IList(Of FailureMessageAccessor)
+            Return New List(Of FailureMessageAccessor)(_messages)
+        End Function
+
+        Public Function GetSeverity() As FailureSeverity
+            Dim worst = FailureSeverity.None
+            For Each m In _messages
+                If m.GetSeverity() > worst Then worst = m.GetSeverity()
+            Next
+            Return worst
+        End Function
+
+        Public Sub DeleteWarning(failure As FailureMessageAccessor)
+            If failure.GetSeverity() <> FailureSeverity.Warning Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The failure is not a warning.")
+            _messages.Remove(failure)
+        End Sub
+
+        Public Sub DeleteAllWarnings()
+            _messages.RemoveAll(Function(m) m.GetSeverity() = FailureSeverity.Warning)
+        End Sub
+    End Class
+
+    Public Class FailureMessageAccessor
+        Private ReadOnly _severity As FailureSeverity
+        Private ReadOnly _text As String
+
+        Friend Sub New(severity As FailureSeverity, text As String)
+            _severity = severity
+            _text = text
+        End Sub
+
+        Public Function GetSeverity() As FailureSeverity
+            Return _severity
+        End Function
+
+        Public Function GetDescriptionText() As String
+            Return _text
         End Function
     End Class
 

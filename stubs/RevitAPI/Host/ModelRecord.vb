@@ -11,6 +11,10 @@ Namespace RevitStandIn
     Public Class ModelRecord
         <XmlAttribute> Public Title As String
         <XmlAttribute, DefaultValue(False)> Public IsFamilyDocument As Boolean
+        <XmlAttribute, DefaultValue(DisplayUnit.METRIC)> Public DisplayUnitSystem As DisplayUnit = DisplayUnit.METRIC
+        <XmlAttribute, DefaultValue(-1)> Public ActiveViewId As Integer = -1
+        ''' <summary>The project's display unit per unit type (Units, FormatOptions).</summary>
+        <XmlElement("Units")> Public Units As New List(Of UnitRecord)
         <XmlElement("Element")> Public Elements As New List(Of ElementRecord)
 
         Private Shared ReadOnly Serializer As New XmlSerializer(GetType(ModelRecord))
@@ -50,6 +54,10 @@ Namespace RevitStandIn
         <XmlElement("Parameter")> Public Parameters As New List(Of ParameterRecord)
         ''' <summary>Class-specific state as name/value pairs (invariant culture).</summary>
         <XmlElement("Property")> Public Properties As New List(Of PropertyRecord)
+        ''' <summary>Layers of a wall, floor, ceiling or roof type (CompoundStructure), exterior first.</summary>
+        <XmlElement("Layer")> Public Layers As New List(Of LayerRecord)
+        ''' <summary>The parameters of a family's own document (Document.EditFamily, FamilyManager).</summary>
+        <XmlElement("FamilyParameter")> Public FamilyParameters As New List(Of ParameterRecord)
     End Class
 
     Public Class ParameterRecord
@@ -57,9 +65,26 @@ Namespace RevitStandIn
         <XmlAttribute, DefaultValue(BuiltInParameter.INVALID)> Public BuiltIn As BuiltInParameter = BuiltInParameter.INVALID
         <XmlAttribute, DefaultValue("")> Public Guid As String = ""
         <XmlAttribute> Public Storage As StorageType = StorageType.String
+        ''' <summary>The UnitType name of a measured value (UT_Length, UT_Area, ...); values are in internal units.</summary>
         <XmlAttribute, DefaultValue("")> Public Unit As String = ""
+        ''' <summary>The ParameterType name where the storage type does not tell it (YesNo, Material, ...).</summary>
+        <XmlAttribute, DefaultValue("")> Public Type As String = ""
+        <XmlAttribute, DefaultValue(BuiltInParameterGroup.INVALID)> Public Group As BuiltInParameterGroup = BuiltInParameterGroup.INVALID
         <XmlAttribute, DefaultValue(False)> Public [ReadOnly] As Boolean
         <XmlAttribute, DefaultValue("")> Public Value As String = ""
+    End Class
+
+    Public Class LayerRecord
+        <XmlAttribute> Public Width As Double
+        <XmlAttribute, DefaultValue(-1)> Public MaterialId As Integer = -1
+        <XmlAttribute, DefaultValue(MaterialFunctionAssignment.Structure)> Public [Function] As MaterialFunctionAssignment = MaterialFunctionAssignment.Structure
+        <XmlAttribute, DefaultValue(False)> Public Core As Boolean
+    End Class
+
+    Public Class UnitRecord
+        <XmlAttribute> Public UnitType As UnitType
+        <XmlAttribute> Public DisplayUnits As DisplayUnitType
+        <XmlAttribute, DefaultValue(0.01)> Public Accuracy As Double = 0.01
     End Class
 
     Public Class PropertyRecord

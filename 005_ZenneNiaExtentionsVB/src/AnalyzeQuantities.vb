@@ -6,7 +6,7 @@ Imports System.Collections.Generic
 Imports System.Text
 Imports System.Windows.Forms
 
-Imports Ac.Mui
+Imports Tallenex.Mui
 Imports ZenneNia.Extentions.Utilities
 Imports ZenneNia.Extentions.VB.PelreLiaSerialization
 

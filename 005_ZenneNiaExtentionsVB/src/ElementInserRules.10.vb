@@ -17,7 +17,7 @@ Imports TelveTor.ElementExtentions
 Imports TelveTor.ElementExtentions.StorageClasses
 Imports TelveTor.ElementTypeCollector
 Imports TelveTor.MepUtils
-Imports Ac.Mui
+Imports Tallenex.Mui
 Imports ZenneNia.Extentions.Common
 Imports ZenneNia.Extentions.Common.Controls
 Imports ZenneNia.Extentions.Common.Serializations

@@ -15,7 +15,7 @@ Imports Elsehemy.Windows.Forms
 Imports TelveTor.Geometry
 Imports TelveTor.Utilities
 Imports Autodesk.Revit.DB.Mechanical
-Imports Ac.Mui
+Imports Tallenex.Mui
 Imports ZenneNia.UnitUtilities
 Imports ZenneNia.Extentions.InsertElements
 Imports ZenneNia.Extentions.InsertElements.InsertElements

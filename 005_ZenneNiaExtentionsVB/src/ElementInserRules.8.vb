@@ -3,8 +3,6 @@ Imports System.Data
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 
-Imports Ac.Common.OpenSaveFileDialog
-Imports Ac.Control.Extension
 Imports ZenneNia.Extentions.ZenneNia.Extentions.ControlMapper.ElementToControlMapper
 Imports ZenneNia.Extentions.Common
 Imports ZenneNia.Extentions.Common.CollectionUtils

@@ -2,7 +2,7 @@
 
 Imports System.Windows.Forms
 Imports Autodesk.Revit.DB
-Imports Ac.Mui
+Imports Tallenex.Mui
 Imports ZenneNia.Extentions
 Imports ZenneNia.Extentions.Common
 Imports ZenneNia.Extentions.Utilities

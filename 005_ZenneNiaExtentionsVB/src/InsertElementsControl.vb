@@ -8,11 +8,11 @@ Imports TelveTor.DebugUtilities
 Imports TelveTor.ElementExtentions
 Imports TelveTor.ElementUtils
 Imports TelveTor.Geometry
-Imports Ac.Mui
+Imports Tallenex.Mui
 Imports TelveTor.MepUtils
 Imports TelveTor.Utilities
 Imports ZenneNia.UnitUtilities
-Imports Ac.Gui
+Imports Tallenex.Gui
 Imports ZenneNia.Extentions
 Imports ZenneNia.Extentions.Common.Serializations
 Imports ZenneNia.Extentions.Common.Serializations.RuleParameters
@@ -26,7 +26,7 @@ Partial Public Class InsertElementsControl
     Public Sub New()
         InitializeComponent()
         If Not Me.DesignMode Then
-            Ac.Mui.Localization.SetControlsText(Me)
+            Tallenex.Mui.Localization.SetControlsText(Me)
         End If
         AddHandler dataGridViewSelectedComponents.CellDoubleClick, AddressOf dgSelectedComponents_CellDoubleClick
     End Sub

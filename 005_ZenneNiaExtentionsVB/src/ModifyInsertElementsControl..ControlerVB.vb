@@ -18,7 +18,7 @@ Imports ZenneNia.Extentions.View3D
 Imports ZenneNia.Extentions.BIDGUI.Forms
 Imports ZenneNia.Extentions.Common.Controls
 Imports TelveTor.Utilities
-Imports Ac.Mui
+Imports Tallenex.Mui
 
 
 ''' <summary>

@@ -7,7 +7,7 @@ using TelveTor.DebugUtilities;
 using TelveTor.ElementUtils;
 using TelveTor.Utilities;
 using ZenneNia.Extentions.Common.Forms;
-using Ac.Mui;
+using Tallenex.Mui;
 
 namespace ZenneNia.Extentions.Common
 {

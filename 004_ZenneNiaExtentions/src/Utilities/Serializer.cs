@@ -2,6 +2,7 @@ using System.IO;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using System.Xml.Serialization;
+using Mui = Tallenex.Mui;
 
 namespace ZenneNia.Extentions.Utilities
 {

@@ -233,7 +233,7 @@ Namespace PelreLiaSerialization
         ''' the field name itself is returned.
         ''' </summary>
         Public Shared Function Translate(ByRef fieldName As String) As String
-            Dim result As String = Ac.Mui.Localization.GetString("globalCaption" & fieldName)
+            Dim result As String = Tallenex.Mui.Localization.GetString("globalCaption" & fieldName)
             Try
                 If result.Length > 0 Then If result.Substring(0, 1) <> "$" Then Return result
             Catch ex As Exception

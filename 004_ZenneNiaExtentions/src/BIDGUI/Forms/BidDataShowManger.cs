@@ -26,6 +26,7 @@ using TelveTor.MepUtils;
 using TelveTor.Global;
 using TelveTor.GlobalConstants;
 using TelveTor.Utilities;
+using Mui = Tallenex.Mui;
 
 
 namespace ZenneNia.Extentions.BIDGUI.Forms

@@ -18,7 +18,7 @@ using TelveTor.ElementExtentions;
 using TelveTor.GlobalConstants;
 using TelveTor.Geometry;
 using TelveTor.DebugUtilities;
-using Ac.Mui;
+using Tallenex.Mui;
 
 using ZenneNia.Extentions.BID;
 using ZenneNia.Extentions.BIDGUI;
@@ -725,7 +725,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
                             {
                                 // Progress is shown only if it is not already on screen, so an
                                 // existing progress window is kept.
-                                if (!Ac.Gui.Forms.Progress.IsShown)
+                                if (!Tallenex.Gui.Forms.Progress.IsShown)
                                 {
                                     ProgressUtilities.Show(Localization.GetString("globalCaptionProceedingData"), true);
                                 }

@@ -9,9 +9,9 @@ using System.Data.SqlClient;
 using System.Drawing;
 using System.Windows.Forms;
 using System.Linq;
-using Ac.Gui;
+using Tallenex.Gui;
 using ZenneNia.GuiUtilities;
-using Ac.Gui.Forms;
+using Tallenex.Gui.Forms;
 using ZenneNia.Extentions.Common;
 using ZenneNia.Extentions.Common.Export2Excel;
 using ZenneNia.Extentions.Common.Forms;
@@ -38,10 +38,11 @@ using TelveTor.ElementExtentions.Tables;
 using Autodesk.Revit.Exceptions;
 using ZenneNia.Extentions.ParameterUtilities;
 using ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls;
-using Ac.Gui.Controls.SearchControl.BackgroundGroupingProgress;
+using Tallenex.Gui.Controls.SearchControl.BackgroundGroupingProgress;
 using ZenneNia.Extentions.Common.Selection;
 using TelveTor.MepUtils;
 using TelveTor.MepUtils.System.CircuitUtils;
+using Mui = Tallenex.Mui;
 
 namespace ZenneNia.Extentions.BIDGUI.UserControls
 {

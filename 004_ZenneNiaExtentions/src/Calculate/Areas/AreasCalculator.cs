@@ -31,6 +31,7 @@ using ZenneNia.Extentions.Common.Controls.RoomData.HellperClasses;
 using Color = System.Drawing.Color;
 using Point = System.Drawing.Point;
 using AreasCalculatorML = ZenneNia.Extentions.Resources.ML.AreasCalculator;
+using Mui = Tallenex.Mui;
 
 namespace ZenneNia.Extentions.Calculate.Areas
 {

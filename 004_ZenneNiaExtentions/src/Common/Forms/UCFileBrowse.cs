@@ -2,6 +2,7 @@ using System;
 using System.Windows.Forms;
 using System.IO;
 using ZenneNia.Extentions.Utilities;
+using Mui = Tallenex.Mui;
 
 namespace ZenneNia.Extentions.Common.Forms
 {

@@ -11,7 +11,7 @@ using System.Data;
 using ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls;
 using ZenneNia.Extentions.Common.Controls.Modify3.Interfaces;
 using System.Windows.Forms;
-using Ac.Mui;
+using Tallenex.Mui;
 using TelveTor.DebugUtilities;
 using Autodesk.Revit.DB.IFC;
 using TelveTor.Utilities;
@@ -268,7 +268,7 @@ namespace ZenneNia.Extentions.Common.Openings
             DataTable ElementRelations, DataTable AditionalInfo, Controls.Modify2.Controllers.MultiConfigurationController2 controllerMC = null
             , bool showOpeningHost = false)
         {
-            Ac.Gui.Forms.Progress.Hide();
+            Tallenex.Gui.Forms.Progress.Hide();
             if (!enableMultipleCategories)
             {
                 if (SelectionUtils.IsMultipleCategoriesSelected(_uiApp.ActiveUIDocument))

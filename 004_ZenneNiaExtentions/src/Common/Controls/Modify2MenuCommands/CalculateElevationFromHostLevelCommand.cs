@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Windows.Forms;
-using Ac.Mui;
+using Tallenex.Mui;
 using ZenneNia.Extentions.Utilities;
 using TelveTor.ElementExtentions;
 using TelveTor.ElementUtils;

@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using System.Linq;
 using System.Windows.Forms;
-using Ac.Mui;
+using Tallenex.Mui;
 using TelveTor.ElementUtils;
 using TelveTor.Geometry;
 using Autodesk.Revit.DB;

@@ -112,10 +112,10 @@ namespace ZenneNia.Extentions.Common.Controls.SortMark
             form.Close();
             config.SetData(uiApp);
 
-            ProgressUtilities.Show(Ac.Mui.Localization.GetString("messgeUpdatingProject"));
+            ProgressUtilities.Show(Tallenex.Mui.Localization.GetString("messgeUpdatingProject"));
             SMNumbering.SortMarkElements(sortElements, config, out sortedElements);
             // Sort Mark end.
-            Ac.Gui.Forms.Progress.Hide();
+            Tallenex.Gui.Forms.Progress.Hide();
             return true;
         }
     }

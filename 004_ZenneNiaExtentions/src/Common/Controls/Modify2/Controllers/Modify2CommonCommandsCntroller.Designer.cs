@@ -1,5 +1,5 @@
-using Ac.Mui;
-using Ac.Products;
+using Tallenex.Mui;
+using Tallenex.Products;
 using ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls;
 using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands;
 using ZenneNia.Extentions.Common.Forms;
@@ -307,14 +307,14 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
                 dns.buttonCloseVisible(true);
                 dns.buttonOkVisible(true);
                 dns.InitializeForTypeChange(_uiApp, selectedElements[0].Category.Id, selectedElements);
-                dns.Text = Ac.Mui.Localization.GetString("menuItemReplaceElement");
+                dns.Text = Tallenex.Mui.Localization.GetString("menuItemReplaceElement");
                 if (dns.ShowDialog() == DialogResult.OK && dns.SelectedElementId != null)
                 {
                     List<ParameterInformation> parameters=null;
                     bool hasChanged = false;
                     foreach (Element m_element in selectedElements)
                     {
-                        if (!Ac.Gui.Forms.Progress.IsShown) { Ac.Gui.Forms.Progress.Show(Ac.Mui.Localization.GetString("globalCaptionProceedingData"), true); }
+                        if (!Tallenex.Gui.Forms.Progress.IsShown) { Tallenex.Gui.Forms.Progress.Show(Tallenex.Mui.Localization.GetString("globalCaptionProceedingData"), true); }
                         if (m_element.IsValidType(dns.SelectedElementId) && ((FamilyInstance)m_element).Symbol.Id != dns.SelectedElementId)
                         {
                             parameters = SaveParameters((FamilyInstance)m_element, columnNames);
@@ -323,14 +323,14 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
                             hasChanged = true;
                         }
                     }
-                    if (Ac.Gui.Forms.Progress.IsShown) { Ac.Gui.Forms.Progress.Hide(); }
+                    if (Tallenex.Gui.Forms.Progress.IsShown) { Tallenex.Gui.Forms.Progress.Hide(); }
                     if (hasChanged)
                     {
                         if (transaction != null) { TransactionUtilities.Commit(transaction); }
                         _elementBrowser.RefreshDataLIGHT("", null, true, false, false);
-                        if (Ac.Gui.Forms.Progress.IsShown) { Ac.Gui.Forms.Progress.Hide(); }
+                        if (Tallenex.Gui.Forms.Progress.IsShown) { Tallenex.Gui.Forms.Progress.Hide(); }
                     }
-                    else { if (Ac.Gui.Forms.Progress.IsShown) { Ac.Gui.Forms.Progress.Hide(); } }
+                    else { if (Tallenex.Gui.Forms.Progress.IsShown) { Tallenex.Gui.Forms.Progress.Hide(); } }
                 }
             }
             catch (Exception ex)
@@ -422,7 +422,7 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
                 {
                     try
                     {
-                        StartTransactionForModeless(Ac.Mui.Localization.GetString("menuItemWriteHandFlipOrientation"));
+                        StartTransactionForModeless(Tallenex.Mui.Localization.GetString("menuItemWriteHandFlipOrientation"));
                         if (isParamTypeParPropPar1)
                         {
                             paramHostMark = ZenneNia.Extentions.Common.Controls.SortMark.InstaceTextParametersGetter.GetParameter(_uiApp.ActiveUIDocument.Document,
@@ -436,8 +436,8 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
                         }
                         bool calculateOrientation = false;
                         if (ZenneNia.Extentions.Common.Controls.SwingDirection.SwingDirection.Write(_uiApp.ActiveUIDocument.Document, category1,
-                            paramHostMark, ref elementsToFillSwingDirection, Ac.Mui.Localization.GetString("globalCaptionNotFlippedMirrored"),
-                            Ac.Mui.Localization.GetString("globalCaptionFlippedMirrored"), true, this.menuItemWriteHandFlipOrientation.Text, true, calculateOrientation) == true)
+                            paramHostMark, ref elementsToFillSwingDirection, Tallenex.Mui.Localization.GetString("globalCaptionNotFlippedMirrored"),
+                            Tallenex.Mui.Localization.GetString("globalCaptionFlippedMirrored"), true, this.menuItemWriteHandFlipOrientation.Text, true, calculateOrientation) == true)
                         {
                             _elementBrowser.AddToAllParametersIfNeeded(paramHostMark, elementsToFillSwingDirection);
                             _elementBrowser.AddToSelectedParameters(paramHostMark);
@@ -472,7 +472,7 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
             {
                 try
                 {
-                    StartTransactionForModeless(Ac.Mui.Localization.GetString("menuItemCalculateOrientation"));
+                    StartTransactionForModeless(Tallenex.Mui.Localization.GetString("menuItemCalculateOrientation"));
                     if (isParamTypeParPropPar1)
                     {
                         paramHostMark = ZenneNia.Extentions.Common.Controls.SortMark.InstaceTextParametersGetter.GetParameter(_uiApp.ActiveUIDocument.Document,
@@ -516,7 +516,7 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
             {
                 try
                 {
-                    StartTransactionForModeless(Ac.Mui.Localization.GetString("menuItemSetSwingDirection"));
+                    StartTransactionForModeless(Tallenex.Mui.Localization.GetString("menuItemSetSwingDirection"));
                     if (isParamTypeParPropPar1)
                     {
                         paramHostMark = ZenneNia.Extentions.Common.Controls.SortMark.InstaceTextParametersGetter.GetParameter(_uiApp.ActiveUIDocument.Document,

@@ -1,5 +1,4 @@
-using Ac.Iui;
-using Ac.Mui;
+using Tallenex.Mui;
 using ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls;
 using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands;
 using ZenneNia.Extentions.Common.Controls.SortMark;
@@ -35,7 +34,6 @@ using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands.FixExternalReferen
 using ZenneNia.ExcelReader;
 using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands.CopyHostElementMark;
 using TelveTor.Geometry;
-using Ac.Products.Licence;
 
 namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
 {

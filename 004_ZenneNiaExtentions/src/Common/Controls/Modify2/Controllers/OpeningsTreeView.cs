@@ -16,6 +16,7 @@ using ZenneNia.Extentions.Common.Controls.Modify3.Interfaces;
 
 using TelveTor.ElementUtils;
 using ZenneNia.Extentions.Common.Controls.Modify2;
+using Mui = Tallenex.Mui;
 
 namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
 {

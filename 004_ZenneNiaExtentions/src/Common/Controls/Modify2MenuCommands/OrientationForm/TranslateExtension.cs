@@ -1,6 +1,6 @@
 using System;
 using System.Windows.Markup;
-using Ac.Mui;
+using Tallenex.Mui;
 
 namespace ZenneNia.Extentions.Common.Controls.Modify2MenuCommands.OrientationForm
 {

@@ -89,11 +89,11 @@ namespace ZenneNia.Extentions.Common.Controls.SortMark.Controllers
         /// </summary>
         public static SMParameters CollectParameters(SMConfig config, List<Element> elements)
         {
-            string prefixInstance = Ac.Mui.Localization.GetString("SortMark_ParameterPrefix_Instance", "Instance");
-            string prefixType = Ac.Mui.Localization.GetString("SortMark_ParameterPrefix_Type", "Type");
-            string prefixFamily = Ac.Mui.Localization.GetString("SortMark_ParameterPrefix_Family", "Family");
-            string prefixHost = Ac.Mui.Localization.GetString("SortMark_ParameterPrefix_Host", "Host");
-            string prefixSpace = Ac.Mui.Localization.GetString("SortMark_ParameterPrefix_Space", "Space");
+            string prefixInstance = Tallenex.Mui.Localization.GetString("SortMark_ParameterPrefix_Instance", "Instance");
+            string prefixType = Tallenex.Mui.Localization.GetString("SortMark_ParameterPrefix_Type", "Type");
+            string prefixFamily = Tallenex.Mui.Localization.GetString("SortMark_ParameterPrefix_Family", "Family");
+            string prefixHost = Tallenex.Mui.Localization.GetString("SortMark_ParameterPrefix_Host", "Host");
+            string prefixSpace = Tallenex.Mui.Localization.GetString("SortMark_ParameterPrefix_Space", "Space");
 
             // Scanning only one element per type keeps the walk over parameters short on large
             // selections.

@@ -8,6 +8,7 @@ using System.Windows.Forms;
 using ZenneNia.Extentions.Common.Controls.SortMark.Config;
 using ZenneNia.Extentions.Common.Controls.SortMark.MultiConfig;
 using ZenneNia.Extentions.Common.ConfigurationFiles;
+using Mui = Tallenex.Mui;
 
 namespace ZenneNia.Extentions.Common.Controls.SortMark.Controls
 {

@@ -10,6 +10,7 @@ using ZenneNia.Extentions.Common.ConfigurationFiles;
 using TelveTor.ElementUtils;
 
 using ZenneNia.Extentions.Common.Controls.SortMark.Config;
+using Mui = Tallenex.Mui;
 
 namespace ZenneNia.Extentions.Common.Controls.SortMark.MultiConfig
 {

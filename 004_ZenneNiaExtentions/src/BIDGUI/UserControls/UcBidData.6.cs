@@ -5,7 +5,6 @@ using System.Windows.Forms;
 using System.Threading;
 
 using Tallenex;
-using Tallenex.GUI;
 using Tallenex.Mui;
 
 using Autodesk.Revit;

@@ -7,7 +7,6 @@ using Autodesk.Revit.Exceptions;
 using TelveTor.ElementUtils;
 using TelveTor.Geometry;
 
-using ACImpInfo = Tallenex.Gui.ImportInfoMsg;
 
 namespace ZenneNia.Extentions.Calculate.Profile
 {

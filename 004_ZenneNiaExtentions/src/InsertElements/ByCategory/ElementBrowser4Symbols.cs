@@ -5,8 +5,6 @@ using System.Drawing;
 using System.Linq;
 using System.Text;
 using System.Windows.Forms;
-using Tallenex.Gui.Forms.Mw;
-using Tallenex.MinE;
 using ZenneNia.ExcelReader;
 using ZenneNia.Extentions.Common.Controls;
 using ZenneNia.Extentions.Common.Controls.DataSerializations;

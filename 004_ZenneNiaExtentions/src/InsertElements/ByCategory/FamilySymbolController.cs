@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
-using Tallenex.Gui.Forms.Mw;
-using Tallenex.MinE;
 using ZenneNia.Extentions.Common.Controls;
 using ZenneNia.Extentions.Common.Controls.DataSerializations;
 using ZenneNia.Extentions.Common.Interfaces;

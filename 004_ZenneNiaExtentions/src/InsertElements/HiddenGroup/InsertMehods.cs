@@ -19,7 +19,6 @@ using Autodesk.Revit.UI.Selection;
 using Tallenex.Gui;
 using Tallenex.Mui;
 using Tallenex.Products;
-using Tallenex.Products.Licence;
 using ZenneNia.Extentions.BID;
 using ZenneNia.Extentions.BID.WallJoins;
 

@@ -5,7 +5,6 @@ using System.Drawing;
 using System.Linq;
 using System.Windows.Forms;
 using Tallenex.Gui.Forms;
-using Tallenex.Gui.Forms.DataSource.BidBrowser;
 using Tallenex.Mui;
 using ZenneNia.Extentions.Common;
 using ZenneNia.Extentions.Common.Controls;

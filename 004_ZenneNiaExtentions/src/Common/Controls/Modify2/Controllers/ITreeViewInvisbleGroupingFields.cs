@@ -1,5 +1,4 @@
 using System.Collections.Generic;
-using Tallenex.GlobalConstants;
 using ZenneNia.Extentions.Common.Openings;
 
 namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers

@@ -156,7 +156,8 @@ Namespace Autodesk.Revit.DB
         End Sub
 
         Public Overrides Function PassesFilter(element As Element) As Boolean
-            Return (CInt(element.Record.Category) = _categoryId) <> _inverted
+            Dim category = element.Category
+            Return (category IsNot Nothing AndAlso category.Id.IntegerValue = _categoryId) <> _inverted
         End Function
     End Class
 

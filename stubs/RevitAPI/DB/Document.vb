@@ -194,6 +194,7 @@ Namespace Autodesk.Revit.DB
             For Each e In Elements.Values
                 model.Elements.Add(e.Record)
             Next
+            model.Elements.Sort(Function(a, b) a.Id.CompareTo(b.Id))
             Return model
         End Function
 
@@ -219,9 +220,6 @@ Namespace Autodesk.Revit.DB
         End Function
 
         Friend Function AddElement(record As ElementRecord) As Element
-            If String.IsNullOrEmpty(record.UniqueId) Then
-                record.UniqueId = "5b6e0bd8-0000-4000-8000-000000000000-" & record.Id.ToString("x8", CultureInfo.InvariantCulture)
-            End If
             Dim element = DirectCast(Activator.CreateInstance(ElementClass(record.Class), True), Element)
             element.Attach(Me, record)
             Elements(record.Id) = element

@@ -33,7 +33,8 @@ Namespace Autodesk.Revit.DB
 
         Public ReadOnly Property UniqueId As String
             Get
-                Return Record.UniqueId
+                If Not String.IsNullOrEmpty(Record.UniqueId) Then Return Record.UniqueId
+                Return "5b6e0bd8-0000-4000-8000-000000000000-" & Record.Id.ToString("x8", CultureInfo.InvariantCulture)
             End Get
         End Property
 
@@ -49,7 +50,7 @@ Namespace Autodesk.Revit.DB
 
         Public ReadOnly Property Category As Category
             Get
-                If Record.Category = BuiltInCategory.INVALID Then Return Nothing
+                If Record.Category = BuiltInCategory.INVALID OrElse TypeOf Me Is Family Then Return Nothing
                 Return _document.Settings.Categories.Item(Record.Category)
             End Get
         End Property

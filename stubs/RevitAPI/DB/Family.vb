@@ -33,10 +33,11 @@ Namespace Autodesk.Revit.DB
             SetProperty("FamilyPlacementType", value.ToString())
         End Sub
 
-        ''' <summary>The category of the family's instances.</summary>
+        ''' <summary>The category of the family's instances (a family itself has no category).</summary>
         Public ReadOnly Property FamilyCategory As Category
             Get
-                Return Category
+                If Record.Category = BuiltInCategory.INVALID Then Return Nothing
+                Return Document.Settings.Categories.Item(Record.Category)
             End Get
         End Property
 

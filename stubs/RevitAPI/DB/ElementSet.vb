@@ -1,5 +1,4 @@
-' Stand-in for Autodesk.Revit.DB.ElementSet, ElementIterator and ElementArray (Revit API, not
-' available here).
+' Stand-in for Autodesk.Revit.DB.ElementSet and ElementArray (Revit API, not available here).
 Namespace Autodesk.Revit.DB
 
     Partial Public Class ElementSet
@@ -40,36 +39,6 @@ Namespace Autodesk.Revit.DB
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return Items.GetEnumerator()
         End Function
-
-        Public Function ForwardIterator() As ElementSetIterator
-            Return New ElementSetIterator(Items)
-        End Function
-    End Class
-
-    Public Class ElementSetIterator
-        Implements IEnumerator
-
-        Private ReadOnly _items As List(Of Element)
-        Private _index As Integer = -1
-
-        Friend Sub New(items As List(Of Element))
-            _items = New List(Of Element)(items)
-        End Sub
-
-        Public ReadOnly Property Current As Object Implements IEnumerator.Current
-            Get
-                Return _items(_index)
-            End Get
-        End Property
-
-        Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
-            _index += 1
-            Return _index < _items.Count
-        End Function
-
-        Public Sub Reset() Implements IEnumerator.Reset
-            _index = -1
-        End Sub
     End Class
 
     Partial Public Class ElementArray

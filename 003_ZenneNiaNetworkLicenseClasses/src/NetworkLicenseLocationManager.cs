@@ -1,6 +1,5 @@
 using System.Linq;
 using Tallenex.Mui;
-using Tallenex.Products;
 using ZenneNia.NetworkLicense.Classes.Util;
 using System;
 using ZenneNia.NetworkLicense.ExtentionFunctions;

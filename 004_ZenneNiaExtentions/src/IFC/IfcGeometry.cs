@@ -1,5 +1,4 @@
 using Tallenex.Mui;
-using Tallenex.Products;
 using ZenneNia.Extentions.Common.StorageClasses;
 using ZenneNia.Extentions.Fabrication;
 using ZenneNia.UnitUtilities;

@@ -18,7 +18,6 @@ using Autodesk.Revit.UI;
 using Autodesk.Revit.UI.Selection;
 using Tallenex.Gui;
 using Tallenex.Mui;
-using Tallenex.Products;
 using ZenneNia.Extentions.BID;
 using ZenneNia.Extentions.BID.WallJoins;
 

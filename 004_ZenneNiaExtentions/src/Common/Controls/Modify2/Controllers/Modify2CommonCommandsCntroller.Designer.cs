@@ -1,5 +1,4 @@
 using Tallenex.Mui;
-using Tallenex.Products;
 using ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls;
 using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands;
 using ZenneNia.Extentions.Common.Forms;

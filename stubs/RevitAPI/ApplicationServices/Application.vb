@@ -32,12 +32,6 @@ Namespace Autodesk.Revit.ApplicationServices
             End Get
         End Property
 
-        Public ReadOnly Property Create As Autodesk.Revit.Creation.Application
-            Get
-                Return New Autodesk.Revit.Creation.Application()
-            End Get
-        End Property
-
         Private _sharedParametersFilename As String = ""
 
         Public Property SharedParametersFilename As String

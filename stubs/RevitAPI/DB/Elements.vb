@@ -73,32 +73,6 @@ Namespace Autodesk.Revit.DB
         End Property
     End Class
 
-    ''' <summary>Whether a wall may join other walls at its ends (0 start, 1 end): "NoJoinAtEnd0/1" properties.</summary>
-    Public NotInheritable Class WallUtils
-
-        Private Sub New()
-        End Sub
-
-        Friend Shared Function IsWallJoinAllowedAtEnd(wall As Wall, [end] As Integer) As Boolean
-            Return wall.GetProperty(EndKey([end])) Is Nothing
-        End Function
-
-        Public Shared Sub AllowWallJoinAtEnd(wall As Wall, [end] As Integer)
-            wall.Document.AssertModifiable()
-            wall.SetProperty(EndKey([end]), Nothing)
-        End Sub
-
-        Public Shared Sub DisallowWallJoinAtEnd(wall As Wall, [end] As Integer)
-            wall.Document.AssertModifiable()
-            wall.SetProperty(EndKey([end]), "true")
-        End Sub
-
-        Private Shared Function EndKey([end] As Integer) As String
-            If [end] <> 0 AndAlso [end] <> 1 Then Throw New Autodesk.Revit.Exceptions.ArgumentOutOfRangeException("end")
-            Return "NoJoinAtEnd" & [end].ToString(CultureInfo.InvariantCulture)
-        End Function
-    End Class
-
     Partial Public Class WallType
         Inherits HostObjAttributes
 

@@ -181,6 +181,22 @@ Namespace Autodesk.Revit.DB
     Partial Public Class ElementType
         Inherits Element
 
+        ''' <summary>A copy of the type under a new name, in the same family.</summary>
+        Public Function Duplicate(name As String) As ElementType
+            Document.AssertModifiable()
+            If String.IsNullOrEmpty(name) Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The name is empty.")
+            For Each e In Document.Elements.Values
+                If e.GetType() Is [GetType]() AndAlso e.Name = name AndAlso DirectCast(e, ElementType).FamilyName = FamilyName Then
+                    Throw New Autodesk.Revit.Exceptions.ArgumentException("The name is already in use for this type.")
+                End If
+            Next
+            Dim copy = Record.Clone()
+            copy.Id = Document.NextElementId()
+            copy.Name = name
+            copy.UniqueId = Nothing
+            Return DirectCast(Document.AddElement(copy), ElementType)
+        End Function
+
         ''' <summary>A preview of the requested size: the type's family and name written on a plain tile.</summary>
         Public Function GetPreviewImage(size As Size) As Bitmap
             Dim image As New Bitmap(Math.Max(1, size.Width), Math.Max(1, size.Height))

@@ -58,6 +58,13 @@ Namespace RevitStandIn
         <XmlElement("Layer")> Public Layers As New List(Of LayerRecord)
         ''' <summary>The parameters of a family's own document (Document.EditFamily, FamilyManager).</summary>
         <XmlElement("FamilyParameter")> Public FamilyParameters As New List(Of ParameterRecord)
+
+        ''' <summary>A deep copy, made by a round trip through the serializer.</summary>
+        Public Function Clone() As ElementRecord
+            Dim model As New ModelRecord()
+            model.Elements.Add(Me)
+            Return model.Clone().Elements(0)
+        End Function
     End Class
 
     Public Class ParameterRecord

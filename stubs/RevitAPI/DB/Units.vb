@@ -2,6 +2,7 @@
 ' FormatOptions, Units, UnitUtils, UnitFormatUtils) and for LabelUtils (Revit API, not available
 ' here). Internal units are Revit's: feet, square feet, cubic feet, radians, feet per second.
 Imports System.Globalization
+Imports System.Runtime.InteropServices
 Imports RevitStandIn
 
 Namespace Autodesk.Revit.DB
@@ -206,7 +207,7 @@ Namespace Autodesk.Revit.DB
         End Function
 
         ''' <summary>Reads a number typed in the project's display unit (its symbol may follow) into internal units.</summary>
-        Public Shared Function TryParse(units As Units, unitType As UnitType, stringToParse As String, ByRef value As Double) As Boolean
+        Public Shared Function TryParse(units As Units, unitType As UnitType, stringToParse As String, <Out> ByRef value As Double) As Boolean
             value = 0
             If stringToParse Is Nothing Then Return False
             Dim text = stringToParse.Trim()

@@ -101,6 +101,34 @@ Namespace Autodesk.Revit.DB
             Return Subtract(source).GetLength()
         End Function
 
+        Public Function TripleProduct(middle As XYZ, right As XYZ) As Double
+            Return DotProduct(middle.CrossProduct(right))
+        End Function
+
+        Public Function IsZeroLength() As Boolean
+            Return GetLength() = 0
+        End Function
+
+        Public Function IsUnitLength() As Boolean
+            Return Math.Abs(GetLength() - 1) <= 0.000000001
+        End Function
+
+        ''' <summary>The angle between the two vectors, from 0 to pi.</summary>
+        Public Function AngleTo(source As XYZ) As Double
+            Return Math.Atan2(CrossProduct(source).GetLength(), DotProduct(source))
+        End Function
+
+        ''' <summary>The angle from this vector to right, both projected onto the plane of the normal,
+        ''' counterclockwise about the normal, from 0 to 2 pi.</summary>
+        Public Function AngleOnPlaneTo(right As XYZ, normal As XYZ) As Double
+            Dim n = normal.Normalize()
+            Dim a = Subtract(n.Multiply(DotProduct(n)))
+            Dim b = right.Subtract(n.Multiply(right.DotProduct(n)))
+            Dim angle = Math.Atan2(n.DotProduct(a.CrossProduct(b)), a.DotProduct(b))
+            If angle < 0 Then angle += 2 * Math.PI
+            Return angle
+        End Function
+
         Public Function IsAlmostEqualTo(source As XYZ) As Boolean
             Return IsAlmostEqualTo(source, 0.000000001)
         End Function

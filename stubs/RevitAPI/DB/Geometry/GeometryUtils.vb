@@ -1,0 +1,73 @@
+' Stand-in for Autodesk.Revit.DB.ElementTransformUtils and SolidUtils (Revit API, not available
+' here). Moving, rotating or copying an element takes the elements it hosts along.
+Imports RevitStandIn
+
+Namespace Autodesk.Revit.DB
+
+    Public NotInheritable Class ElementTransformUtils
+
+        Private Sub New()
+        End Sub
+
+        Public Shared Sub MoveElement(document As Document, elementToMove As ElementId, translation As XYZ)
+            ElementGeometry.MoveElement(Existing(document, elementToMove), translation)
+        End Sub
+
+        Public Shared Sub MoveElements(document As Document, elementsToMove As ICollection(Of ElementId), translation As XYZ)
+            For Each id In elementsToMove
+                MoveElement(document, id, translation)
+            Next
+        End Sub
+
+        Public Shared Sub RotateElement(document As Document, elementToRotate As ElementId, axis As Line, angle As Double)
+            ElementGeometry.RotateElement(Existing(document, elementToRotate), axis, angle)
+        End Sub
+
+        Public Shared Sub RotateElements(document As Document, elementsToRotate As ICollection(Of ElementId), axis As Line, angle As Double)
+            For Each id In elementsToRotate
+                RotateElement(document, id, axis, angle)
+            Next
+        End Sub
+
+        ''' <summary>Copies the element and what it hosts, moved by translation; returns the new ids.</summary>
+        Public Shared Function CopyElement(document As Document, elementToCopy As ElementId, translation As XYZ) As ICollection(Of ElementId)
+            document.AssertModifiable()
+            Dim copied As New List(Of ElementId)
+            Dim copy = CopyWithHosted(document, Existing(document, elementToCopy), Nothing, copied)
+            ElementGeometry.MoveElement(copy, translation)
+            Return copied
+        End Function
+
+        Private Shared Function CopyWithHosted(document As Document, element As Element, newHost As Element, copied As List(Of ElementId)) As Element
+            Dim model As New ModelRecord()
+            model.Elements.Add(element.Record)
+            Dim record = model.Clone().Elements(0)
+            record.Id = document.NextElementId()
+            record.UniqueId = Nothing
+            If newHost IsNot Nothing Then record.HostId = newHost.Id.IntegerValue
+            Dim copy = document.AddElement(record)
+            copied.Add(copy.Id)
+            For Each hosted In New List(Of Element)(document.Elements.Values)
+                If hosted.Record.HostId = element.Id.IntegerValue Then CopyWithHosted(document, hosted, copy, copied)
+            Next
+            Return copy
+        End Function
+
+        Private Shared Function Existing(document As Document, id As ElementId) As Element
+            Dim element = document.GetElement(id)
+            If element Is Nothing Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The element does not exist in the document.")
+            Return element
+        End Function
+    End Class
+
+    Public NotInheritable Class SolidUtils
+
+        Private Sub New()
+        End Sub
+
+        Public Shared Function CreateTransformed(solid As Solid, transform As Transform) As Solid
+            Return solid.MapBy(transform)
+        End Function
+    End Class
+
+End Namespace

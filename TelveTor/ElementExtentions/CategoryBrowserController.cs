@@ -126,8 +126,8 @@ namespace TelveTor.ElementExtentions
             }
             else
             {
-                width = GetDimension(element, BuiltInParameter.DOOR_WIDTH, BuiltInParameter.WINDOW_WIDTH, BuiltInParameter.FAMILY_WIDTH_PARAM);
-                height = GetDimension(element, BuiltInParameter.DOOR_HEIGHT, BuiltInParameter.WINDOW_HEIGHT, BuiltInParameter.FAMILY_HEIGHT_PARAM);
+                width = GetDimension(element, BuiltInParameter.GENERIC_WIDTH);
+                height = GetDimension(element, BuiltInParameter.GENERIC_HEIGHT);
             }
             return width > 0 && height > 0;
         }
@@ -159,8 +159,8 @@ namespace TelveTor.ElementExtentions
                 Math.Round(UnitUtils.ConvertFromInternalUnits(height, DisplayUnitType.DUT_MILLIMETERS)));
             FamilySymbol named = types.FirstOrDefault(t => t.Name == name);
             FamilySymbol copy = named ?? (FamilySymbol)symbol.Duplicate(name);
-            SetDimension(copy, width, BuiltInParameter.DOOR_WIDTH, BuiltInParameter.WINDOW_WIDTH, BuiltInParameter.FAMILY_WIDTH_PARAM);
-            SetDimension(copy, height, BuiltInParameter.DOOR_HEIGHT, BuiltInParameter.WINDOW_HEIGHT, BuiltInParameter.FAMILY_HEIGHT_PARAM);
+            SetDimension(copy, width, BuiltInParameter.GENERIC_WIDTH);
+            SetDimension(copy, height, BuiltInParameter.GENERIC_HEIGHT);
             return copy;
         }
 

@@ -20,11 +20,7 @@ namespace TelveTor.ElementUtils
         public static Category GetCategory(Document document, int categoryId)
         {
             foreach (Category category in document.Settings.Categories)
-            {
                 if (category.Id.IntegerValue == categoryId) return category;
-                foreach (Category sub in category.SubCategories)
-                    if (sub.Id.IntegerValue == categoryId) return sub;
-            }
             return null;
         }
 

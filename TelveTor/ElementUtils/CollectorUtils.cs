@@ -31,6 +31,13 @@ namespace TelveTor.ElementUtils
             return document.GetElement(id);
         }
 
+        /// <summary>The element with the id in the first of the documents that has one.</summary>
+        public static Element GetElement(List<Document> documents, int id)
+        {
+            if (documents == null) return null;
+            return documents.Select(d => GetElement(d, id)).FirstOrDefault(e => e != null);
+        }
+
         public static Element GetElement(UIDocument document, ElementId id)
         {
             return document == null ? null : GetElement(document.Document, id);

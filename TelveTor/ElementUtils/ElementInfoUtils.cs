@@ -22,21 +22,22 @@ namespace TelveTor.ElementUtils
         }
 
         /// <summary>
-        /// Family name, type name and "Family : Type" of an element; for a family instance also its
-        /// space (space keeps its incoming value when the instance has none).
+        /// Family name and type name of an element; familyTypeName gets a family instance's type name
+        /// (its ALL_MODEL_TYPE_NAME) and else "Family : Type". A family instance also gives its space
+        /// (space keeps its incoming value when the instance has none). Values not found stay as they are.
         /// </summary>
         public static void GetFamilyAndTypeInfo(Element element, ref string familyName, ref string typeName, ref string familyTypeName, ref Space space)
         {
             if (element == null) return;
+            Element typeElement = GetObjectTypeAsElement(element);
             FamilyInstance instance = element as FamilyInstance;
             if (instance != null)
             {
-                Element typeObject = GetObjectTypeAsElement(instance);
                 familyName = instance.Symbol.Family.Name;
-                if (typeObject == null) return;
-                typeName = typeObject.Name;
-                Parameter parameter = typeObject.get_Parameter(BuiltInParameter.ALL_MODEL_TYPE_NAME);
-                if (parameter != null) familyTypeName = parameter.AsString();
+                if (typeElement == null) return;
+                typeName = typeElement.Name;
+                Parameter parameter = typeElement.get_Parameter(BuiltInParameter.ALL_MODEL_TYPE_NAME);
+                familyTypeName = parameter != null ? parameter.AsString() : typeElement.Name;
                 try
                 {
                     if (instance.Space != null) space = instance.Space;
@@ -46,14 +47,10 @@ namespace TelveTor.ElementUtils
                 }
                 return;
             }
-            Parameter typeParameter = element.get_Parameter(BuiltInParameter.ELEM_TYPE_PARAM);
-            if (typeParameter == null) return;
-            Element typeElement = element.Document.GetElement(typeParameter.AsElementId());
-            if (typeElement == null) return;
-            Parameter nameParameter = typeElement.get_Parameter(BuiltInParameter.SYMBOL_FAMILY_NAME_PARAM);
-            if (nameParameter != null) familyName = nameParameter.AsString();
-            nameParameter = typeElement.get_Parameter(BuiltInParameter.SYMBOL_NAME_PARAM);
-            if (nameParameter != null) typeName = nameParameter.AsString();
+            ElementType type = typeElement as ElementType;
+            if (type == null) return;
+            familyName = type.FamilyName;
+            typeName = type.Name;
             if (!string.IsNullOrEmpty(typeName) && !string.IsNullOrEmpty(familyName))
                 familyTypeName = familyName + " : " + typeName;
         }

@@ -12,11 +12,11 @@ namespace TelveTor.ElementUtils
             Bottom
         }
 
-        /// <summary>The planar faces on the top or bottom side of a floor, ceiling or roof.</summary>
+        /// <summary>The planar faces of a floor, ceiling or roof that face up (Top) or down (Bottom).</summary>
         public static List<PlanarFace> GetPlanarFaces(HostObject host, LayerType side)
         {
-            IList<Reference> references = side == LayerType.Top ? HostObjectUtils.GetTopFaces(host) : HostObjectUtils.GetBottomFaces(host);
-            return references.Select(r => host.GetGeometryObjectFromReference(r) as PlanarFace).Where(f => f != null).ToList();
+            double sign = side == LayerType.Top ? 1 : -1;
+            return FaceUtils.GetFacesAll(host).OfType<PlanarFace>().Where(f => f.FaceNormal.Z * sign > 1e-6).ToList();
         }
 
         /// <summary>The horizontal direction of the longest straight edge of the floor's top face.</summary>
@@ -35,10 +35,9 @@ namespace TelveTor.ElementUtils
             return direction.IsZeroLength() ? XYZ.BasisX : direction.Normalize();
         }
 
+        /// <summary>The thickness of the floor's type (the sum of its layers).</summary>
         public static double GetFloorThickness(Floor floor)
         {
-            Parameter parameter = floor.get_Parameter(BuiltInParameter.FLOOR_ATTR_THICKNESS_PARAM);
-            if (parameter != null && parameter.AsDouble() > 0) return parameter.AsDouble();
             return CompoundStructureLayerUtils.GetThicknessFromLayers(floor);
         }
     }

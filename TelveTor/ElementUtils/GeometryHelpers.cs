@@ -82,7 +82,7 @@ namespace TelveTor.ElementUtils
                 LocationPoint location = opening.Location as LocationPoint;
                 Level level = namedLevel ?? LevelUtils.Level(opening);
                 if (wall == null || location == null || level == null) continue;
-                double width = GetOpeningSize(opening, BuiltInParameter.DOOR_WIDTH, BuiltInParameter.WINDOW_WIDTH, BuiltInParameter.FAMILY_WIDTH_PARAM);
+                double width = GetOpeningSize(opening, BuiltInParameter.GENERIC_WIDTH);
                 double head = ParameterUtils.GetParameterValueAsDoubleNotNullable(opening, BuiltInParameter.INSTANCE_HEAD_HEIGHT_PARAM);
                 Curve wallCurve = wall.GetLocationCurveCurve();
                 if (width <= 0 || wallCurve == null) continue;

@@ -10,13 +10,9 @@ namespace TelveTor.ElementUtils
         {
             if (element == null) return null;
             Document document = element.Document;
-            Phase phase = null;
             Parameter parameter = element.get_Parameter(BuiltInParameter.ROOM_PHASE_ID) ?? element.get_Parameter(BuiltInParameter.PHASE_CREATED);
-            if (parameter != null && parameter.StorageType == StorageType.ElementId)
-                phase = document.GetElement(parameter.AsElementId()) as Phase;
-            if (phase == null) phase = document.GetElement(element.CreatedPhaseId) as Phase;
-            if (phase == null && document.Phases.Size > 0) phase = document.Phases.Cast<Phase>().Last();
-            return phase;
+            Phase phase = parameter != null && parameter.StorageType == StorageType.ElementId ? document.GetElement(parameter.AsElementId()) as Phase : null;
+            return phase ?? new FilteredElementCollector(document).OfClass(typeof(Phase)).Cast<Phase>().LastOrDefault();
         }
     }
 }

@@ -29,11 +29,10 @@ namespace TelveTor.ElementExtentions.StorageClasses
         }
     }
 
-    /// <summary>The control points and tangents of a Hermite spline (flexible duct or pipe), kept for XML.</summary>
+    /// <summary>The control points of a Hermite spline (flexible duct or pipe), kept for XML.</summary>
     public class HermiteSplineLine
     {
         public List<XYZPoint> ControlPoints = new List<XYZPoint>();
-        public bool IsPeriodic;
 
         public HermiteSplineLine()
         {
@@ -42,7 +41,6 @@ namespace TelveTor.ElementExtentions.StorageClasses
         public HermiteSplineLine(HermiteSpline spline)
         {
             ControlPoints = spline.ControlPoints.Select(p => new XYZPoint(p)).ToList();
-            IsPeriodic = spline.IsPeriodic;
         }
     }
 }

@@ -38,6 +38,16 @@ Namespace Autodesk.Revit.DB
             Return copied
         End Function
 
+        Public Shared Function CopyElements(document As Document, elementsToCopy As ICollection(Of ElementId), translation As XYZ) As ICollection(Of ElementId)
+            ' An element hosted by another of the set comes along with its host.
+            Dim ids As New HashSet(Of Integer)(elementsToCopy.Select(Function(i) i.IntegerValue))
+            Dim copied As New List(Of ElementId)
+            For Each id In elementsToCopy
+                If Not ids.Contains(Existing(document, id).Record.HostId) Then copied.AddRange(CopyElement(document, id, translation))
+            Next
+            Return copied
+        End Function
+
         Private Shared Function CopyWithHosted(document As Document, element As Element, newHost As Element, copied As List(Of ElementId)) As Element
             Dim model As New ModelRecord()
             model.Elements.Add(element.Record)

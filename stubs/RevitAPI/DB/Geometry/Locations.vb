@@ -1,7 +1,7 @@
-' Stand-in for Autodesk.Revit.DB.Location, LocationPoint, LocationCurve and WallUtils (Revit API, not
-' available here), with the model-file state they read: an element's <Location> (a point with a
-' rotation, or a curve: Start/End, Middle for an arc, Points for a spline) and <Extent> (an
-' axis-aligned box for elements sized that way, such as floors).
+' Stand-in for Autodesk.Revit.DB.Location, LocationPoint, LocationCurve, CurveElement.GeometryCurve
+' and WallUtils (Revit API, not available here), with the model-file state they read: an element's
+' <Location> (a point with a rotation, or a curve: Start/End, Middle for an arc, Points for a spline)
+' and <Extent> (an axis-aligned box for elements sized that way, such as floors).
 Imports System.ComponentModel
 Imports System.Globalization
 Imports System.Xml.Serialization
@@ -186,6 +186,23 @@ Namespace Autodesk.Revit.DB
                 If Record.Location.IsCurve Then Return New LocationCurve(Me)
                 Return New LocationPoint(Me)
             End Get
+        End Property
+    End Class
+
+    Partial Public Class CurveElement
+
+        ''' <summary>The element's curve: its location curve.</summary>
+        Public Property GeometryCurve As Curve
+            Get
+                If Record.Location Is Nothing OrElse Not Record.Location.IsCurve Then Return Nothing
+                Return Record.Location.GetCurve()
+            End Get
+            Set(value As Curve)
+                Document.AssertModifiable()
+                If value Is Nothing OrElse Not value.IsBound Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The curve must be bound.")
+                If Record.Location Is Nothing Then Record.Location = New LocationRecord()
+                Record.Location.SetCurve(value)
+            End Set
         End Property
     End Class
 

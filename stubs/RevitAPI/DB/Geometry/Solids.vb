@@ -341,6 +341,16 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
+        ''' <summary>The box of the face's (u, v) parameters.</summary>
+        Public Function GetBoundingBox() As BoundingBoxUV
+            Dim low As UV = Nothing
+            Dim high As UV = Nothing
+            ParameterRange(low, high)
+            Return New BoundingBoxUV With {.Min = low, .Max = high}
+        End Function
+
+        Friend MustOverride Sub ParameterRange(ByRef low As UV, ByRef high As UV)
+
         Public ReadOnly Property IsTwoSided As Boolean
             Get
                 Return False
@@ -448,6 +458,11 @@ Namespace Autodesk.Revit.DB
             Return _origin + _xVector * params.U + _yVector * params.V
         End Function
 
+        Friend Overrides Sub ParameterRange(ByRef low As UV, ByRef high As UV)
+            low = If(_radius > 0, New UV(-_radius, -_radius), UV.Zero)
+            high = If(_radius > 0, New UV(_radius, _radius), New UV(_width, _height))
+        End Sub
+
         Public Overrides Function ComputeNormal(point As UV) As XYZ
             Return _normal
         End Function
@@ -542,6 +557,11 @@ Namespace Autodesk.Revit.DB
         Public Overrides Function Evaluate(params As UV) As XYZ
             Return _origin + _radius0 * Math.Cos(params.U) + _radius1 * Math.Sin(params.U) + _axis * params.V
         End Function
+
+        Friend Overrides Sub ParameterRange(ByRef low As UV, ByRef high As UV)
+            low = UV.Zero
+            high = New UV(2 * Math.PI, _length)
+        End Sub
 
         Public Overrides Function ComputeNormal(point As UV) As XYZ
             Return (_radius0 * Math.Cos(point.U) + _radius1 * Math.Sin(point.U)).Normalize()

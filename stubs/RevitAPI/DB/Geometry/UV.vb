@@ -1,5 +1,5 @@
-' Stand-in for Autodesk.Revit.DB.UV (Revit API, not available here): a 2D point or vector in the
-' parameter space of a face.
+' Stand-in for Autodesk.Revit.DB.UV and BoundingBoxUV (Revit API, not available here): a 2D point
+' or vector in the parameter space of a face, and a box of them.
 Namespace Autodesk.Revit.DB
 
     Partial Public Class UV
@@ -52,9 +52,18 @@ Namespace Autodesk.Revit.DB
             Return New UV(a._u * value, a._v * value)
         End Operator
 
+        Public Shared Operator /(a As UV, value As Double) As UV
+            Return New UV(a._u / value, a._v / value)
+        End Operator
+
         Public Overrides Function ToString() As String
             Return String.Format(Globalization.CultureInfo.InvariantCulture, "({0:0.000000000}, {1:0.000000000})", _u, _v)
         End Function
+    End Class
+
+    Partial Public Class BoundingBoxUV
+        Public Property Min As UV = UV.Zero
+        Public Property Max As UV = UV.Zero
     End Class
 
 End Namespace

@@ -1,5 +1,6 @@
-' Stand-in for Autodesk.Revit.DB.ElementTransformUtils and SolidUtils (Revit API, not available
-' here). Moving, rotating or copying an element takes the elements it hosts along.
+' Stand-in for Autodesk.Revit.DB.ElementTransformUtils, SolidUtils, HostObjectUtils and
+' ShellLayerType (Revit API, not available here). Moving, rotating or copying an element takes the
+' elements it hosts along.
 Imports RevitStandIn
 
 Namespace Autodesk.Revit.DB
@@ -67,6 +68,45 @@ Namespace Autodesk.Revit.DB
             Dim element = document.GetElement(id)
             If element Is Nothing Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The element does not exist in the document.")
             Return element
+        End Function
+    End Class
+
+    Public Enum ShellLayerType
+        Interior = 0
+        Exterior = 1
+    End Enum
+
+    ''' <summary>References to a host's faces by the way they face: a wall's sides along its
+    ''' Orientation (exterior) or against it (interior), tops up, bottoms down.</summary>
+    Public NotInheritable Class HostObjectUtils
+
+        Private Sub New()
+        End Sub
+
+        Public Shared Function GetSideFaces(hostObject As HostObject, shellLayerType As ShellLayerType) As IList(Of Reference)
+            Dim wall = TryCast(hostObject, Wall)
+            If wall Is Nothing OrElse wall.Orientation Is Nothing Then Return New List(Of Reference)
+            Dim outward = If(shellLayerType = ShellLayerType.Exterior, wall.Orientation, wall.Orientation.Negate())
+            Return FacesFacing(hostObject, Function(n) n.DotProduct(outward) > 1 - 0.000001)
+        End Function
+
+        Public Shared Function GetTopFaces(hostObject As HostObject) As IList(Of Reference)
+            Return FacesFacing(hostObject, Function(n) n.Z > 0.000001)
+        End Function
+
+        Public Shared Function GetBottomFaces(hostObject As HostObject) As IList(Of Reference)
+            Return FacesFacing(hostObject, Function(n) n.Z < -0.000001)
+        End Function
+
+        Private Shared Function FacesFacing(hostObject As HostObject, facing As Func(Of XYZ, Boolean)) As IList(Of Reference)
+            Dim found As New List(Of Reference)
+            For Each solid In ElementGeometry.Solids(ElementGeometry.Build(hostObject, New Options With {.ComputeReferences = True}))
+                For Each face As Face In solid.Faces
+                    Dim planar = TryCast(face, PlanarFace)
+                    If planar IsNot Nothing AndAlso facing(planar.Normal) Then found.Add(face.Reference)
+                Next
+            Next
+            Return found
         End Function
     End Class
 

@@ -1,7 +1,8 @@
 ' Stand-in for Autodesk.Revit.UI.Selection (Revit API, not available here): the document's current
 ' selection and picks. A pick is answered by the host: from its --pick ids (Session.PickAnswers), else
 ' from a list dialog of the elements the caller's filter allows. A cancelled pick throws
-' Autodesk.Revit.Exceptions.OperationCanceledException, as Revit does.
+' Autodesk.Revit.Exceptions.OperationCanceledException, as Revit does. PickPoint takes a point of the
+' element picked.
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports Autodesk.Revit.DB
@@ -74,6 +75,18 @@ Namespace Autodesk.Revit.UI.Selection
 
         Public Function PickObjects(objectType As ObjectType, selectionFilter As ISelectionFilter, statusPrompt As String) As IList(Of Reference)
             Return Pick(selectionFilter, statusPrompt, True).ConvertAll(Function(e) New Reference(e))
+        End Function
+
+        ''' <summary>A point picked on an element: its location point, the middle of its location curve,
+        ''' else the centre of its bounding box.</summary>
+        Public Function PickPoint(statusPrompt As String) As XYZ
+            Dim element = Pick(Nothing, statusPrompt, False)(0)
+            Dim location = element.Location
+            If TypeOf location Is LocationPoint Then Return DirectCast(location, LocationPoint).Point
+            If TypeOf location Is LocationCurve Then Return DirectCast(location, LocationCurve).Curve.Evaluate(0.5, True)
+            Dim box = element.BoundingBox(Nothing)
+            If box Is Nothing Then Throw New Autodesk.Revit.Exceptions.OperationCanceledException("The picked element has no point.")
+            Return (box.Min + box.Max) / 2
         End Function
 
         Public Function PickElementsByRectangle(statusPrompt As String) As IList(Of Element)

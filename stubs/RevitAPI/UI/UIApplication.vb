@@ -85,6 +85,12 @@ Namespace Autodesk.Revit.UI
             End Get
         End Property
 
+        Public ReadOnly Property ActiveView As View
+            Get
+                Return _document.ActiveView
+            End Get
+        End Property
+
         Public Sub RefreshActiveView()
         End Sub
 

@@ -1,0 +1,210 @@
+' Stand-in for Autodesk.Revit.Creation.Document and Document.Create (Revit API, not available here):
+' new family instances, ducts, pipes, groups, reference planes and zones in the in-memory model. A
+' new element takes its category from its type, its level from the caller, its host or the point
+' (the highest level at or below it), and the parameters (with their values) of an element of the
+' same type already in the model, as Revit's "Create Similar" does.
+Imports System.IO
+Imports System.Xml.Serialization
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.DB.Mechanical
+Imports Autodesk.Revit.DB.Plumbing
+Imports Autodesk.Revit.DB.Structure
+Imports RevitStandIn
+
+Namespace Autodesk.Revit.Creation
+
+    Partial Public Class Document
+        Private ReadOnly _document As DB.Document
+
+        Friend Sub New(document As DB.Document)
+            _document = document
+        End Sub
+
+        Public Function NewFamilyInstance(location As XYZ, symbol As FamilySymbol, structuralType As StructuralType) As FamilyInstance
+            Return PlaceInstance(symbol, location, 0, Nothing, Nothing)
+        End Function
+
+        Public Function NewFamilyInstance(location As XYZ, symbol As FamilySymbol, level As Level, structuralType As StructuralType) As FamilyInstance
+            Return PlaceInstance(symbol, location, 0, Nothing, level)
+        End Function
+
+        Public Function NewFamilyInstance(location As XYZ, symbol As FamilySymbol, host As Element, structuralType As StructuralType) As FamilyInstance
+            Return PlaceInstance(symbol, location, HostRotation(host), host, Nothing)
+        End Function
+
+        Public Function NewFamilyInstance(location As XYZ, symbol As FamilySymbol, host As Element, level As Level, structuralType As StructuralType) As FamilyInstance
+            Return PlaceInstance(symbol, location, HostRotation(host), host, level)
+        End Function
+
+        ''' <summary>A line-based instance along the curve.</summary>
+        Public Function NewFamilyInstance(curve As Curve, symbol As FamilySymbol, level As Level, structuralType As StructuralType) As FamilyInstance
+            If curve Is Nothing OrElse Not curve.IsBound Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The curve must be bound.")
+            Dim instance = NewElement(Of FamilyInstance)(symbol, symbol.Record.Category, curve.GetEndPoint(0), Nothing, level)
+            instance.Record.Location = New LocationRecord()
+            instance.Record.Location.SetCurve(curve)
+            Return instance
+        End Function
+
+        ''' <summary>A face-based instance on the face, its hand along the reference direction.</summary>
+        Public Function NewFamilyInstance(face As Face, location As XYZ, referenceDirection As XYZ, symbol As FamilySymbol) As FamilyInstance
+            If face Is Nothing Then Throw New ArgumentNullException(NameOf(face))
+            Return PlaceInstance(symbol, location, DirectionAngle(referenceDirection), face.Owner, Nothing)
+        End Function
+
+        Public Function NewFamilyInstance(reference As Reference, location As XYZ, referenceDirection As XYZ, symbol As FamilySymbol) As FamilyInstance
+            If reference Is Nothing Then Throw New ArgumentNullException(NameOf(reference))
+            Return PlaceInstance(symbol, location, DirectionAngle(referenceDirection), _document.GetElement(reference), Nothing)
+        End Function
+
+        Public Function NewDuct(point1 As XYZ, point2 As XYZ, ductType As DuctType) As Duct
+            Return NewMEPCurve(Of Duct)(point1, point2, ductType, BuiltInCategory.OST_DuctCurves)
+        End Function
+
+        Public Function NewPipe(point1 As XYZ, point2 As XYZ, pipeType As PipeType) As Pipe
+            Return NewMEPCurve(Of Pipe)(point1, point2, pipeType, BuiltInCategory.OST_PipeCurves)
+        End Function
+
+        ''' <summary>Groups the elements: a new group type and group; each member names the group in "GroupId".</summary>
+        Public Function NewGroup(elementIds As ICollection(Of ElementId)) As Group
+            If elementIds Is Nothing OrElse elementIds.Count = 0 Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The group needs at least one element.")
+            Dim count = 1
+            For Each e In _document.Elements.Values
+                If TypeOf e Is GroupType Then count += 1
+            Next
+            Dim type = _document.CreateElement("GroupType", BuiltInCategory.OST_IOSModelGroups, "Group " & count)
+            Dim group = _document.CreateElement("Group", BuiltInCategory.OST_IOSModelGroups, type.Name)
+            group.Record.TypeId = type.Record.Id
+            For Each id In elementIds
+                Dim member = _document.GetElement(id)
+                If member Is Nothing Then Throw New Autodesk.Revit.Exceptions.ArgumentException("An element of the group is not in the document.")
+                member.SetProperty("GroupId", group.Id.ToString())
+            Next
+            Return DirectCast(group, Group)
+        End Function
+
+        ''' <summary>The plane through bubbleEnd and freeEnd that holds the cut vector.</summary>
+        Public Function NewReferencePlane(bubbleEnd As XYZ, freeEnd As XYZ, cutVec As XYZ, pView As View) As ReferencePlane
+            Dim normal = (freeEnd - bubbleEnd).CrossProduct(cutVec)
+            If normal.GetLength() < 0.000000001 Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The cut vector is parallel to the plane's line.")
+            Dim plane = DirectCast(_document.CreateElement("ReferencePlane", BuiltInCategory.OST_CLines, "Reference Plane"), ReferencePlane)
+            plane.SetProperty("BubbleEnd", LocationRecord.Format(bubbleEnd))
+            plane.SetProperty("Normal", LocationRecord.Format(normal.Normalize()))
+            Return plane
+        End Function
+
+        Public Function NewZone(level As Level, phase As Phase) As Zone
+            If level Is Nothing Then Throw New ArgumentNullException(NameOf(level))
+            Dim zone = _document.CreateElement("Zone", BuiltInCategory.OST_HVAC_Zones, "Zone")
+            zone.Record.LevelId = level.Id.IntegerValue
+            If phase IsNot Nothing Then zone.SetProperty("PhaseId", phase.Id.ToString())
+            Return DirectCast(zone, Zone)
+        End Function
+
+        ' ---- placing elements ----
+
+        Private Function PlaceInstance(symbol As FamilySymbol, point As XYZ, rotation As Double, host As Element, level As Level) As FamilyInstance
+            If point Is Nothing Then Throw New ArgumentNullException(NameOf(point))
+            Dim instance = NewElement(Of FamilyInstance)(symbol, symbol.Record.Category, point, host, level)
+            instance.Record.Location = New LocationRecord With {.Point = LocationRecord.Format(point), .Rotation = rotation}
+            Return instance
+        End Function
+
+        Private Function NewMEPCurve(Of T As MEPCurve)(point1 As XYZ, point2 As XYZ, type As MEPCurveType, category As BuiltInCategory) As T
+            If point1 Is Nothing OrElse point2 Is Nothing Then Throw New ArgumentNullException(NameOf(point1))
+            If point1.IsAlmostEqualTo(point2) Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The points are too close to each other.")
+            Dim curve = NewElement(Of T)(type, category, point1, Nothing, Nothing)
+            curve.Record.Location = New LocationRecord With {.Start = LocationRecord.Format(point1), .End = LocationRecord.Format(point2)}
+            ' Size parameters as the profile needs them, where no element of the type gave them.
+            If curve.Shape = ConnectorProfileType.Round Then
+                AddSize(curve, If(TypeOf curve Is Pipe, BuiltInParameter.RBS_PIPE_DIAMETER_PARAM, BuiltInParameter.RBS_CURVE_DIAMETER_PARAM))
+            Else
+                AddSize(curve, BuiltInParameter.RBS_CURVE_WIDTH_PARAM)
+                AddSize(curve, BuiltInParameter.RBS_CURVE_HEIGHT_PARAM)
+            End If
+            Return curve
+        End Function
+
+        Private Shared Sub AddSize(curve As MEPCurve, parameter As BuiltInParameter)
+            If curve.Record.Parameters.Exists(Function(p) p.BuiltIn = parameter) Then Return
+            Dim unit = If(TypeOf curve Is Pipe, UnitType.UT_PipeSize, UnitType.UT_HVAC_DuctSize)
+            curve.Record.Parameters.Add(New ParameterRecord With {.BuiltIn = parameter, .Storage = StorageType.Double, .Unit = unit.ToString()})
+        End Sub
+
+        ''' <summary>A new element of the type: its category, type, host and level, and the parameters of
+        ''' an element of the type already in the model.</summary>
+        Private Function NewElement(Of T As Element)(type As ElementType, category As BuiltInCategory, point As XYZ, host As Element, level As Level) As T
+            If type Is Nothing Then Throw New ArgumentNullException(NameOf(type))
+            Dim element = _document.CreateElement(GetType(T).Name, category, type.Name)
+            Dim record = element.Record
+            record.TypeId = type.Id.IntegerValue
+            If host IsNot Nothing Then record.HostId = host.Id.IntegerValue
+            If level Is Nothing AndAlso host IsNot Nothing Then level = TryCast(_document.GetElement(host.LevelId), Level)
+            If level Is Nothing Then level = LevelAt(point.Z)
+            If level IsNot Nothing Then record.LevelId = level.Id.IntegerValue
+            For Each other In _document.Elements.Values
+                If other IsNot element AndAlso other.Record.TypeId = record.TypeId AndAlso TypeOf other Is T Then
+                    record.Parameters.AddRange(CopyOf(other.Record.Parameters))
+                    Exit For
+                End If
+            Next
+            Return DirectCast(element, T)
+        End Function
+
+        ''' <summary>The highest level at or below the elevation, else the lowest level.</summary>
+        Private Function LevelAt(elevation As Double) As Level
+            Dim below As Level = Nothing
+            Dim lowest As Level = Nothing
+            For Each e In _document.Elements.Values
+                Dim level = TryCast(e, Level)
+                If level Is Nothing Then Continue For
+                If lowest Is Nothing OrElse level.Elevation < lowest.Elevation Then lowest = level
+                If level.Elevation <= elevation + 0.000001 AndAlso (below Is Nothing OrElse level.Elevation > below.Elevation) Then below = level
+            Next
+            Return If(below, lowest)
+        End Function
+
+        ''' <summary>A wall-hosted instance faces the wall's exterior; its hand runs along the wall.</summary>
+        Private Shared Function HostRotation(host As Element) As Double
+            Dim wall = TryCast(host, Wall)
+            If wall Is Nothing OrElse wall.Location Is Nothing Then Return 0
+            Return DirectionAngle(wall.Orientation.CrossProduct(XYZ.BasisZ))
+        End Function
+
+        Private Shared Function DirectionAngle(direction As XYZ) As Double
+            If direction Is Nothing OrElse Math.Abs(direction.X) + Math.Abs(direction.Y) < 0.000000001 Then Return 0
+            Return Math.Atan2(direction.Y, direction.X)
+        End Function
+
+        Private Shared ReadOnly ParameterSerializer As New XmlSerializer(GetType(List(Of ParameterRecord)))
+
+        Private Shared Function CopyOf(parameters As List(Of ParameterRecord)) As List(Of ParameterRecord)
+            Using buffer As New MemoryStream()
+                ParameterSerializer.Serialize(buffer, parameters)
+                buffer.Position = 0
+                Return DirectCast(ParameterSerializer.Deserialize(buffer), List(Of ParameterRecord))
+            End Using
+        End Function
+    End Class
+
+End Namespace
+
+Namespace Autodesk.Revit.DB
+
+    Partial Public Class Document
+        Public ReadOnly Property Create As Creation.Document
+            Get
+                Return New Creation.Document(Me)
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class ReferencePlane
+        ''' <summary>The plane through the bubble end, with the normal NewReferencePlane gave it.</summary>
+        Public ReadOnly Property Plane As Plane
+            Get
+                Return New Plane(LocationRecord.Parse(GetProperty("Normal")), LocationRecord.Parse(GetProperty("BubbleEnd")))
+            End Get
+        End Property
+    End Class
+
+End Namespace

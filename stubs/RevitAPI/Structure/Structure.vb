@@ -1,0 +1,21 @@
+' Stand-in for Autodesk.Revit.DB.Structure (StructuralType, Rebar) (Revit API, not available here).
+Namespace Autodesk.Revit.DB.Structure
+
+    Public Enum StructuralType
+        NonStructural = 0
+        Beam = 1
+        Brace = 2
+        Column = 3
+        Footing = 4
+        UnknownFraming = 5
+    End Enum
+
+    Partial Public Class Rebar
+        Inherits Element
+
+        Public Function GetHostId() As ElementId
+            Return New ElementId(Record.HostId)
+        End Function
+    End Class
+
+End Namespace

@@ -1,4 +1,7 @@
-' Stand-in for Autodesk.Revit.DB.BoundingBoxXYZ and Outline (Revit API, not available here).
+' Stand-in for Autodesk.Revit.DB.BoundingBoxXYZ, Outline and View3D's section box (Revit API, not
+' available here). A view keeps its section box in its "SectionBoxMin", "SectionBoxMax" and
+' "SectionBoxActive" properties.
+Imports RevitStandIn
 Namespace Autodesk.Revit.DB
 
     ''' <summary>A box given by Min and Max in the coordinates of Transform.</summary>
@@ -50,6 +53,43 @@ Namespace Autodesk.Revit.DB
                 outline.MinimumPoint.Y <= MaximumPoint.Y + tolerance AndAlso outline.MaximumPoint.Y >= MinimumPoint.Y - tolerance AndAlso
                 outline.MinimumPoint.Z <= MaximumPoint.Z + tolerance AndAlso outline.MaximumPoint.Z >= MinimumPoint.Z - tolerance
         End Function
+    End Class
+
+    Partial Public Class View3D
+
+        Public Property IsSectionBoxActive As Boolean
+            Get
+                Return GetProperty("SectionBoxActive") = "true"
+            End Get
+            Set(value As Boolean)
+                Document.AssertModifiable()
+                SetProperty("SectionBoxActive", If(value, "true", "false"))
+            End Set
+        End Property
+
+        ''' <summary>A copy of the section box; one round the whole model where none was set.</summary>
+        Public Function GetSectionBox() As BoundingBoxXYZ
+            Dim low = GetProperty("SectionBoxMin")
+            If low IsNot Nothing Then Return New BoundingBoxXYZ With {.Min = LocationRecord.Parse(low), .Max = LocationRecord.Parse(GetProperty("SectionBoxMax"))}
+            Dim model As Outline = Nothing
+            For Each e In Document.Elements.Values
+                Dim box = ElementGeometry.BoundingBox(e)
+                If box Is Nothing Then Continue For
+                If model Is Nothing Then model = New Outline(box.Min, box.Max) Else model.AddPoint(box.Min) : model.AddPoint(box.Max)
+            Next
+            If model Is Nothing Then Return New BoundingBoxXYZ()
+            Return New BoundingBoxXYZ With {.Min = model.MinimumPoint, .Max = model.MaximumPoint}
+        End Function
+
+        ''' <summary>Keeps the box's corners; its enabled flags are ignored, as Revit does.</summary>
+        Public Sub SetSectionBox(boundingBoxXYZ As BoundingBoxXYZ)
+            If boundingBoxXYZ Is Nothing Then Throw New Autodesk.Revit.Exceptions.ArgumentNullException("boundingBoxXYZ")
+            If New Outline(boundingBoxXYZ.Min, boundingBoxXYZ.Max).IsEmpty Then Throw New Autodesk.Revit.Exceptions.ArgumentException("Bounding box cannot be empty.")
+            Document.AssertModifiable()
+            Dim t = boundingBoxXYZ.Transform
+            SetProperty("SectionBoxMin", LocationRecord.Format(t.OfPoint(boundingBoxXYZ.Min)))
+            SetProperty("SectionBoxMax", LocationRecord.Format(t.OfPoint(boundingBoxXYZ.Max)))
+        End Sub
     End Class
 
 End Namespace

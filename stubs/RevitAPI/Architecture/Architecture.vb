@@ -58,6 +58,10 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
+        Public Function GetCurve() As Curve
+            Return _curve
+        End Function
+
         ''' <summary>The element that bounds the room or space here (a wall, a separation line, ...).</summary>
         Public ReadOnly Property Element As Element
             Get
@@ -194,11 +198,15 @@ Namespace Autodesk.Revit.DB
             Return SpatialElementAt(Of Room)(point)
         End Function
 
+        ''' <summary>The stand-in's model has one phase: every phase gives the same room or space.</summary>
+        Public Function GetRoomAtPoint(point As XYZ, phase As Phase) As Room
+            Return SpatialElementAt(Of Room)(point)
+        End Function
+
         Public Function GetSpaceAtPoint(point As XYZ) As Space
             Return SpatialElementAt(Of Space)(point)
         End Function
 
-        ''' <summary>The stand-in's model has one phase: every phase gives the same room or space.</summary>
         Public Function GetSpaceAtPoint(point As XYZ, phase As Phase) As Space
             Return SpatialElementAt(Of Space)(point)
         End Function

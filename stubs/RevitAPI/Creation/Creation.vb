@@ -1,8 +1,8 @@
 ' Stand-in for Autodesk.Revit.Creation.Document and Document.Create (Revit API, not available here):
-' new family instances, ducts, pipes, groups, reference planes and zones in the in-memory model. A
-' new element takes its category from its type, its level from the caller, its host or the point
-' (the highest level at or below it), and the parameters (with their values) of an element of the
-' same type already in the model, as Revit's "Create Similar" does.
+' new family instances, ducts, pipes, unions, groups, reference planes and zones in the in-memory
+' model. A new element takes its category from its type, its level from the caller, its host or the
+' point (the highest level at or below it), and the parameters (with their values) of an element of
+' the same type already in the model, as Revit's "Create Similar" does.
 Imports System.IO
 Imports System.Xml.Serialization
 Imports Autodesk.Revit.DB
@@ -62,6 +62,33 @@ Namespace Autodesk.Revit.Creation
 
         Public Function NewPipe(point1 As XYZ, point2 As XYZ, pipeType As PipeType) As Pipe
             Return NewMEPCurve(Of Pipe)(point1, point2, pipeType, BuiltInCategory.OST_PipeCurves)
+        End Function
+
+        ''' <summary>A union joining two connectors that meet at one point: an instance of the symbol the
+        ''' curve type's "UnionId" property names, else of the first fitting symbol of their domain.</summary>
+        Public Function NewUnionFitting(connector As Connector, connectorTo As Connector) As FamilyInstance
+            If connector Is Nothing OrElse connectorTo Is Nothing Then Throw New ArgumentNullException(NameOf(connector))
+            If connector.Origin.DistanceTo(connectorTo.Origin) > Curve.Tolerance Then
+                Throw New Autodesk.Revit.Exceptions.ArgumentException("The connectors do not meet at one point.")
+            End If
+            Dim symbol = UnionSymbol(connector)
+            If symbol Is Nothing Then Throw New Autodesk.Revit.Exceptions.InvalidOperationException("No union fitting is available for the connectors.")
+            Dim owner = TryCast(connector.Owner, MEPCurve)
+            Dim rotation = 0.0
+            Dim level As Level = Nothing
+            If owner IsNot Nothing Then
+                Dim line = DirectCast(owner.Location, LocationCurve).Curve
+                rotation = DirectionAngle(line.GetEndPoint(1) - line.GetEndPoint(0))
+                level = owner.ReferenceLevel
+            End If
+            Dim union = PlaceInstance(symbol, connector.Origin, rotation, Nothing, level)
+            For index = 0 To 1
+                union.Record.Connectors.Add(New ConnectorRecord With {.Index = index, .Origin = LocationRecord.Format(connector.Origin), .Shape = connector.Shape, .Domain = connector.Domain})
+            Next
+            Dim ends = union.MEPModel.ConnectorManager.Connectors.Items
+            ends(0).JoinTo(connector)
+            ends(1).JoinTo(connectorTo)
+            Return union
         End Function
 
         ''' <summary>Groups the elements: a new group type and group; each member names the group in "GroupId".</summary>
@@ -148,6 +175,21 @@ Namespace Autodesk.Revit.Creation
                 End If
             Next
             Return DirectCast(element, T)
+        End Function
+
+        Private Function UnionSymbol(connector As Connector) As FamilySymbol
+            Dim type = _document.GetElement(connector.Owner.GetTypeId())
+            Dim named = If(type Is Nothing, Nothing, TryCast(type.GetElementProperty("UnionId"), FamilySymbol))
+            If named IsNot Nothing Then Return named
+            Dim category = BuiltInCategory.OST_PipeFitting
+            If connector.Domain = Domain.DomainHvac Then category = BuiltInCategory.OST_DuctFitting
+            If connector.Domain = Domain.DomainCableTrayConduit Then
+                category = If(TypeOf connector.Owner Is Electrical.CableTray, BuiltInCategory.OST_CableTrayFitting, BuiltInCategory.OST_ConduitFitting)
+            End If
+            For Each e In _document.Elements.Values
+                If TypeOf e Is FamilySymbol AndAlso e.Record.Category = category Then Return DirectCast(e, FamilySymbol)
+            Next
+            Return Nothing
         End Function
 
         ''' <summary>The highest level at or below the elevation, else the lowest level.</summary>

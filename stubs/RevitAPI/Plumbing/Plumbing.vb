@@ -1,4 +1,5 @@
-' Stand-in for Autodesk.Revit.DB.Plumbing (Pipe, PipeType) (Revit API, not available here).
+' Stand-in for Autodesk.Revit.DB.Plumbing (Pipe, PipeType, PlumbingUtils) (Revit API, not
+' available here).
 Namespace Autodesk.Revit.DB.Plumbing
 
     Partial Public Class Pipe
@@ -13,6 +14,18 @@ Namespace Autodesk.Revit.DB.Plumbing
 
     Partial Public Class PipeType
         Inherits MEPCurveType
+    End Class
+
+    Public NotInheritable Class PlumbingUtils
+        Private Sub New()
+        End Sub
+
+        ''' <summary>Splits the pipe at the point; the new pipe runs from the point to the old end.</summary>
+        Public Shared Function BreakCurve(document As Document, pipeId As ElementId, ptBreak As XYZ) As ElementId
+            Dim pipe = TryCast(document.GetElement(pipeId), Pipe)
+            If pipe Is Nothing Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The element is not a pipe.")
+            Return pipe.BreakAt(ptBreak)
+        End Function
     End Class
 
 End Namespace

@@ -1,8 +1,8 @@
 ' Stand-in for Autodesk.Revit.UI.Selection (Revit API, not available here): the document's current
 ' selection and picks. A pick is answered by the host: from its --pick ids (Session.PickAnswers), else
 ' from a list dialog of the elements the caller's filter allows. A cancelled pick throws
-' Autodesk.Revit.Exceptions.OperationCanceledException, as Revit does. PickPoint takes a point of the
-' element picked.
+' Autodesk.Revit.Exceptions.OperationCanceledException, as Revit does. A pick meets the element at its
+' location (see PointOn); PickPoint gives that point of the element picked.
 Imports System.Drawing
 Imports System.Windows.Forms
 Imports Autodesk.Revit.DB
@@ -58,7 +58,7 @@ Namespace Autodesk.Revit.UI.Selection
         End Function
 
         Public Function PickObject(objectType As ObjectType, selectionFilter As ISelectionFilter, statusPrompt As String) As Reference
-            Return New Reference(Pick(selectionFilter, statusPrompt, False)(0))
+            Return Picked(Pick(selectionFilter, statusPrompt, False)(0))
         End Function
 
         Public Function PickObjects(objectType As ObjectType) As IList(Of Reference)
@@ -74,18 +74,25 @@ Namespace Autodesk.Revit.UI.Selection
         End Function
 
         Public Function PickObjects(objectType As ObjectType, selectionFilter As ISelectionFilter, statusPrompt As String) As IList(Of Reference)
-            Return Pick(selectionFilter, statusPrompt, True).ConvertAll(Function(e) New Reference(e))
+            Return Pick(selectionFilter, statusPrompt, True).ConvertAll(AddressOf Picked)
         End Function
 
-        ''' <summary>A point picked on an element: its location point, the middle of its location curve,
-        ''' else the centre of its bounding box.</summary>
         Public Function PickPoint(statusPrompt As String) As XYZ
-            Dim element = Pick(Nothing, statusPrompt, False)(0)
+            Return PointOn(Pick(Nothing, statusPrompt, False)(0))
+        End Function
+
+        Private Shared Function Picked(element As Element) As Reference
+            Return New Reference(element) With {.PickedPoint = PointOn(element)}
+        End Function
+
+        ''' <summary>Where a pick meets an element: its location point, the middle of its location curve,
+        ''' else the centre of its bounding box.</summary>
+        Private Shared Function PointOn(element As Element) As XYZ
             Dim location = element.Location
             If TypeOf location Is LocationPoint Then Return DirectCast(location, LocationPoint).Point
             If TypeOf location Is LocationCurve Then Return DirectCast(location, LocationCurve).Curve.Evaluate(0.5, True)
             Dim box = element.BoundingBox(Nothing)
-            If box Is Nothing Then Throw New Autodesk.Revit.Exceptions.OperationCanceledException("The picked element has no point.")
+            If box Is Nothing Then Return Nothing
             Return (box.Min + box.Max) / 2
         End Function
 
@@ -215,6 +222,15 @@ Namespace Autodesk.Revit.DB
         Public ReadOnly Property ElementId As ElementId
             Get
                 Return _elementId
+            End Get
+        End Property
+
+        Friend PickedPoint As XYZ
+
+        ''' <summary>The point where a pick met the element.</summary>
+        Public ReadOnly Property GlobalPoint As XYZ
+            Get
+                Return PickedPoint
             End Get
         End Property
     End Class

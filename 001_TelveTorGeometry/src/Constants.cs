@@ -6,5 +6,7 @@ namespace TelveTor.Geometry
   {
     public const double DOUBLE_MIN_VALUE = -1e18;
     public const double DOUBLE_MAX_VALUE = 1e18;
+    public const string ParameterName_Rotate = "Rotate";
+    public const string ParameterName_Slope = "Slope";
   }
 }

@@ -24,7 +24,6 @@ Imports TelveTor
 
 Imports TelveTor.DebugUtilities
 Imports TelveTor.Utilities
-Imports TelveTor.Utilities.LogUtilities
 Imports TelveTor.ElementUtils
 Imports TelveTor.ElementExtentions
 Imports TelveTor.ElementExtentions.StorageClasses

@@ -1,7 +1,6 @@
 #Region " Namespaces "
 
 Imports ZenneNia.Extentions.Utilities
-Imports TelveTor.Utilities.GlobalConstants
 
 #End Region
 

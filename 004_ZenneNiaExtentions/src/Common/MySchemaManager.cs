@@ -7,7 +7,6 @@ using System.Data;
 using Tallenex.Mui;
 using TelveTor.Utilities;
 using TelveTor.MepUtils;
-using TelveTor.Utilities.DataGridUtils;
 using System.Windows.Forms;
 using ZenneNia.Extentions.Common.Forms;
 using TelveTor.DebugUtilities;

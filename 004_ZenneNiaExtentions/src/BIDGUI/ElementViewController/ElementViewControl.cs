@@ -17,7 +17,6 @@ using ZenneNia.Extentions.BIDGUI.Utils;
 using ZenneNia.Extentions.BIDGUI.InfoUnit;
 using TelveTor.ElementExtentions;
 using TelveTor.ElementUtils;
-using TelveTor.GlobalConstants;
 using TelveTor.Global;
 using TelveTor.MepUtils;
 using TelveTor.Utilities;

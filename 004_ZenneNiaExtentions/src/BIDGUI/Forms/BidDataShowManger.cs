@@ -24,7 +24,6 @@ using TelveTor.ElementExtentions;
 using TelveTor.ElementUtils;
 using TelveTor.MepUtils;
 using TelveTor.Global;
-using TelveTor.GlobalConstants;
 using TelveTor.Utilities;
 using Mui = Tallenex.Mui;
 

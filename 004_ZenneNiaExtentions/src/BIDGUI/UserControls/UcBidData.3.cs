@@ -15,7 +15,6 @@ using TelveTor.ElementUtils;
 using TelveTor.MepUtils;
 using TelveTor.Utilities;
 using TelveTor.ElementExtentions;
-using TelveTor.GlobalConstants;
 using TelveTor.Geometry;
 using TelveTor.DebugUtilities;
 using Tallenex.Mui;

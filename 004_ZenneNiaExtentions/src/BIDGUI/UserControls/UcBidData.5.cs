@@ -12,7 +12,6 @@ using TelveTor.DebugUtilities;
 using TelveTor.ElementExtentions;
 using TelveTor.ElementExtentions.StorageClasses;
 using TelveTor.ElementUtils;
-using TelveTor.GlobalConstants;
 using TelveTor.Utilities;
 
 using Tallenex.Mui;

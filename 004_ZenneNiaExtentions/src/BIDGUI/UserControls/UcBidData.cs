@@ -41,7 +41,6 @@ using ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormC
 using Tallenex.Gui.Controls.SearchControl.BackgroundGroupingProgress;
 using ZenneNia.Extentions.Common.Selection;
 using TelveTor.MepUtils;
-using TelveTor.MepUtils.System.CircuitUtils;
 using Mui = Tallenex.Mui;
 
 namespace ZenneNia.Extentions.BIDGUI.UserControls

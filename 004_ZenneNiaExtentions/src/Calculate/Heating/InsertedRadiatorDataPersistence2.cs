@@ -11,7 +11,6 @@ namespace ZenneNia.Extentions.Calculate.Heating
 
     using TelveTor.DebugUtilities;
     using TelveTor.ElementUtils;
-    using TelveTor.GlobalConstants;
 
     using ZenneNia.Extentions.Utilities;
 

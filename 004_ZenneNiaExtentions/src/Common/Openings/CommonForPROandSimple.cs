@@ -5,7 +5,6 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Mechanical;
 using Autodesk.Revit.DB.Electrical;
 using Autodesk.Revit.DB.Structure;
-using TelveTor.Geometry.Algorithm;
 using Autodesk.Revit.UI;
 using TelveTor.Geometry;
 using TelveTor.Utilities;
@@ -18,7 +17,6 @@ using ZenneNia.Extentions.BID.WallJoins;
 using ZenneNia.Extentions.ExplodeWall;
 using TelveTor.ElementUtils;
 using ZenneNia.Extentions.Electrical;
-using TelveTor.Geometry.CPP;
 using Autodesk.Revit.DB.Visual;
 using Autodesk.Revit.UI.Selection;
 

@@ -11,7 +11,6 @@ using Autodesk.Revit.UI;
 using TelveTor.ElementExtentions;
 using TelveTor.ElementUtils;
 using TelveTor.Utilities;
-using TelveTor.GlobalConstants;
 using TelveTor.Geometry;
 
 using ZenneNia.Extentions.Common.StorageClasses;

@@ -9,7 +9,6 @@ using TelveTor.ElementExtentions;
 using TelveTor.ElementUtils;
 using TelveTor.ElementUtils.SelectionFilter;
 using TelveTor.Geometry;
-using TelveTor.GlobalConstants;
 using TelveTor.MepUtils;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Mechanical;

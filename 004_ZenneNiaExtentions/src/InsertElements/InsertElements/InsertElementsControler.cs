@@ -5,7 +5,6 @@ using System.IO;
 using System.Windows.Forms;
 using Tallenex.Mui;
 using TelveTor.DebugUtilities;
-using TelveTor.GlobalConstants;
 using TelveTor.Utilities;
 using TelveTor.Utilities.SerializationUtils;
 using ZenneNia.Extentions.Common.Serializations;

@@ -22,7 +22,6 @@ using System.Windows.Forms;
 using System.Xml.Linq;
 using ZenneNia.Extentions.Utilities.NonStatic;
 using TelveTor.DebugUtilities;
-using TelveTor.GlobalConstants;
 using TelveTor.MepUtils;
 using Autodesk.Revit.DB.Plumbing;
 using Autodesk.Revit.UI;

@@ -10,7 +10,6 @@ using MassElemExtentions = TelveTor.ElementExtentions.MassElementExtentions;
 
 using ZenneNiaProductMep.Utilities;
 using ZenneNiaProductMep.MepBase;
-using TelveTor.Geometry.Components.Mesh3;
 using Microsoft.VisualBasic.Devices;
 using System.Security.Permissions;
 using Autodesk.Revit.DB.Mechanical;

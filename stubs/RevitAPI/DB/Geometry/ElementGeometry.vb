@@ -6,8 +6,9 @@
 '   family instance: a box "Width" along HandOrientation, "Depth" along FacingOrientation (a hosted
 '     instance without one takes its wall's width), "Height" up, centred on the location point,
 '     read as a GeometryInstance;
-'   other curve-located elements (ducts, pipes, trays): a cylinder of "Outside Diameter"/"Diameter",
-'     else a box "Width" across by "Height", centred on the location line;
+'   other curve-located elements (ducts, pipes, trays): a cylinder of "Outside Diameter"/"Diameter"
+'     where the MEP curve's shape is round (other elements: where they have one), else a box
+'     "Width" across by "Height", centred on the location line;
 '   elements with an <Extent>: that box.
 Imports Autodesk.Revit.DB
 Imports System.Globalization
@@ -135,7 +136,9 @@ Namespace RevitStandIn
             Dim up = d.CrossProduct(across)
             Dim start = line.GetEndPoint(0)
             Dim diameter = Size(element, New String() {"RBS_PIPE_OUTER_DIAMETER", "RBS_PIPE_DIAMETER_PARAM", "RBS_CURVE_DIAMETER_PARAM"}, New String() {"Outside Diameter", "Diameter"})
-            If diameter > 0 Then Return New Solid(SolidKind.Cylinder, New Transform(start, across, up, d), diameter / 2, diameter / 2, line.Length)
+            Dim mep = TryCast(element, MEPCurve)
+            Dim round = If(mep Is Nothing, diameter > 0, mep.Shape = ConnectorProfileType.Round)
+            If round AndAlso diameter > 0 Then Return New Solid(SolidKind.Cylinder, New Transform(start, across, up, d), diameter / 2, diameter / 2, line.Length)
             Dim width = Size(element, New String() {"RBS_CURVE_WIDTH_PARAM", "RBS_CABLETRAY_WIDTH_PARAM"}, New String() {"Width"})
             Dim height = Size(element, New String() {"RBS_CURVE_HEIGHT_PARAM", "RBS_CABLETRAY_HEIGHT_PARAM"}, New String() {"Height"})
             If width <= 0 OrElse height <= 0 Then Return Nothing

@@ -16,7 +16,7 @@ namespace TelveTor.Geometry
         /// <summary>
         /// The unit vector from the curve's start to its end.
         /// </summary>
-        public static XYZ GetVectorOfCurve(Curve curve)
+        public static XYZ GetVectorOfCurve(this Curve curve)
         {
             return GetVector(curve.GetEndPoint(0), curve.GetEndPoint(1));
         }
@@ -37,6 +37,14 @@ namespace TelveTor.Geometry
         public static bool IsCollinearVectors(XYZ vector0, XYZ vector1, double tolerance)
         {
             return vector0.Normalize().CrossProduct(vector1.Normalize()).GetLength() < tolerance;
+        }
+
+        /// <summary>
+        /// True for a vector along Z, up or down.
+        /// </summary>
+        public static bool IsVertical(this XYZ vector)
+        {
+            return IsCollinearVectors(vector, XYZ.BasisZ, GeometryTolerance.Value);
         }
 
         public static XYZ GetCrossProduct(XYZ vector0, XYZ vector1)

@@ -4,7 +4,7 @@ namespace TelveTor.Utilities
     /// Cross-section sizes of a cutting element or an opening: Dim1 holds the height or the
     /// (outer) diameter, Dim2 the width or the inner diameter.
     /// </summary>
-    public class DimensionsInfo
+    public partial class DimensionsInfo
     {
         public double Dim1;
         public double Dim2;

@@ -20,6 +20,7 @@ namespace ZenneNia.Extentions.Calculate.Heating
 
     using TelveTor.Geometry;
     using TelveTor.Utilities.SerializationUtils;
+    using Serializer = TelveTor.Utilities.SerializationUtils.Serializer;
 
     using ZenneNia.Extentions.Common.Serializations.RuleParameters;
     using ZenneNia.UnitUtilities;

@@ -7,6 +7,7 @@ using Tallenex.Mui;
 using TelveTor.DebugUtilities;
 using TelveTor.Utilities;
 using TelveTor.Utilities.SerializationUtils;
+using Serializer = TelveTor.Utilities.SerializationUtils.Serializer;
 using ZenneNia.Extentions.Common.Serializations;
 using ZenneNia.Extentions.Common.StorageClasses;
 using ZenneNia.Extentions.Utilities;

@@ -11,7 +11,7 @@ namespace TelveTor.Geometry
     /// in this assembly, not in TelveTor.Geometry's, because it works with the insertion managers
     /// and InsertedElement of TelveTor.ElementUtils.
     /// </summary>
-    public static class SpecialGrid
+    public static partial class SpecialGrid
     {
         /// <summary>
         /// Places one instance of familySymbol per non-null cell of coords through the insertion
@@ -87,29 +87,6 @@ namespace TelveTor.Geometry
                 }
             }
             return inserted;
-        }
-
-        /// <summary>
-        /// A floor of the first floor type over the outer boundary of the room or space, raised
-        /// elevation above its level; null when the space has no boundary or level.
-        /// </summary>
-        public static Floor CreateFloors(SpatialElement spatialElement, double elevation)
-        {
-            Document document = spatialElement.Document;
-            IList<IList<BoundarySegment>> loops = spatialElement.GetBoundarySegments(new SpatialElementBoundaryOptions());
-            if (loops == null || loops.Count == 0 || spatialElement.Level == null)
-                return null;
-            var profile = new CurveArray();
-            foreach (BoundarySegment segment in loops[0])
-                profile.Append(segment.Curve);
-            FloorType floorType = new FilteredElementCollector(document).OfClass(typeof(FloorType)).Cast<FloorType>().FirstOrDefault();
-            if (floorType == null)
-                return null;
-            Floor floor = document.Create.NewFloor(profile, floorType, spatialElement.Level, false);
-            Parameter offset = floor.get_Parameter(BuiltInParameter.FLOOR_HEIGHTABOVELEVEL_PARAM);
-            if (offset != null && !offset.IsReadOnly)
-                offset.Set(elevation);
-            return floor;
         }
 
         /// <summary>

@@ -1,9 +1,10 @@
 ' Stand-in for Autodesk.Revit.Creation.Document and Document.Create (Revit API, not available here):
-' new family instances, ducts, pipes, unions, groups, reference planes and zones in the in-memory
-' model. A new element takes its category from its type, its level from the caller, its host or the
-' point (the highest level at or below it), and the parameters (with their values) of an element of
-' the same type already in the model, as Revit's "Create Similar" does.
+' new family instances, floors, ducts, pipes, unions, groups, reference planes and zones in the
+' in-memory model. A new element takes its category from its type, its level from the caller, its
+' host or the point (the highest level at or below it), and the parameters (with their values) of an
+' element of the same type already in the model, as Revit's "Create Similar" does.
 Imports System.IO
+Imports System.Linq
 Imports System.Xml.Serialization
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.DB.Mechanical
@@ -89,6 +90,24 @@ Namespace Autodesk.Revit.Creation
             ends(0).JoinTo(connector)
             ends(1).JoinTo(connectorTo)
             Return union
+        End Function
+
+        ''' <summary>A floor of the type over the profile: in the stand-in the box over the profile's
+        ''' extent in plan, its top at the level and as thick as the type's layers.</summary>
+        Public Function NewFloor(profile As CurveArray, floorType As FloorType, level As Level, structural As Boolean) As Floor
+            If profile Is Nothing OrElse profile.IsEmpty Then Throw New Autodesk.Revit.Exceptions.ArgumentException("The profile is empty.")
+            If floorType Is Nothing OrElse level Is Nothing Then Throw New ArgumentNullException(NameOf(floorType))
+            Dim points As New List(Of XYZ)
+            For Each curve As Curve In profile
+                points.AddRange(curve.Tessellate())
+            Next
+            Dim layers = floorType.GetCompoundStructure()
+            Dim thickness = If(layers Is Nothing, 0.0, layers.GetWidth())
+            Dim floor = NewElement(Of Floor)(floorType, BuiltInCategory.OST_Floors, points(0), Nothing, level)
+            floor.Record.Extent = New ExtentRecord With {
+                .Min = LocationRecord.Format(New XYZ(points.Min(Function(p) p.X), points.Min(Function(p) p.Y), level.Elevation - thickness)),
+                .Max = LocationRecord.Format(New XYZ(points.Max(Function(p) p.X), points.Max(Function(p) p.Y), level.Elevation))}
+            Return floor
         End Function
 
         ''' <summary>Groups the elements: a new group type and group; each member names the group in "GroupId".</summary>

@@ -74,7 +74,6 @@ namespace TelveTor.ElementExtentions
             }
             try
             {
-                if (!symbol.IsActive) symbol.Activate();
                 foreach (int id in _elementIds)
                 {
                     Element element = CollectorUtils.GetElement(document, id);

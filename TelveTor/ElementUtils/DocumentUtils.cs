@@ -5,8 +5,8 @@ using Autodesk.Revit.UI;
 
 namespace TelveTor.ElementUtils
 {
-    /// <summary>The open document, its linked documents, and deletion of elements.</summary>
-    public static class DocumentUtils
+    /// <summary>The open document, its linked documents (DocumentUtils.Links.cs), and deletion of elements.</summary>
+    public static partial class DocumentUtils
     {
         /// <summary>True when document is the one open in the user interface.</summary>
         public static bool IsActiveUIDocument(UIApplication application, Document document)
@@ -26,31 +26,6 @@ namespace TelveTor.ElementUtils
         public static bool IsElementLinked(Element element, Document document)
         {
             return element != null && !IsActiveUIDocument(document, element.Document);
-        }
-
-        /// <summary>The document followed by the documents of its links (without them when includeLinked is false).</summary>
-        public static List<Document> GetAllDocuments(this Document document, bool includeLinked = true)
-        {
-            List<Document> result = new List<Document> { document };
-            if (includeLinked) result.AddRange(GetLinkedDocuments(document));
-            return result;
-        }
-
-        public static List<Document> GetLinkedDocuments(Document document)
-        {
-            return GetLinkedDocumentsFromLinkElements(new FilteredElementCollector(document).OfClass(typeof(RevitLinkInstance)).ToElements(), document);
-        }
-
-        /// <summary>The loaded documents of the link instances, each once, never document itself.</summary>
-        public static List<Document> GetLinkedDocumentsFromLinkElements(IList<Element> links, Document document)
-        {
-            List<Document> result = new List<Document>();
-            foreach (RevitLinkInstance link in links.OfType<RevitLinkInstance>())
-            {
-                Document linked = link.GetLinkDocument();
-                if (linked != null && !linked.Equals(document) && !result.Any(d => d.Equals(linked))) result.Add(linked);
-            }
-            return result;
         }
 
         public static void DeleteElement(Element element)

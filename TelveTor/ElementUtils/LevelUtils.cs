@@ -10,8 +10,8 @@ namespace TelveTor.ElementUtils
         private const double Tolerance = 1e-6;
 
         /// <summary>
-        /// The element's level: a room's or space's, a duct's or pipe's reference level, its own, a beam's
-        /// reference level, else its host's; null when none.
+        /// The element's level: a room's or space's, a duct's or pipe's reference level, its own, else its
+        /// host's (a beam's host is its reference level); null when none.
         /// </summary>
         public static Level Level(Element element)
         {
@@ -20,14 +20,8 @@ namespace TelveTor.ElementUtils
             if (spatialElement != null && spatialElement.Level != null) return spatialElement.Level;
             MEPCurve mepCurve = element as MEPCurve;
             if (mepCurve != null && mepCurve.ReferenceLevel != null) return mepCurve.ReferenceLevel;
-            Level level = element.Document.GetElement(element.LevelId) as Level;
+            Level level = element as Level ?? element.Document.GetElement(element.LevelId) as Level;
             if (level != null) return level;
-            Parameter parameter = element.get_Parameter(BuiltInParameter.INSTANCE_REFERENCE_LEVEL_PARAM);
-            if (parameter != null && parameter.StorageType == StorageType.ElementId)
-            {
-                level = element.Document.GetElement(parameter.AsElementId()) as Level;
-                if (level != null) return level;
-            }
             FamilyInstance instance = element as FamilyInstance;
             return instance != null && instance.Host != null && instance.Host.Id != element.Id ? Level(instance.Host) : null;
         }

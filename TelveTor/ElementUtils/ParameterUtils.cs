@@ -29,10 +29,16 @@ namespace TelveTor.ElementUtils
             return element.get_Parameter(parameterId);
         }
 
+        /// <summary>The parameter of the definition: by its built-in id, a shared parameter by its GUID, else by name.</summary>
         public static Parameter GetParameter(this Element element, Definition definition)
         {
             if (element == null || definition == null) return null;
-            return element.get_Parameter(definition);
+            InternalDefinition internalDefinition = definition as InternalDefinition;
+            if (internalDefinition != null && internalDefinition.BuiltInParameter != BuiltInParameter.INVALID)
+                return element.get_Parameter(internalDefinition.BuiltInParameter);
+            ExternalDefinition externalDefinition = definition as ExternalDefinition;
+            if (externalDefinition != null) return element.get_Parameter(externalDefinition.GUID);
+            return element.get_Parameter(definition.Name);
         }
 
         /// <summary>The first parameter found under any of the names (one name per language).</summary>

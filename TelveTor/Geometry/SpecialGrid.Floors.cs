@@ -23,9 +23,8 @@ namespace TelveTor.Geometry
             if (floorType == null)
                 return null;
             Floor floor = document.Create.NewFloor(profile, floorType, spatialElement.Level, false);
-            Parameter offset = floor.get_Parameter(BuiltInParameter.FLOOR_HEIGHTABOVELEVEL_PARAM);
-            if (offset != null && !offset.IsReadOnly)
-                offset.Set(elevation);
+            if (floor != null && elevation != 0)
+                ElementTransformUtils.MoveElement(document, floor.Id, new XYZ(0, 0, elevation));
             return floor;
         }
     }

@@ -15,7 +15,7 @@ namespace TelveTor.Geometry
         /// <summary>
         /// The middle of the element's bounding box in the model; null when it has none.
         /// </summary>
-        public static XYZ GetBoundingBoxMidPoint(Element element)
+        public static XYZ GetBoundingBoxMidPoint(this Element element)
         {
             return element == null ? null : GetBoundingBoxMidPoint(element.get_BoundingBox(null));
         }

@@ -34,7 +34,7 @@ namespace TelveTor.Geometry
         /// True when the vectors lie on one line (same or opposite way): the sine of the angle
         /// between them is below tolerance.
         /// </summary>
-        public static bool IsCollinearVectors(XYZ vector0, XYZ vector1, double tolerance)
+        public static bool IsCollinearVectors(this XYZ vector0, XYZ vector1, double tolerance)
         {
             return vector0.Normalize().CrossProduct(vector1.Normalize()).GetLength() < tolerance;
         }

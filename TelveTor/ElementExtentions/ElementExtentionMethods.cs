@@ -46,6 +46,13 @@ namespace TelveTor.ElementExtentions
             return ElementInfoCS.GetHostElement(element);
         }
 
+        /// <summary>True when the element or its type gives a positive width and height in the built-in size parameters (doors, windows).</summary>
+        public static bool HasValidBuiltinWidthAndHeigthParameters(this Element element)
+        {
+            return ParameterUtils.GetParameterValueAsDoubleNotNullable(ParameterUtils.GetParameter_InstanceOrType(element, BuiltInParameter.GENERIC_WIDTH)) > 0
+                && ParameterUtils.GetParameterValueAsDoubleNotNullable(ParameterUtils.GetParameter_InstanceOrType(element, BuiltInParameter.GENERIC_HEIGHT)) > 0;
+        }
+
         /// <summary>What identifies the element's kind: its type's unique id, or its own for an element without a type.</summary>
         public static string GetElementUniqueSpecificId(this Element element)
         {

@@ -144,7 +144,7 @@ namespace TelveTor.ElementUtils
         /// units (withUnits true: as Revit shows it, with the unit symbol; false: the number alone),
         /// an ElementId as its element's name.
         /// </summary>
-        public static string GetParameterValueString(Parameter parameter, bool withUnits)
+        public static string GetParameterValueString(this Parameter parameter, bool withUnits)
         {
             if (parameter == null) return null;
             switch (parameter.StorageType)

@@ -1,5 +1,5 @@
 ' Stand-in for Autodesk.Revit.DB.Architecture.Room and the spatial elements it shares with spaces:
-' SpatialElement, BoundarySegment, SpatialElementBoundaryOptions, the old boundary arrays, the room or
+' SpatialElement, Area, BoundarySegment, SpatialElementBoundaryOptions, the old boundary arrays, the room or
 ' space found at a point, and a family instance's rooms (Revit API, not available here).
 ' A room or space keeps its boundary in the model file as loops of straight segments, each naming the
 ' element that bounds it; it holds the points inside a loop (even-odd rule, so inner loops are holes)
@@ -190,6 +190,11 @@ Namespace Autodesk.Revit.DB
         Private Function Polygons() As List(Of List(Of XYZ))
             Return Record.Boundaries.ConvertAll(Function(b) b.Segments.ConvertAll(Function(s) LocationRecord.Parse(s.Start)))
         End Function
+    End Class
+
+    ''' <summary>An area of an area plan: a spatial element like a room.</summary>
+    Partial Public Class Area
+        Inherits SpatialElement
     End Class
 
     Partial Public Class Document

@@ -14,6 +14,7 @@ Namespace Autodesk.Revit.DB
         OST_Roofs = -2000035
         OST_Ceilings = -2000038
         OST_Lines = -2000051
+        OST_AreaSchemeLines = -2000079
         OST_Furniture = -2000080
         OST_ReferenceLines = -2000083
         OST_Curtain_Systems = -2000090

@@ -57,6 +57,22 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
+        ''' <summary>Annotation, internal and analytical categories are listed; every other category (and subcategory) is a model one.</summary>
+        Public ReadOnly Property CategoryType As CategoryType
+            Get
+                Select Case _builtIn
+                    Case BuiltInCategory.OST_GenericAnnotation, BuiltInCategory.OST_Grids, BuiltInCategory.OST_Levels, BuiltInCategory.OST_CLines,
+                         BuiltInCategory.OST_LegendComponents, BuiltInCategory.OST_RasterImages
+                        Return CategoryType.Annotation
+                    Case BuiltInCategory.OST_Views, BuiltInCategory.OST_Sheets, BuiltInCategory.OST_ProjectInformation, BuiltInCategory.OST_Materials
+                        Return CategoryType.Internal
+                    Case BuiltInCategory.OST_Loads, BuiltInCategory.OST_InternalLoads, BuiltInCategory.OST_LoadCases, BuiltInCategory.OST_BoundaryConditions
+                        Return CategoryType.AnalyticalModel
+                End Select
+                Return If(_name.EndsWith(" Tags"), CategoryType.Annotation, CategoryType.Model)
+            End Get
+        End Property
+
         Friend ReadOnly Property BuiltIn As BuiltInCategory
             Get
                 Return _builtIn
@@ -90,8 +106,16 @@ Namespace Autodesk.Revit.DB
             {BuiltInCategory.OST_ConduitFitting, "Conduit Fittings"}, {BuiltInCategory.OST_CableTray, "Cable Trays"},
             {BuiltInCategory.OST_Conduit, "Conduits"}, {BuiltInCategory.OST_Rebar, "Structural Rebar"},
             {BuiltInCategory.OST_AreaRein, "Structural Area Reinforcement"}, {BuiltInCategory.OST_PathRein, "Structural Path Reinforcement"},
-            {BuiltInCategory.OST_StructConnections, "Structural Connections"}}
+            {BuiltInCategory.OST_StructConnections, "Structural Connections"}, {BuiltInCategory.OST_AreaSchemeLines, "Area Boundary"}}
     End Class
+
+    Public Enum CategoryType
+        Invalid = 0
+        Model = 1
+        Annotation = 2
+        Internal = 4
+        AnalyticalModel = 5
+    End Enum
 
     Partial Public Class Categories
         Implements IEnumerable

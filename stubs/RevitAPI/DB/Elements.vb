@@ -252,10 +252,20 @@ Namespace Autodesk.Revit.DB
         End Function
     End Class
 
+    ''' <summary>The part type of an MEP family (its FAMILY_CONTENT_PART_TYPE value).</summary>
     Public Enum PartType
+        Undefined = -1
         Normal = 0
-        ShellLayer = 1
-        [Default] = 2
+        DuctMounted = 1
+        JunctionBox = 2
+        AttachesTo = 3
+        BreaksInto = 4
+        Elbow = 5
+        Tee = 6
+        Transition = 7
+        Cross = 8
+        Cap = 9
+        Union = 13
     End Enum
 
     Partial Public Class Part

@@ -92,6 +92,16 @@ Namespace Autodesk.Revit.DB
                 Return GetElementProperty("SuperComponentId")
             End Get
         End Property
+
+        ''' <summary>The shared instances nested in this one: those that name it as their super component.</summary>
+        Public Function GetSubComponentIds() As ICollection(Of ElementId)
+            Dim ids As New List(Of ElementId)
+            Dim idText = Id.IntegerValue.ToString(CultureInfo.InvariantCulture)
+            For Each e In Document.Elements.Values
+                If e.GetProperty("SuperComponentId") = idText Then ids.Add(e.Id)
+            Next
+            Return ids
+        End Function
     End Class
 
     Partial Public Class AnnotationSymbol

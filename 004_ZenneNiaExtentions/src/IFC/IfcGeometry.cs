@@ -9,7 +9,6 @@ using TelveTor.MepUtils;
 using TelveTor.Utilities;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Electrical;
-using Autodesk.Revit.DB.IFC;
 using Autodesk.Revit.DB.Mechanical;
 using Microsoft.VisualBasic;
 using System;

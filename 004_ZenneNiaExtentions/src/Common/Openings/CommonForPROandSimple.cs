@@ -17,7 +17,6 @@ using ZenneNia.Extentions.BID.WallJoins;
 using ZenneNia.Extentions.ExplodeWall;
 using TelveTor.ElementUtils;
 using ZenneNia.Extentions.Electrical;
-using Autodesk.Revit.DB.Visual;
 using Autodesk.Revit.UI.Selection;
 
 namespace ZenneNia.Extentions.Common.Openings

@@ -13,7 +13,6 @@ using ZenneNia.Extentions.Common.Controls.Modify3.Interfaces;
 using System.Windows.Forms;
 using Tallenex.Mui;
 using TelveTor.DebugUtilities;
-using Autodesk.Revit.DB.IFC;
 using TelveTor.Utilities;
 using System.Collections.Concurrent;
 

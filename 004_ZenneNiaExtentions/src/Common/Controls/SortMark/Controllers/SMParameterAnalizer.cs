@@ -4,7 +4,6 @@ using System.Linq;
 using System.Text;
 using Autodesk.Revit.DB.Architecture;
 using Autodesk.Revit.DB.Structure;
-using Autodesk.Revit.DB.Analysis;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.DB.Mechanical;
 using ZenneNia.Extentions.Common.Controls.SortMark.Config;

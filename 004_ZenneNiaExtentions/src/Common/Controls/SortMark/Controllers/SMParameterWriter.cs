@@ -5,7 +5,6 @@ using Autodesk.Revit.DB.Mechanical;
 using Autodesk.Revit.DB.Plumbing;
 using Autodesk.Revit.DB.Electrical;
 using Autodesk.Revit.DB.Architecture;
-using Autodesk.Revit.DB.Analysis;
 using Microsoft.VisualBasic;
 using ZenneNia.Extentions.Common.Controls.SortMark.Config;
 using ZenneNia.Extentions.Common.Controls.SortMark.Config.Enums;

@@ -613,7 +613,7 @@ ExitPro:
 
             Else
 
-                Dim relatedElementBox As BoundingBoxXYZ = relatedElement.get_BoundingBox(Nothing)
+                Dim relatedElementBox As BoundingBoxXYZ = relatedElement.BoundingBox(Nothing)
                 If Not relatedElementBox Is Nothing Then
 
 

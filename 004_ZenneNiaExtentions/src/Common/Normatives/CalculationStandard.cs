@@ -160,7 +160,7 @@ namespace ZenneNia.Extentions.Common.Normatives
                                 var parametersDefinitions = new Dictionary<string, Utilities.SharedParameters.Definition>();
 
                                 var categoryes = new CategorySet();
-                                categoryes.Insert(document.Settings.Categories.get_Item(BuiltInCategory.OST_ProjectInformation));
+                                categoryes.Insert(document.Settings.Categories[BuiltInCategory.OST_ProjectInformation]);
 
                                 var itemCode = new Utilities.SharedParameters.Definition(CalculationStandard_ParameterName, ParameterType.Text, categoryes, true);
                                 parametersDefinitions.Add(CalculationStandard_ParameterName, itemCode);

@@ -72,7 +72,7 @@ namespace ZenneNia.Extentions.Common.Controls.SortMark
             {
                 try
                 {
-                    Category cat0 = ctgrs.get_Item(baseCtgry);
+                    Category cat0 = ctgrs[baseCtgry];
                     if (cat0 != null && cat0.AllowsBoundParameters)
                     {
                         cs0.Insert(cat0);

@@ -55,14 +55,5 @@ namespace TelveTor.ElementUtils.GeometryUtils
             IntersectionResult result = curve.Project(point);
             return result == null ? null : result.XYZPoint;
         }
-
-        /// <summary>The value (internal units) in the display unit, rounded as the document's units round the unit type.</summary>
-        public static double ConvertFromApiWithRounding(this double value, DisplayUnitType displayUnit, UnitType unitType, Document document)
-        {
-            double converted = UnitUtils.ConvertFromInternalUnits(value, displayUnit);
-            double accuracy = document.GetUnits().GetFormatOptions(unitType).Accuracy;
-            if (accuracy <= 0) return converted;
-            return Math.Round(converted / accuracy) * accuracy;
-        }
     }
 }

@@ -383,11 +383,6 @@ Namespace Autodesk.Revit.DB
         Report = 8
         ProjectBrowser = 7
         SystemBrowser = 12
-        CostReport = 13
-        LoadsReport = 14
-        PresureLossReport = 15
-        PanelSchedule = 16
-        ColumnSchedule = 17
         Walkthrough = 124
         Rendering = 125
         Internal = 214

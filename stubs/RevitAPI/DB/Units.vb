@@ -14,9 +14,9 @@ Namespace Autodesk.Revit.DB
         UT_Area = 1
         UT_Volume = 2
         UT_Angle = 3
-        UT_HVAC_Velocity = 11
-        UT_HVAC_DuctSize = 13
-        UT_PipeSize = 33
+        UT_HVAC_Velocity = 14
+        UT_HVAC_DuctSize = 16
+        UT_PipeSize = 43
     End Enum
 
     Public Enum DisplayUnitType
@@ -31,11 +31,11 @@ Namespace Autodesk.Revit.DB
         DUT_DECIMAL_INCHES = 6
         DUT_SQUARE_FEET = 11
         DUT_SQUARE_METERS = 12
-        DUT_CUBIC_METERS = 13
-        DUT_CUBIC_FEET = 14
+        DUT_CUBIC_FEET = 13
+        DUT_CUBIC_METERS = 14
         DUT_DECIMAL_DEGREES = 15
-        DUT_METERS_PER_SECOND = 30
-        DUT_FEET_PER_MINUTE = 31
+        DUT_FEET_PER_MINUTE = 60
+        DUT_METERS_PER_SECOND = 61
     End Enum
 
     Public Enum DisplayUnit
@@ -55,14 +55,15 @@ Namespace Autodesk.Revit.DB
         URL = 8
         Material = 9
         YesNo = 10
-        FamilyType = 18
-        HVACPower = 57
+        FamilyType = 17
+        HVACPower = 110
     End Enum
 
     Public Enum BuiltInParameterGroup
         INVALID = -1
-        PG_CONSTRAINTS = -5000000
-        PG_DATA = -5000165
+        PG_CONSTRAINTS = -5000119
+        PG_ADSK_MODEL_PROPERTIES = -5000165
+        PG_DATA = -5000175
     End Enum
 
     Public Class FormatOptions
@@ -240,7 +241,7 @@ Namespace Autodesk.Revit.DB
             {BuiltInParameter.INSTANCE_MOVES_WITH_NEARBY_PARAM, "Moves With Nearby Elements"}, {BuiltInParameter.INSTANCE_MOVES_WITH_GRID_PARAM, "Moves With Grids"},
             {BuiltInParameter.INSTANCE_LENGTH_PARAM, "Length"}, {BuiltInParameter.INSTANCE_WIDTH_PARAM, "Width"}, {BuiltInParameter.INSTANCE_HEIGHT_PARAM, "Height"},
             {BuiltInParameter.ALL_MODEL_TYPE_MARK, "Type Mark"}, {BuiltInParameter.STRUCTURAL_BEND_DIR_ANGLE, "Cross-Section Rotation"},
-            {BuiltInParameter.ROOF_LEVEL_OFFSET_PARAM, "Base Offset From Level"}, {BuiltInParameter.ROOF_BASE_LEVEL_PARAM, "Base Level"},
+            {BuiltInParameter.ROOF_LEVEL_OFFSET_PARAM, "Base Offset From Level"}, {BuiltInParameter.ACTUAL_MAX_RIDGE_HEIGHT_PARAM, "Maximum Ridge Height"},
             {BuiltInParameter.SYMBOL_NAME_PARAM, "Type Name"}, {BuiltInParameter.SYMBOL_FAMILY_NAME_PARAM, "Family Name"},
             {BuiltInParameter.SYMBOL_FAMILY_AND_TYPE_NAMES_PARAM, "Family and Type"}, {BuiltInParameter.ELEM_TYPE_PARAM, "Type"},
             {BuiltInParameter.FAMILY_HOSTING_BEHAVIOR, "Host"}, {BuiltInParameter.FAMILY_TYPE_IS_SKYLIGHT, "Skylight"},
@@ -257,7 +258,7 @@ Namespace Autodesk.Revit.DB
             {BuiltInParameter.MECH_ZONE_NAME, "Zone"}, {BuiltInParameter.SPACE_ASSOC_ZONE_NAME, "Zone Name"},
             {BuiltInParameter.SPACE_ASSOC_ROOM_NAME, "Room Name"}, {BuiltInParameter.SPACE_ASSOC_ROOM_NUMBER, "Room Number"},
             {BuiltInParameter.RBS_CABLETRAY_HEIGHT_PARAM, "Height"}, {BuiltInParameter.RBS_CABLETRAY_WIDTH_PARAM, "Width"},
-            {BuiltInParameter.RBS_PIPE_FLOW_PARAM, "Flow"}, {BuiltInParameter.RBS_PIPE_DIAMETER_PARAM, "Diameter"},
+            {BuiltInParameter.RBS_PIPE_SLOPE, "Slope"}, {BuiltInParameter.RBS_PIPE_DIAMETER_PARAM, "Diameter"},
             {BuiltInParameter.RBS_SYSTEM_NAME_PARAM, "System Name"}, {BuiltInParameter.RBS_SYSTEM_CLASSIFICATION_PARAM, "System Classification"},
             {BuiltInParameter.RBS_ELEC_FIXTURE_MOUNTING_HEIGHT, "Mounting Height"}, {BuiltInParameter.RBS_DUCT_SHEET_THICKNESS, "Sheet Thickness"},
             {BuiltInParameter.RBS_REFERENCE_INSULATION_THICKNESS, "Insulation Thickness"}}
@@ -272,6 +273,7 @@ Namespace Autodesk.Revit.DB
             Select Case parameterGroup
                 Case BuiltInParameterGroup.PG_CONSTRAINTS : Return "Constraints"
                 Case BuiltInParameterGroup.PG_DATA : Return "Data"
+                Case BuiltInParameterGroup.PG_ADSK_MODEL_PROPERTIES : Return "Model Properties"
                 Case BuiltInParameterGroup.INVALID : Return "Other"
             End Select
             Throw New Autodesk.Revit.Exceptions.ArgumentOutOfRangeException("parameterGroup")

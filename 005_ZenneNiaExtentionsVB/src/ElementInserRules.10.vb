@@ -15,7 +15,6 @@ Imports TelveTor.Utilities
 Imports TelveTor.ElementUtils
 Imports TelveTor.ElementExtentions
 Imports TelveTor.ElementExtentions.StorageClasses
-Imports TelveTor.ElementTypeCollector
 Imports TelveTor.MepUtils
 Imports Tallenex.Mui
 Imports ZenneNia.Extentions.Common

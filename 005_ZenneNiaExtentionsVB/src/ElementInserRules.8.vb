@@ -15,7 +15,6 @@ Imports ZenneNia.Extentions.InsertElements.InsertElements
 Imports ZenneNia.Extentions.Views
 Imports ZenneNia.UnitUtilities
 
-Imports TelveTor.Database
 Imports TelveTor.DebugUtilities
 Imports TelveTor.ElementExtentions.StorageClasses
 Imports TelveTor.ElementUtils

@@ -1,12 +1,10 @@
 Imports Tallenex.Mui
 Imports Tallenex.Gui.Forms
-Imports TelveTor.Core
 Imports TelveTor.ElementExtentions
 Imports TelveTor.ElementUtils
 Imports TelveTor.Geometry
 Imports TelveTor.MepUtils
 Imports TelveTor.Utilities
-Imports App = TelveTor.App
 Imports Autodesk.Revit.DB
 Imports System.Text
 Imports System.Windows.Forms

@@ -10,7 +10,6 @@ using ZenneNia.Extentions.Utilities;
 
 using TelveTor.Global;
 using TelveTor.ElementExtentions;
-using TelveTor.ElementExtentions.Sorter;
 using TelveTor.ElementExtentions.StorageClasses;
 using TelveTor.DebugUtilities;
 using ZenneNia.Extentions.Common.Controls;

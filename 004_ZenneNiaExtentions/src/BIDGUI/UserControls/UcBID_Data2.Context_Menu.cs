@@ -17,8 +17,6 @@ using TelveTor.Utils;
 using ZenneNia.Extentions.BIDGUI.Utils;
 using TelveTor.ElementUtils;
 using TelveTor.ElementExtentions;
-using TelveTor.Windows.Forms.ElementProperties.ElementParameterProperties;
-using TelveTor.Utility.Shared.BuiltInItems;
 using TelveTor.DebugUtilities;
 using ZenneNia.Extentions.Forms;
 using ZenneNia.Extentions.REVIT2017;

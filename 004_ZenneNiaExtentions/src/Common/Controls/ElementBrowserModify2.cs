@@ -21,7 +21,6 @@ using ZenneNia.Extentions.Common.Forms;
 using ZenneNia.Extentions.Common.Controls.Modify2;
 using ZenneNia.Extentions.Common.Controls.Modify2.Classes;
 using ZenneNia.Extentions.Common.Controls.SortMark;
-using TelveTor.ElementUtils.Cache;
 using Tallenex.Mui;
 using ZenneNia.Extentions.Forms;
 

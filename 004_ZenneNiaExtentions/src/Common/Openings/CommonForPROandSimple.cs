@@ -8,7 +8,6 @@ using Autodesk.Revit.DB.Structure;
 using Autodesk.Revit.UI;
 using TelveTor.Geometry;
 using TelveTor.Utilities;
-using TelveTor.ElementUtils.Mep;
 using ZenneNia.Extentions.BID;
 using ZenneNia.Extentions.Common.Intersections;
 using ZenneNia.Extentions.Common.Openings.Serialization;

@@ -849,14 +849,14 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
 
             // Cuts running along the beam axis are skipped. An opening is placed only where the
             // line crosses the beam.
-            bool isColinear = BeamUtils.CheckLocationLineColinearityWithBeamLocationLine(globalCoordLine, this.HostElement.oElement as FamilyInstance);
+            bool isColinear = CommonForPROandSimple.CheckLocationLineColinearityWithBeamLocationLine(globalCoordLine, this.HostElement.oElement as FamilyInstance);
 
             if (!isColinear)
             {
                 List<XYZ> intersectionPoints = new List<XYZ>();
                 List<Tuple<Face, Transform>> intersectingFaces = new List<Tuple<Face, Transform>>();
 
-                BeamUtils.GetOuterIntersectionDataFromBeam(uiApp, this.HostElement.oElement, globalCoordLine,
+                CommonForPROandSimple.GetOuterIntersectionDataFromBeam(uiApp, this.HostElement.oElement, globalCoordLine,
                     ref intersectionPoints, ref intersectingFaces);
 
                 // An opening needs exactly two intersection points with matching faces, one for

@@ -208,12 +208,12 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                     if (_itemsNotInModel.Count == _readPairs.Count)
                     {
                         report = Tallenex.Mui.Localization.GetString("messageAllHtmlElementsMissing");
-                        MessageBox.Show(report, RevitMinE.Extentions.Common.ConfigAppDomain.GetComponentName(), MessageBoxButtons.OK, MessageBoxIcon.Warning);
+                        MessageBox.Show(report, ZenneNia.Extentions.Common.ConfigAppDomain.GetComponentName(), MessageBoxButtons.OK, MessageBoxIcon.Warning);
                     }
                     else
                     {
                         report = String.Format(Tallenex.Mui.Localization.GetString("messageSomeElementsMissing"), _itemsNotInModel.Count);
-                        MessageBox.Show(report, RevitMinE.Extentions.Common.ConfigAppDomain.GetComponentName(), MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+                        MessageBox.Show(report, ZenneNia.Extentions.Common.ConfigAppDomain.GetComponentName(), MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                     }
                     RemoveElements(_readPairs, _itemsNotInModel);
                 }
@@ -556,7 +556,7 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
             else
             {
 
-                oElementPair.ElementForm = oElementPair.CuttingElement.IFCElementData.Shape != RevitMinE.Extentions.Common.StorageClasses.Shape.Rectangular ? OpeningShape.Round : OpeningShape.Rectangle;
+                oElementPair.ElementForm = oElementPair.CuttingElement.IFCElementData.Shape != ZenneNia.Extentions.Common.StorageClasses.Shape.Rectangular ? OpeningShape.Round : OpeningShape.Rectangle;
                 oElementPair.CurrentElementForm = oElementPair.ElementForm;
                 oElementPair.Dimentions = DimensionsInfo.InitDimentions(oElementPair.CuttingElement.IFCElementData);
             }
@@ -625,7 +625,7 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                 // A floor-like (horizontal) host is only cut by a vertical element. This is
                 // checked before the collinearity and FaceWall tests, so it wins when several
                 // apply.
-                if (host.IsHostHorizontalCategory() && !line.GetVectorOfCurve().IsVertical())
+                if (ElementChecker.IsHostHorizontalCategory(host) && !line.GetVectorOfCurve().IsVertical())
                 {
                     excludeReason = GlobalParametersOpenings.ExcludeReason.IntersectingHorizontalHostNotVertical; 
                     return false; ;

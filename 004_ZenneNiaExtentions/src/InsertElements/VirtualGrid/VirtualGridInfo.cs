@@ -31,7 +31,6 @@ using ZenneNia.Extentions.Utilities.Settings;
 using ZenneNia.Extentions.Common.Forms;
 using ZenneNia.Extentions.Common.Serializations.PipeSizes;
 using ZenneNia.Extentions.ExportJson;
-using TelveTor.Runtime;
 using ZenneNia.Extentions.Utilities.ParameterUtils;
 using ZenneNia.Extentions.BID.UnitUtilities.MechanicalUnits;
 using ZenneNia.Extentions.Utilities.GeneratedCommandInfo;

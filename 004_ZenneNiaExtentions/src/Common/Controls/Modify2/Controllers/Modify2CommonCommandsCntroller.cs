@@ -25,7 +25,6 @@ using TelveTor.DebugUtilities;
 using TelveTor.MepUtils;
 using Autodesk.Revit.DB.Plumbing;
 using Autodesk.Revit.UI;
-using TelveTor.UnitUtilities;
 using ZenneNia.Extentions.Forms.DataInput;
 using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands.ChangeInstanceProperty;
 using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands.ReplaceWindow;

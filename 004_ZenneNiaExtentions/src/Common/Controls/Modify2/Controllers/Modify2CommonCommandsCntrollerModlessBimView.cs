@@ -6,7 +6,6 @@ using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using System.Windows.Forms;
 using ZenneNia.Extentions.Common.Controls;
-using MassElemExtentions = TelveTor.ElementExtentions.MassElementExtentions;
 
 using ZenneNiaProductMep.Utilities;
 using ZenneNiaProductMep.MepBase;

@@ -1,4 +1,3 @@
-using TelveTor.ElementUtils;
 using ZenneNia.Extentions.Common.StorageClasses;
 
 namespace TelveTor.Utilities

@@ -9,7 +9,6 @@ Imports Autodesk.Revit
 Imports Autodesk.Revit.DB.Architecture
 Imports System.ComponentModel
 Imports TelveTor.ElementUtils.CollectorUtils
-Imports TelveTor.ElementUtils.CollectorUtils.SystemUtils
 Namespace PelreLiaSerialization
 
     Public Class jalleTiaLegendBlock

@@ -10,6 +10,12 @@ namespace TelveTor.Geometry
             return (point0 + point1) / 2;
         }
 
+        /// <summary>The point with its Z replaced, e.g. a vector flattened onto the plan.</summary>
+        public static XYZ GetXYZWithZ(this XYZ point, double z)
+        {
+            return new XYZ(point.X, point.Y, z);
+        }
+
         public static bool IsTwoPointsEqual(XYZ point0, XYZ point1)
         {
             return point0.DistanceTo(point1) < GeometryTolerance.Value;

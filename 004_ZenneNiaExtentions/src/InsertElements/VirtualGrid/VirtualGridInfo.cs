@@ -44,6 +44,7 @@ using ZenneNia.Extentions.WallUtils;
 using System.Windows;
 using ZenneNia.Extentions.Testing.TestingVirtualGrid;
 using XYZ = Autodesk.Revit.DB.XYZ;
+using Localization = Tallenex.Mui.Localization;
 
 namespace ZenneNia.Extentions.InsertElements.VirtualGrid
 {

@@ -13,6 +13,7 @@ using ZenneNia.Extentions.Utilities;
 using TelveTor.DebugUtilities;
 using TelveTor.Utilities;
 using Tallenex.Mui;
+using Localization = Tallenex.Mui.Localization;
 using Autodesk.Revit.DB;
 
 namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls

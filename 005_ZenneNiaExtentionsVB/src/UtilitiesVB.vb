@@ -25,7 +25,7 @@ Public Class UtilitiesVB
         ' Any failure while looking up or showing the message is only logged, so callers never see
         ' an exception, and in that case no box appears.
         Try
-            Forms.Progress.Hide()
+            Gui.Forms.Progress.Hide()
             Dim message As String = Localization.GetString(messageCode)
             MessageBox.Show(message,
                                                Common.ConfigAppDomain.GetComponentDisplayName(),
@@ -40,7 +40,7 @@ Public Class UtilitiesVB
     ''' </summary>
     Public Shared Sub ShowMessage(ByVal messageCode As String, ByVal args As String())
         Try
-            Forms.Progress.Hide()
+            Gui.Forms.Progress.Hide()
             Dim message As String = Localization.GetString(messageCode, args)
             MessageBox.Show(message,
                                                   Common.ConfigAppDomain.GetComponentDisplayName(),
@@ -57,7 +57,7 @@ Public Class UtilitiesVB
     Public Shared Function ShowMessageYesNo(messageCode As String, args As String()) As DialogResult
 
         Try
-            Forms.Progress.Hide()
+            Gui.Forms.Progress.Hide()
             Dim message As String = Localization.GetString(messageCode, args)
             Return MessageBox.Show(message,
                                                   Common.ConfigAppDomain.GetComponentDisplayName(),
@@ -74,7 +74,7 @@ Public Class UtilitiesVB
     ''' </summary>
     Public Shared Sub ShowText(ByVal text As String)
         Try
-            Forms.Progress.Hide()
+            Gui.Forms.Progress.Hide()
             MessageBox.Show(text,
                                                Common.ConfigAppDomain.GetComponentDisplayName(),
                                                MessageBoxButtons.OK,
@@ -107,7 +107,7 @@ Public Class UtilitiesVB
     End Sub
 
     Public Shared Sub HideProgress()
-        Forms.Progress.Hide()
+        Gui.Forms.Progress.Hide()
     End Sub
 
 #End Region

@@ -10,14 +10,18 @@ namespace ZenneNia.Extentions.Start
     public Result OnStartup(UIControlledApplication application)
     {
       RibbonPanel panel = application.CreateRibbonPanel("ZenneNia");
-      string assembly = typeof(ZenneNiaApplication).Assembly.Location;
-      panel.AddItem(new PushButtonData(nameof(ConvertToFaceBasedCommand), "Wall-based to\nface-based", assembly, typeof(ConvertToFaceBasedCommand).FullName));
+      AddButton<ConvertToFaceBasedCommand>(panel, "Wall-based to\nface-based");
       return Result.Succeeded;
     }
 
     public Result OnShutdown(UIControlledApplication application)
     {
       return Result.Succeeded;
+    }
+
+    private static void AddButton<TCommand>(RibbonPanel panel, string text) where TCommand : IExternalCommand
+    {
+      panel.AddItem(new PushButtonData(typeof(TCommand).Name, text, typeof(TCommand).Assembly.Location, typeof(TCommand).FullName));
     }
   }
 }

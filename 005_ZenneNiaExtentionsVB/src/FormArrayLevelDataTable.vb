@@ -209,7 +209,7 @@ Partial Friend Class FormArrayLevelDataTable
 
     End Sub
 
-    Public Sub OpenHelp(ByVal sender As Object, ByVal hlpevent As System.Windows.Forms.HelpEventArgs)
+    Public Sub OpenHelp(ByVal sender As Object, ByVal hlpevent As System.Windows.Forms.HelpEventArgs) Implements Utilities.F1Help.OpenHelp
         ConfigAppDomain.ShowHelp()
     End Sub
 

@@ -1,15 +1,8 @@
 ' Stand-in for Autodesk.Revit.Exceptions (Revit API, not available here).
 Namespace Autodesk.Revit.Exceptions
 
-    Public Class ApplicationException
-        Inherits System.ApplicationException
-        Public Sub New(message As String)
-            MyBase.New(message)
-        End Sub
-    End Class
-
     Public Class InvalidOperationException
-        Inherits ApplicationException
+        Inherits System.ApplicationException
         Public Sub New(message As String)
             MyBase.New(message)
         End Sub
@@ -23,7 +16,7 @@ Namespace Autodesk.Revit.Exceptions
     End Class
 
     Public Class ArgumentException
-        Inherits ApplicationException
+        Inherits System.ApplicationException
         Public Sub New(message As String)
             MyBase.New(message)
         End Sub

@@ -8,21 +8,9 @@ Namespace Autodesk.Revit.ApplicationServices
         Friend Sub New()
         End Sub
 
-        Public ReadOnly Property VersionNumber As String
-            Get
-                Return "2014"
-            End Get
-        End Property
-
         Public ReadOnly Property VersionName As String
             Get
                 Return "Autodesk Revit 2014"
-            End Get
-        End Property
-
-        Public ReadOnly Property VersionBuild As String
-            Get
-                Return "20130709_2115(x64)"
             End Get
         End Property
 
@@ -56,23 +44,7 @@ Namespace Autodesk.Revit.ApplicationServices
     End Class
 
     Public Enum ProductType
-        Unknown = 0
         Revit = 1
-        MEP = 2
-        Architecture = 3
-        [Structure] = 4
     End Enum
-
-End Namespace
-
-Namespace Autodesk.Revit.Creation
-
-    ''' <summary>Stand-in for Autodesk.Revit.Creation.Application: the creators that are not geometric.</summary>
-    Partial Public Class Application
-
-        Public Function NewCategorySet() As Autodesk.Revit.DB.CategorySet
-            Return New Autodesk.Revit.DB.CategorySet()
-        End Function
-    End Class
 
 End Namespace

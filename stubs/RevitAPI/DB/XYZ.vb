@@ -101,16 +101,8 @@ Namespace Autodesk.Revit.DB
             Return Subtract(source).GetLength()
         End Function
 
-        Public Function TripleProduct(middle As XYZ, right As XYZ) As Double
-            Return DotProduct(middle.CrossProduct(right))
-        End Function
-
         Public Function IsZeroLength() As Boolean
             Return GetLength() = 0
-        End Function
-
-        Public Function IsUnitLength() As Boolean
-            Return Math.Abs(GetLength() - 1) <= 0.000000001
         End Function
 
         ''' <summary>The angle between the two vectors, from 0 to pi.</summary>
@@ -145,15 +137,7 @@ Namespace Autodesk.Revit.DB
             Return a.Subtract(b)
         End Operator
 
-        Public Shared Operator -(a As XYZ) As XYZ
-            Return a.Negate()
-        End Operator
-
         Public Shared Operator *(a As XYZ, value As Double) As XYZ
-            Return a.Multiply(value)
-        End Operator
-
-        Public Shared Operator *(value As Double, a As XYZ) As XYZ
             Return a.Multiply(value)
         End Operator
 

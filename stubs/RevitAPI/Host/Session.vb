@@ -23,7 +23,7 @@ Namespace RevitStandIn
         End Function
 
         Public Shared Function CreateControlledApplication(application As UIApplication) As UIControlledApplication
-            Return New UIControlledApplication(application)
+            Return New UIControlledApplication()
         End Function
 
         Public Shared Function CreateCommandData(application As UIApplication) As ExternalCommandData
@@ -65,8 +65,7 @@ Namespace RevitStandIn
             Dim result As New List(Of PushButtonData)
             For Each panel In application.Panels
                 For Each item In panel.Items
-                    Dim button = TryCast(item, PushButton)
-                    If button IsNot Nothing Then result.Add(button.Data)
+                    result.Add(item.Data)
                 Next
             Next
             Return result

@@ -7,12 +7,8 @@ Imports Autodesk.Revit.DB.Events
 
 Namespace Autodesk.Revit.DB.Events
 
-    Public Class RevitAPIEventArgs
-        Inherits EventArgs
-    End Class
-
     Public Class DocumentClosingEventArgs
-        Inherits RevitAPIEventArgs
+        Inherits EventArgs
 
         Friend Sub New(document As Document)
             Me.Document = document
@@ -22,15 +18,15 @@ Namespace Autodesk.Revit.DB.Events
     End Class
 
     Public Class DocumentClosedEventArgs
-        Inherits RevitAPIEventArgs
+        Inherits EventArgs
     End Class
 
     Public Class DocumentSavingEventArgs
-        Inherits RevitAPIEventArgs
+        Inherits EventArgs
     End Class
 
     Public Class DocumentSavedEventArgs
-        Inherits RevitAPIEventArgs
+        Inherits EventArgs
     End Class
 
 End Namespace
@@ -38,35 +34,11 @@ End Namespace
 Namespace Autodesk.Revit.UI.Events
 
     Public Class IdlingEventArgs
-        Inherits RevitAPIEventArgs
+        Inherits EventArgs
     End Class
 
     Public Class DialogBoxShowingEventArgs
-        Inherits RevitAPIEventArgs
-
-        Friend Overridden As Boolean
-        Friend Result As Integer
-
-        Public Overridable ReadOnly Property HelpId As Integer = -1
-
-        ''' <summary>Answers the dialog with the given result; it is then not shown.</summary>
-        Public Function OverrideResult(resultCode As Integer) As Boolean
-            Overridden = True
-            Result = resultCode
-            Return True
-        End Function
-    End Class
-
-    Public Class TaskDialogShowingEventArgs
-        Inherits DialogBoxShowingEventArgs
-
-        Friend Sub New(dialogId As String, message As String)
-            Me.DialogId = dialogId
-            Me.Message = message
-        End Sub
-
-        Public ReadOnly Property DialogId As String
-        Public ReadOnly Property Message As String
+        Inherits EventArgs
     End Class
 
 End Namespace
@@ -74,15 +46,8 @@ End Namespace
 Namespace Autodesk.Revit.DB
 
     Partial Public Class AddInId
-        Private ReadOnly _guid As Guid
-
         Public Sub New(val As Guid)
-            _guid = val
         End Sub
-
-        Public Function GetGUID() As Guid
-            Return _guid
-        End Function
     End Class
 
 End Namespace

@@ -31,108 +31,55 @@ Namespace Autodesk.Revit.UI
                 Return _application
             End Get
         End Property
-
-        Public ReadOnly Property JournalData As IDictionary(Of String, String) = New Dictionary(Of String, String)
     End Class
 
     Partial Public Class UIControlledApplication
-        Private ReadOnly _application As UIApplication
         Friend ReadOnly Panels As New List(Of RibbonPanel)
 
-        Friend Sub New(application As UIApplication)
-            _application = application
+        Friend Sub New()
         End Sub
 
         Public Function CreateRibbonPanel(panelName As String) As RibbonPanel
-            Dim panel As New RibbonPanel(panelName)
+            Dim panel As New RibbonPanel()
             Panels.Add(panel)
             Return panel
-        End Function
-
-        Public Function GetRibbonPanels() As List(Of RibbonPanel)
-            Return New List(Of RibbonPanel)(Panels)
         End Function
     End Class
 
     Partial Public Class RibbonPanel
-        Private ReadOnly _name As String
         Friend ReadOnly Items As New List(Of RibbonItem)
 
-        Friend Sub New(name As String)
-            _name = name
+        Friend Sub New()
         End Sub
 
-        Public ReadOnly Property Name As String
-            Get
-                Return _name
-            End Get
-        End Property
-
-        Public Function AddItem(itemData As RibbonItemData) As RibbonItem
-            Dim item As New PushButton(DirectCast(itemData, PushButtonData))
+        Public Function AddItem(itemData As PushButtonData) As RibbonItem
+            Dim item As New RibbonItem(itemData)
             Items.Add(item)
             Return item
         End Function
     End Class
 
-    Public MustInherit Class RibbonItemData
-        Private ReadOnly _name As String
-
-        Protected Sub New(name As String)
-            _name = name
-        End Sub
-
-        Public ReadOnly Property Name As String
-            Get
-                Return _name
-            End Get
-        End Property
-
-        Public Property ToolTip As String
-    End Class
-
-    Public Class ButtonData
-        Inherits RibbonItemData
-
-        Protected Sub New(name As String, text As String)
-            MyBase.New(name)
-            Me.Text = text
-        End Sub
-
-        Public Property Text As String
-    End Class
-
     Public Class PushButtonData
-        Inherits ButtonData
-
         Public Sub New(name As String, text As String, assemblyName As String, className As String)
-            MyBase.New(name, text)
+            Me.Name = name
+            Me.Text = text
             Me.AssemblyName = assemblyName
             Me.ClassName = className
         End Sub
 
+        Public ReadOnly Property Name As String
+        Public Property Text As String
         Public Property AssemblyName As String
         Public Property ClassName As String
     End Class
 
-    Public MustInherit Class RibbonItem
-        Public MustOverride ReadOnly Property Name As String
-    End Class
-
-    Public Class PushButton
-        Inherits RibbonItem
-
+    ''' <summary>A push button on a panel (Revit's PushButton); the host reads its data.</summary>
+    Public Class RibbonItem
         Friend ReadOnly Data As PushButtonData
 
         Friend Sub New(data As PushButtonData)
             Me.Data = data
         End Sub
-
-        Public Overrides ReadOnly Property Name As String
-            Get
-                Return Data.Name
-            End Get
-        End Property
     End Class
 
 End Namespace
@@ -140,9 +87,7 @@ End Namespace
 Namespace Autodesk.Revit.Attributes
 
     Public Enum TransactionMode
-        Automatic = 0
         Manual = 1
-        [ReadOnly] = 2
     End Enum
 
     <AttributeUsage(AttributeTargets.Class)>
@@ -150,10 +95,7 @@ Namespace Autodesk.Revit.Attributes
         Inherits Attribute
 
         Public Sub New(mode As TransactionMode)
-            Me.Mode = mode
         End Sub
-
-        Public ReadOnly Property Mode As TransactionMode
     End Class
 
 End Namespace

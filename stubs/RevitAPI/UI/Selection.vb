@@ -11,9 +11,7 @@ Imports RevitStandIn
 Namespace Autodesk.Revit.UI.Selection
 
     Public Enum ObjectType
-        [Nothing] = 0
         Element = 1
-        PointOnElement = 2
     End Enum
 
     Public Interface ISelectionFilter
@@ -53,28 +51,8 @@ Namespace Autodesk.Revit.UI.Selection
             Return PickObject(objectType, Nothing, statusPrompt)
         End Function
 
-        Public Function PickObject(objectType As ObjectType, selectionFilter As ISelectionFilter) As Reference
-            Return PickObject(objectType, selectionFilter, "")
-        End Function
-
         Public Function PickObject(objectType As ObjectType, selectionFilter As ISelectionFilter, statusPrompt As String) As Reference
             Return Picked(Pick(selectionFilter, statusPrompt, False)(0))
-        End Function
-
-        Public Function PickObjects(objectType As ObjectType) As IList(Of Reference)
-            Return PickObjects(objectType, Nothing, "")
-        End Function
-
-        Public Function PickObjects(objectType As ObjectType, statusPrompt As String) As IList(Of Reference)
-            Return PickObjects(objectType, Nothing, statusPrompt)
-        End Function
-
-        Public Function PickObjects(objectType As ObjectType, selectionFilter As ISelectionFilter) As IList(Of Reference)
-            Return PickObjects(objectType, selectionFilter, "")
-        End Function
-
-        Public Function PickObjects(objectType As ObjectType, selectionFilter As ISelectionFilter, statusPrompt As String) As IList(Of Reference)
-            Return Pick(selectionFilter, statusPrompt, True).ConvertAll(AddressOf Picked)
         End Function
 
         Public Function PickPoint(statusPrompt As String) As XYZ
@@ -98,10 +76,6 @@ Namespace Autodesk.Revit.UI.Selection
 
         Public Function PickElementsByRectangle(statusPrompt As String) As IList(Of Element)
             Return Pick(Nothing, statusPrompt, True)
-        End Function
-
-        Public Function PickElementsByRectangle(selectionFilter As ISelectionFilter, statusPrompt As String) As IList(Of Element)
-            Return Pick(selectionFilter, statusPrompt, True)
         End Function
 
         ''' <summary>The elements picked, at least one; throws OperationCanceledException when none is.</summary>
@@ -200,7 +174,7 @@ End Namespace
 Namespace Autodesk.Revit.Exceptions
 
     Public Class OperationCanceledException
-        Inherits ApplicationException
+        Inherits System.ApplicationException
 
         Public Sub New(message As String)
             MyBase.New(message)

@@ -106,8 +106,7 @@ Namespace Autodesk.Revit.UI
             If shown Then
                 Console.WriteLine("Shown elements: " & String.Join(", ", ids))
             Else
-                Dim dialog As New TaskDialog("Revit") With {.Id = "TaskDialog_No_Good_View_Found",
-                    .MainInstruction = "There is no open view that shows any of the highlighted elements."}
+                Dim dialog As New TaskDialog("Revit") With {.MainInstruction = "There is no open view that shows any of the highlighted elements."}
                 dialog.Show()
             End If
         End Sub

@@ -4,12 +4,11 @@
 Imports RevitStandIn
 Namespace Autodesk.Revit.DB
 
-    ''' <summary>A box given by Min and Max in the coordinates of Transform.</summary>
+    ''' <summary>A box given by Min and Max in model coordinates.</summary>
     Partial Public Class BoundingBoxXYZ
         Public Property Min As XYZ = XYZ.Zero
         Public Property Max As XYZ = XYZ.Zero
         Public Property Enabled As Boolean = True
-        Public Property Transform As Transform = Transform.Identity
     End Class
 
     ''' <summary>An axis-aligned box in model coordinates.</summary>
@@ -20,10 +19,6 @@ Namespace Autodesk.Revit.DB
         Public Sub New(minimumPoint As XYZ, maximumPoint As XYZ)
             Me.MinimumPoint = minimumPoint
             Me.MaximumPoint = maximumPoint
-        End Sub
-
-        Public Sub New(outline As Outline)
-            Me.New(outline.MinimumPoint, outline.MaximumPoint)
         End Sub
 
         ''' <summary>Some minimum coordinate is above its maximum.</summary>
@@ -86,9 +81,8 @@ Namespace Autodesk.Revit.DB
             If boundingBoxXYZ Is Nothing Then Throw New Autodesk.Revit.Exceptions.ArgumentNullException("boundingBoxXYZ")
             If New Outline(boundingBoxXYZ.Min, boundingBoxXYZ.Max).IsEmpty Then Throw New Autodesk.Revit.Exceptions.ArgumentException("Bounding box cannot be empty.")
             Document.AssertModifiable()
-            Dim t = boundingBoxXYZ.Transform
-            SetProperty("SectionBoxMin", LocationRecord.Format(t.OfPoint(boundingBoxXYZ.Min)))
-            SetProperty("SectionBoxMax", LocationRecord.Format(t.OfPoint(boundingBoxXYZ.Max)))
+            SetProperty("SectionBoxMin", LocationRecord.Format(boundingBoxXYZ.Min))
+            SetProperty("SectionBoxMax", LocationRecord.Format(boundingBoxXYZ.Max))
         End Sub
     End Class
 

@@ -1,14 +1,11 @@
 ' Stand-in for Autodesk.Revit.DB.GeometryObject, Curve, Line, Arc, HermiteSpline, CurveArray,
-' CurveArrArray, IntersectionResult(Array) and SetComparisonResult (Revit API, not available here).
+' IntersectionResult(Array) and SetComparisonResult (Revit API, not available here).
 ' A line is parameterized by length from its origin, an arc by angle (radians) from its X direction.
 Imports RevitStandIn
 
 Namespace Autodesk.Revit.DB
 
     Public Enum SetComparisonResult
-        LeftEmpty = 1
-        RightEmpty = 2
-        BothEmpty = 3
         Disjoint = 4
         Overlap = 8
         Subset = 16
@@ -80,14 +77,6 @@ Namespace Autodesk.Revit.DB
             Return T0 + parameter * (T1 - T0)
         End Function
 
-        ''' <summary>The point, first and second derivatives at the parameter as Origin, BasisX and BasisY.</summary>
-        Public Function ComputeDerivatives(parameter As Double, normalized As Boolean) As Transform
-            Dim t = RawParameter(parameter, normalized)
-            Const h As Double = 0.00001
-            Dim second = (DerivativeAt(t + h) - DerivativeAt(t - h)) / (2 * h)
-            Return New Transform(PointAt(t), DerivativeAt(t), second, DerivativeAt(t).CrossProduct(second))
-        End Function
-
         Public ReadOnly Property Length As Double
             Get
                 If IsBoundCurve Then Return (T1 - T0) * ParameterScale
@@ -109,10 +98,6 @@ Namespace Autodesk.Revit.DB
             IsBoundCurve = True
             T0 = startParameter
             T1 = endParameter
-        End Sub
-
-        Public Sub MakeUnbound()
-            IsBoundCurve = False
         End Sub
 
         Public Function Clone() As Curve
@@ -155,11 +140,6 @@ Namespace Autodesk.Revit.DB
         Public Overridable Function Tessellate() As IList(Of XYZ)
             If Not IsBoundCurve Then Throw New Autodesk.Revit.Exceptions.InvalidOperationException("The curve is unbound.")
             Return New List(Of XYZ) From {PointAt(T0), PointAt(T1)}
-        End Function
-
-        Public Function Intersect(curve As Curve) As SetComparisonResult
-            Dim results As IntersectionResultArray = Nothing
-            Return Intersect(curve, results)
         End Function
 
         ''' <summary>Crossing points of lines and arcs; results hold the points, Parameter on this curve
@@ -318,10 +298,6 @@ Namespace Autodesk.Revit.DB
             Return result
         End Function
 
-        Public Shared Function Create(plane As Plane, radius As Double, startAngle As Double, endAngle As Double) As Arc
-            Return Create(plane.Origin, radius, startAngle, endAngle, plane.XVec, plane.YVec)
-        End Function
-
         ''' <summary>The arc from end0 to end1 through pointOnArc.</summary>
         Public Shared Function Create(end0 As XYZ, end1 As XYZ, pointOnArc As XYZ) As Arc
             Dim a = end0 - pointOnArc
@@ -478,18 +454,6 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Public ReadOnly Property Tangents As IList(Of XYZ)
-            Get
-                Return _tangents.AsReadOnly()
-            End Get
-        End Property
-
-        Public ReadOnly Property Parameters As IList(Of Double)
-            Get
-                Return _parameters.AsReadOnly()
-            End Get
-        End Property
-
         ' The segment holding parameter t, and t's place in it from 0 to 1.
         Private Function Segment(t As Double, ByRef s As Double) As Integer
             Dim i = 0
@@ -565,8 +529,6 @@ Namespace Autodesk.Revit.DB
         Public Property UVPoint As UV
         Public Property Parameter As Double
         Public Property Distance As Double
-        Public Property EdgeObject As Edge
-        Public Property EdgeParameter As Double
     End Class
 
     Partial Public Class IntersectionResultArray
@@ -575,22 +537,6 @@ Namespace Autodesk.Revit.DB
 
     Partial Public Class CurveArray
         Inherits ObjectArray(Of Curve)
-
-        Public Function ForwardIterator() As CurveArrayIterator
-            Return New CurveArrayIterator(Items)
-        End Function
-    End Class
-
-    Partial Public Class CurveArrayIterator
-        Inherits ArrayIterator
-
-        Friend Sub New(items As IList)
-            MyBase.New(items)
-        End Sub
-    End Class
-
-    Partial Public Class CurveArrArray
-        Inherits ObjectArray(Of CurveArray)
     End Class
 
 End Namespace

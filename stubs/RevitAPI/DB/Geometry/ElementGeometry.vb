@@ -79,7 +79,7 @@ Namespace RevitStandIn
                 If solid IsNot Nothing Then
                     Dim symbolGeometry As New GeometryElement()
                     symbolGeometry.Objects.Add(solid)
-                    result.Objects.Add(New GeometryInstance(element.Document.GetElement(element.GetTypeId()), symbolGeometry, InstanceFrame(element)))
+                    result.Objects.Add(New GeometryInstance(symbolGeometry, InstanceFrame(element)))
                 End If
             ElseIf record.Location IsNot Nothing AndAlso record.Location.IsCurve Then
                 Dim line = TryCast(record.Location.GetCurve(), Line)
@@ -268,19 +268,6 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        ''' <summary>Exactly one of hand and facing is flipped.</summary>
-        Public ReadOnly Property Mirrored As Boolean
-            Get
-                Return Record.HandFlipped Xor Record.FacingFlipped
-            End Get
-        End Property
-
-        Public ReadOnly Property CanFlipHand As Boolean
-            Get
-                Return Record.Location IsNot Nothing
-            End Get
-        End Property
-
         Public ReadOnly Property CanFlipFacing As Boolean
             Get
                 Return Record.Location IsNot Nothing
@@ -346,21 +333,10 @@ Namespace Autodesk.Revit.DB
             Get
                 If Record.Location Is Nothing OrElse Not Record.Location.IsCurve Then Return Nothing
                 Dim curve = Record.Location.GetCurve()
-                Dim side = XYZ.BasisZ.CrossProduct(curve.ComputeDerivatives(0.5, True).BasisX).Normalize()
+                Dim side = XYZ.BasisZ.CrossProduct(curve.DerivativeAt(curve.RawParameter(0.5, True))).Normalize()
                 Return If(Record.Flipped, side.Negate(), side)
             End Get
         End Property
-
-        Public ReadOnly Property Flipped As Boolean
-            Get
-                Return Record.Flipped
-            End Get
-        End Property
-
-        Public Sub Flip()
-            Document.AssertModifiable()
-            Record.Flipped = Not Record.Flipped
-        End Sub
     End Class
 
 End Namespace

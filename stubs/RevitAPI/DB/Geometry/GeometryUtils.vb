@@ -1,6 +1,5 @@
-' Stand-in for Autodesk.Revit.DB.ElementTransformUtils, SolidUtils, HostObjectUtils and
-' ShellLayerType (Revit API, not available here). Moving, rotating or copying an element takes the
-' elements it hosts along.
+' Stand-in for Autodesk.Revit.DB.ElementTransformUtils, HostObjectUtils and ShellLayerType (Revit
+' API, not available here). Moving, rotating or copying an element takes the elements it hosts along.
 Imports RevitStandIn
 
 Namespace Autodesk.Revit.DB
@@ -14,20 +13,8 @@ Namespace Autodesk.Revit.DB
             ElementGeometry.MoveElement(Existing(document, elementToMove), translation)
         End Sub
 
-        Public Shared Sub MoveElements(document As Document, elementsToMove As ICollection(Of ElementId), translation As XYZ)
-            For Each id In elementsToMove
-                MoveElement(document, id, translation)
-            Next
-        End Sub
-
         Public Shared Sub RotateElement(document As Document, elementToRotate As ElementId, axis As Line, angle As Double)
             ElementGeometry.RotateElement(Existing(document, elementToRotate), axis, angle)
-        End Sub
-
-        Public Shared Sub RotateElements(document As Document, elementsToRotate As ICollection(Of ElementId), axis As Line, angle As Double)
-            For Each id In elementsToRotate
-                RotateElement(document, id, axis, angle)
-            Next
         End Sub
 
         ''' <summary>Copies the element and what it hosts, moved by translation; returns the new ids.</summary>
@@ -76,8 +63,7 @@ Namespace Autodesk.Revit.DB
         Exterior = 1
     End Enum
 
-    ''' <summary>References to a host's faces by the way they face: a wall's sides along its
-    ''' Orientation (exterior) or against it (interior), tops up, bottoms down.</summary>
+    ''' <summary>References to a wall's side faces: along its Orientation (exterior) or against it (interior).</summary>
     Public NotInheritable Class HostObjectUtils
 
         Private Sub New()
@@ -87,36 +73,14 @@ Namespace Autodesk.Revit.DB
             Dim wall = TryCast(hostObject, Wall)
             If wall Is Nothing OrElse wall.Orientation Is Nothing Then Return New List(Of Reference)
             Dim outward = If(shellLayerType = ShellLayerType.Exterior, wall.Orientation, wall.Orientation.Negate())
-            Return FacesFacing(hostObject, Function(n) n.DotProduct(outward) > 1 - 0.000001)
-        End Function
-
-        Public Shared Function GetTopFaces(hostObject As HostObject) As IList(Of Reference)
-            Return FacesFacing(hostObject, Function(n) n.Z > 0.000001)
-        End Function
-
-        Public Shared Function GetBottomFaces(hostObject As HostObject) As IList(Of Reference)
-            Return FacesFacing(hostObject, Function(n) n.Z < -0.000001)
-        End Function
-
-        Private Shared Function FacesFacing(hostObject As HostObject, facing As Func(Of XYZ, Boolean)) As IList(Of Reference)
             Dim found As New List(Of Reference)
             For Each solid In ElementGeometry.Solids(ElementGeometry.Build(hostObject, New Options With {.ComputeReferences = True}))
                 For Each face As Face In solid.Faces
                     Dim planar = TryCast(face, PlanarFace)
-                    If planar IsNot Nothing AndAlso facing(planar.Normal) Then found.Add(face.Reference)
+                    If planar IsNot Nothing AndAlso planar.Normal.DotProduct(outward) > 1 - 0.000001 Then found.Add(face.Reference)
                 Next
             Next
             Return found
-        End Function
-    End Class
-
-    Public NotInheritable Class SolidUtils
-
-        Private Sub New()
-        End Sub
-
-        Public Shared Function CreateTransformed(solid As Solid, transform As Transform) As Solid
-            Return solid.MapBy(transform)
         End Function
     End Class
 

@@ -97,12 +97,6 @@ Namespace Autodesk.Revit.DB
             ElementGeometry.MoveElement(Owner, translation)
             Return True
         End Function
-
-        ''' <summary>Rotates about the axis line by angle (radians, counterclockwise seen from the axis tip).</summary>
-        Public Function Rotate(axis As Line, angle As Double) As Boolean
-            ElementGeometry.RotateElement(Owner, axis, angle)
-            Return True
-        End Function
     End Class
 
     Partial Public Class LocationPoint
@@ -120,13 +114,6 @@ Namespace Autodesk.Revit.DB
                 Owner.Document.AssertModifiable()
                 Owner.Record.Location.Point = LocationRecord.Format(value)
             End Set
-        End Property
-
-        ''' <summary>The angle (radians) about the Z axis.</summary>
-        Public ReadOnly Property Rotation As Double
-            Get
-                Return Owner.Record.Location.Rotation
-            End Get
         End Property
     End Class
 
@@ -210,10 +197,6 @@ Namespace Autodesk.Revit.DB
 
         Private Sub New()
         End Sub
-
-        Public Shared Function IsWallJoinAllowedAtEnd(wall As Wall, [end] As Integer) As Boolean
-            Return JoinAllowed(wall, [end])
-        End Function
 
         Public Shared Sub AllowWallJoinAtEnd(wall As Wall, [end] As Integer)
             SetJoin(wall, [end], True)

@@ -8,8 +8,6 @@ Imports RevitStandIn
 Namespace Autodesk.Revit.DB
 
     Public Enum ViewDetailLevel
-        Undefined = 0
-        Coarse = 1
         Medium = 2
         Fine = 3
     End Enum
@@ -55,7 +53,7 @@ Namespace Autodesk.Revit.DB
                     result.Objects.Add(DirectCast(item, Curve).MapBy(transform))
                 ElseIf TypeOf item Is GeometryInstance Then
                     Dim instance = DirectCast(item, GeometryInstance)
-                    result.Objects.Add(New GeometryInstance(instance.Symbol, instance.SymbolGeometry, transform.Multiply(instance.Transform)))
+                    result.Objects.Add(New GeometryInstance(instance.GetSymbolGeometry(), transform.Multiply(instance.Transform)))
                 End If
             Next
             Return result
@@ -66,21 +64,13 @@ Namespace Autodesk.Revit.DB
     Partial Public Class GeometryInstance
         Inherits GeometryObject
 
-        Private ReadOnly _symbol As Element
         Private ReadOnly _symbolGeometry As GeometryElement
         Private ReadOnly _transform As Transform
 
-        Friend Sub New(symbol As Element, symbolGeometry As GeometryElement, transform As Transform)
-            _symbol = symbol
+        Friend Sub New(symbolGeometry As GeometryElement, transform As Transform)
             _symbolGeometry = symbolGeometry
             _transform = transform
         End Sub
-
-        Public ReadOnly Property Symbol As Element
-            Get
-                Return _symbol
-            End Get
-        End Property
 
         Public ReadOnly Property Transform As Transform
             Get
@@ -88,26 +78,12 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Public ReadOnly Property SymbolGeometry As GeometryElement
-            Get
-                Return _symbolGeometry
-            End Get
-        End Property
-
         Public Function GetSymbolGeometry() As GeometryElement
             Return _symbolGeometry
         End Function
 
-        Public Function GetSymbolGeometry(transform As Transform) As GeometryElement
-            Return _symbolGeometry.GetTransformed(transform)
-        End Function
-
         Public Function GetInstanceGeometry() As GeometryElement
             Return _symbolGeometry.GetTransformed(_transform)
-        End Function
-
-        Public Function GetInstanceGeometry(transform As Transform) As GeometryElement
-            Return _symbolGeometry.GetTransformed(transform.Multiply(_transform))
         End Function
     End Class
 
@@ -130,7 +106,6 @@ Namespace Autodesk.Revit.DB
         Friend WithReferences As Boolean
 
         Private _faces As FaceArray
-        Private _edges As EdgeArray
 
         Friend Sub New(kind As SolidKind, frame As Transform, sizeX As Double, sizeY As Double, sizeZ As Double)
             Me.Kind = kind
@@ -157,13 +132,6 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Public ReadOnly Property Edges As EdgeArray
-            Get
-                If _edges Is Nothing Then Build()
-                Return _edges
-            End Get
-        End Property
-
         Public ReadOnly Property Volume As Double
             Get
                 If Kind = SolidKind.Box Then Return SizeX * SizeY * SizeZ
@@ -171,27 +139,9 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Public ReadOnly Property SurfaceArea As Double
-            Get
-                Dim sum = 0.0
-                For Each f As Face In Faces
-                    sum += f.Area
-                Next
-                Return sum
-            End Get
-        End Property
-
         Public Function ComputeCentroid() As XYZ
             If Kind = SolidKind.Box Then Return Frame.OfPoint(New XYZ(SizeX / 2, SizeY / 2, SizeZ / 2))
             Return Frame.OfPoint(New XYZ(0, 0, SizeZ / 2))
-        End Function
-
-        ''' <summary>The axis-aligned box around the solid, in model coordinates.</summary>
-        Public Function GetBoundingBox() As BoundingBoxXYZ
-            Dim low As XYZ = Nothing
-            Dim high As XYZ = Nothing
-            Extent(low, high)
-            Return New BoundingBoxXYZ With {.Min = low, .Max = high}
         End Function
 
         Friend Sub Extent(ByRef low As XYZ, ByRef high As XYZ)
@@ -225,7 +175,6 @@ Namespace Autodesk.Revit.DB
 
         Private Sub Build()
             _faces = New FaceArray()
-            _edges = New EdgeArray()
             If Kind = SolidKind.Box Then BuildBox() Else BuildCylinder()
             For i = 0 To _faces.Size - 1
                 Dim f = _faces(i)
@@ -262,9 +211,7 @@ Namespace Autodesk.Revit.DB
                     If Not edgesByCorners.TryGetValue(key, edge) Then
                         edge = New Edge(Line.CreateBound(Frame.OfPoint(a), Frame.OfPoint(b)))
                         edgesByCorners(key) = edge
-                        _edges.Append(edge)
                     End If
-                    edge.Faces.Add(face)
                     edgeLoop.Append(edge)
                 Next
                 face.Loops.Append(edgeLoop)
@@ -290,10 +237,7 @@ Namespace Autodesk.Revit.DB
                 Dim edgeLoop As New EdgeArray()
                 edgeLoop.Append(edge)
                 face.Loops.Append(edgeLoop)
-                edge.Faces.Add(face)
             Next
-            _edges.Append(bottom)
-            _edges.Append(top)
             _faces.Append(side)
             _faces.Append(topFace)
             _faces.Append(bottomFace)
@@ -351,27 +295,12 @@ Namespace Autodesk.Revit.DB
 
         Friend MustOverride Sub ParameterRange(ByRef low As UV, ByRef high As UV)
 
-        Public ReadOnly Property IsTwoSided As Boolean
-            Get
-                Return False
-            End Get
-        End Property
-
-        Public Function IsInside(point As UV) As Boolean
-            Return Contains(point)
-        End Function
-
         ''' <summary>The nearest face point when the point's projection falls on the face, else Nothing.</summary>
         Public Function Project(point As XYZ) As IntersectionResult
             Dim uv = Parameters(point)
             If Not Contains(uv) Then Return Nothing
             Dim onFace = Evaluate(uv)
             Return New IntersectionResult With {.XYZPoint = onFace, .UVPoint = uv, .Distance = point.DistanceTo(onFace)}
-        End Function
-
-        Public Function Intersect(curve As Curve) As SetComparisonResult
-            Dim results As IntersectionResultArray = Nothing
-            Return Intersect(curve, results)
         End Function
 
         ''' <summary>Overlap with the points where the curve crosses the face, or Disjoint.</summary>
@@ -432,18 +361,6 @@ Namespace Autodesk.Revit.DB
         Public ReadOnly Property FaceNormal As XYZ
             Get
                 Return _normal
-            End Get
-        End Property
-
-        Public ReadOnly Property XVector As XYZ
-            Get
-                Return _xVector
-            End Get
-        End Property
-
-        Public ReadOnly Property YVector As XYZ
-            Get
-                Return _yVector
             End Get
         End Property
 
@@ -529,19 +446,6 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Public ReadOnly Property Axis As XYZ
-            Get
-                Return _axis
-            End Get
-        End Property
-
-        ''' <summary>Radius vector 0 or 1 (C#: get_Radius).</summary>
-        Public ReadOnly Property Radius(index As Integer) As XYZ
-            Get
-                Return If(index = 0, _radius0, _radius1)
-            End Get
-        End Property
-
         Private ReadOnly Property RadiusLength As Double
             Get
                 Return _radius0.GetLength()
@@ -602,7 +506,6 @@ Namespace Autodesk.Revit.DB
         Inherits GeometryObject
 
         Private ReadOnly _curve As Curve
-        Friend ReadOnly Faces As New List(Of Face)
 
         Friend Sub New(curve As Curve)
             _curve = curve
@@ -612,29 +515,11 @@ Namespace Autodesk.Revit.DB
             Return _curve.Clone()
         End Function
 
-        Public Function AsCurveFollowingFace(faceForDirection As Face) As Curve
-            Return _curve.Clone()
-        End Function
-
         Public Function Tessellate() As IList(Of XYZ)
             Return _curve.Tessellate()
         End Function
-
-        Public ReadOnly Property ApproximateLength As Double
-            Get
-                Return _curve.Length
-            End Get
-        End Property
-
-        ''' <summary>The point at a parameter from 0 (start) to 1 (end).</summary>
-        Public Function Evaluate(param As Double) As XYZ
-            Return _curve.Evaluate(param, True)
-        End Function
-
-        Public Function GetFace(index As Integer) As Face
-            Return If(index < Faces.Count, Faces(index), Nothing)
-        End Function
     End Class
+
 
     Partial Public Class FaceArray
         Inherits ObjectArray(Of Face)

@@ -32,24 +32,10 @@ Namespace Autodesk.Revit.DB
             Return New Transform(vector, XYZ.BasisX, XYZ.BasisY, XYZ.BasisZ)
         End Function
 
-        ''' <summary>A rotation by angle (radians, counterclockwise seen from the axis tip) about an axis through the origin.</summary>
-        Public Shared Function CreateRotation(axis As XYZ, angle As Double) As Transform
-            Return CreateRotationAtPoint(axis, angle, XYZ.Zero)
-        End Function
-
         Public Shared Function CreateRotationAtPoint(axis As XYZ, angle As Double, origin As XYZ) As Transform
             Dim k = axis.Normalize()
             Dim result As New Transform(XYZ.Zero, Rotate(XYZ.BasisX, k, angle), Rotate(XYZ.BasisY, k, angle), Rotate(XYZ.BasisZ, k, angle))
             result.Origin = origin - result.OfVector(origin)
-            Return result
-        End Function
-
-        ''' <summary>The mirror image in a plane.</summary>
-        Public Shared Function CreateReflection(plane As Plane) As Transform
-            Dim n = plane.Normal.Normalize()
-            Dim mirror = Function(v As XYZ) v - n * (2 * v.DotProduct(n))
-            Dim result As New Transform(XYZ.Zero, mirror(XYZ.BasisX), mirror(XYZ.BasisY), mirror(XYZ.BasisZ))
-            result.Origin = n * (2 * plane.Origin.DotProduct(n))
             Return result
         End Function
 
@@ -73,38 +59,11 @@ Namespace Autodesk.Revit.DB
             Return New Transform(OfPoint(right.Origin), OfVector(right.BasisX), OfVector(right.BasisY), OfVector(right.BasisZ))
         End Function
 
-        Public Shared Operator *(left As Transform, right As Transform) As Transform
-            Return left.Multiply(right)
-        End Operator
-
         Public ReadOnly Property Determinant As Double
             Get
-                Return BasisX.TripleProduct(BasisY, BasisZ)
+                Return BasisX.DotProduct(BasisY.CrossProduct(BasisZ))
             End Get
         End Property
-
-        Public ReadOnly Property HasReflection As Boolean
-            Get
-                Return Determinant < 0
-            End Get
-        End Property
-
-        Public ReadOnly Property IsIdentity As Boolean
-            Get
-                Return AlmostEqual(Identity)
-            End Get
-        End Property
-
-        Public ReadOnly Property IsTranslation As Boolean
-            Get
-                Return BasisX.IsAlmostEqualTo(XYZ.BasisX) AndAlso BasisY.IsAlmostEqualTo(XYZ.BasisY) AndAlso BasisZ.IsAlmostEqualTo(XYZ.BasisZ)
-            End Get
-        End Property
-
-        Public Function AlmostEqual(right As Transform) As Boolean
-            Return Origin.IsAlmostEqualTo(right.Origin) AndAlso BasisX.IsAlmostEqualTo(right.BasisX) AndAlso
-                BasisY.IsAlmostEqualTo(right.BasisY) AndAlso BasisZ.IsAlmostEqualTo(right.BasisZ)
-        End Function
 
         ''' <summary>The inverse map, by the adjugate of the basis matrix.</summary>
         Public ReadOnly Property Inverse As Transform

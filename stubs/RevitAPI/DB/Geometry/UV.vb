@@ -32,24 +32,8 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Public Function DistanceTo(source As UV) As Double
-            Return Math.Sqrt((_u - source._u) ^ 2 + (_v - source._v) ^ 2)
-        End Function
-
-        Public Function IsAlmostEqualTo(source As UV) As Boolean
-            Return Math.Abs(_u - source._u) <= 0.000000001 AndAlso Math.Abs(_v - source._v) <= 0.000000001
-        End Function
-
         Public Shared Operator +(a As UV, b As UV) As UV
             Return New UV(a._u + b._u, a._v + b._v)
-        End Operator
-
-        Public Shared Operator -(a As UV, b As UV) As UV
-            Return New UV(a._u - b._u, a._v - b._v)
-        End Operator
-
-        Public Shared Operator *(a As UV, value As Double) As UV
-            Return New UV(a._u * value, a._v * value)
         End Operator
 
         Public Shared Operator /(a As UV, value As Double) As UV

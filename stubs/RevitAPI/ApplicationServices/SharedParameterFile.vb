@@ -23,14 +23,14 @@ Namespace Autodesk.Revit.DB
                     Case "GROUP"
                         Dim group As New DefinitionGroup(Field(groupColumns, fields, "NAME"))
                         groupsById(Field(groupColumns, fields, "ID")) = group
-                        _groups.Add(group)
+                        _groups.Items.Add(group)
                     Case "PARAM"
                         Dim record As New ParameterRecord With {
                             .Name = Field(paramColumns, fields, "NAME"),
                             .Guid = Field(paramColumns, fields, "GUID"),
                             .Type = TypeName(Field(paramColumns, fields, "DATATYPE"))}
                         Dim group As DefinitionGroup = Nothing
-                        If groupsById.TryGetValue(Field(paramColumns, fields, "GROUP"), group) Then group.Definitions.Add(New ExternalDefinition(record))
+                        If groupsById.TryGetValue(Field(paramColumns, fields, "GROUP"), group) Then group.Definitions.Items.Add(New ExternalDefinition(record))
                 End Select
             Next
         End Sub
@@ -63,29 +63,13 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Partial Public Class DefinitionGroups
-        Implements IEnumerable
-
-        Private ReadOnly _items As New List(Of DefinitionGroup)
-
-        Friend Sub Add(group As DefinitionGroup)
-            _items.Add(group)
-        End Sub
+        Inherits ObjectArray(Of DefinitionGroup)
 
         Default Public ReadOnly Property Item(name As String) As DefinitionGroup
             Get
-                Return _items.Find(Function(g) g.Name = name)
+                Return Items.Find(Function(g) g.Name = name)
             End Get
         End Property
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
     End Class
 
     Partial Public Class DefinitionGroup
@@ -110,29 +94,13 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Partial Public Class Definitions
-        Implements IEnumerable
-
-        Private ReadOnly _items As New List(Of Definition)
-
-        Friend Sub Add(definition As Definition)
-            _items.Add(definition)
-        End Sub
+        Inherits ObjectArray(Of Definition)
 
         Default Public ReadOnly Property Item(name As String) As Definition
             Get
-                Return _items.Find(Function(d) d.Name = name)
+                Return Items.Find(Function(d) d.Name = name)
             End Get
         End Property
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
     End Class
 
 End Namespace

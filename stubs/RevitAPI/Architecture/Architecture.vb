@@ -72,44 +72,12 @@ Namespace Autodesk.Revit.DB
 
     ''' <summary>The boundary segments of one loop (the API before GetBoundarySegments).</summary>
     Partial Public Class BoundarySegmentArray
-        Implements IEnumerable
-
-        Friend ReadOnly Items As New List(Of BoundarySegment)
-
-        Public Sub Append(item As BoundarySegment)
-            Items.Add(item)
-        End Sub
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
+        Inherits ObjectArray(Of BoundarySegment)
     End Class
 
     ''' <summary>The loops of a boundary (the API before GetBoundarySegments).</summary>
     Partial Public Class BoundarySegmentArrayArray
-        Implements IEnumerable
-
-        Friend ReadOnly Items As New List(Of BoundarySegmentArray)
-
-        Public Sub Append(item As BoundarySegmentArray)
-            Items.Add(item)
-        End Sub
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
+        Inherits ObjectArray(Of BoundarySegmentArray)
     End Class
 
     ''' <summary>What rooms and spaces share: number, level, boundary, area, and the volume they hold.</summary>

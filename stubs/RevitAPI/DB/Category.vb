@@ -1,6 +1,7 @@
 ' Stand-in for Autodesk.Revit.DB.Category and Categories (Revit API, not available here): one
 ' category per BuiltInCategory value, named after the value.
 Imports System.Text.RegularExpressions
+Imports RevitStandIn
 
 Namespace Autodesk.Revit.DB
 
@@ -118,77 +119,36 @@ Namespace Autodesk.Revit.DB
     End Enum
 
     Partial Public Class Categories
-        Implements IEnumerable
-
-        Private ReadOnly _document As Document
-        Private ReadOnly _items As New Dictionary(Of BuiltInCategory, Category)
+        Inherits ObjectArray(Of Category)
 
         Friend Sub New(document As Document)
-            _document = document
             For Each value As BuiltInCategory In [Enum].GetValues(GetType(BuiltInCategory))
-                If value <> BuiltInCategory.INVALID AndAlso Not _items.ContainsKey(value) Then
-                    _items(value) = New Category(document, value, Category.NameFor(value))
+                If value <> BuiltInCategory.INVALID AndAlso Not Items.Exists(Function(c) c.BuiltIn = value) Then
+                    Items.Add(New Category(document, value, Category.NameFor(value)))
                 End If
             Next
         End Sub
 
         Default Public ReadOnly Property Item(categoryId As BuiltInCategory) As Category
             Get
-                Dim found As Category = Nothing
-                _items.TryGetValue(categoryId, found)
-                Return found
+                Return Items.Find(Function(c) c.BuiltIn = categoryId)
             End Get
         End Property
 
         Default Public ReadOnly Property Item(name As String) As Category
             Get
-                For Each c In _items.Values
-                    If c.Name = name Then Return c
-                Next
-                Return Nothing
+                Return Items.Find(Function(c) c.Name = name)
             End Get
         End Property
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.Values.GetEnumerator()
-        End Function
     End Class
 
     Partial Public Class CategorySet
-        Implements IEnumerable
-
-        Private ReadOnly _items As New List(Of Category)
+        Inherits ObjectArray(Of Category)
 
         Public Function Insert(item As Category) As Boolean
-            If Contains(item) Then Return False
-            _items.Add(item)
+            If Items.Exists(Function(c) c.Id = item.Id) Then Return False
+            Items.Add(item)
             Return True
-        End Function
-
-        Public Function Contains(item As Category) As Boolean
-            Return _items.Exists(Function(c) c.Id = item.Id)
-        End Function
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return _items.Count = 0
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
         End Function
     End Class
 

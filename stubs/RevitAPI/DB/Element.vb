@@ -112,7 +112,7 @@ Namespace Autodesk.Revit.DB
             Get
                 Dim result As New ParameterSet()
                 For Each p In Record.Parameters
-                    result.Insert(New Parameter(Me, p))
+                    result.Items.Add(New Parameter(Me, p))
                 Next
                 Return result
             End Get

@@ -1,6 +1,7 @@
 ' Stand-in for Autodesk.Revit.DB.Family, FamilySymbol, FamilyInstance and FamilyUtils (Revit API,
 ' not available here). A symbol names its family in its "FamilyId" property.
 Imports System.Globalization
+Imports RevitStandIn
 
 Namespace Autodesk.Revit.DB
 
@@ -45,7 +46,7 @@ Namespace Autodesk.Revit.DB
             Get
                 Dim result As New FamilySymbolSet()
                 For Each symbolId In GetFamilySymbolIds()
-                    result.Insert(DirectCast(Document.GetElement(symbolId), FamilySymbol))
+                    result.Items.Add(DirectCast(Document.GetElement(symbolId), FamilySymbol))
                 Next
                 Return result
             End Get
@@ -118,31 +119,7 @@ Namespace Autodesk.Revit.DB
     End Enum
 
     Partial Public Class FamilySymbolSet
-        Implements IEnumerable
-
-        Private ReadOnly _items As New List(Of FamilySymbol)
-
-        Public Function Insert(item As FamilySymbol) As Boolean
-            If _items.Exists(Function(s) s.Id = item.Id) Then Return False
-            _items.Add(item)
-            Return True
-        End Function
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return _items.Count = 0
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
+        Inherits ObjectArray(Of FamilySymbol)
     End Class
 
     ''' <summary>The parameters of a family document (Document.EditFamily).</summary>
@@ -157,7 +134,7 @@ Namespace Autodesk.Revit.DB
             Get
                 Dim result As New FamilyParameterSet()
                 For Each p In _family.FamilyParameters
-                    result.Add(New FamilyParameter(p))
+                    result.Items.Add(New FamilyParameter(p))
                 Next
                 Return result
             End Get
@@ -193,23 +170,7 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Partial Public Class FamilyParameterSet
-        Implements IEnumerable
-
-        Private ReadOnly _items As New List(Of FamilyParameter)
-
-        Friend Sub Add(item As FamilyParameter)
-            _items.Add(item)
-        End Sub
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
+        Inherits ObjectArray(Of FamilyParameter)
     End Class
 
     Public NotInheritable Class FamilyUtils

@@ -228,30 +228,7 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Public Class ParameterSet
-        Implements IEnumerable
-
-        Private ReadOnly _items As New List(Of Parameter)
-
-        Public Function Insert(item As Parameter) As Boolean
-            _items.Add(item)
-            Return True
-        End Function
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEmpty As Boolean
-            Get
-                Return _items.Count = 0
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
+        Inherits ObjectArray(Of Parameter)
     End Class
 
 End Namespace

@@ -99,24 +99,12 @@ Namespace Autodesk.Revit.DB.Mechanical
     End Class
 
     Partial Public Class SpaceSet
-        Implements IEnumerable
-
-        Private ReadOnly _items As New List(Of Space)
+        Inherits ObjectArray(Of Space)
 
         Public Function Insert(item As Space) As Boolean
-            If _items.Exists(Function(s) s.Id = item.Id) Then Return False
-            _items.Add(item)
+            If Items.Exists(Function(s) s.Id = item.Id) Then Return False
+            Items.Add(item)
             Return True
-        End Function
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
         End Function
     End Class
 
@@ -307,19 +295,7 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Partial Public Class ConnectorSet
-        Implements IEnumerable
-
-        Friend ReadOnly Items As New List(Of Connector)
-
-        Public ReadOnly Property Size As Integer
-            Get
-                Return Items.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Items.GetEnumerator()
-        End Function
+        Inherits ObjectArray(Of Connector)
     End Class
 
     Partial Public Class Connector

@@ -169,7 +169,7 @@ Namespace Autodesk.Revit.DB
             For Each pair In pairs
                 Dim p = PointAt(pair(0))
                 If p.DistanceTo(curve.PointAt(pair(1))) <= Tolerance AndAlso InBounds(pair(0)) AndAlso curve.InBounds(pair(1)) Then
-                    resultArray.Append(New IntersectionResult With {.XYZPoint = p, .Parameter = pair(0), .UVPoint = New UV(pair(0), pair(1))})
+                    resultArray.Items.Add(New IntersectionResult With {.XYZPoint = p, .Parameter = pair(0), .UVPoint = New UV(pair(0), pair(1))})
                 End If
             Next
             Return If(resultArray.IsEmpty, SetComparisonResult.Disjoint, SetComparisonResult.Overlap)
@@ -263,7 +263,7 @@ Namespace Autodesk.Revit.DB
             If lo > hi + Tolerance Then Return SetComparisonResult.Disjoint
             For Each t In New Double() {lo, hi}
                 If Not Double.IsInfinity(t) AndAlso (results.IsEmpty OrElse hi - lo > Tolerance) Then
-                    results.Append(New IntersectionResult With {.XYZPoint = PointAt(t), .Parameter = t, .UVPoint = New UV(t, other.NearestParameter(PointAt(t)))})
+                    results.Items.Add(New IntersectionResult With {.XYZPoint = PointAt(t), .Parameter = t, .UVPoint = New UV(t, other.NearestParameter(PointAt(t)))})
                 End If
             Next
             Dim sameStart = Math.Abs(a0 - b0) <= Tolerance OrElse (Double.IsInfinity(a0) AndAlso Double.IsInfinity(b0))
@@ -537,6 +537,10 @@ Namespace Autodesk.Revit.DB
 
     Partial Public Class CurveArray
         Inherits ObjectArray(Of Curve)
+
+        Public Sub Append(item As Curve)
+            Items.Add(item)
+        End Sub
     End Class
 
 End Namespace

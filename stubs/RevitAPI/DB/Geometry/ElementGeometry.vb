@@ -317,7 +317,7 @@ Namespace Autodesk.Revit.DB
                     Dim results As IntersectionResultArray = Nothing
                     If candidate.Intersect(vertical, results) = SetComparisonResult.Overlap Then
                         face = candidate
-                        Return results(0)
+                        Return results.Items(0)
                     End If
                 Next
             Next

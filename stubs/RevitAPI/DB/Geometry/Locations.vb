@@ -141,7 +141,6 @@ Namespace Autodesk.Revit.DB
             Get
                 Dim result As New ElementArray()
                 If Not WallUtils.JoinAllowed(Owner, [end]) Then Return result
-                Dim joins As New List(Of Element)
                 Dim point = Curve.GetEndPoint([end])
                 For Each other In Owner.Document.Elements.Values
                     If other Is Owner OrElse Not TypeOf other Is Wall OrElse other.Record.Location Is Nothing OrElse Not other.Record.Location.IsCurve Then Continue For
@@ -153,12 +152,9 @@ Namespace Autodesk.Revit.DB
                     Dim along = otherCurve.Project(point)
                     If Not joined AndAlso along.Distance <= DirectCast(other, Wall).Width / 2 + Curve.Tolerance AndAlso
                         along.Parameter > otherCurve.GetEndParameter(0) AndAlso along.Parameter < otherCurve.GetEndParameter(1) Then joined = True
-                    If joined Then joins.Add(other)
+                    If joined Then result.Items.Add(other)
                 Next
-                If joins.Count > 0 Then joins.Insert(0, Owner)
-                For Each e In joins
-                    result.Append(e)
-                Next
+                If Not result.IsEmpty Then result.Items.Insert(0, Owner)
                 Return result
             End Get
         End Property

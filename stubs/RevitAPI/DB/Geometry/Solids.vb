@@ -177,7 +177,7 @@ Namespace Autodesk.Revit.DB
             _faces = New FaceArray()
             If Kind = SolidKind.Box Then BuildBox() Else BuildCylinder()
             For i = 0 To _faces.Size - 1
-                Dim f = _faces(i)
+                Dim f = _faces.Items(i)
                 f.Owner = Owner
                 If WithReferences AndAlso Owner IsNot Nothing Then f.FaceReference = New Reference(Owner, FirstFaceIndex + i)
             Next
@@ -212,10 +212,10 @@ Namespace Autodesk.Revit.DB
                         edge = New Edge(Line.CreateBound(Frame.OfPoint(a), Frame.OfPoint(b)))
                         edgesByCorners(key) = edge
                     End If
-                    edgeLoop.Append(edge)
+                    edgeLoop.Items.Add(edge)
                 Next
-                face.Loops.Append(edgeLoop)
-                _faces.Append(face)
+                face.Loops.Items.Add(edgeLoop)
+                _faces.Items.Add(face)
             Next
         End Sub
 
@@ -235,12 +235,12 @@ Namespace Autodesk.Revit.DB
                 Dim face = DirectCast(pair(0), Face)
                 Dim edge = DirectCast(pair(1), Edge)
                 Dim edgeLoop As New EdgeArray()
-                edgeLoop.Append(edge)
-                face.Loops.Append(edgeLoop)
+                edgeLoop.Items.Add(edge)
+                face.Loops.Items.Add(edgeLoop)
             Next
-            _faces.Append(side)
-            _faces.Append(topFace)
-            _faces.Append(bottomFace)
+            _faces.Items.Add(side)
+            _faces.Items.Add(topFace)
+            _faces.Items.Add(bottomFace)
         End Sub
     End Class
 
@@ -312,7 +312,7 @@ Namespace Autodesk.Revit.DB
                 Dim p = curve.PointAt(t)
                 Dim uv = Parameters(p)
                 If Contains(uv) Then
-                    results.Append(New IntersectionResult With {.XYZPoint = p, .UVPoint = uv, .Parameter = t})
+                    results.Items.Add(New IntersectionResult With {.XYZPoint = p, .UVPoint = uv, .Parameter = t})
                 End If
             Next
             If results.IsEmpty Then
@@ -525,16 +525,27 @@ Namespace Autodesk.Revit.DB
         Inherits ObjectArray(Of Face)
 
         Public Function ForwardIterator() As FaceArrayIterator
-            Return New FaceArrayIterator(Items)
+            Return New FaceArrayIterator(Items.GetEnumerator())
         End Function
     End Class
 
+    ''' <summary>Revit's array iterator: MoveNext, then Current.</summary>
     Partial Public Class FaceArrayIterator
-        Inherits ArrayIterator
+        Private ReadOnly _items As IEnumerator
 
-        Friend Sub New(items As IList)
-            MyBase.New(items)
+        Friend Sub New(items As IEnumerator)
+            _items = items
         End Sub
+
+        Public Function MoveNext() As Boolean
+            Return _items.MoveNext()
+        End Function
+
+        Public ReadOnly Property Current As Object
+            Get
+                Return _items.Current
+            End Get
+        End Property
     End Class
 
     Partial Public Class EdgeArray

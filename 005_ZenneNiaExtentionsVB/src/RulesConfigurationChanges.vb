@@ -1,6 +1,7 @@
 Imports System.Collections.Generic
 Imports ZenneNia.Extentions.Utilities
 Imports ZenneNia.Extentions.InsertElements.ByCategory
+Imports ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration
 Imports ZenneNia.Extentions.Common.Serializations.RuleParameters
 
 ''' <summary>
@@ -13,13 +14,13 @@ Public Class RulesConfigurationChangesItem
 
     Public ParameterSet As RuleParameterSet
 
-    Public OldRulesConfigurationItem As RulesConfiguration.RulesConfigurationItem
+    Public OldRulesConfigurationItem As RulesConfigurationItem
 
     ''' <summary>
     ''' Returns True only when all nine settings match the snapshot. A missing snapshot, or any
     ''' exception such as rci being Nothing, gives False, which callers treat as a stale record.
     ''' </summary>
-    Public Function Check(rci As RulesConfiguration.RulesConfigurationItem) As Boolean
+    Public Function Check(rci As RulesConfigurationItem) As Boolean
         Try
             If Me.OldRulesConfigurationItem Is Nothing Then
                 Return False
@@ -51,7 +52,7 @@ Public Class RulesConfigurationChangesItem
 
             ' The current item is found by the snapshot's RuleUID, not by this record's
             ' RuleUID.
-            Dim rci As RulesConfiguration.RulesConfigurationItem = configuration.GetItem(Me.OldRulesConfigurationItem.RuleUID)
+            Dim rci As RulesConfigurationItem = configuration.GetItem(Me.OldRulesConfigurationItem.RuleUID)
 
             If Me.Check(rci) Then
                 Return True
@@ -107,7 +108,7 @@ Public Class RulesConfigurationChanges
         ApplicationData.SerializeXml(Me, "_RulesConfigurationChanges.xml")
     End Sub
 
-    Public Function GetParameterSet(rci As RulesConfiguration.RulesConfigurationItem) As RuleParameterSet
+    Public Function GetParameterSet(rci As RulesConfigurationItem) As RuleParameterSet
         Try
             Dim RulesConfigurationChangesItem As RulesConfigurationChangesItem = Me.GetItem(rci)
             If Not RulesConfigurationChangesItem Is Nothing Then
@@ -123,7 +124,7 @@ Public Class RulesConfigurationChanges
     ''' GetItem has already checked any existing record against rci, so its snapshot is kept and
     ''' only the values are replaced. Every call rewrites the file.
     ''' </summary>
-    Public Sub Update(parameterSet As RuleParameterSet, rci As RulesConfiguration.RulesConfigurationItem)
+    Public Sub Update(parameterSet As RuleParameterSet, rci As RulesConfigurationItem)
         Dim changesItem As RulesConfigurationChangesItem = Me.GetItem(rci)
 
         If Not changesItem Is Nothing Then
@@ -143,7 +144,7 @@ Public Class RulesConfigurationChanges
     ''' Returns Nothing when no record exists or the record is stale. A stale record is removed
     ''' and the file saved. Exit For is needed because the list changed inside its own For Each.
     ''' </summary>
-    Private Function GetItem(rci As RulesConfiguration.RulesConfigurationItem) As RulesConfigurationChangesItem
+    Private Function GetItem(rci As RulesConfigurationItem) As RulesConfigurationChangesItem
         Try
             For Each Item As RulesConfigurationChangesItem In Me.Items
                 If Item.RuleUID = rci.RuleUID Then

@@ -63,7 +63,7 @@ namespace ZenneNia.Extentions.MappingUtilities
             return mapPanel.DialogResult;
         }
 
-        public string File_SelectedParametersFile = ZenneNia.Extentions.Common.GlobalConstantsBid.File_SelectedParameters;
+        public string File_SelectedParametersFile = ZenneNia.Extentions.Common.Controls.GlobalConstantsBid.File_SelectedParameters;
 
 
         public string Mapping_SchemaName = "CutOpeningMappingDataSchema";

@@ -1,3 +1,4 @@
+using ZenneNia.Extentions.Common.Controls;
 using ZenneNia.Extentions.Common.Forms;
 using TelveTor.DebugUtilities;
 using TelveTor.ElementUtils;

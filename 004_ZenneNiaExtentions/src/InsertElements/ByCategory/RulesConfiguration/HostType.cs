@@ -1,0 +1,36 @@
+namespace ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration
+{
+    /// <summary>
+    /// How an inserted family is hosted. The rules grid offers the *Based values of the family's
+    /// hosting; the placement rules name the same hostings LocationPoint, Line, Face, Wall, Ceiling
+    /// (and By*, Point, Place).
+    /// </summary>
+    public enum HostType
+    {
+        Undefined = 0,
+        PointBased = 1,
+        LineBased = 2,
+        FaceBased = 3,
+        CeilingBased = 4,
+        WallBased = 5,
+        FloorBased = 6,
+        RoofBased = 7,
+        AreaPlan = 8,
+        Element = 9,
+        ReferenceInView = 10,
+        Room = 11,
+        Spatial = 12,
+
+        LocationPoint = PointBased,
+        Point = PointBased,
+        ByPoint = PointBased,
+        Place = PointBased,
+        Line = LineBased,
+        ByLine = LineBased,
+        Face = FaceBased,
+        ByFace = FaceBased,
+        Ceiling = CeilingBased,
+        Wall = WallBased,
+        ByWall = WallBased
+    }
+}

@@ -1,0 +1,115 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using Xunit;
+using ZenneNia.Extentions.Common.Controls;
+using ZenneNia.Extentions.Common.Controls.DataSerializations;
+using ZenneNia.Extentions.Utilities;
+
+namespace ZenneNia.Tests
+{
+  /// <summary>Choosing the grouping fields of a browser and their order (job C2), kept in its grouping file.</summary>
+  [Collection("ApplicationData")]
+  public class GroupingSelectionTests : IDisposable
+  {
+    private readonly string folder = Path.Combine(Path.GetTempPath(), "core1-grouping-" + Guid.NewGuid().ToString("N"));
+    private readonly string savedFolder = ApplicationData.Folder;
+
+    public GroupingSelectionTests()
+    {
+      ApplicationData.Folder = folder;
+    }
+
+    public void Dispose()
+    {
+      ApplicationData.Folder = savedFolder;
+      if (Directory.Exists(folder))
+        Directory.Delete(folder, true);
+    }
+
+    private static ElementFilter Filter()
+    {
+      var filter = new ElementFilter { Fields = new List<Field>(), Groups = new List<Group>(), SerializationName = "grouping_sp_Walls.xml" };
+      filter.Groups.Add(new Group { Name = GlobalConstantsBid.GroupingCategory_Common, mlCode = "globalCaptionCommon" });
+      filter.Groups.Add(new Group { Name = GlobalConstantsBid.GroupingCategory_Mechanical, mlCode = "globalCaptionMechanical" });
+      foreach (string name in new[] { "Document", "Level", "Category", "Family" })
+        filter.Fields.Add(new Field { Name = name, GroupCollection = new List<string> { GlobalConstantsBid.GroupingCategory_Common } });
+      filter.Fields.Add(new Field { Name = "System Name", GroupCollection = new List<string> { GlobalConstantsBid.GroupingCategory_Mechanical } });
+      return filter;
+    }
+
+    private static List<string> Items(ElementFilterControlModify2 control)
+    {
+      return control.listViewFields.Items.Cast<ListViewItem>().Select(x => x.Tag + (x.Checked ? "+" : "")).ToList();
+    }
+
+    [Fact]
+    public void CheckedFieldsAreSavedInTheDialogsOrderKeepingTheConfigurationNameAndComeBackInThatOrder()
+    {
+      ElementFilter filter = Filter();
+      filter.SerializeSelected(new ElementFilterSelected
+      {
+        Fields = new List<string> { "Level" }, Groups = new List<string> { "Common" }, ConfigurationName = "Walls A", UID = "u1"
+      });
+
+      using (var form = new Form())
+      {
+        var control = new ElementFilterControlModify2();
+        form.Controls.Add(control);
+        control.Init(filter, filter.DeserializeSelected());
+        form.Show();
+        Assert.Equal(new[] { "Document", "Level+", "Category", "Family" }, Items(control));
+        ListViewItem family = control.listViewFields.Items.Cast<ListViewItem>().Single(x => (string)x.Tag == "Family");
+        family.Checked = true;
+        family.Selected = true;
+        Button up = (Button)control.Controls.Find("buttonMoveUp", true)[0];
+        up.PerformClick();
+        up.PerformClick();
+        ((Button)control.Controls.Find("buttonOK", true)[0]).PerformClick();
+      }
+
+      ElementFilterSelected saved = filter.DeserializeSelected();
+      Assert.Equal(new[] { "Family", "Level" }, saved.Fields);
+      Assert.Equal(new[] { 1, 2 }, saved.Indexes);
+      Assert.Equal(new[] { "Common" }, saved.Groups);
+      Assert.Equal("Walls A", saved.ConfigurationName);
+      Assert.Equal("u1", saved.UID);
+      // The grouping had no rows saved yet, so the dialog's whole list is kept beside it.
+      Assert.Equal(new[] { "Document", "Family", "Level", "Category" }, filter.DeserializeAllFields().Fields);
+
+      using (var form = new Form())
+      {
+        var control = new ElementFilterControlModify2();
+        form.Controls.Add(control);
+        control.Init(filter, filter.DeserializeSelected());
+        Assert.Equal(new[] { "Document", "Family+", "Level+", "Category" }, Items(control));
+      }
+    }
+
+    [Fact]
+    public void NamingASavedConfigurationKeepsItsGroupingAndAMissingFileStaysMissing()
+    {
+      string path = ApplicationData.GetFileName("grouping_sp_Walls.xml");
+      ElementFilterSelected.SetConfigurationName(path, "Walls A");
+      Assert.False(File.Exists(path));
+
+      Filter().SerializeSelected(new ElementFilterSelected { Fields = new List<string> { "Level", "Family" }, Groups = new List<string> { "Common" } });
+      ElementFilterSelected.SetConfigurationName(path, "Walls B");
+      ElementFilterSelected.SetConfigurationUID(path, "u2");
+      ElementFilterSelected saved = ElementFilterSelected.DeserializeXml(path);
+      Assert.Equal("Walls B", saved.ConfigurationName);
+      Assert.Equal("u2", saved.UID);
+      Assert.Equal(new[] { "Level", "Family" }, saved.Fields);
+    }
+
+    [Fact]
+    public void AGroupingSavedWithoutGroupsTakesTheGroupsOfItsFields()
+    {
+      var selected = new ElementFilterSelected { Fields = new List<string> { "Level", "System Name", "Unknown" }, Groups = new List<string>() };
+      Assert.Equal(TelveTor.Global.ElementFieldGroups.Common | TelveTor.Global.ElementFieldGroups.Mechanical,
+        GroupUtils.GetAgregattedGroupsFromFields(selected, Filter()));
+    }
+  }
+}

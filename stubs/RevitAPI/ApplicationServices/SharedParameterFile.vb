@@ -7,11 +7,9 @@ Imports RevitStandIn
 Namespace Autodesk.Revit.DB
 
     Partial Public Class DefinitionFile
-        Private ReadOnly _filename As String
         Private ReadOnly _groups As New DefinitionGroups()
 
         Friend Sub New(filename As String)
-            _filename = filename
             Dim groupsById As New Dictionary(Of String, DefinitionGroup)
             Dim paramColumns As String() = Nothing
             Dim groupColumns As String() = Nothing
@@ -48,12 +46,6 @@ Namespace Autodesk.Revit.DB
             Next
             Return ParameterType.Invalid.ToString()
         End Function
-
-        Public ReadOnly Property Filename As String
-            Get
-                Return _filename
-            End Get
-        End Property
 
         Public ReadOnly Property Groups As DefinitionGroups
             Get

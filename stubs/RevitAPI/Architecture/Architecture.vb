@@ -15,12 +15,6 @@ Namespace Autodesk.Revit.DB.Architecture
     Partial Public Class Room
         Inherits SpatialElement
 
-        Public ReadOnly Property UnboundedHeight As Double
-            Get
-                Return Height
-            End Get
-        End Property
-
         Public Function IsPointInRoom(point As XYZ) As Boolean
             Return Holds(point)
         End Function
@@ -32,15 +26,11 @@ Namespace Autodesk.Revit.DB
 
     Public Enum SpatialElementBoundaryLocation
         Finish = 0
-        Center = 1
-        CoreBoundary = 2
-        CoreCenter = 3
     End Enum
 
     ''' <summary>The stand-in keeps one boundary per room or space; every location gives it.</summary>
     Partial Public Class SpatialElementBoundaryOptions
         Public Property SpatialElementBoundaryLocation As SpatialElementBoundaryLocation = SpatialElementBoundaryLocation.Finish
-        Public Property StoreFreeBoundaryFaces As Boolean
     End Class
 
     Partial Public Class BoundarySegment
@@ -129,8 +119,8 @@ Namespace Autodesk.Revit.DB
             Return loops
         End Function
 
-        ''' <summary>Height of the volume the element holds, from its base up (feet).</summary>
-        Friend ReadOnly Property Height As Double
+        ''' <summary>Height of the volume the element holds, from its base up (feet); Revit gives it for rooms and spaces.</summary>
+        Public ReadOnly Property UnboundedHeight As Double
             Get
                 Return GetDoubleProperty("UnboundedHeight", 8.0)
             End Get
@@ -140,7 +130,7 @@ Namespace Autodesk.Revit.DB
         Friend Function Holds(point As XYZ) As Boolean
             Dim level = Me.Level
             Dim bottom = If(level Is Nothing, 0.0, level.Elevation) + GetDoubleProperty("BaseOffset", 0)
-            If point.Z < bottom - 0.000001 OrElse point.Z > bottom + Height + 0.000001 Then Return False
+            If point.Z < bottom - 0.000001 OrElse point.Z > bottom + UnboundedHeight + 0.000001 Then Return False
             Dim inside = False
             For Each polygon In Polygons()
                 For i = 0 To polygon.Count - 1

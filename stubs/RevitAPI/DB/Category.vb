@@ -111,7 +111,6 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Public Enum CategoryType
-        Invalid = 0
         Model = 1
         Annotation = 2
         Internal = 4

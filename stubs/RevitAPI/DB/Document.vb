@@ -121,14 +121,6 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Public Function Delete(elementIds As ICollection(Of ElementId)) As ICollection(Of ElementId)
-            Dim deleted As New List(Of ElementId)
-            For Each id In elementIds
-                If Elements.ContainsKey(id.IntegerValue) Then deleted.AddRange(Delete(id))
-            Next
-            Return deleted
-        End Function
-
         Public Function GetElement(id As ElementId) As Element
             If id Is Nothing Then Return Nothing
             Dim found As Element = Nothing

@@ -161,6 +161,11 @@ Namespace Autodesk.Revit.DB
             End If
         End Sub
 
+        Friend Function GetEnumProperty(Of T As Structure)(name As String, defaultValue As T) As T
+            Dim text = GetProperty(name)
+            Return If(text Is Nothing, defaultValue, DirectCast([Enum].Parse(GetType(T), text), T))
+        End Function
+
         Friend Function GetDoubleProperty(name As String, defaultValue As Double) As Double
             Dim text = GetProperty(name)
             If text Is Nothing Then Return defaultValue

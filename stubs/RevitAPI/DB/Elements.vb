@@ -36,10 +36,8 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Public Enum WallKind
-        Unknown = -1
         Basic = 0
         Curtain = 1
-        Stacked = 2
     End Enum
 
     Partial Public Class HostObjAttributes
@@ -78,9 +76,7 @@ Namespace Autodesk.Revit.DB
 
         Public ReadOnly Property Kind As WallKind
             Get
-                Dim text = GetProperty("Kind")
-                If text Is Nothing Then Return WallKind.Basic
-                Return DirectCast([Enum].Parse(GetType(WallKind), text), WallKind)
+                Return GetEnumProperty("Kind", WallKind.Basic)
             End Get
         End Property
 
@@ -142,14 +138,9 @@ Namespace Autodesk.Revit.DB
     End Class
 
     Public Enum MaterialFunctionAssignment
-        None = 0
         [Structure] = 1
-        Substrate = 2
-        Insulation = 3
         Finish1 = 4
         Finish2 = 5
-        Membrane = 100
-        StructuralDeck = 200
     End Enum
 
     ''' <summary>The layers of a host object type, exterior first.</summary>
@@ -235,37 +226,11 @@ Namespace Autodesk.Revit.DB
     ''' <summary>A group's members name the group in their "GroupId" property.</summary>
     Partial Public Class Group
         Inherits Element
-
-        Public ReadOnly Property GroupType As GroupType
-            Get
-                Return TryCast(Document.GetElement(GetTypeId()), GroupType)
-            End Get
-        End Property
-
-        Public Function GetMemberIds() As IList(Of ElementId)
-            Dim ids As New List(Of ElementId)
-            Dim idText = Id.IntegerValue.ToString(CultureInfo.InvariantCulture)
-            For Each e In Document.Elements.Values
-                If e.GetProperty("GroupId") = idText Then ids.Add(e.Id)
-            Next
-            Return ids
-        End Function
     End Class
 
     ''' <summary>The part type of an MEP family (its FAMILY_CONTENT_PART_TYPE value).</summary>
     Public Enum PartType
         Undefined = -1
-        Normal = 0
-        DuctMounted = 1
-        JunctionBox = 2
-        AttachesTo = 3
-        BreaksInto = 4
-        Elbow = 5
-        Tee = 6
-        Transition = 7
-        Cross = 8
-        Cap = 9
-        Union = 13
     End Enum
 
     Partial Public Class Part
@@ -366,26 +331,13 @@ Namespace Autodesk.Revit.DB
         End Property
     End Class
 
+    ''' <summary>The view types the code names, and those the sample models' views have.</summary>
     Public Enum ViewType
         Undefined = 0
         FloorPlan = 1
-        EngineeringPlan = 115
         AreaPlan = 116
-        CeilingPlan = 2
-        Elevation = 3
-        Section = 117
-        Detail = 118
         ThreeD = 4
-        Schedule = 5
-        DraftingView = 10
-        DrawingSheet = 6
         Legend = 11
-        Report = 8
-        ProjectBrowser = 7
-        SystemBrowser = 12
-        Walkthrough = 124
-        Rendering = 125
-        Internal = 214
     End Enum
 
     ''' <summary>A view; the elements hidden in it are listed in its "Hidden" property (ids, comma separated).</summary>
@@ -394,9 +346,7 @@ Namespace Autodesk.Revit.DB
 
         Public ReadOnly Property ViewType As ViewType
             Get
-                Dim text = GetProperty("ViewType")
-                If text Is Nothing Then Return ViewType.Undefined
-                Return DirectCast([Enum].Parse(GetType(ViewType), text), ViewType)
+                Return GetEnumProperty("ViewType", ViewType.Undefined)
             End Get
         End Property
 
@@ -451,12 +401,8 @@ Namespace Autodesk.Revit.DB
         End Property
     End Class
 
-    Partial Public Class TableView
-        Inherits View
-    End Class
-
     Partial Public Class ViewSchedule
-        Inherits TableView
+        Inherits View
     End Class
 
 End Namespace

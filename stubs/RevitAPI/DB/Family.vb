@@ -8,14 +8,7 @@ Namespace Autodesk.Revit.DB
     Public Enum FamilyPlacementType
         OneLevelBased = 0
         OneLevelBasedHosted = 1
-        TwoLevelsBased = 2
-        ViewBased = 3
         WorkPlaneBased = 4
-        CurveBased = 5
-        CurveBasedDetail = 6
-        CurveDrivenStructural = 7
-        Adaptive = 8
-        Invalid = 9
     End Enum
 
     Partial Public Class Family
@@ -23,9 +16,7 @@ Namespace Autodesk.Revit.DB
 
         Public ReadOnly Property FamilyPlacementType As FamilyPlacementType
             Get
-                Dim text = GetProperty("FamilyPlacementType")
-                If text Is Nothing Then Return FamilyPlacementType.OneLevelBased
-                Return DirectCast([Enum].Parse(GetType(FamilyPlacementType), text), FamilyPlacementType)
+                Return GetEnumProperty("FamilyPlacementType", FamilyPlacementType.OneLevelBased)
             End Get
         End Property
 
@@ -143,13 +134,6 @@ Namespace Autodesk.Revit.DB
         Public ReadOnly Property Parameter(parameterId As BuiltInParameter) As FamilyParameter
             Get
                 Dim found = _family.FamilyParameters.Find(Function(p) p.BuiltIn = parameterId)
-                Return If(found Is Nothing, Nothing, New FamilyParameter(found))
-            End Get
-        End Property
-
-        Public ReadOnly Property Parameter(parameterName As String) As FamilyParameter
-            Get
-                Dim found = _family.FamilyParameters.Find(Function(p) New InternalDefinition(p).Name = parameterName)
                 Return If(found Is Nothing, Nothing, New FamilyParameter(found))
             End Get
         End Property

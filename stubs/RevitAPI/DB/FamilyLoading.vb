@@ -10,7 +10,6 @@ Namespace Autodesk.Revit.DB
 
     Public Enum FamilySource
         Family = 0
-        Project = 1
     End Enum
 
     Public Interface IFamilyLoadOptions
@@ -19,15 +18,6 @@ Namespace Autodesk.Revit.DB
     End Interface
 
     Partial Public Class Document
-
-        Public Function LoadFamily(filename As String) As Boolean
-            Dim loaded As Family = Nothing
-            Return LoadFamily(filename, Nothing, loaded)
-        End Function
-
-        Public Function LoadFamily(filename As String, <Out> ByRef family As Family) As Boolean
-            Return LoadFamily(filename, Nothing, family)
-        End Function
 
         ''' <summary>Adds the file's family and types; a family of that name already here is reloaded only when
         ''' the options say so (its types' parameter values are replaced only when they ask for it).</summary>

@@ -1,7 +1,6 @@
 ' Stand-in for Autodesk.Revit.DB.ProjectLocation and ProjectPosition (Revit API, not available here).
-' A ProjectLocation element keeps where the project's origin lies in shared coordinates in its
-' "EastWest", "NorthSouth", "Elevation" (feet) and "Angle" (radians, to true north) properties; a
-' model without one has the internal location, at the shared origin.
+' A ProjectLocation element keeps the shared elevation of the project's origin in its "Elevation"
+' property (feet); a model without one has the internal location, at the shared origin.
 Imports RevitStandIn
 
 Namespace Autodesk.Revit.DB
@@ -9,29 +8,18 @@ Namespace Autodesk.Revit.DB
     Partial Public Class ProjectLocation
         Inherits Instance
 
-        ''' <summary>The shared coordinates of the point: turned by the angle, then moved by the offsets.</summary>
+        ''' <summary>The point's position in shared coordinates (the elevation is the part the code reads).</summary>
         Public Function GetProjectPosition(point As XYZ) As ProjectPosition
             If point Is Nothing Then Throw New Autodesk.Revit.Exceptions.ArgumentNullException("point")
-            Dim angle = GetDoubleProperty("Angle", 0)
-            Dim east = point.X * Math.Cos(angle) - point.Y * Math.Sin(angle)
-            Dim north = point.X * Math.Sin(angle) + point.Y * Math.Cos(angle)
-            Return New ProjectPosition(GetDoubleProperty("EastWest", 0) + east, GetDoubleProperty("NorthSouth", 0) + north,
-                                       GetDoubleProperty("Elevation", 0) + point.Z, angle)
+            Return New ProjectPosition With {.Elevation = GetDoubleProperty("Elevation", 0) + point.Z}
         End Function
     End Class
 
     Partial Public Class ProjectPosition
-        Public Sub New(eastWest As Double, northSouth As Double, elevation As Double, angle As Double)
-            Me.EastWest = eastWest
-            Me.NorthSouth = northSouth
-            Me.Elevation = elevation
-            Me.Angle = angle
+        Friend Sub New()
         End Sub
 
-        Public Property EastWest As Double
-        Public Property NorthSouth As Double
         Public Property Elevation As Double
-        Public Property Angle As Double
     End Class
 
     Partial Public Class Document

@@ -21,7 +21,6 @@ Namespace Autodesk.Revit.DB
 
     Public Enum DisplayUnitType
         DUT_UNDEFINED = -2
-        DUT_CUSTOM = -1
         DUT_METERS = 0
         DUT_CENTIMETERS = 1
         DUT_MILLIMETERS = 2
@@ -52,7 +51,6 @@ Namespace Autodesk.Revit.DB
         Area = 5
         Volume = 6
         Angle = 7
-        URL = 8
         Material = 9
         YesNo = 10
         FamilyType = 17
@@ -67,27 +65,14 @@ Namespace Autodesk.Revit.DB
     End Enum
 
     Public Class FormatOptions
-        Private _displayUnits As DisplayUnitType
         Private _accuracy As Double
 
-        Public Sub New(displayUnits As DisplayUnitType)
-            _displayUnits = displayUnits
-            _accuracy = 0.01
-        End Sub
-
         Friend Sub New(displayUnits As DisplayUnitType, accuracy As Double)
-            _displayUnits = displayUnits
+            Me.DisplayUnits = displayUnits
             _accuracy = accuracy
         End Sub
 
         Public Property DisplayUnits As DisplayUnitType
-            Get
-                Return _displayUnits
-            End Get
-            Set(value As DisplayUnitType)
-                _displayUnits = value
-            End Set
-        End Property
 
         Public Property Accuracy As Double
             Get
@@ -115,15 +100,11 @@ Namespace Autodesk.Revit.DB
         Public Function GetFormatOptions(unitType As UnitType) As FormatOptions
             Dim found As FormatOptions = Nothing
             If Not _options.TryGetValue(unitType, found) Then
-                found = New FormatOptions(UnitUtils.DefaultDisplayUnits(unitType, _system))
+                found = New FormatOptions(UnitUtils.DefaultDisplayUnits(unitType, _system), 0.01)
                 _options(unitType) = found
             End If
             Return found
         End Function
-
-        Public Sub SetFormatOptions(unitType As UnitType, options As FormatOptions)
-            _options(unitType) = options
-        End Sub
     End Class
 
     Public NotInheritable Class UnitUtils
@@ -155,10 +136,6 @@ Namespace Autodesk.Revit.DB
 
         Public Shared Function ConvertToInternalUnits(value As Double, displayUnit As DisplayUnitType) As Double
             Return value / Factor(displayUnit)
-        End Function
-
-        Public Shared Function Convert(value As Double, currentDisplayUnit As DisplayUnitType, desiredDisplayUnit As DisplayUnitType) As Double
-            Return ConvertFromInternalUnits(ConvertToInternalUnits(value, currentDisplayUnit), desiredDisplayUnit)
         End Function
 
         Friend Shared Function DefaultDisplayUnits(unitType As UnitType, system As DisplayUnit) As DisplayUnitType

@@ -11,8 +11,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
 
     Public Enum AccessLevel
         [Public] = 1
-        Vendor = 2
-        Application = 3
     End Enum
 
     Partial Public Class Schema
@@ -49,12 +47,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
         Public ReadOnly Property Documentation As String
             Get
                 Return Definition.Documentation
-            End Get
-        End Property
-
-        Public ReadOnly Property ReadAccessLevel As AccessLevel
-            Get
-                Return Definition.ReadAccess
             End Get
         End Property
 
@@ -114,12 +106,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
         Public ReadOnly Property FieldName As String
             Get
                 Return Definition.Name
-            End Get
-        End Property
-
-        Public ReadOnly Property Documentation As String
-            Get
-                Return Definition.Documentation
             End Get
         End Property
 
@@ -240,12 +226,6 @@ Namespace Autodesk.Revit.DB.ExtensibleStorage
         Public ReadOnly Property Schema As Schema
             Get
                 Return _schema
-            End Get
-        End Property
-
-        Public ReadOnly Property SchemaGUID As Guid
-            Get
-                Return If(_schema Is Nothing, Guid.Empty, _schema.GUID)
             End Get
         End Property
 
@@ -389,17 +369,6 @@ Namespace Autodesk.Revit.DB
             Record.Entities.RemoveAll(Function(r) r.SchemaGuid = guidText)
             Record.Entities.Add(entity.ToRecord())
         End Sub
-
-        Public Function DeleteEntity(schema As Schema) As Boolean
-            If schema Is Nothing Then Throw New ArgumentNullException(NameOf(schema))
-            Document.AssertModifiable()
-            Dim guidText = schema.Definition.Guid
-            Return Record.Entities.RemoveAll(Function(r) r.SchemaGuid = guidText) > 0
-        End Function
-
-        Public Function GetEntitySchemaGuids() As IList(Of Guid)
-            Return Record.Entities.ConvertAll(Function(r) New Guid(r.SchemaGuid))
-        End Function
     End Class
 
 End Namespace

@@ -84,7 +84,7 @@ Namespace RevitStandIn
         ''' <summary>Closes the active document: raises DocumentClosing and DocumentClosed.</summary>
         Public Shared Sub CloseActiveDocument(application As UIApplication)
             Dim document = application.ActiveUIDocument.Document
-            application.Application.OnDocumentClosing(document)
+            application.Application.OnDocumentClosing()
             OpenDocuments.Remove(document)
             application.Application.OnDocumentClosed()
         End Sub

@@ -1,5 +1,5 @@
 ' Stand-in for Autodesk.Revit.DB.Mechanical (Space, Zone, SpaceSet, Duct, DuctType) and the MEP curve
-' classes of Autodesk.Revit.DB they build on: MEPCurve, MEPCurveType, MEPSystem, Connector,
+' classes of Autodesk.Revit.DB they build on: MEPCurve, MEPCurveType, Connector,
 ' ConnectorManager, ConnectorSet, ConnectorProfileType, ConnectorType, Domain, MEPModel, and
 ' MechanicalUtils.BreakCurve (Revit API, not available here).
 ' A space names its zone in its "ZoneId" property; a space with none is in its document's default zone
@@ -22,12 +22,6 @@ Namespace Autodesk.Revit.DB.Mechanical
 
     Partial Public Class Space
         Inherits SpatialElement
-
-        Public ReadOnly Property UnboundedHeight As Double
-            Get
-                Return Height
-            End Get
-        End Property
 
         Public Function IsPointInSpace(point As XYZ) As Boolean
             Return Holds(point)
@@ -148,22 +142,16 @@ Namespace Autodesk.Revit.DB
     Public Enum Domain
         DomainUndefined = 0
         DomainHvac = 1
-        DomainElectrical = 2
         DomainPiping = 3
         DomainCableTrayConduit = 4
     End Enum
 
     Public Enum ConnectorType
-        Invalid = 0
         [End] = 1
     End Enum
 
     Partial Public Class MEPCurveType
         Inherits ElementType
-    End Class
-
-    Partial Public Class MEPSystem
-        Inherits Element
     End Class
 
     Partial Public MustInherit Class MEPCurve
@@ -180,13 +168,6 @@ Namespace Autodesk.Revit.DB
             End Set
         End Property
 
-        ''' <summary>The system the curve belongs to (its "SystemId" property).</summary>
-        Public ReadOnly Property MEPSystem As MEPSystem
-            Get
-                Return TryCast(GetElementProperty("SystemId"), MEPSystem)
-            End Get
-        End Property
-
         Public ReadOnly Property ConnectorManager As ConnectorManager
             Get
                 Return New ConnectorManager(Me)
@@ -199,9 +180,8 @@ Namespace Autodesk.Revit.DB
         Friend ReadOnly Property Shape As ConnectorProfileType
             Get
                 Dim type = Document.GetElement(GetTypeId())
-                Dim text = If(type Is Nothing, Nothing, type.GetProperty("Shape"))
-                If text IsNot Nothing Then Return DirectCast([Enum].Parse(GetType(ConnectorProfileType), text), ConnectorProfileType)
-                Return If(TypeOf Me Is CableTray, ConnectorProfileType.Rectangular, ConnectorProfileType.Round)
+                Dim byClass = If(TypeOf Me Is CableTray, ConnectorProfileType.Rectangular, ConnectorProfileType.Round)
+                Return If(type Is Nothing, byClass, type.GetEnumProperty("Shape", byClass))
             End Get
         End Property
 
@@ -312,18 +292,6 @@ Namespace Autodesk.Revit.DB
             _shape = shape
             _domain = domain
         End Sub
-
-        Public ReadOnly Property Id As Integer
-            Get
-                Return _id
-            End Get
-        End Property
-
-        Public ReadOnly Property ConnectorManager As ConnectorManager
-            Get
-                Return _manager
-            End Get
-        End Property
 
         Public ReadOnly Property Owner As Element
             Get

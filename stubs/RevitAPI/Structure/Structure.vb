@@ -4,10 +4,6 @@ Namespace Autodesk.Revit.DB.Structure
     Public Enum StructuralType
         NonStructural = 0
         Beam = 1
-        Brace = 2
-        Column = 3
-        Footing = 4
-        UnknownFraming = 5
     End Enum
 
     Partial Public Class Rebar

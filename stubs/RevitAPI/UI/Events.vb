@@ -9,12 +9,6 @@ Namespace Autodesk.Revit.DB.Events
 
     Public Class DocumentClosingEventArgs
         Inherits EventArgs
-
-        Friend Sub New(document As Document)
-            Me.Document = document
-        End Sub
-
-        Public ReadOnly Property Document As Document
     End Class
 
     Public Class DocumentClosedEventArgs
@@ -67,8 +61,8 @@ Namespace Autodesk.Revit.ApplicationServices
         Public Event DocumentClosing As EventHandler(Of DocumentClosingEventArgs)
         Public Event DocumentClosed As EventHandler(Of DocumentClosedEventArgs)
 
-        Friend Sub OnDocumentClosing(document As Document)
-            RaiseEvent DocumentClosing(Me, New DocumentClosingEventArgs(document))
+        Friend Sub OnDocumentClosing()
+            RaiseEvent DocumentClosing(Me, New DocumentClosingEventArgs())
         End Sub
 
         Friend Sub OnDocumentClosed()

@@ -289,7 +289,6 @@ Namespace Autodesk.Revit.DB
 
     Public Enum FloorFace
         Top = 0
-        Bottom = 1
     End Enum
 
     Partial Public Class Floor

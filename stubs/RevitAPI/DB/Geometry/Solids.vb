@@ -520,7 +520,6 @@ Namespace Autodesk.Revit.DB
         End Function
     End Class
 
-
     Partial Public Class FaceArray
         Inherits ObjectArray(Of Face)
 

@@ -3,9 +3,7 @@
 ' in-memory model. A new element takes its category from its type, its level from the caller, its
 ' host or the point (the highest level at or below it), and the parameters (with their values) of an
 ' element of the same type already in the model, as Revit's "Create Similar" does.
-Imports System.IO
 Imports System.Linq
-Imports System.Xml.Serialization
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.DB.Mechanical
 Imports Autodesk.Revit.DB.Plumbing
@@ -189,7 +187,7 @@ Namespace Autodesk.Revit.Creation
             If level IsNot Nothing Then record.LevelId = level.Id.IntegerValue
             For Each other In _document.Elements.Values
                 If other IsNot element AndAlso other.Record.TypeId = record.TypeId AndAlso TypeOf other Is T Then
-                    record.Parameters.AddRange(CopyOf(other.Record.Parameters))
+                    record.Parameters.AddRange(other.Record.Clone().Parameters)
                     Exit For
                 End If
             Next
@@ -234,16 +232,6 @@ Namespace Autodesk.Revit.Creation
         Private Shared Function DirectionAngle(direction As XYZ) As Double
             If direction Is Nothing OrElse Math.Abs(direction.X) + Math.Abs(direction.Y) < 0.000000001 Then Return 0
             Return Math.Atan2(direction.Y, direction.X)
-        End Function
-
-        Private Shared ReadOnly ParameterSerializer As New XmlSerializer(GetType(List(Of ParameterRecord)))
-
-        Private Shared Function CopyOf(parameters As List(Of ParameterRecord)) As List(Of ParameterRecord)
-            Using buffer As New MemoryStream()
-                ParameterSerializer.Serialize(buffer, parameters)
-                buffer.Position = 0
-                Return DirectCast(ParameterSerializer.Deserialize(buffer), List(Of ParameterRecord))
-            End Using
         End Function
     End Class
 

@@ -5,12 +5,8 @@ Imports RevitStandIn
 
 Namespace Autodesk.Revit.DB
 
-    Partial Public Class DatumPlane
-        Inherits Element
-    End Class
-
     Partial Public Class Level
-        Inherits DatumPlane
+        Inherits Element
 
         ''' <summary>Elevation above the project's base point, in feet.</summary>
         Public Property Elevation As Double
@@ -127,10 +123,6 @@ Namespace Autodesk.Revit.DB
 
     Partial Public Class RoofBase
         Inherits HostObject
-    End Class
-
-    Partial Public Class FootPrintRoof
-        Inherits RoofBase
     End Class
 
     Partial Public Class FaceWall

@@ -38,13 +38,6 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        Public ReadOnly Property GUID As Guid
-            Get
-                If Record.Guid = "" Then Throw New Autodesk.Revit.Exceptions.InvalidOperationException("The parameter is not a shared parameter.")
-                Return New Guid(Record.Guid)
-            End Get
-        End Property
-
         Public ReadOnly Property Id As ElementId
             Get
                 Return New ElementId(Record.BuiltIn)

@@ -19,20 +19,20 @@ Namespace RevitStandIn
 
         Private Shared ReadOnly Serializer As New XmlSerializer(GetType(ModelRecord))
 
-        Public Shared Function Load(path As String) As ModelRecord
+        Friend Shared Function Load(path As String) As ModelRecord
             Using reader As New StreamReader(path)
                 Return DirectCast(Serializer.Deserialize(reader), ModelRecord)
             End Using
         End Function
 
-        Public Sub Save(path As String)
+        Friend Sub Save(path As String)
             Using writer As New StreamWriter(path)
                 Serializer.Serialize(writer, Me)
             End Using
         End Sub
 
         ''' <summary>A deep copy, made by a round trip through the serializer.</summary>
-        Public Function Clone() As ModelRecord
+        Friend Function Clone() As ModelRecord
             Using buffer As New MemoryStream()
                 Serializer.Serialize(buffer, Me)
                 buffer.Position = 0
@@ -60,7 +60,7 @@ Namespace RevitStandIn
         <XmlElement("FamilyParameter")> Public FamilyParameters As New List(Of ParameterRecord)
 
         ''' <summary>A deep copy, made by a round trip through the serializer.</summary>
-        Public Function Clone() As ElementRecord
+        Friend Function Clone() As ElementRecord
             Dim model As New ModelRecord()
             model.Elements.Add(Me)
             Return model.Clone().Elements(0)

@@ -9,7 +9,6 @@
 ' is joined to.
 Imports System.ComponentModel
 Imports System.Globalization
-Imports System.IO
 Imports System.Xml.Serialization
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.DB.Architecture
@@ -198,7 +197,7 @@ Namespace Autodesk.Revit.DB
             If point.DistanceTo(first) <= Curve.Tolerance OrElse point.DistanceTo(last) <= Curve.Tolerance Then
                 Throw New Autodesk.Revit.Exceptions.ArgumentException("The break point is at an end of the curve.")
             End If
-            Dim copy = ConnectorRecord.CopyOf(Record)
+            Dim copy = Record.Clone()
             copy.Id = Document.NextElementId()
             copy.UniqueId = Nothing
             copy.Connectors.RemoveAll(Function(c) c.Index = 0)
@@ -382,16 +381,6 @@ Namespace RevitStandIn
                 element.Record.Connectors.Add(found)
             End If
             Return found
-        End Function
-
-        Private Shared ReadOnly Serializer As New XmlSerializer(GetType(ElementRecord))
-
-        Friend Shared Function CopyOf(record As ElementRecord) As ElementRecord
-            Using buffer As New MemoryStream()
-                Serializer.Serialize(buffer, record)
-                buffer.Position = 0
-                Return DirectCast(Serializer.Deserialize(buffer), ElementRecord)
-            End Using
         End Function
     End Class
 

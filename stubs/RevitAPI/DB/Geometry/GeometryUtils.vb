@@ -37,9 +37,7 @@ Namespace Autodesk.Revit.DB
         End Function
 
         Private Shared Function CopyWithHosted(document As Document, element As Element, newHost As Element, copied As List(Of ElementId)) As Element
-            Dim model As New ModelRecord()
-            model.Elements.Add(element.Record)
-            Dim record = model.Clone().Elements(0)
+            Dim record = element.Record.Clone()
             record.Id = document.NextElementId()
             record.UniqueId = Nothing
             If newHost IsNot Nothing Then record.HostId = newHost.Id.IntegerValue

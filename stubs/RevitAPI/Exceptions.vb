@@ -29,6 +29,13 @@ Namespace Autodesk.Revit.Exceptions
         End Sub
     End Class
 
+    Public Class OperationCanceledException
+        Inherits System.ApplicationException
+        Public Sub New(message As String)
+            MyBase.New(message)
+        End Sub
+    End Class
+
     Public Class ArgumentOutOfRangeException
         Inherits ArgumentException
         Public Sub New(parameterName As String)

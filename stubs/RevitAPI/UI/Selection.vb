@@ -171,18 +171,6 @@ Namespace Autodesk.Revit.UI.Selection
 
 End Namespace
 
-Namespace Autodesk.Revit.Exceptions
-
-    Public Class OperationCanceledException
-        Inherits System.ApplicationException
-
-        Public Sub New(message As String)
-            MyBase.New(message)
-        End Sub
-    End Class
-
-End Namespace
-
 Namespace Autodesk.Revit.DB
 
     ''' <summary>A reference to an element, as a pick gives it.</summary>

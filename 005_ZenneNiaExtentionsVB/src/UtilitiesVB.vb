@@ -87,7 +87,7 @@ Public Class UtilitiesVB
     ''' <summary>
     ''' SetCaptions localized
     ''' </summary>
-    Public Shared Sub SetCaptions(ByRef filter As ElementFilter)
+    Public Shared Sub SetCaptions(ByRef filter As Common.Controls.DataSerializations.ElementFilter)
         ' Every field's Caption is overwritten from its mlCode. Unlike the message helpers,
         ' exceptions here are not caught.
         For Each field As Field In filter.Fields

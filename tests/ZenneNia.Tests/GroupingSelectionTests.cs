@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Windows.Forms;
 using Xunit;
+using ZenneNia.Extentions.BIDGUI.Forms;
 using ZenneNia.Extentions.Common.Controls;
 using ZenneNia.Extentions.Common.Controls.DataSerializations;
 using ZenneNia.Extentions.Utilities;
@@ -86,6 +87,28 @@ namespace ZenneNia.Tests
         control.Init(filter, filter.DeserializeSelected());
         Assert.Equal(new[] { "Document", "Family+", "Level+", "Category" }, Items(control));
       }
+    }
+
+    [Fact]
+    public void AGroupCheckedInTheBidDataGroupingDialogOffersItsFieldsAndIsSavedWithThem()
+    {
+      ElementFilter filter = Filter();
+      filter.SerializeSelected(new ElementFilterSelected { Fields = new List<string> { "Level" }, Groups = new List<string> { "Common" } });
+
+      using (var form = new FormConfgirueGrouping(filter, filter.DeserializeSelected()))
+      {
+        form.Show();
+        ListView groups = (ListView)form.Controls.Find("listViewGroups", true)[0];
+        ListView fields = (ListView)form.Controls.Find("listViewFields", true)[0];
+        Assert.Equal(new[] { "Document", "Level", "Category", "Family" }, fields.Items.Cast<ListViewItem>().Select(x => (string)x.Tag));
+        groups.Items.Cast<ListViewItem>().Single(x => (string)x.Tag == "Mechanical").Checked = true;
+        Assert.Contains("System Name", fields.Items.Cast<ListViewItem>().Select(x => (string)x.Tag));
+        fields.Items.Cast<ListViewItem>().Single(x => (string)x.Tag == "System Name").Checked = true;
+        ((Button)form.Controls.Find("buttonOK", true)[0]).PerformClick();
+      }
+      ElementFilterSelected saved = filter.DeserializeSelected();
+      Assert.Equal(new[] { "Level", "System Name" }, saved.Fields);
+      Assert.Equal(new[] { "Common", "Mechanical" }, saved.Groups);
     }
 
     [Fact]

@@ -1,6 +1,7 @@
 using System.IO;
 using System.Windows.Forms;
 using System.Xml.Serialization;
+using ZenneNia.Extentions.Common.Controls;
 
 namespace ZenneNia.Extentions.Utilities
 {

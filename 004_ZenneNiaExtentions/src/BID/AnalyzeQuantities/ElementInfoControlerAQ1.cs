@@ -6,6 +6,7 @@ using ZenneNia.Extentions.Utilities;
 using TelveTor.ElementExtentions;
 using TelveTor.Global;
 using Autodesk.Revit.DB;
+using ElementFilter = ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilter;
 
 namespace ZenneNia.Extentions.BID.AnalyzeQuantities
 {

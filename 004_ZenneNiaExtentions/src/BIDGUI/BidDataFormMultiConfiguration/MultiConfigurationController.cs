@@ -9,6 +9,7 @@ namespace ZenneNia.Extentions.BIDGUI.BidDataFormMultiConfiguration
 
     using Autodesk.Revit.DB;
     using ZenneNia.Extentions.BIDGUI.BidDataFormInfoPersistance;
+    using ZenneNia.Extentions.Common.Controls.DataSerializations;
     using ZenneNia.Extentions.BIDGUI.UserControls;
     using ZenneNia.Extentions.Common.Controls;
     using ZenneNia.Extentions.Common.Forms;

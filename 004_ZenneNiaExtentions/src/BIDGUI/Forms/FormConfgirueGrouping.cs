@@ -1,5 +1,5 @@
 using System.Windows.Forms;
-using ZenneNia.Extentions.BIDGUI.BidDataFormInfoPersistance;
+using ZenneNia.Extentions.Common.Controls.DataSerializations;
 using ZenneNia.Extentions.BIDGUI.UserControls;
 using ZenneNia.Extentions.Common.Controls;
 

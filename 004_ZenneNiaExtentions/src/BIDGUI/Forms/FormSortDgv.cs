@@ -1,5 +1,6 @@
 using System.Windows.Forms;
 using ZenneNia.Extentions.BIDGUI.BidDataFormInfoPersistance;
+using ZenneNia.Extentions.Common.Controls.DataSerializations;
 using ZenneNia.Extentions.BIDGUI.UserControls;
 using ZenneNia.Extentions.Common.Controls;
 

@@ -28,6 +28,7 @@ using ZenneNia.MinEActions;
 using ZenneNia.Extentions.Utilities;
 using ZenneNia.Extentions.BIDGUI.CommandsController;
 using ZenneNia.Extentions.BIDGUI.BidDataFormInfoPersistance;
+using ZenneNia.Extentions.Common.Controls.DataSerializations;
 using ZenneNia.Extentions.BIDGUI.BidDataFormMultiConfiguration;
 using ZenneNia.Extentions.BIDGUI.ElementViewController;
 using ZenneNia.Extentions.BIDGUI.Forms;

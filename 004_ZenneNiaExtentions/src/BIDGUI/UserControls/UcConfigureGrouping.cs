@@ -2,7 +2,7 @@ using System;
 using System.ComponentModel;
 using System.Drawing;
 using System.Windows.Forms;
-using ZenneNia.Extentions.BIDGUI.BidDataFormInfoPersistance;
+using ZenneNia.Extentions.Common.Controls.DataSerializations;
 using Tallenex.Mui;
 using System.Linq;
 using System.Collections.Generic;

@@ -332,7 +332,7 @@ Partial Public Class ElementInserRules
 
             ' Compares against the enum name, not the localized label from
             ' TranslateHostTypeName, so oHostType must carry the name.
-            If RulesConfiguration.HostType.Face.ToString() = oHostType Then
+            If ByCategory.RulesConfiguration.HostType.Face.ToString() = oHostType Then
 
                 oFamilyInstance =
                   uiApp.ActiveUIDocument.Document.Create.
@@ -583,27 +583,27 @@ Partial Public Class ElementInserRules
     ''' name.
     ''' </summary>
     Friend Shared Function TranslateHostTypeName(
-   ByVal oHostType As RulesConfiguration.HostType) As String
+   ByVal oHostType As ByCategory.RulesConfiguration.HostType) As String
 
         Select Case oHostType
 
-            Case RulesConfiguration.HostType.LocationPoint
+            Case ByCategory.RulesConfiguration.HostType.LocationPoint
                 Return Localization.GetString("labelLocationPoint")
 
-            Case RulesConfiguration.HostType.Line
+            Case ByCategory.RulesConfiguration.HostType.Line
                 Return Localization.GetString("labelLine")
 
-            Case RulesConfiguration.HostType.Ceiling
+            Case ByCategory.RulesConfiguration.HostType.Ceiling
                 Return Localization.GetString("labelCeiling")
 
-            Case RulesConfiguration.HostType.Wall
+            Case ByCategory.RulesConfiguration.HostType.Wall
                 Return Localization.GetString("labelWall")
 
-            Case RulesConfiguration.HostType.Face
+            Case ByCategory.RulesConfiguration.HostType.Face
                 Return Localization.GetString("labelFace")
 
 
-            Case RulesConfiguration.HostType.AreaPlan
+            Case ByCategory.RulesConfiguration.HostType.AreaPlan
                 Return Localization.GetString("labelAreaPlan")
 
             Case Else
@@ -614,7 +614,7 @@ Partial Public Class ElementInserRules
     End Function
 
     Friend Shared Function TranslateHostTypeName(
-          ByVal hostTypeString As String) As RulesConfiguration.HostType
+          ByVal hostTypeString As String) As ByCategory.RulesConfiguration.HostType
 
         ' No Case Else, so a string matching none of the labels returns the HostType member
         ' with value 0. An enum name that the other overload passed through unchanged does not
@@ -623,24 +623,24 @@ Partial Public Class ElementInserRules
 
             Case Localization.GetString("labelLocationPoint")
 
-                Return RulesConfiguration.HostType.LocationPoint
+                Return ByCategory.RulesConfiguration.HostType.LocationPoint
 
             Case Localization.GetString("labelLine")
-                Return RulesConfiguration.HostType.Line
+                Return ByCategory.RulesConfiguration.HostType.Line
 
             Case Localization.GetString("labelCeiling")
-                Return RulesConfiguration.HostType.Ceiling
+                Return ByCategory.RulesConfiguration.HostType.Ceiling
 
 
             Case Localization.GetString("labelWall")
-                Return RulesConfiguration.HostType.Wall
+                Return ByCategory.RulesConfiguration.HostType.Wall
 
             Case Localization.GetString("labelFace")
-                Return RulesConfiguration.HostType.Face
+                Return ByCategory.RulesConfiguration.HostType.Face
 
 
             Case Localization.GetString("labelAreaPlan")
-                Return RulesConfiguration.HostType.AreaPlan
+                Return ByCategory.RulesConfiguration.HostType.AreaPlan
 
         End Select
 

@@ -59,11 +59,11 @@ Partial Public Class ElementInserRules
     Private Sub InsetElements2Wall(ByVal uiApp As UIApplication, ByRef oElementSet As InsertedElementData, ByVal oFamilySymbol As FamilySymbol, _
                          ByVal HorizontalOffset As Double, ByVal elevation As Double, ByVal offset As Double, _
                      ByVal _justification As Justification,
-                     ByVal hostType As RulesConfiguration.HostType,
-                     ByVal _layoutRule As RulesConfiguration.LayoutRule,
+                     ByVal hostType As ByCategory.RulesConfiguration.HostType,
+                     ByVal _layoutRule As ByCategory.RulesConfiguration.LayoutRule,
                       ByVal number As Integer,
                        ByVal distance As Double,
-                       ByVal _layoutDirection As RulesConfiguration.LayoutDirection)
+                       ByVal _layoutDirection As ByCategory.RulesConfiguration.LayoutDirection)
 
         Dim relatedElements As List(Of DataRow) = Nothing
         ' One ParameterChanger serves every row and every inserted instance.
@@ -72,7 +72,7 @@ Partial Public Class ElementInserRules
         Dim zVector As New XYZ(0, 0, 1)
 
         Dim direction As Double = 1
-        If _layoutDirection = RulesConfiguration.LayoutDirection.Up Then direction = -1
+        If _layoutDirection = ByCategory.RulesConfiguration.LayoutDirection.Up Then direction = -1
 
         Try
 
@@ -167,7 +167,7 @@ Partial Public Class ElementInserRules
                 Dim local_justification As Justification
                 local_justification = _justification
 
-                Dim local_layoutRule As RulesConfiguration.LayoutRule
+                Dim local_layoutRule As ByCategory.RulesConfiguration.LayoutRule
                 local_layoutRule = _layoutRule
 
                 Dim local_namberOfRows As Integer
@@ -220,7 +220,7 @@ Partial Public Class ElementInserRules
                 If Math.Abs(tSpEndPoint1.DistanceTo(tSpEndPoint2)) < 0.001 Then
 
                     local_justification = Justification.Center
-                    local_layoutRule = RulesConfiguration.LayoutRule.Single
+                    local_layoutRule = ByCategory.RulesConfiguration.LayoutRule.Single
                     local_namberOfRows = 1
                 End If
 
@@ -260,7 +260,7 @@ Partial Public Class ElementInserRules
                 'Сдвиг нулевой точки согласно расположения
                 '(расположение назад или вперед)
 
-                If _layoutDirection = RulesConfiguration.LayoutDirection.Down Then
+                If _layoutDirection = ByCategory.RulesConfiguration.LayoutDirection.Down Then
                     ' Down reverses the layout direction, so the base line runs from the start
                     ' point back along the boundary.
                     tSpVerticalDirection *= -1
@@ -282,7 +282,7 @@ Partial Public Class ElementInserRules
                 Dim flip As Boolean = False
 
                 ' flip is true only for Single layout, including the collapsed case above.
-                If local_layoutRule = RulesConfiguration.LayoutRule.Single Then
+                If local_layoutRule = ByCategory.RulesConfiguration.LayoutRule.Single Then
                     flip = True
                 End If
 
@@ -301,14 +301,14 @@ Partial Public Class ElementInserRules
                 ' Up passes Center. Every other justification passes Begin. A Distributed row
                 ' whose direction is neither Up nor Down gets no points and is skipped below.
                 If local_justification = Justification.Distributed Then
-                    If _layoutDirection = RulesConfiguration.LayoutDirection.Down Then
+                    If _layoutDirection = ByCategory.RulesConfiguration.LayoutDirection.Down Then
 
                         'insert in start and end points
                         insertPoints =
                             GetPointsOnLine_new(baseHLine, 0, 0, flip, local_namberOfRows, distance, _
                                                 Justification.Distributed)
 
-                    ElseIf _layoutDirection = RulesConfiguration.LayoutDirection.Up Then
+                    ElseIf _layoutDirection = ByCategory.RulesConfiguration.LayoutDirection.Up Then
 
                         insertPoints =
                         GetPointsOnLine_new(baseHLine, 0, 0, flip, local_namberOfRows, distance, _
@@ -336,18 +336,18 @@ Partial Public Class ElementInserRules
                 For k = 0 To insertPoints.Count - 1
 
                     Try
-                        If hostType = RulesConfiguration.HostType.Face Then
+                        If hostType = ByCategory.RulesConfiguration.HostType.Face Then
                             InsetElementFace(uiApp, oFamilySymbol, oRelatedWall, insertPoints(k), _
                                              oSpatialElement, elevation, oSpWallBoundary, tmpFamilyInstance)
-                        ElseIf hostType = RulesConfiguration.HostType.Wall Then
+                        ElseIf hostType = ByCategory.RulesConfiguration.HostType.Wall Then
 
                             InsetElementWall(uiApp, oFamilySymbol, oRelatedWall, insertPoints(k), oSpatialElementPoint, elevation, oSpWallBoundary,
                                              LevelUtils.Level(oFamilyInstance), tmpFamilyInstance, oSpatialElement)
-                        ElseIf hostType = RulesConfiguration.HostType.Place Then
+                        ElseIf hostType = ByCategory.RulesConfiguration.HostType.Place Then
                             InsetElementPoint(uiApp, oFamilySymbol, insertPoints(k), oFamilyInstance, oRelatedWall, _
                                               oSpatialElement, oSpWallBoundary, offset, elevation, tmpFamilyInstance)
 
-                        ElseIf hostType = RulesConfiguration.HostType.Line Then
+                        ElseIf hostType = ByCategory.RulesConfiguration.HostType.Line Then
                             ' Segments need a previous point, so the first point only starts
                             ' the chain. n points give n-1 instances, and a single point gives
                             ' none.
@@ -392,7 +392,7 @@ Partial Public Class ElementInserRules
                                     ByRef relatedFamilyInstance As FamilyInstance,
                                     ByRef oElementSet As ElementSet,
                                     ByRef oParameterChanger As ParameterChanger,
-                                    ByVal hostType As RulesConfiguration.HostType,
+                                    ByVal hostType As ByCategory.RulesConfiguration.HostType,
                                     ByVal offset As Double)
         Try
 
@@ -446,7 +446,7 @@ Partial Public Class ElementInserRules
                                     ByRef relatedFamilyInstance As FamilyInstance,
                                     ByRef oElementSet As InsertedElementData,
                                     ByRef oParameterChanger As ParameterChanger,
-                                    ByVal hostType As RulesConfiguration.HostType,
+                                    ByVal hostType As ByCategory.RulesConfiguration.HostType,
                            ByVal offset As Double)
         Try
 

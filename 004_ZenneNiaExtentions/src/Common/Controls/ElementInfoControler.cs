@@ -4,7 +4,6 @@ using System.Windows.Forms;
 
 using ZenneNia.Extentions.Common;
 using ZenneNia.Extentions.Common.Controls.DataSerializations;
-using ZenneNia.Extentions.Common.Controls.FieldAdapters;
 using TelveTor.ElementExtentions;
 using TelveTor.ElementUtils;
 using TelveTor.DebugUtilities;

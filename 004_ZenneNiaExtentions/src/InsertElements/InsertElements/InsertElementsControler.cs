@@ -294,7 +294,7 @@ namespace ZenneNia.Extentions.InsertElements.InsertElements
         public static DataTable GetConnect2CategoryData( Document doc, string mode )
         {
 
-            var table = RuleParameters.RuleParameterSet.GetKeyValuesDataTable( );
+            var table = Common.Serializations.RuleParameters.RuleParameterSet.GetKeyValuesDataTable( );
 
             table.Rows.Add( "-1", Localization.GetString( "labelEverything" ) );
 

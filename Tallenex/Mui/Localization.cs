@@ -23,6 +23,12 @@ namespace Tallenex.Mui
             return resources.GetString(key) ?? defaultValue;
         }
 
+        /// <summary>The entry with the values put into its {0}, {1}, ... places.</summary>
+        public static string GetString(string key, params string[] args)
+        {
+            return string.Format(GetString(key), args);
+        }
+
         /// <summary>
         /// Sets the text of a form or user control and of the controls and menu items in it, from the entries
         /// "TypeName.ControlName" (the root's own text: "TypeName"); controls without an entry keep their text.

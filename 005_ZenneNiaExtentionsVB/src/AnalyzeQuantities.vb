@@ -23,6 +23,7 @@ Imports Autodesk.Revit.DB.Electrical
 
 Imports Autodesk.Revit.UI
 Imports Autodesk.Revit.UI.Selection
+Imports Parameter = Autodesk.Revit.DB.Parameter
 
 ''' <summary>Functionality for quantity analysis</summary>
 Public Class AnalyzeQuantities
@@ -931,7 +932,7 @@ Public Class AnalyzeQuantities
                         If oLegendBlock.Family.Arrayed.Count > 0 Then
                             DocumentUtils.DeleteElements(_uiApp.ActiveUIDocument.Document, _
                                              (From uid As euid In oLegendBlock.Family.Arrayed _
-                                             Where Not oLegendBlock.Family.Selected.Any(Function(x) x.UID = uid.UID)).Select(Function(uid) uid.UID).ToList(Of String))
+                                             Where Not oLegendBlock.Family.Selected.Any(Function(x) x.UID = uid.UID)).Select(Function(uid) uid.UID).ToList())
                         End If
                     End If
                 Catch ex As Exception
@@ -942,7 +943,7 @@ Public Class AnalyzeQuantities
                         If oLegendBlock.Grouping.Arrayed.Count > 0 Then
                             DocumentUtils.DeleteElements(_uiApp.ActiveUIDocument.Document, _
                                              (From uid As euid In oLegendBlock.Grouping.Arrayed _
-                                             Where Not oLegendBlock.Grouping.Selected.Any(Function(x) x.UID = uid.UID)).Select(Function(uid) uid.UID).ToList(Of String))
+                                             Where Not oLegendBlock.Grouping.Selected.Any(Function(x) x.UID = uid.UID)).Select(Function(uid) uid.UID).ToList())
                         End If
                     End If
                 Catch ex As Exception
@@ -953,7 +954,7 @@ Public Class AnalyzeQuantities
                         If oLegendBlock.Quantity.Arrayed.Count > 0 Then
                             DocumentUtils.DeleteElements(_uiApp.ActiveUIDocument.Document, _
                                              (From uid As euid In oLegendBlock.Quantity.Arrayed _
-                                             Where Not oLegendBlock.Quantity.Selected.Any(Function(x) x.UID = uid.UID)).Select(Function(uid) uid.UID).ToList(Of String))
+                                             Where Not oLegendBlock.Quantity.Selected.Any(Function(x) x.UID = uid.UID)).Select(Function(uid) uid.UID).ToList())
                         End If
                     End If
                 Catch ex As Exception

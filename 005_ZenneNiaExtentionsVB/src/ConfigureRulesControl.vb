@@ -144,7 +144,7 @@ Class ConfigureRulesControl
         Dim ubyId = filterSelected.GetMaxSelectedByDeep
         UtilitiesVB.SetCaptions(filter)
 
-        Dim configureGroupingForm As New Forms.FormConfgirueFilter(filter, filterSelected, buttonConfigureGrouping.Text)
+        Dim configureGroupingForm As New Global.ZenneNia.Extentions.BIDGUI.Forms.FormConfgirueGrouping(filter, filterSelected, buttonConfigureGrouping.Text)
 
         configureGroupingForm.ShowDialog()
 

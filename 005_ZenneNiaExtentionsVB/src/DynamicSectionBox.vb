@@ -56,13 +56,13 @@ Public Class DynamicSectionBox
 			Dim elevationTop As Double
 			Dim bb As New BoundingBoxXYZ With {.Min = TelveTor.Geometry.BoundingBoxUtils.GetSectionBox(view3d).Min, .Max = TelveTor.Geometry.BoundingBoxUtils.GetSectionBox(view3d).Max, .Enabled = False}
 
-			Dim selectedLevels = GetLevels(filter, elementSet)
+			Dim selectedLevels = MyBid.GetLevels(filter, elementSet)
 
 			Dim elevationBottom As Double
 
 
 
-			Dim levels = GetElements(doc.Application, GetType(Level))
+			Dim levels = MyBid.GetElements(doc.Application, GetType(Level))
 			Dim revitLevels = From el In levels Select DirectCast(el.Element, Level)
 			selectedLevels = selectedLevels.OrderBy(Function(level) level.ProjectElevation)
 			' With no selected levels, every level in the document is used.

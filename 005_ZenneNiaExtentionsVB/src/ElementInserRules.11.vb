@@ -482,7 +482,7 @@ ExitPro:
                                                      ByVal fixNumber As Boolean, _
                                                      ByVal number As Integer, _
                                                      ByVal distance As Double, _
-                                                     ByVal _justification As InsertElements.InsertElements.Justification, _
+                                                     ByVal _justification As Global.ZenneNia.Extentions.InsertElements.InsertElements.Justification, _
                                                      Optional ByRef rest As Double = 0, _
                                                      Optional ByRef segmentLength As Double = 0) As List(Of XYZ)
 

@@ -4,7 +4,7 @@ Imports ZenneNia.Extentions.MEP.Common
 Imports ZenneNia.Extentions.Common.Serializations
 
 Partial Public Class ElementInserRules
-    Inherits InsertElements.InsertElements.ElementInserRules
+    Inherits Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRules
 
     ''' <summary>
     ''' Picks the distance parameter from the rule's "ConnectionType" value: "H" gives the

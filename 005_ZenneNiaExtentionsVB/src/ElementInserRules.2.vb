@@ -189,7 +189,7 @@ Partial Public Class ElementInserRules
                             DocumentRefreshUtils. _
                                  RegenerateDocument(uiApp)
 
-                        Case HostType.S
+                        Case HostType.Spatial
                             InsetUnderWindow2SpatialElement(uiApp,
                                 item.RelatedElement,
                                     item.FamilySymbol,

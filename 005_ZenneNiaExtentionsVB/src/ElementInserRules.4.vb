@@ -22,7 +22,7 @@ Imports ZenneNia.Extentions.InsertElements.InsertElements
 Imports ZenneNia.Extentions.InsertElements.InsertElements.SEExtensionOption
 
 Partial Public Class ElementInserRules
-    Inherits InsertElements.InsertElements.ElementInserRules
+    Inherits Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRules
 
     Public Sub InsetElementsLintel(uiApp As UIApplication, oFamilySymbolSet As HashSet(Of FamilySymbol), _
                                    oElementSet As ElementSet, oRuleParameterSet As RuleParameterSet)

@@ -12,7 +12,7 @@ Imports ZenneNia.Extentions.InsertElements
 Imports ZenneNia.UnitUtilities
 
 Partial Public Class ElementInserRules
-    Inherits InsertElements.InsertElements.ElementInserRules
+    Inherits Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRules
 
 
     ''' <summary>
@@ -26,10 +26,10 @@ Partial Public Class ElementInserRules
         Dim insertlen As Double
         Dim insertlen_sum As Double
         Dim lengthOffsetFormat As Double
-        Dim justification As InsertElements.InsertElements.Justification
+        Dim justification As Global.ZenneNia.Extentions.InsertElements.InsertElements.Justification
         Dim offset As Double
-        Dim layoutDirection As InsertElements.ByCategory.RulesConfiguration.LayoutDirection
-        Dim layoutRule As InsertElements.ByCategory.RulesConfiguration.LayoutRule
+        Dim layoutDirection As Global.ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration.LayoutDirection
+        Dim layoutRule As Global.ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration.LayoutRule
         Dim layoutConstL As Boolean
         Dim layoutVal As String
         Dim justifVal As String
@@ -61,9 +61,9 @@ Partial Public Class ElementInserRules
 
         If insertlen_sum > 0.0001 Then Exit Sub
         Select Case layoutRule
-            Case InsertElements.ByCategory.RulesConfiguration.LayoutRule.Spacing
+            Case Global.ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration.LayoutRule.Spacing
                 layoutNumberValue = layoutVal
-            Case InsertElements.ByCategory.RulesConfiguration.LayoutRule.Number
+            Case Global.ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration.LayoutRule.Number
                 layoutNumber = layoutVal
                 layoutConstL = True
         End Select

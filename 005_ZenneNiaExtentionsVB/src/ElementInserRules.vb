@@ -23,7 +23,7 @@ Imports ZenneNia.Extentions
 #End Region
 
 Partial Public Class ElementInserRules
-	Inherits InsertElements.InsertElements.ElementInserRules
+	Inherits Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRules
 
        Private _controler As InsertElementsControler
        Public _ruleParameterSet As RuleParameterSet

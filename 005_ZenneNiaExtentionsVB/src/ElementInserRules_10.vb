@@ -257,7 +257,7 @@ Partial Public Class ElementInserRules
                 ' at its lower end, whatever the drawn direction.
                 If elPoint1.Z > elPoint2.Z Then line = LineUtils.NewLineBound(elPoint2, elPoint1)
 
-                Dim listOfInsertionPoints As List(Of XYZ) = GetPointsOnLine_new(line, SEExtension_api, Elevation_api, IsArray, count, linearSpacingAPI, justificationEnm, SEExtensionOption:=SEExtensionOption.None)
+                Dim listOfInsertionPoints As List(Of XYZ) = GetPointsOnLine_new(line, SEExtension_api, Elevation_api, IsArray, count, linearSpacingAPI, justificationEnm, optSE:=SEExtensionOption.None)
                 If listOfInsertionPoints Is Nothing = True Then Continue For
 
                 Dim ourId As Guid = Guid.NewGuid
@@ -297,10 +297,10 @@ Partial Public Class ElementInserRules
                     ' Face-specific processing runs only when GetInsertionData found a face.
                     If oFace Is Nothing = False Then
 
-                        ' Hosts in the listed categories use the overload without
-                        ' rewriteParameters. All other hosts pass rewriteParameters on.
+                        ' Hosts in the listed categories keep their own parameters (rewriteParameters
+                        ' False). All other hosts pass rewriteParameters on.
                         If oElement.Category.Id.IntegerValue = sleeve_pipe OrElse oElement.Category.Id.IntegerValue = sleeve_cable_tray OrElse oElement.Category.Id.IntegerValue = wall OrElse oElement.Category.Id.IntegerValue = floor OrElse oElement.Category.Id.IntegerValue = generic Then
-                            ProceedFaceFamilyInstance(uiApp, oElement, oFamilyInstance, oElementSet, cc, True)
+                            ProceedFaceFamilyInstance(uiApp, oElement, oFamilyInstance, cc, oElementSet, True, False)
                         Else
                             ProceedFaceFamilyInstance(uiApp, oElement, oFamilyInstance, cc, oElementSet, True, rewriteParameters)
                         End If
@@ -424,7 +424,7 @@ Partial Public Class ElementInserRules
                 'For vertitcal face
                 Dim vectorCurve2 As XYZ = VectorCurve.CrossProduct(New XYZ(0, 0, 1)).Normalize
 
-                Dim listOfInsertionPoints As List(Of XYZ) = GetPointsOnLine_new(curve, SEExtension_api, SEExtensionInt_api, IsArray, count, linearSpacing_api, justificationEnm, SEExtensionOption:=SEExtensionOption.None)
+                Dim listOfInsertionPoints As List(Of XYZ) = GetPointsOnLine_new(curve, SEExtension_api, SEExtensionInt_api, IsArray, count, linearSpacing_api, justificationEnm, optSE:=SEExtensionOption.None)
 
                 If listOfInsertionPoints Is Nothing = True Then Continue For
 

@@ -5,6 +5,7 @@ Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.DB.Architecture
 Imports Autodesk.Revit.DB.Mechanical
 Imports Autodesk.Revit.UI
+Imports Parameter = Autodesk.Revit.DB.Parameter
 
 Imports HWND = System.IntPtr
 

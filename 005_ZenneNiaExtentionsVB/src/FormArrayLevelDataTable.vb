@@ -2,6 +2,7 @@
 
 Imports System.Windows.Forms
 Imports Autodesk.Revit.DB
+Imports Parameter = Autodesk.Revit.DB.Parameter
 Imports Tallenex.Mui
 Imports ZenneNia.Extentions
 Imports ZenneNia.Extentions.Common

@@ -6,6 +6,8 @@ Imports ZenneNia.Extentions.Common
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.DB.Architecture
 Imports Autodesk.Revit.UI
+Imports Parameter = Autodesk.Revit.DB.Parameter
+Imports ParameterType = Autodesk.Revit.DB.ParameterType
 
 
 Partial Class FormElementsBidInsert

@@ -1729,7 +1729,7 @@ Public Class InsertElementsControler
     InitRulesConfiguration(libraryLocation)
 
     Try
-      For Each item As ZenneNia.Extentions.InsertElements.InsertElements.RulesConfigurationChangesItem In _configurationChanges.Items
+      For Each item As RulesConfigurationChangesItem In _configurationChanges.Items
         ' One item failing Check is enough to move every selected component back.
         If item.Check(_rulesConfiguration) = False Then
           Remove(True)

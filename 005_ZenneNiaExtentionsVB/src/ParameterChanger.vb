@@ -1,4 +1,5 @@
 Imports TelveTor.ElementUtils
+Imports ZenneNia.Extentions.Common.Controls
 
 Public Class ParameterChanger
 
@@ -255,7 +256,7 @@ Public Class Rule
 
         ' When no rules list is returned for the library location, the fixed set below is used
         ' instead.
-        Dim rulesList = InsertElements.InsertElements.InsertElementsControler.GetRulesList(_libraryLocation)
+        Dim rulesList = Global.ZenneNia.Extentions.InsertElements.InsertElements.InsertElementsControler.GetRulesList(_libraryLocation)
 
         If rulesList IsNot Nothing Then
 
@@ -267,27 +268,27 @@ Public Class Rule
             Next
         Else
 
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_LocationPoint, Mui.Localization.GetString("labelLocationPoint"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_Plinth, Mui.Localization.GetString("labelPlinth"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_Ceiling, Mui.Localization.GetString("labelCeiling"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_NearDoor, Mui.Localization.GetString("labelNearDoors"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_LocationPoint, Mui.Localization.GetString("labelLocationPoint"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_Plinth, Mui.Localization.GetString("labelPlinth"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_Ceiling, Mui.Localization.GetString("labelCeiling"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_NearDoor, Mui.Localization.GetString("labelNearDoors"))
 
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_FaceCurveIntersection, Mui.Localization.GetString("labelFaceCurveIntersection"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_LocationPointBottom, Mui.Localization.GetString("labelLocationPointBottom"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_LocationPointTop, Mui.Localization.GetString("labelLocationPointTop"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_ColumnBeamConnection, Mui.Localization.GetString("labelColumnBeamConnection"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_Lintel, Mui.Localization.GetString("labelLintel"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_LocationLineBottomFace, Mui.Localization.GetString("labelLocationLineBottomFace"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_LocationLineTopFace, Mui.Localization.GetString("labelLocationLineTopFace"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_LocationLine, Mui.Localization.GetString("labelLocationLine"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_FaceCurveIntersection, Mui.Localization.GetString("labelFaceCurveIntersection"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_LocationPointBottom, Mui.Localization.GetString("labelLocationPointBottom"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_LocationPointTop, Mui.Localization.GetString("labelLocationPointTop"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_ColumnBeamConnection, Mui.Localization.GetString("labelColumnBeamConnection"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_Lintel, Mui.Localization.GetString("labelLintel"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_LocationLineBottomFace, Mui.Localization.GetString("labelLocationLineBottomFace"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_LocationLineTopFace, Mui.Localization.GetString("labelLocationLineTopFace"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_LocationLine, Mui.Localization.GetString("labelLocationLine"))
 
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_UnderWindowsPower, Mui.Localization.GetString("labelUnderWindowsPower"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_UnderWindowsPower1, Mui.Localization.GetString("labelUnderWindowsPower1"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_UnderWindowsPower3, Mui.Localization.GetString("labelUnderWindowsPower3"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_LocationLineVertical, Mui.Localization.GetString("labelLocationLineVertical"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_UnderWindowsPower, Mui.Localization.GetString("labelUnderWindowsPower"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_UnderWindowsPower1, Mui.Localization.GetString("labelUnderWindowsPower1"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_UnderWindowsPower3, Mui.Localization.GetString("labelUnderWindowsPower3"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_LocationLineVertical, Mui.Localization.GetString("labelLocationLineVertical"))
             ' The label key differs from the enum member name here.
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_QuoinerstoneSplitterCurves, Mui.Localization.GetString("labelSplitMEPcurves"))
-            dt.Rows.Add(InsertElements.InsertElements.ElementInserRulesType.En_ElementInWalls, Mui.Localization.GetString("labelElementsInWall"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_QuoinerstoneSplitterCurves, Mui.Localization.GetString("labelSplitMEPcurves"))
+            dt.Rows.Add(Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRulesType.En_ElementInWalls, Mui.Localization.GetString("labelElementsInWall"))
         End If
 
         dt.DefaultView.Sort = "Name"

@@ -7,4 +7,5 @@ Public Enum TreeViewNodeCommandType
     ShowChildFieldsData = 5
     GetChildRoomNumbers = 4
     Filter = 1
+    ActiveNode = 7
 End Enum

@@ -4,6 +4,7 @@ Imports System.Data.SqlClient
 Imports System.Windows.Forms
 Imports System.Xml
 Imports Autodesk.Revit.DB
+Imports View = Autodesk.Revit.DB.View
 Imports Autodesk.Revit.UI
 Imports Autodesk.Revit
 Imports Autodesk.Revit.DB.Architecture
@@ -115,7 +116,7 @@ Namespace PelreLiaSerialization
             Dim oBidLegendBlock As New jalleTiaLegendBlock(True)
             If uiApp.ActiveUIDocument.Document.ActiveView.ViewType = ViewType.Legend Then
                 Dim oView As View = uiApp.ActiveUIDocument.Document.ActiveView
-                Dim oParameter As Parameter = oView.Parameter(AnalyzeQuantities.BidLegendBlock)
+                Dim oParameter As Autodesk.Revit.DB.Parameter = oView.Parameter(AnalyzeQuantities.BidLegendBlock)
                 ' Adds the shared text parameter to views. The block stays empty for this call.
                 If oParameter Is Nothing Then
                     'add parameter
@@ -151,7 +152,7 @@ Namespace PelreLiaSerialization
         ''' parameter needs an open Transaction.
         ''' </summary>
         Public Sub SaveData(ByVal oView As View)
-            Dim oParameter As Parameter = oView.Parameter(AnalyzeQuantities.BidLegendBlock)
+            Dim oParameter As Autodesk.Revit.DB.Parameter = oView.Parameter(AnalyzeQuantities.BidLegendBlock)
             If oParameter IsNot Nothing Then
                 If oParameter.StorageType = StorageType.String Then
                     Dim sValue As String

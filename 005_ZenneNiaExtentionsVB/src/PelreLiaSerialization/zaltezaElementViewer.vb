@@ -359,7 +359,7 @@ Namespace PelreLiaSerialization
                         Me.Elements.Parameters.Add(New Parameter(oRow("Name"), True, ParameterType.System, "", True, "", ""))
                     End If
                 Else
-                    AddColumnElements(oElementsDataTable, oRow)
+                    Utilities.AddColumnElements(oElementsDataTable, oRow)
                     Me.Elements.Parameters.Add(New Parameter(oRow("Name").ToString(), oRow("ParameterType").ToString(), False, oRow("ParameterGroup").ToString(),
                                                              CType(oRow("IsReadOnly"), Boolean),
                                                              oRow("DisplayUnitType").ToString(),
@@ -371,7 +371,7 @@ Namespace PelreLiaSerialization
                         If Not TypeOf oRow("DisplayUnitType") Is DBNull Then
                             If oRow("DisplayUnitType") = "Invalid" Then Continue For
                         End If
-                        AddColumnElements(oParametersDataTable, oRow)
+                        Utilities.AddColumnElements(oParametersDataTable, oRow)
                     End If
                 End If
             Next

@@ -32,6 +32,7 @@ Namespace Autodesk.Revit.DB
         OST_Levels = -2000240
         OST_Assemblies = -2000267
         OST_Views = -2000279
+        OST_TextNotes = -2000300
         OST_CurtaSystem = -2000340
         OST_CLines = -2000530
         OST_RasterImages = -2000560

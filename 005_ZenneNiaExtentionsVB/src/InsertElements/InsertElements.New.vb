@@ -1,0 +1,17 @@
+Imports Autodesk.Revit.UI
+
+Namespace InsertElements
+Partial Public Class InsertElements
+    ''' <summary>
+    ''' The library location holds the rules files the insert control reads; the transaction group
+    ''' name captions the forms. Each instance registers its modeless updater under its own id.
+    ''' </summary>
+    Public Sub New(ByVal uiApp As UIApplication, ByVal transactionGroupName As String, ByVal libraryLocation As String)
+        _uiApp = uiApp
+        _transactionGroupName = transactionGroupName
+        _libraryLocation = libraryLocation
+        selectedComponentsIdList = New Dictionary(Of Integer, Integer)
+        updaterIDGuid = Guid.NewGuid()
+    End Sub
+End Class
+End Namespace

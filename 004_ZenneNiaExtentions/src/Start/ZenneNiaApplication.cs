@@ -11,6 +11,7 @@ namespace ZenneNia.Extentions.Start
     {
       RibbonPanel panel = application.CreateRibbonPanel("ZenneNia");
       AddButton<ConvertToFaceBasedCommand>(panel, "Wall-based to\nface-based");
+      AddButton<CalculationStandardCommand>(panel, "Calculation\nstandard");
       return Result.Succeeded;
     }
 

@@ -56,10 +56,11 @@ namespace ZenneNia.Extentions.Utilities
         /// <summary>
         /// Finds or creates the definitions in the group of the shared parameter file (a bare file name is
         /// a file in the add-in's folder, made when missing; an empty group is the add-in's name).
-        /// createProjectParameterBinding binds those not bound yet to their categories; rebind also binds
+        /// createFamilyParameterBinding (the binding for the categories' family instances) and
+        /// createProjectParameterBinding bind those not bound yet to their categories; rebind also binds
         /// those and adds the categories to the bindings already there. The application's shared
-        /// parameter file is set back afterwards. The callers work on projects: the family binding,
-        /// force, addToGroundFloorConstruction and assignToTableColumns have no effect here.
+        /// parameter file is set back afterwards. The callers work on projects: force,
+        /// addToGroundFloorConstruction and assignToTableColumns have no effect here.
         /// </summary>
         public static void CreateSharedParametersNew(Document document, string sharedParametersFile, string groupName,
             Dictionary<string, Definition> definitions, bool createFamilyParameterBinding = false, bool createProjectParameterBinding = true,
@@ -93,7 +94,7 @@ namespace ZenneNia.Extentions.Utilities
                         external = (ExternalDefinition)group.Definitions.Create(options);
                     }
 
-                    if ((createProjectParameterBinding || rebind) && Bind(document, external, definition.Categories, !definition.TypeBinding, definition.Group, rebind))
+                    if ((createFamilyParameterBinding || createProjectParameterBinding || rebind) && Bind(document, external, definition.Categories, !definition.TypeBinding, definition.Group, rebind))
                         CreatedParameters += definition.Name + "\n";
                     else
                         ExistingParameters += definition.Name + "\n";

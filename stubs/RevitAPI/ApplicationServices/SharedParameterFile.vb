@@ -31,6 +31,7 @@ Namespace Autodesk.Revit.DB
                         If groupsById.TryGetValue(Field(paramColumns, fields, "GROUP"), group) Then group.Definitions.Items.Add(New ExternalDefinition(record))
                 End Select
             Next
+            Attach(filename)
         End Sub
 
         Private Shared Function Field(columns As String(), fields As String(), name As String) As String

@@ -3,7 +3,7 @@ namespace ZenneNia.Extentions.InsertElements.InsertElements
     /// <summary>
     /// Where inserted elements sit along their line. The rules configuration grid offers Start,
     /// Center, End_ and StartEnd (stored as numbers); the placement rules read them under their
-    /// own names, which are therefore the same values.
+    /// own names, which are therefore the same values (Left is the start side, Right the end side).
     /// </summary>
     public enum Justification
     {
@@ -17,7 +17,7 @@ namespace ZenneNia.Extentions.InsertElements.InsertElements
         Finish = End_,
         Middle = 4,
         Distributed = 5,
-        Left = 6,
-        Right = 7
+        Left = Start,
+        Right = End_
     }
 }

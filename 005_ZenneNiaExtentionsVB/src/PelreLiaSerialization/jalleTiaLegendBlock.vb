@@ -124,7 +124,7 @@ Namespace PelreLiaSerialization
                     Dim oCategory As Category = uiApp.ActiveUIDocument.Document.Settings.Categories(BuiltInCategory.OST_Views)
                     Dim oCategorySet As CategorySet = uiApp.Application.Create.NewCategorySet()
                     oCategorySet.Insert(oCategory)
-                    d(AnalyzeQuantities.BidLegendBlock) = New ZenneNia.Extentions.Utilities.SharedParameters.Definition(AnalyzeQuantities.BidLegendBlock, ParameterType.Text, oCategorySet, False)
+                    d(AnalyzeQuantities.BidLegendBlock) = New ZenneNia.Extentions.Utilities.SharedParameters.Definition(AnalyzeQuantities.BidLegendBlock, Autodesk.Revit.DB.ParameterType.Text, oCategorySet, False)
                     Dim oSubTransaction As New SubTransaction(uiApp.ActiveUIDocument.Document)
                     ' SubTransaction.Start only succeeds inside an open Transaction. Otherwise the
                     ' parameter is not created.

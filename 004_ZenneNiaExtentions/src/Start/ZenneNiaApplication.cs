@@ -12,6 +12,9 @@ namespace ZenneNia.Extentions.Start
       RibbonPanel panel = application.CreateRibbonPanel("ZenneNia");
       AddButton<ConvertToFaceBasedCommand>(panel, "Wall-based to\nface-based");
       AddButton<CalculationStandardCommand>(panel, "Calculation\nstandard");
+      AddButton<IfcToDuctsCommand>(panel, "IFC to\nducts");
+      AddButton<IfcToPipesCommand>(panel, "IFC to\npipes");
+      AddButton<IfcConfigureCommand>(panel, "IFC\nsettings");
       return Result.Succeeded;
     }
 

@@ -15,6 +15,9 @@ namespace ZenneNia.Extentions.Start
       AddButton<IfcToDuctsCommand>(panel, "IFC to\nducts");
       AddButton<IfcToPipesCommand>(panel, "IFC to\npipes");
       AddButton<IfcConfigureCommand>(panel, "IFC\nsettings");
+      AddButton<SchemaManagerCommand>(panel, "Schema\nmanager");
+      AddButton<RevitExtensionsDynamicUpdateCommand>(panel, "Dynamic updates\noff");
+      AddButton<KeyboardShortcutsCommand>(panel, "Keyboard\nshortcuts");
       return Result.Succeeded;
     }
 

@@ -58,8 +58,8 @@ namespace ZenneNia.Extentions.Common.Serializations.KeyboardShortcuts
                     }
 
                     // The file's entries are wrapped in a RevitShortcuts root so they deserialize
-                    // into the Shortcuts list.
-                    xmlText = "<RevitShortcuts>" + xmlText + "</RevitShortcuts>";
+                    // into the Shortcuts list; the file's XML declaration cannot stand inside it.
+                    xmlText = "<RevitShortcuts>" + System.Text.RegularExpressions.Regex.Replace(xmlText, @"^\s*<\?xml[^>]*\?>", "") + "</RevitShortcuts>";
                     revitShortcuts = Serializer.DeserializeXml(xmlText, typeof(RevitShortcuts)) as RevitShortcuts;
                     xmlText = null;
                     GC.Collect();

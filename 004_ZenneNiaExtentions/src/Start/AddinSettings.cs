@@ -10,6 +10,7 @@ namespace ZenneNia.Extentions.Start
     public static class AddinSettings
     {
         private static string _libraryPath;
+        private static string _updateServiceAddress;
 
         public static string Get(string key)
         {
@@ -33,6 +34,16 @@ namespace ZenneNia.Extentions.Start
                 return _libraryPath;
             }
             set { _libraryPath = value; }
+        }
+
+        /// <summary>
+        /// The package update web service that the version check asks: the "UpdateServiceAddress"
+        /// setting (null when there is none).
+        /// </summary>
+        public static string UpdateServiceAddress
+        {
+            get { return _updateServiceAddress ?? Get("UpdateServiceAddress"); }
+            set { _updateServiceAddress = value; }
         }
     }
 }

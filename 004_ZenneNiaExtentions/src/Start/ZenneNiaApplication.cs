@@ -18,6 +18,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<SchemaManagerCommand>(panel, "Schema\nmanager");
       AddButton<RevitExtensionsDynamicUpdateCommand>(panel, "Dynamic updates\noff");
       AddButton<KeyboardShortcutsCommand>(panel, "Keyboard\nshortcuts");
+      AddButton<VersionCheckCommand>(panel, "Check for\nupdates");
       return Result.Succeeded;
     }
 

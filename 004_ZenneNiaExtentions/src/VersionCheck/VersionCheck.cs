@@ -13,6 +13,11 @@ namespace ZenneNia.Extentions.VersionCheck
     public class VersionCheck
     {
         /// <summary>
+        /// The update web service's address, which the caller takes from the add-in's settings.
+        /// </summary>
+        public static string ServiceAddress;
+
+        /// <summary>
         /// Return the command name.
         /// </summary>
         /// <param name="installedComponentsCount"></param>
@@ -57,7 +62,7 @@ namespace ZenneNia.Extentions.VersionCheck
                     SendTimeout = TimeSpan.Parse("00:01:00")
                 };
 
-                EndpointAddress endpoint = new EndpointAddress("http://updates.example/WebServices/SoftwareInformation.asmx");
+                EndpointAddress endpoint = new EndpointAddress(ServiceAddress);
                 SoftwareInformationSoapClient info = new SoftwareInformationSoapClient(binding, endpoint);
                 info.Open();
                 string latestPackageBuild = info.GetLatestBuildVersion(CurrentPackage);

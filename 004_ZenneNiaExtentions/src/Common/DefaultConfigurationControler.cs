@@ -7,6 +7,9 @@ using ZenneNia.Extentions.Utilities;
 using System.Threading;
 using TelveTor.Utilities;
 using ZenneNia.Extentions.Common.Interfaces;
+using System.Collections.Generic;
+using TelveTor.ElementExtentions;
+using ZenneNia.Extentions.Common.Controls.DataSerializations;
 
 namespace ZenneNia.Extentions.Common
 {
@@ -57,6 +60,42 @@ namespace ZenneNia.Extentions.Common
         /// Appends one row per file in the library folder: name without extension, full path, null,
         /// true. Any error, such as a missing folder, is logged and keeps the rows added so far.
         /// </summary>
+        /// <summary>
+        /// Puts the library's default columns in place (SetDefault) and offers them as fields of the
+        /// group given.
+        /// </summary>
+        public void SetDefaultSelectedParameters(Group groupingSelectedParameters, ref ElementFilter elementFilter)
+        {
+            SetDefault();
+            List<ParameterInfo> parameters = ApplicationData.DeserializeXml(typeof(List<ParameterInfo>),
+                _multiconfigurationController.GetSerializationName() + ".xml", true) as List<ParameterInfo>;
+            if (parameters == null)
+                return;
+            foreach (ParameterInfo parameter in parameters)
+            {
+                elementFilter.Fields.Add(new Field
+                {
+                    Name = parameter.Name,
+                    mlCode = parameter.mlCode,
+                    GroupCollection = new List<string> { groupingSelectedParameters.Name }
+                });
+            }
+        }
+
+        /// <summary>The library's default grouping (grouping_Default.xml beside Default.xml), else Level; saved as the filter's selection.</summary>
+        public void SetDefaultFilterSelected(ElementFilter filter, ref ElementFilterSelected filterSelected)
+        {
+            string src = Path.Combine(_multiconfigurationController.GetLibraryLocation(), _folder, "grouping_Default.xml");
+            filterSelected = File.Exists(src) ? ElementFilterSelected.DeserializeXml(src) : null;
+            if (filterSelected == null)
+            {
+                filterSelected = new ElementFilterSelected();
+                filterSelected.Fields = new List<string> { Controls.GlobalConstantsBid.ParameterName_Level };
+                filterSelected.Groups = new List<string> { Controls.GlobalConstantsBid.GroupingCategory_Common };
+            }
+            filter.SerializeSelected(filterSelected);
+        }
+
         public void AddDefaultConfigurations(ref DataTable dt)
         {
             try

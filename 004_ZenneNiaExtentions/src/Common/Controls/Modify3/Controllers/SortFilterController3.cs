@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Windows.Forms;
-using ZenneNia.Extentions.Common.Controls.MarksGenerator.VirtualSorting;
 using ZenneNia.Extentions.Common.Controls.Modify3.Interfaces;
 using ZenneNia.Extentions.Common.EventHandlers;
 using ZenneNia.Extentions.Utilities;

@@ -1,0 +1,2 @@
+' The tests drive the VB forms and controllers through their Friend members.
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("ZenneNia.Tests")>

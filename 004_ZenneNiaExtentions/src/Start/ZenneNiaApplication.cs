@@ -19,6 +19,8 @@ namespace ZenneNia.Extentions.Start
       AddButton<RevitExtensionsDynamicUpdateCommand>(panel, "Dynamic updates\noff");
       AddButton<KeyboardShortcutsCommand>(panel, "Keyboard\nshortcuts");
       AddButton<VersionCheckCommand>(panel, "Check for\nupdates");
+      AddButton<ModifyCommand>(panel, "Modify");
+      AddButton<ModifyModelessCommand>(panel, "Modify\n(modeless)");
       return Result.Succeeded;
     }
 

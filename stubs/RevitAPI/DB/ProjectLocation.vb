@@ -11,7 +11,7 @@ Namespace Autodesk.Revit.DB
         ''' <summary>The point's position in shared coordinates (the elevation is the part the code reads).</summary>
         Public Function GetProjectPosition(point As XYZ) As ProjectPosition
             If point Is Nothing Then Throw New Autodesk.Revit.Exceptions.ArgumentNullException("point")
-            Return New ProjectPosition With {.Elevation = GetDoubleProperty("Elevation", 0) + point.Z}
+            Return SharedPosition(point)
         End Function
     End Class
 

@@ -563,7 +563,8 @@ namespace ZenneNia.Extentions.Common.Controls
             dataGridView.Sorted += dataGridView_Sorted;
             dataGridView.ColumnWidthChanged += dataGridView_ColumnWidthChanged;
 
-            splitContainer1 = new SplitContainer { Name = "splitContainer1", Dock = DockStyle.Fill, SplitterDistance = 200 };
+            splitContainer1 = new SplitContainer { Name = "splitContainer1", Dock = DockStyle.Fill, Size = new Size(800, 400), FixedPanel = FixedPanel.Panel1 };
+            splitContainer1.SplitterDistance = 220;
             splitContainer1.Panel1.Controls.Add(treeView);
             splitContainer1.Panel1.Controls.Add(tableLayoutPanelGrouping);
             splitContainer1.Panel2.Controls.Add(dataGridView);

@@ -62,13 +62,16 @@ namespace ZenneNia.Extentions.Common.Controls
             return ShowDialog();
         }
 
-        /// <summary>Prepares the browser and shows the window modeless, owned by owner.</summary>
+        /// <summary>Prepares the browser and shows the window modeless, owned by owner when one is given.</summary>
         public bool Show(UIApplication uiApp, List<Document> allDocuments, List<ElementInfoCS> elements, HashSet<ElementInfoCS> selectedElements,
             string categorySelectedParametersXmlFile, IWin32Window owner)
         {
             if (!Prepare(uiApp, allDocuments, elements, selectedElements, categorySelectedParametersXmlFile))
                 return false;
-            Show(owner);
+            if (owner == null)
+                Show();
+            else
+                Show(owner);
             return true;
         }
 

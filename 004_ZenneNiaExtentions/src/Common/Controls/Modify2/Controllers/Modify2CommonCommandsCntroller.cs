@@ -20,17 +20,11 @@ using System.Drawing;
 using System.Text;
 using System.Windows.Forms;
 using System.Xml.Linq;
-using ZenneNia.Extentions.Utilities.NonStatic;
 using TelveTor.DebugUtilities;
 using TelveTor.MepUtils;
 using Autodesk.Revit.DB.Plumbing;
 using Autodesk.Revit.UI;
-using ZenneNia.Extentions.Forms.DataInput;
-using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands.ChangeInstanceProperty;
-using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands.ReplaceWindow;
-using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands.FixExternalReference;
 using ZenneNia.ExcelReader;
-using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands.CopyHostElementMark;
 using TelveTor.Geometry;
 
 namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers

@@ -1,4 +1,3 @@
-using ZenneNia.Extentions.Common.Extentions;
 using TelveTor.ElementExtentions;
 using TelveTor.ElementUtils;
 using TelveTor.Geometry;
@@ -7,9 +6,6 @@ using Autodesk.Revit.UI;
 using System.Windows.Forms;
 using ZenneNia.Extentions.Common.Controls;
 
-using ZenneNiaProductMep.Utilities;
-using ZenneNiaProductMep.MepBase;
-using Microsoft.VisualBasic.Devices;
 using System.Security.Permissions;
 using Autodesk.Revit.DB.Mechanical;
 using Autodesk.Revit.DB.Architecture;

@@ -3,6 +3,7 @@ using System.Windows.Forms;
 using Autodesk.Revit.DB;
 using Tallenex.Mui;
 using ZenneNia.Extentions.Common;
+using ZenneNia.Extentions.Common.Openings;
 
 namespace ZenneNia.Extentions.CutOpening
 {

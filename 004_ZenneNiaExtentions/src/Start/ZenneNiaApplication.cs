@@ -21,6 +21,9 @@ namespace ZenneNia.Extentions.Start
       AddButton<VersionCheckCommand>(panel, "Check for\nupdates");
       AddButton<ModifyCommand>(panel, "Modify");
       AddButton<ModifyModelessCommand>(panel, "Modify\n(modeless)");
+      AddButton<CutOpeningsCommand>(panel, "Cut\nopenings");
+      AddButton<ImportOpeningsCommand>(panel, "Import\nopenings");
+      AddButton<UpdateOpeningsCommand>(panel, "Update\nopenings");
       return Result.Succeeded;
     }
 

@@ -9,13 +9,11 @@ using Autodesk.Revit.UI;
 using TelveTor.Geometry;
 using TelveTor.Utilities;
 using ZenneNia.Extentions.BID;
-using ZenneNia.Extentions.Common.Intersections;
 using ZenneNia.Extentions.Common.Openings.Serialization;
 using ZenneNia.Extentions.InsertElements.InsertElements;
 using ZenneNia.Extentions.BID.WallJoins;
 using ZenneNia.Extentions.ExplodeWall;
 using TelveTor.ElementUtils;
-using ZenneNia.Extentions.Electrical;
 using Autodesk.Revit.UI.Selection;
 
 namespace ZenneNia.Extentions.Common.Openings

@@ -24,7 +24,7 @@ namespace ZenneNia.Extentions.Common.Openings
 	/// Holds the active Revit application and document together with the open project and its
 	/// linked models, so that lookups by id can search every model.
 	/// </summary>
-	public class CutDocumentManager
+	public partial class CutDocumentManager
 	{
 		private UIApplication _uiApp;
 		private Autodesk.Revit.Creation.Application appCreate;

@@ -5,7 +5,6 @@ namespace ZenneNia.Extentions.Common.Openings
     using System.Collections.Generic;
     using System.Data;
     using ZenneNia.Extentions.Common.Persistence;
-    using ZenneNia.Extentions.CutOpening.Data;
     using TelveTor.DebugUtilities;
     using TelveTor.ElementExtentions;
     using TelveTor.ElementUtils;

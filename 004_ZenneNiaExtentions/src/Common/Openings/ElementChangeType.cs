@@ -33,6 +33,11 @@ namespace ZenneNia.Extentions.Common.Openings
         NotFoundStructuralHost = 18,
         NotFoundInReadFile = 19,
         DeletedLinkedWindow = 20,
-        DeletedLinkedFileInstance = 21
+        DeletedLinkedFileInstance = 21,
+        CriticalDamaged = 22,
+        OpeningAdded = 23,
+        DuctAddedByNLOpening = 24,
+        DuctModified = 25,
+        HostChanged = 26
     }
 }

@@ -1,6 +1,6 @@
 using Autodesk.Revit.DB;
 
-using SerializedXYZ = ZenneNia.Extentions.Serialization.XYZ;
+using SerializedXYZ = TelveTor.Utilities.XYZPoint;
 
 using TelveTor.Geometry;
 using TelveTor.DebugUtilities;

@@ -19,7 +19,7 @@ using Tallenex.Mui;
 using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands;
 using ZenneNia.UnitUtilities;
 using ZenneNia.Extentions.CutOpening.HelperClasses;
-using ZenneNia.Extentions.Common.Structural;
+using Autodesk.Revit.DB.Structure;
 using ZenneNia.Extentions.Common.Openings;
 using TelveTor;
 

@@ -416,7 +416,7 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                             Element hostEl = CollectorUtils.GetElement(docInfo.document, oElementPair.HostElement.Id);
                             if(hostEl != null)
                             {
-                                fromHostToCurrent = docInfo.instance.GetTransform();
+                                fromHostToCurrent = docInfo.instance != null ? docInfo.instance.GetTransform() : Transform.Identity;
                             }
                         }
 

@@ -14,7 +14,7 @@ using ZenneNia.Extentions.Utilities;
 namespace ZenneNia.Tests
 {
   /// <summary>H4: the calculation standard chosen from the library's normatives folders, kept on Project Information.</summary>
-  [Collection("ApplicationData")]
+  [Collection("Dialogs")]
   public class CalculationStandardTests : IDisposable
   {
     private readonly string folder = Path.Combine(Path.GetTempPath(), "calc-standard-" + Guid.NewGuid().ToString("N"));

@@ -12,7 +12,7 @@ using ZenneNia.Extentions.Start;
 namespace ZenneNia.Tests
 {
   /// <summary>H8: the shortcuts of the user's Revit keyboard shortcuts file, per command.</summary>
-  [Collection("UserFolders")]
+  [Collection("Dialogs")]
   public class KeyboardShortcutsTests : IDisposable
   {
     private readonly string home = Path.Combine(Path.GetTempPath(), "calc-shortcuts-" + Guid.NewGuid().ToString("N"));
@@ -30,9 +30,10 @@ namespace ZenneNia.Tests
         Directory.Delete(home, true);
     }
 
-    private static Result Run(UIApplication application, ref string message, Action<FormShowData> answer)
+    private static Result Run(UIApplication application, ref string message, Action<FormShowData> answer = null)
     {
-      OpenDialog.Answer(answer);
+      if (answer != null)
+        OpenDialog.Answer(answer);
       return new KeyboardShortcutsCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet());
     }
 
@@ -64,7 +65,7 @@ namespace ZenneNia.Tests
     {
       string message = "";
 
-      Result result = Run(TestModel.Open("sample.xml"), ref message, form => form.Close());
+      Result result = Run(TestModel.Open("sample.xml"), ref message);
 
       Assert.Equal(Result.Failed, result);
       Assert.Equal("The keyboard shortcuts file could not be read.", message);

@@ -1,9 +1,19 @@
 using System;
 using System.Linq;
 using System.Windows.Forms;
+using Xunit;
 
 namespace ZenneNia.Tests
 {
+  /// <summary>
+  /// Tests that drive modal dialogs (or share the add-in's settings, schemas and user folders with them):
+  /// Mono's Windows Forms serves one thread's dialogs at a time reliably, so they run alone.
+  /// </summary>
+  [CollectionDefinition("Dialogs", DisableParallelization = true)]
+  public class DialogsCollection
+  {
+  }
+
   /// <summary>Answers the next modal dialog of a type that the test's own thread opens.</summary>
   internal static class OpenDialog
   {

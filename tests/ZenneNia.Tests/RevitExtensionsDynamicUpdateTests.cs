@@ -10,7 +10,7 @@ using ZenneNia.Extentions.Start;
 namespace ZenneNia.Tests
 {
   /// <summary>H6: the reinforcement extensions' dynamic updates switched off on Project Information.</summary>
-  [Collection("StorageSample")]
+  [Collection("Dialogs")]
   public class RevitExtensionsDynamicUpdateTests
   {
     [Fact]

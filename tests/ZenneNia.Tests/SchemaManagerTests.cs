@@ -14,7 +14,7 @@ using ZenneNia.Extentions.Start;
 namespace ZenneNia.Tests
 {
   /// <summary>H3: the schema list, and deleting the selected schemas with their entities.</summary>
-  [Collection("StorageSample")]
+  [Collection("Dialogs")]
   public class SchemaManagerTests
   {
     [Fact]

@@ -13,7 +13,7 @@ using ZenneNia.Extentions.Start;
 namespace ZenneNia.Tests
 {
   /// <summary>A3: the version check asks the update service at the address of the add-in's settings.</summary>
-  [Collection("AddinSettings")]
+  [Collection("Dialogs")]
   public class VersionCheckTests : IDisposable
   {
     private readonly int port;

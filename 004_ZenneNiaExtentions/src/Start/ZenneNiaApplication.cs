@@ -24,6 +24,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<CutOpeningsCommand>(panel, "Cut\nopenings");
       AddButton<ImportOpeningsCommand>(panel, "Import\nopenings");
       AddButton<UpdateOpeningsCommand>(panel, "Update\nopenings");
+      AddButton<SortMarkCommand>(panel, "Sort\nmark");
       return Result.Succeeded;
     }
 

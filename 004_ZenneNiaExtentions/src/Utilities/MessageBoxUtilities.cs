@@ -13,7 +13,7 @@ namespace ZenneNia.Extentions.Utilities
         /// hideProgress closes the progress window first, so it does not cover the box; topMost shows the
         /// box above every other window.
         /// </summary>
-        public static void ShowMessage1(string text, MessageBoxIcon icon, bool hideProgress, bool topMost)
+        public static void ShowMessage1(string text, MessageBoxIcon icon = MessageBoxIcon.Warning, bool hideProgress = true, bool topMost = false)
         {
             if (hideProgress)
                 ProgressUtilities.Hide();

@@ -25,6 +25,11 @@ namespace ZenneNia.Extentions.Start
       AddButton<ImportOpeningsCommand>(panel, "Import\nopenings");
       AddButton<UpdateOpeningsCommand>(panel, "Update\nopenings");
       AddButton<SortMarkCommand>(panel, "Sort\nmark");
+      AddButton<WallJoinsConfigurationCommand>(panel, "Wall join\ngap");
+      AddButton<WallJoinsCommand>(panel, "Disjoin\nwall ends");
+      AddButton<ReverseWallEndsCommand>(panel, "Reverse\nwall ends");
+      AddButton<RestoreWallEndsCommand>(panel, "Restore\nwall ends");
+      AddButton<ChangeWallGapCommand>(panel, "Change\nwall gap");
       return Result.Succeeded;
     }
 

@@ -47,7 +47,7 @@ namespace ZenneNia.Extentions.Common.FormSettings
 
         /// <summary>
         /// Finds the first SplitContainer placed directly on the form, or one nested inside a
-        /// BidBrowser within an ElementBrowser. Returns null otherwise.
+        /// BidBrowserModify2 within an ElementBrowserModify2. Returns null otherwise.
         /// </summary>
         private SplitContainer GetSplitter(Form form)
         {
@@ -60,13 +60,13 @@ namespace ZenneNia.Extentions.Common.FormSettings
                         return child as SplitContainer;
                     }
                     else
-                        if (child is ElementBrowser)
+                        if (child is ElementBrowserModify2)
                         {
-                            foreach (Control element in (child as ElementBrowser).Controls)
+                            foreach (Control element in (child as ElementBrowserModify2).Controls)
                             {
                                 foreach (Control control in element.Controls)
                                 {
-                                    if (control is BidBrowser)
+                                    if (control is BidBrowserModify2)
                                     {
                                         foreach (var splitter in control.Controls)
                                         {

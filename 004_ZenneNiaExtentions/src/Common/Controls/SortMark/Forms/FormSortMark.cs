@@ -8,6 +8,7 @@ using ZenneNia.Extentions.Common.ConfigurationFiles;
 using ZenneNia.Extentions.Common.Controls.SortMark.Config;
 using ZenneNia.Extentions.Common.Controls.SortMark.Config.Enums;
 using ZenneNia.Extentions.Common.Controls.SortMark.Controls;
+using ZenneNia.Extentions.Common.FormSettings;
 using Localization = Tallenex.Mui.Localization;
 
 namespace ZenneNia.Extentions.Common.Controls.SortMark.Forms
@@ -64,7 +65,6 @@ namespace ZenneNia.Extentions.Common.Controls.SortMark.Forms
             PredefinedParameters = config.PredefinedParameters;
             Text = Localization.GetString("FormSortMark_TabPageSortMark", "Sort mark");
             ClientSize = new Size(760, 520);
-            StartPosition = FormStartPosition.CenterScreen;
             MinimizeBox = false;
             ShowInTaskbar = false;
 
@@ -268,14 +268,22 @@ namespace ZenneNia.Extentions.Common.Controls.SortMark.Forms
             return result;
         }
 
+        /// <summary>The dialog opens where and as large as it was closed last (or at the mouse, when asked).</summary>
         protected override void OnLoad(EventArgs e)
         {
+            Rectangle screen = Screen.PrimaryScreen.WorkingArea;
+            StartPosition = FormStartPosition.Manual;
+            Location = new Point(screen.Left + (screen.Width - Width) / 2, screen.Top + (screen.Height - Height) / 2);
+            FormSettingsManager.LoadFormData(this);
             if (SetFormLocationByMouse)
-            {
-                StartPosition = FormStartPosition.Manual;
                 Location = Cursor.Position;
-            }
             base.OnLoad(e);
+        }
+
+        protected override void OnFormClosed(FormClosedEventArgs e)
+        {
+            FormSettingsManager.SaveFormData(this);
+            base.OnFormClosed(e);
         }
     }
 }

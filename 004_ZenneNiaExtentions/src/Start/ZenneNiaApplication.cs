@@ -30,6 +30,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<ReverseWallEndsCommand>(panel, "Reverse\nwall ends");
       AddButton<RestoreWallEndsCommand>(panel, "Restore\nwall ends");
       AddButton<ChangeWallGapCommand>(panel, "Change\nwall gap");
+      AddButton<RadiatorsUnderWindowsCommand>(panel, "Radiators under\nwindows");
       return Result.Succeeded;
     }
 

@@ -283,6 +283,8 @@ Public Class InsertElementsControler
 
     Dim rt As DataTable = _inserRules.GetElementInserRulesTypes
     _selectedComponents.Columns.Add("Rule", GetType(Integer))
+    _selectedComponents.Columns.Add("RuleParameters")
+    _selectedComponents.Columns.Add("RuleParametersObject", GetType(RuleParameters.RuleParameterSet))
 
     _dataGridViewSelectedComponents.DataSource = _selectedComponents
     _dataGridViewSelectedComponents.Columns.Remove("Rule")
@@ -296,9 +298,6 @@ Public Class InsertElementsControler
 
     _dataGridViewSelectedComponents.Columns.Add(oRuleCombo)
 
-    _selectedComponents.Columns.Add("RuleParameters")
-
-    _selectedComponents.Columns.Add("RuleParametersObject", GetType(RuleParameters.RuleParameterSet))
     ' The same three columns go on both tables so they keep the same column set.
     _availableComponents.Columns.Add("Rule", GetType(Integer))
     _availableComponents.Columns.Add("RuleParameters")
@@ -1659,7 +1658,8 @@ Public Class InsertElementsControler
     ' Order matters here. Grid edits are pulled into the set, IntersectionFamilyType gets its
     ' display name, the set is saved against the current rule, and _configurationChanges is
     ' reloaded so later lookups read what was saved. A current cell in the rules grid is
-    ' required.
+    ' required. With no component's rule shown there is nothing to keep.
+    If _ruleParametersData.ParameterSet Is Nothing Then Return
     _ruleParametersData.RefreshParameterSet()
     Dim rci As RulesConfigurationItem = _dataGridViewRules.CurrentCell.OwningRow.Cells("RulesConfigurationItem").Value
     UpdateElementsData(_ruleParametersData.ParameterSet)

@@ -63,7 +63,7 @@ Class MyBid
     ''' </summary>
     Public Shared Function GetFamilies(ByVal uiApp As UIApplication, Optional ByVal SelectedFamilySymbolsData As FamilySymbolsData = Nothing) As System.Data.DataTable
         Dim oDataTable As New System.Data.DataTable("AvailableComponets")
-        oDataTable.Columns.Add("ID", GetType(System.Int32))
+        oDataTable.Columns.Add("Id", GetType(System.Int32))
         oDataTable.Columns.Add("Family")
         oDataTable.Columns.Add("Type")
         oDataTable.Columns.Add("TypeMark")

@@ -3,7 +3,6 @@ Imports Autodesk.Revit.UI
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI.Selection
 Imports Autodesk.Revit.ApplicationServices
-Imports Elsehemy.Windows.Forms
 Imports System
 Imports System.Collections.Generic
 Imports System.Data
@@ -21,18 +20,9 @@ Imports ZenneNia.Extentions.Common
 Imports ZenneNia.Extentions.Common.Controls
 Imports ZenneNia.Extentions.Common.Serializations
 Imports ZenneNia.Extentions.Common.Serializations.RuleParameters
-Imports ZenneNia.Extentions.ElementsLayout
-Imports ZenneNia.Extentions.ElementsLayout.LayoutCI.LayoutCILine
-Imports ZenneNia.Extentions.ElementsLayout.LayoutCI.LayoutCIElement
-Imports ZenneNia.Extentions.ElementsLayout.LayoutCI.LayoutCIRoom
-Imports ZenneNia.Extentions.ElementsLayout.LayoutParameters
-Imports ZenneNia.Extentions.ElementsLayout.LayoutRevit.LayoutLine
-Imports ZenneNia.Extentions.ElementsLayout.LayoutRevit.LayoutRoom.LayoutRoomLineBase
-Imports ZenneNia.Extentions.ElementsLayout.LayoutPhysical
 Imports ZenneNia.Extentions.InsertElements
 Imports ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration
 Imports ZenneNia.Extentions.InsertElements.InsertElements
-Imports ZenneNia.Extentions.SelectionFilters
 Imports TelveTor.Geometry
 Imports ZenneNia.UnitUtilities
 #End Region

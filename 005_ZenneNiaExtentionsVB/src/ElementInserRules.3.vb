@@ -8,8 +8,6 @@ Imports Tallenex.Mui
 Imports ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration
 Imports ZenneNia.Extentions.InsertElements
 Imports ZenneNia.Extentions.InsertElements.ByCategory
-Imports ZenneNia.Extentions.InsertElements.ByLine
-Imports ZenneNia.Extentions.Transactions.Controls
 Imports ZenneNia.Extentions.Common.Controls.Modify2MenuCommands
 Imports TelveTor.ElementExtentions
 Imports TelveTor.ElementExtentions.StorageClasses
@@ -17,7 +15,6 @@ Imports TelveTor.ElementUtils
 Imports TelveTor.Geometry
 Imports TelveTor.MepUtils
 Imports TelveTor.Utilities
-Imports ParameterFilter
 
 REM Element Rules Class
 Partial Public Class ElementInserRules

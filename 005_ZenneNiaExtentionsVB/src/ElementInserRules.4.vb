@@ -8,10 +8,7 @@ Imports Autodesk.Revit.DB.Structure
 Imports ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration
 Imports ZenneNia.Extentions.Calculate.Heating.RadiatorParameters
 Imports System.Windows.Forms
-Imports ZenneNia.Extentions.Common.Serializations.RuleParameters.Database
-Imports ZenneNia.Extentions.Common.Serializations.RuleParameters.Database.Tables
 Imports TelveTor.DebugUtilities
-Imports Elsehemy.Windows.Forms
 Imports TelveTor.Geometry
 Imports TelveTor.Utilities
 Imports Autodesk.Revit.DB.Mechanical

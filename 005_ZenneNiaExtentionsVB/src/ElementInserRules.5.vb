@@ -7,12 +7,7 @@ Imports Autodesk.Revit.DB.Structure
 Imports Autodesk.Revit.UI
 
 Imports ZenneNia.Extentions
-Imports ZenneNia.Extentions.GUI
 Imports ZenneNia.Extentions.Common
-Imports ZenneNia.Extentions.Common.GUI
-Imports ZenneNia.Extentions.SelectionFilter
-Imports ZenneNia.Extentions.Common.SelectionFilter
-Imports ZenneNia.Extentions.Common.Implimentation
 Imports ZenneNia.Extentions.Common.Controls
 Imports ZenneNia.Extentions.Common.Controls.RoomData
 Imports ZenneNia.Extentions.Common.Controls.RoomData.HellperClasses

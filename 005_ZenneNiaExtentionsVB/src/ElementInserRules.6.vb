@@ -8,7 +8,6 @@ Imports ZenneNia.Extentions.Common.Controls.RoomData.HellperClasses
 Imports ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration
 Imports ZenneNia.Extentions.Calculate
 Imports ZenneNia.Extentions.Calculate.Heating
-Imports ZenneNia.Extentions.InsertElements.InsertedElementDataMethods
 Imports TelveTor.ElementUtils
 Imports TelveTor.Geometry
 Imports TelveTor.MepUtils

@@ -1,15 +1,11 @@
-Imports System.Data.DataSetExtensions
 Imports System.IO
 Imports System.Windows.Forms
 
-Imports ZenneNia.Extentions.InsertElements.InsertElements.Comparers
-Imports ZenneNia.SupportUtilities
 
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 Imports Autodesk.Revit.UI.Selection
 
-Imports ZenneNia.Integration.Access
 
 Imports TelveTor.ElementUtils
 Imports TelveTor.DebugUtilities

@@ -3,16 +3,11 @@ Imports System.Data
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 
-Imports ZenneNia.Extentions.ZenneNia.Extentions.ControlMapper.ElementToControlMapper
 Imports ZenneNia.Extentions.Common
-Imports ZenneNia.Extentions.Common.CollectionUtils
 Imports ZenneNia.Extentions.Common.Serializations.RuleParameters
-Imports ZenneNia.Extentions.Common.XMLExtentions
-Imports ZenneNia.Extentions.Elements.ElementInserRules.Serializable
 Imports ZenneNia.Extentions.InsertElements
 Imports ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration
 Imports ZenneNia.Extentions.InsertElements.InsertElements
-Imports ZenneNia.Extentions.Views
 Imports ZenneNia.UnitUtilities
 
 Imports TelveTor.DebugUtilities
@@ -22,9 +17,7 @@ Imports TelveTor.Geometry
 Imports TelveTor.MepUtils
 Imports TelveTor.Utilities
 
-Imports Elsehemy.Windows.Forms.Controls.Extensions
 
-Imports RevitCommon
 
 Partial Public Class ElementInserRules
     Inherits Global.ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRules

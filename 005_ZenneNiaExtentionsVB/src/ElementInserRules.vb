@@ -10,7 +10,6 @@ Imports TelveTor.ElementExtentions.StorageClasses
 Imports ZenneNia.Extentions.InsertElements
 Imports ZenneNia.Extentions.InsertElements.InsertElements
 Imports ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration
-Imports ZenneNia.Extentions.DataRules
 Imports ZenneNia.Extentions.Calculate.Heating
 Imports ZenneNia.UnitUtilities
 Imports System.Data

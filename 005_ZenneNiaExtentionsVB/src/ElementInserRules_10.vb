@@ -14,7 +14,6 @@ Imports ZenneNia.UnitUtilities
 Imports ZenneNia.Extentions
 Imports ZenneNia.Extentions.InsertElements.InsertElements
 Imports ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration
-Imports ZenneNia.Extentions.InsertElements.Services
 
 Partial Public Class ElementInserRules
     Inherits ZenneNia.Extentions.InsertElements.InsertElements.ElementInserRules

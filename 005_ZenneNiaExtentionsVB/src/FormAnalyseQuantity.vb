@@ -16,7 +16,6 @@ Imports TelveTor.MepUtils
 Imports TelveTor.Utilities
 
 Imports ZenneNia.UnitUtilities
-Imports ZenneNia.Extentions.Extensions
 Imports ZenneNia.Extentions.Utilities
 Imports ZenneNia.Extentions.Common
 Imports ZenneNia.Extentions.Export

@@ -1,5 +1,4 @@
 Imports System.ComponentModel
-Imports ZenneNia.Extentions.Common.Controls.CustomForm
 Imports ZenneNia.Extentions.Common.Serializations
 Imports ZenneNia.Extentions.Common.Serializations.RuleParameters
 Imports ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls
@@ -12,9 +11,7 @@ Imports Autodesk.Revit.UI
 Imports TelveTor.ElementUtils
 Imports TelveTor.ElementExtentions
 Imports ZenneNia.Extentions.InsertElements
-Imports ZenneNia.Extentions.InsertElements.InsertElements.BaseRules
 Imports ZenneNia.Extentions.Utilities
-Imports ZenneNia.Extentions.View3D
 Imports ZenneNia.Extentions.BIDGUI.Forms
 Imports ZenneNia.Extentions.Common.Controls
 Imports TelveTor.Utilities

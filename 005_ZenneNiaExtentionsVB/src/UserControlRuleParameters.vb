@@ -3,7 +3,6 @@ Imports System.ComponentModel
 Imports System.Drawing
 Imports Elsehemy
 Imports ZenneNia.Extentions.Common.Serializations.RuleParameters
-Imports Tallenex.Gui.Selection.DataGridViewSelections
 Imports Tallenex.Mui
 
 ''' <summary>

@@ -40,6 +40,21 @@ namespace TelveTor.ElementExtentions
             get { return _uiApp.ActiveUIDocument.Document; }
         }
 
+        public DisplayUnit DisplayUnitSystem
+        {
+            get { return CurrentProjectDocument.DisplayUnitSystem; }
+        }
+
+        /// <summary>The project's name from its project information ("" when it has none).</summary>
+        public string ProjectInformationName
+        {
+            get
+            {
+                ProjectInfo info = CurrentProjectDocument.ProjectInformation;
+                return info == null ? "" : info.Name;
+            }
+        }
+
         /// <summary>The open document followed by its linked models (see the constructor).</summary>
         public IEnumerable<DocumentInfo> AllDocumentsInfo
         {

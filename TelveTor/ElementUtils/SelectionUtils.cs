@@ -124,7 +124,7 @@ namespace TelveTor.ElementUtils
         /// Lets the user pick one element allowed by filter. A cancelled pick gives null when
         /// nullOnCancel is true, else the cancellation is passed on.
         /// </summary>
-        public static Element PromptUserToSelectInModel(UIDocument document, ObjectType objectType, ISelectionFilter filter, string prompt, bool nullOnCancel)
+        public static Element PromptUserToSelectInModel(UIDocument document, ObjectType objectType, ISelectionFilter filter, string prompt, bool nullOnCancel = true)
         {
             try
             {

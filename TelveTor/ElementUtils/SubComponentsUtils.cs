@@ -7,9 +7,11 @@ namespace TelveTor.ElementUtils
     /// <summary>Nested (shared) family instances.</summary>
     public static class SubComponentsUtils
     {
+        /// <summary>The instances nested in the instance; null when it has none (its callers test for null).</summary>
         public static List<Element> GetSubComponents(FamilyInstance instance)
         {
-            return instance.GetSubComponentIds().Select(id => instance.Document.GetElement(id)).Where(e => e != null).ToList();
+            List<Element> found = instance.GetSubComponentIds().Select(id => instance.Document.GetElement(id)).Where(e => e != null).ToList();
+            return found.Count == 0 ? null : found;
         }
 
         /// <summary>The element followed by the instances it is nested in, innermost first.</summary>

@@ -22,7 +22,15 @@ namespace ZenneNia.Tests
       var timer = new Timer { Interval = 50 };
       timer.Tick += (s, e) =>
       {
-        Form box = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name == "MessageBoxForm" && f.Visible && !f.InvokeRequired);
+        Form box;
+        try
+        {
+          box = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name == "MessageBoxForm" && f.Visible && !f.InvokeRequired);
+        }
+        catch (System.InvalidOperationException)
+        {
+          return; // forms of other tests' threads opened or closed meanwhile: look again next tick
+        }
         if (box == null || queue.Count == 0)
           return;
         texts.Add(string.Join(" ", box.Controls.Cast<Control>().Select(c => c.Text)) + " " + box.Text);

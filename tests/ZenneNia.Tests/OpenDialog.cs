@@ -3,6 +3,9 @@ using System.Linq;
 using System.Windows.Forms;
 using Xunit;
 
+// Mono's Windows Forms is not safe for controls made on several threads at once: no test runs beside another.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace ZenneNia.Tests
 {
   /// <summary>

@@ -58,6 +58,7 @@ namespace ZenneNia.Extentions.CalculateValue
             Controls.Add(_listBoxParameters);
             Controls.Add(TextBoxParametersCalculateFormula);
             Controls.Add(buttons);
+            AcceptButton = ok;
             CancelButton = cancel;
         }
 

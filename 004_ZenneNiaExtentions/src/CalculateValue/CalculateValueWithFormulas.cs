@@ -61,6 +61,7 @@ namespace ZenneNia.Extentions.CalculateValue
             Controls.Add(listBoxParameters);
             Controls.Add(TextBoxParametersCalculateFormula);
             Controls.Add(buttons);
+            AcceptButton = ok;
             CancelButton = cancel;
         }
 

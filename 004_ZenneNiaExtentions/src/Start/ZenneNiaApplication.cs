@@ -19,18 +19,27 @@ namespace ZenneNia.Extentions.Start
       AddButton<RevitExtensionsDynamicUpdateCommand>(panel, "Dynamic updates\noff");
       AddButton<KeyboardShortcutsCommand>(panel, "Keyboard\nshortcuts");
       AddButton<VersionCheckCommand>(panel, "Check for\nupdates");
+      AddButton<SortMarkCommand>(panel, "Sort\nmark");
       AddButton<ModifyCommand>(panel, "Modify");
       AddButton<ModifyModelessCommand>(panel, "Modify\n(modeless)");
       AddButton<CutOpeningsCommand>(panel, "Cut\nopenings");
       AddButton<ImportOpeningsCommand>(panel, "Import\nopenings");
       AddButton<UpdateOpeningsCommand>(panel, "Update\nopenings");
-      AddButton<SortMarkCommand>(panel, "Sort\nmark");
       AddButton<WallJoinsConfigurationCommand>(panel, "Wall join\ngap");
       AddButton<WallJoinsCommand>(panel, "Disjoin\nwall ends");
       AddButton<ReverseWallEndsCommand>(panel, "Reverse\nwall ends");
       AddButton<RestoreWallEndsCommand>(panel, "Restore\nwall ends");
       AddButton<ChangeWallGapCommand>(panel, "Change\nwall gap");
       AddButton<RadiatorsUnderWindowsCommand>(panel, "Radiators under\nwindows");
+      AddButton<FormulaDataCommand>(panel, "Recalculate\nformulas");
+      AddButton<VirtualGridInSpaceCommand>(panel, "Virtual grid\nin space");
+      AddButton<VirtualGridOnWallCommand>(panel, "Virtual grid\non wall");
+      AddButton<VirtualGridEditCommand>(panel, "Edit virtual\ngrid");
+      AddButton<VirtualGridRefreshCommand>(panel, "Refresh virtual\ngrids");
+      AddButton<VirtualGridSelectCommand>(panel, "Select virtual\ngrid members");
+      AddButton<DiffusersOnVirtualGridCommand>(panel, "Diffusers on\nvirtual grid");
+      AddButton<SprinklersOnVirtualGridCommand>(panel, "Sprinklers on\nvirtual grid");
+      AddButton<PlanningOriginCommand>(panel, "Load planning\norigin");
       return Result.Succeeded;
     }
 

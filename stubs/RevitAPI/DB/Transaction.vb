@@ -88,6 +88,7 @@ Namespace Autodesk.Revit.DB
             If preprocessor IsNot Nothing AndAlso GetStatus() = TransactionStatus.Started Then
                 If preprocessor.PreprocessFailures(New FailuresAccessor()) = FailureProcessingResult.ProceedWithRollBack Then Return EndCore(False)
             End If
+            If GetStatus() = TransactionStatus.Started Then Document.RunUpdaters()
             Return EndCore(True)
         End Function
 

@@ -4,7 +4,6 @@ using System.Linq;
 using System.Windows.Forms;
 
 using ZenneNia.Extentions.BIDGUI.UserControls;
-using ZenneNia.Extentions.BIDGUI.BidDataInformation;
 using ZenneNia.Extentions.Common.EventHandlers;
 using ZenneNia.Extentions.Utilities;
 

@@ -656,7 +656,7 @@ namespace ZenneNia.Extentions.BIDGUI.BidDataFormMultiConfiguration
 
                 if (File.Exists(dspFFN))
                 {
-                    Utilities.MessageBoxUtilities.ShowText(Localization.GetString("messageConfiguration001", configurationName), MessageBoxIcon.Exclamation);
+                    MessageBoxUtilities.ShowText(Localization.GetString("messageConfiguration001", configurationName), MessageBoxIcon.Exclamation);
                     return;
                 }
 

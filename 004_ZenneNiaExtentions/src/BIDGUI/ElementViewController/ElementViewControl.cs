@@ -14,7 +14,6 @@ using Autodesk.Revit.DB;
 using ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls;
 using ZenneNia.Extentions.BIDGUI.UserControls;
 using ZenneNia.Extentions.BIDGUI.Utils;
-using ZenneNia.Extentions.BIDGUI.InfoUnit;
 using TelveTor.ElementExtentions;
 using TelveTor.ElementUtils;
 using TelveTor.Global;

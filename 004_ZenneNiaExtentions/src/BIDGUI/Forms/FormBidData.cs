@@ -8,6 +8,7 @@ using ZenneNia.Extentions.BIDGUI.UserControls;
 using ZenneNia.Extentions.Utilities;
 using ZenneNia.Extentions.Common;
 using ZenneNia.Extentions.Common.Controls.Modify2.Controllers;
+using ModifyModlessFormControls = ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls;
 
 namespace ZenneNia.Extentions.BIDGUI.Forms
 {

@@ -19,20 +19,12 @@ using TelveTor.ElementUtils;
 using TelveTor.ElementExtentions;
 using TelveTor.DebugUtilities;
 using ZenneNia.Extentions.Forms;
-using ZenneNia.Extentions.REVIT2017;
-using ZenneNia.Extentions.Utilities.Global;
 using ZenneNia.Extentions;
 using ZenneNia.Extentions.Common;
-using ZenneNia.Extentions.Common.Entities;
-using ZenneNia.Extentions.Common.CommandInstances;
-using ZenneNia.Extentions.BIDGUI.Entities;
 using ZenneNia.Extentions.Common.Controls;
 using ZenneNia.Extentions.Common.Controls.SortMark;
 using ZenneNia.Extentions.Common.Controls.Modify2.Controllers;
-using ZenneNia.Extentions.Common.Controls.Modify2.Controllers.JoinGeometry;
 using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands;
-using ZenneNia.Extentions.Common.Controls.BidAllListing;
-using ZenneNia.Extentions.Common.Controls.RevitView;
 using TelveTor.Geometry;
 using TaskExecutor = ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls.TaskExecutor;
 using CalculateCoordinatesCommand = ZenneNia.Extentions.Common.Controls.Modify2MenuCommands.CalculateCoordinates;
@@ -275,7 +267,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
 
                     // The new zone takes its level and phase from the first space only. Spaces on
                     // other levels are still passed to AddSpaces.
-                    Zone newZone = DocumentHolder.CurrentProjectDocument.Create.NewZone(firstSpace.Level(), SpacePhase);
+                    Zone newZone = DocumentHolder.CurrentProjectDocument.Create.NewZone(firstSpace.Level, SpacePhase);
                     newZone.Name = newZoneName;
 
                     // The cache gets the new zone only when no cached zone already has that name.
@@ -678,12 +670,12 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
 
         #region Curtain Grids
         /// <summary>
-        /// This only queues menuItemReplaceCurtainWall_ClickTask through TaskExecutor, like the
+        /// This only queues menuItemReplaceCurtainWall_Click_Task through TaskExecutor, like the
         /// other Click handlers.
         /// </summary>
         public void menuItemReplaceCurtainWall_Click(object sender, System.EventArgs e)
         {
-            TaskExecutor.ExecuteTaskModalOrModless(() => this.menuItemReplaceCurtainWall_ClickTask(sender, e), ModelessDomainName);
+            TaskExecutor.ExecuteTaskModalOrModless(() => this.menuItemReplaceCurtainWall_Click_Task(sender, e), ModelessDomainName);
         }
         #endregion
 

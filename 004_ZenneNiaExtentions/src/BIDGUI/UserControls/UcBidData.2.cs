@@ -12,6 +12,7 @@ using TelveTor.ElementExtentions.StorageClasses;
 using TelveTor.ElementUtils.StorageClasses;
 using Tallenex.Mui;
 using TelveTor.ElementUtils;
+using ZenneNia.Extentions.Common.Controls;
 
 namespace ZenneNia.Extentions.BIDGUI.UserControls
 {
@@ -584,7 +585,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
 
             string formulaFamily = LibraryLocation;
             // The family file name depends on whether the display unit system is imperial.
-            string formulaFamilyFileName = (this.DocumentHolder.DisplayUnitSystem != DisplayUnit.IMPERIAL) ? GlobalConstantsBid.File_I_FormulaCheckFamily : GlobalConstantsBid.File_M_FormulaCheckFamily;
+            string formulaFamilyFileName = (this.DocumentHolder.DisplayUnitSystem == DisplayUnit.IMPERIAL) ? GlobalConstantsBid.File_I_FormulaCheckFamily : GlobalConstantsBid.File_M_FormulaCheckFamily;
             string pathForFormulaFamily = System.IO.Path.Combine(formulaFamily, formulaFamilyFileName);
 
 

@@ -21,29 +21,17 @@ using Tallenex.Mui;
 
 using ZenneNia.Extentions.BID;
 using ZenneNia.Extentions.BIDGUI;
-using ZenneNia.Extentions.Filter;
 using ZenneNia.Extentions.BIDGUI.Utils;
 using ZenneNia.Extentions.BID.ModifyElementsMenuItems;
-using ZenneNia.Extentions.BIDDataSet;
-using ZenneNia.Extentions.BIDGUI.Controls.WPF.viewForMain;
-using ZenneNia.Extentions.BIDGUI.Controls.WPF.Common;
-using ZenneNia.Extentions.Common.ParameterNames;
 
 using ZenneNia.Extentions.Forms;
-using ZenneNia.Extentions.Selection.ISelectionFilter;
-using ZenneNia.Extentions.TreeOfSignificance;
 using ZenneNia.Extentions.Common.Controls;
 using ZenneNia.Extentions.Common.Controls.SortMark;
 using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands;
 using ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls;
-using ZenneNia.Extentions.BIDGUI.UserControls.Controllers.P1;
-using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands.FlipAndRotateCommand;
 using ZenneNia.Extentions.Common.Controls.SwingDirection;
 using DataTable = System.Data.DataTable;
-using ZenneNia.Extentions.Common.Controls.ListControl;
-using ZenneNia.Extentions.Common.Controls.Modify2MenuCommands.Orientation;
 using ZenneNia.Extentions.Utilities;
-using ZenneNia.Extentions.BIDModels.SystemExplorerP2;
 
 #endregion
 
@@ -319,9 +307,6 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
                         if (selectedOrAllElements != null && selectedOrAllElements.Count > 0)
                         {
                             ZenneNia.Extentions.BID.ModifyElementsMenuItems.CalculateAreas calculateAreas = new ZenneNia.Extentions.BID.ModifyElementsMenuItems.CalculateAreas(DocumentHolder.UiApp);
-
-                            SubTransaction t = new SubTransaction(DocumentHolder.CurrentProjectDocument);
-                            t.Start();
 
                             // The calculation runs inside its own sub-transaction, which is closed
                             // right after, before any parameter is set.

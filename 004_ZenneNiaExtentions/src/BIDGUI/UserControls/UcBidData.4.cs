@@ -13,7 +13,6 @@ using ZenneNia.Extentions.BIDGUI.Utils;
 using ZenneNia.Extentions.Common;
 using ZenneNia.Extentions.Common.Normatives;
 using Autodesk.Revit.UI;
-using ZenneNia.Extentions.Migrate2013.Geometry;
 using ZenneNia.Extentions.Migrate2013.Schedules;
 using ZenneNia.Extentions.Utilities;
 using TelveTor.ElementExtentions.StorageClasses;

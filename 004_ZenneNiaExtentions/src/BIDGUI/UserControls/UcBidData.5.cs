@@ -21,6 +21,7 @@ using ZenneNia.Extentions.BIDGUI.Utils;
 using ZenneNia.Extentions.CalculateValue;
 using ZenneNia.Extentions.Common.Controls;
 using ZenneNia.Extentions.Common.Controls.Modify2.Controllers;
+using ModifyModlessFormControls = ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls;
 using ZenneNia.Extentions.Utilities;
 
 

@@ -21,6 +21,9 @@ using AcMU = TelveTor.ElementUtils;
 
 namespace ZenneNia.Extentions.BIDGUI.UserControls
 {
+    using Settings = ZenneNia.Extentions.Properties.Settings;
+    using Resources = ZenneNia.Extentions.Properties.Resources;
+
     public partial class UcBidData : UserControl
     {		
         private void InitializeComponent()
@@ -405,14 +408,6 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
             RecalculateAllFormulas();
         }
 
-        void menuItemSortMark_Click(object sender, EventArgs e)
-        {
-            ThreadStart task = delegate { menuItemSortMark_ClickTask(sender, e); };
-            MuiManager.WriteLogMessage("Menu Item Sort Mark Started from Bid GUI");
-            task();
-            MuiManager.WriteLogMessage("Menu Item Sort Mark Completed from Bid GUI");
-
-        }
                 
 		void document_DocumentSaving(object sender, Autodesk.Revit.DB.Events.DocumentSavingEventArgs e)
 		{
@@ -436,36 +431,13 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
             }
             else if (selectedCell.Value is List<double>)
             {                
-                // Replaces the list with its first number, formatted for editing. The cast throws
-                // unless the cell's inherited format is an EditableValueDecimalNumberFormat.
-                selectedCell.Value = ((UnitFormatUtils.Settings.EditableValueDecimalNumberFormat)selectedCell.InheritedStyle.Format).FormatValue((decimal)((List<double>)selectedCell.Value)[0]);                
+                // Replaces the list with its first number, formatted for editing with the cell's
+                // inherited format.
+                selectedCell.Value = ((List<double>)selectedCell.Value)[0].ToString(selectedCell.InheritedStyle.Format);
             }
         }
         string[] currentArrayForSortMark;
 
-        private void dataGridView_CellValidating(object sender, DataGridViewCellValidatingEventArgs e)
-        {
-            var paramName = dataGridView.Columns[e.ColumnIndex].Name;
-            // Columns with no formula property get plain string and number checks; formula columns
-            // instead recompute the row from the typed text.
-            if (FormulaProcessingFunctions.GetFormulaProperty(paramName, _parameters) == null) 
-            {
-                CheckCellStringValue(e);
-                CheckCellDoubleValue(e);
-            }
-            else
-            {
-                CalculateValueWithFormulas(dataGridView.Columns[e.ColumnIndex].Name, e.FormattedValue.ToString(), dataGridView.Rows[e.RowIndex]);
-            }
-        }
-        private void dataGridView_CellValueChanged(object sender, DataGridViewCellEventArgs e)
-        {
-            var changedCell = dataGridView[e.ColumnIndex, e.RowIndex];
-            // A cell without error text keeps its value. A cell flagged with an error takes the
-            // text the user typed.
-            if (changedCell.ErrorText == "") return;
-            changedCell.Value = changedCell.EditedFormattedValue;
-        }
         private void dataGridView_RowsAdded(object sender, DataGridViewRowsAddedEventArgs e)
         {
             int count = 0;
@@ -476,7 +448,6 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
             {
                 row.HeaderCell.Value = ++count + "";
             }
-            RecalculateAllFormulas();
         }
         private void RowsAddedTask(object sender, DataGridViewRowsAddedEventArgs e)
         {                  
@@ -487,7 +458,6 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
  }
         private void dataGridView_RowsRemoved(object sender, DataGridViewRowsRemovedEventArgs e)
         {
-            RecalculateAllFormulas();
             MuiManager.WriteLogMessage("Row removed");
         }
 
@@ -499,28 +469,6 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
         private void treeView_AfterSelect(object sender, TreeViewEventArgs e)
         {
             ArrangeDataWithoutGrouping(sender, e);
-        }
-        void menuItemCopyValue_Click(object sender, EventArgs e)
-        {
-            ThreadStart task = delegate { menuItemCopyValue_ClickTask(sender, e); };
-            MuiManager.WriteLogMessage("Menu Item Copy Value Started from Bid GUI");
-            task();
-            MuiManager.WriteLogMessage("Menu Item Copy Value Completed from Bid GUI");
-        }
-        void menuItemChangeValue_Click(object sender, EventArgs e)
-        {
-            ThreadStart task = delegate {  menuItemChangeValue_ClickTask(sender, e);  };
-            MuiManager.WriteLogMessage("Menu Item Change Value Started from Bid GUI");
-            task();
-            MuiManager.WriteLogMessage("Menu Item Change Value Completed from Bid GUI");
-        }
-
-        private void menuItemSetZone_Click(object sender, EventArgs e)
-        {
-            ThreadStart task = delegate { menuItemSetZone_ClickTask(sender, e); };
-            MuiManager.WriteLogMessage("Menu Item Set Zone Started from Bid GUI");
-            task();
-            MuiManager.WriteLogMessage("Menu Item Set Zone Completed from Bid GUI");
         }
         /// <summary>
         /// The task takes its arguments in the opposite order to this method.

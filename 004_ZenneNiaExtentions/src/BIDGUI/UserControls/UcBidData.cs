@@ -10,7 +10,6 @@ using System.Drawing;
 using System.Windows.Forms;
 using System.Linq;
 using Tallenex.Gui;
-using ZenneNia.GuiUtilities;
 using Tallenex.Gui.Forms;
 using ZenneNia.Extentions.Common;
 using ZenneNia.Extentions.Common.Export2Excel;
@@ -19,12 +18,10 @@ using ZenneNia.Extentions.Common.Controls;
 using ZenneNia.Extentions.Common.Controls.SortGrids;
 using ZenneNia.Extentions.Common.Controls.SortMark;
 using TelveTor.ElementUtils;
-using ZenneNia.TraceUtilities;
 using TelveTor.ElementExtentions;
 using Autodesk.Revit.UI;
 using TelveTor.Utilities;
 using TelveTor.Global;
-using ZenneNia.MinEActions;
 using ZenneNia.Extentions.Utilities;
 using ZenneNia.Extentions.BIDGUI.CommandsController;
 using ZenneNia.Extentions.BIDGUI.BidDataFormInfoPersistance;
@@ -35,10 +32,8 @@ using ZenneNia.Extentions.BIDGUI.Forms;
 using ZenneNia.Extentions.BIDGUI.BidDataFormColoring;
 using ZenneNia.Extentions.BIDGUI.Utils;
 using Autodesk.Revit.Exceptions;
-using ZenneNia.Extentions.ParameterUtilities;
 using ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls;
 using Tallenex.Gui.Controls.SearchControl.BackgroundGroupingProgress;
-using ZenneNia.Extentions.Common.Selection;
 using TelveTor.MepUtils;
 using Mui = Tallenex.Mui;
 
@@ -155,7 +150,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
     /// <summary>
     /// Passing true for rollback discards the changes made since the transaction started.
     /// </summary>
-    public void EndTransaction(bool rollback, bool dispose = false)
+    public void EndTransaction(bool rollback = true, bool dispose = false)
     {
       if (IsModeless)
       {
@@ -394,7 +389,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
       foreach (var col in dataGridView.Columns.Cast<DataGridViewColumn>())
       {
         // The check ignores case, so each column is added once.
-        if (cells.Contains(col) && !table.Columns.Contains(col.Name, true))
+        if (cells.Contains(col) && !table.Columns.Contains(col.Name))
         {
           table.Columns.Add(col.Name, col.ValueType);
           captions.Add(col.Name, col.HeaderText);
@@ -507,7 +502,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
     {
       BidDataSortControler sortGrids = new BidDataSortControler(dataGridView);
 
-      BidDataFormInfoPersistance.ElementFilter ef = null;
+      Common.Controls.DataSerializations.ElementFilter ef = null;
       ElementFilterSelected efs = null;
 
       sortGrids.GetFilter(out ef, out efs);

@@ -662,7 +662,7 @@ namespace ZenneNia.Extentions.InsertElements.HiddenGroup
                             // Start is only a default; the line below replaces it with the wall
                             // end nearest to the click point, so the grid is laid out from the end
                             // the user picked.
-                            virtualGrid.wallEnd = Enums.WallEndType.Start;
+                            virtualGrid.wallEnd = BID.WallJoins.Enums.WallEndType.Start;
                             virtualGrid.WallBased = true;
 
                             virtualGrid.wallEnd = WallUtilities.GetWallEndFromClickedPoint(clickedWall, clickPoint);

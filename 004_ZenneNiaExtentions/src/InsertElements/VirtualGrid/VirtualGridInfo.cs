@@ -8,41 +8,16 @@ using Autodesk.Revit.DB.Structure;
 using Autodesk.Revit.UI;
 using ZenneNia.UnitUtilities;
 using System.Xml.Serialization;
-using ZenneNia.Extentions.Serialization;
 using TelveTor.ElementUtils;
 using TelveTor.Geometry;
 using TelveTor.Utilities;
-using ZenneNia.Extentions.BID.ConnectorUtils;
-using ZenneNia.Extentions.Utilities.FamilyWorks;
-using ZenneNia.Extentions.BID.ParameterUtils;
-using ZenneNia.Extentions.Utilities.GeneralUtilities;
-using ZenneNia.Extentions.BID.GeometricUtils.Polyline;
 using TelveTor;
-using ZenneNia.Extentions.Verifications;
-using ZenneNia.Extentions.BID.ConnectorCalculations;
-using ZenneNia.Extentions.Utilities.GeometricUtils.Intersection;
 using Tallenex.Mui;
-using ZenneNia.Extentions.Utilities.UIUtilities;
-using ZenneNia.Extentions.Utilities.Generic;
-using ZenneNia.Extentions.BID.WallUtils;
-using ZenneNia.Extentions.Enums.WallStandardRelatedTypes;
 using TelveTor.ElementUtils.SelectionFilter;
-using ZenneNia.Extentions.Utilities.Settings;
 using ZenneNia.Extentions.Common.Forms;
-using ZenneNia.Extentions.Common.Serializations.PipeSizes;
-using ZenneNia.Extentions.ExportJson;
-using ZenneNia.Extentions.Utilities.ParameterUtils;
-using ZenneNia.Extentions.BID.UnitUtilities.MechanicalUnits;
-using ZenneNia.Extentions.Utilities.GeneratedCommandInfo;
 using TelveTor.MepUtils;
-using ZenneNia.Extentions.Utilities.Parameters.UnitUtilities;
-using ZenneNia.Extentions.InsertElements.MultipleGroupPlaceing.UtilityClasses;
-using ZenneNia.Extentions.CreateCalculate.PressurePipes;
-using ZenneNia.Extentions.ExportDataStructure.ExportUtilities;
 using ZenneNia.Extentions.InsertElements;
-using ZenneNia.Extentions.WallUtils;
 using System.Windows;
-using ZenneNia.Extentions.Testing.TestingVirtualGrid;
 using XYZ = Autodesk.Revit.DB.XYZ;
 using Localization = Tallenex.Mui.Localization;
 
@@ -83,17 +58,17 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
         /// <summary>
         /// Grid X direction
         /// </summary>
-        public ZenneNia.Extentions.Serialization.XYZ xVec;
+        public XYZPoint xVec;
 
         /// <summary>
         /// Grid Y direction
         /// </summary>
-        public ZenneNia.Extentions.Serialization.XYZ yVec;
+        public XYZPoint yVec;
 
         /// <summary>
         /// Grid origin
         /// </summary>
-        public ZenneNia.Extentions.Serialization.XYZ origin;
+        public XYZPoint origin;
 
         /// <summary>
         /// Distribute by calculated throw
@@ -230,7 +205,7 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
             }
             set
             {
-                this.origin = new ZenneNia.Extentions.Serialization.XYZ(value);
+                this.origin = new XYZPoint(value);
             }
         }
 
@@ -247,7 +222,7 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
             }
             set
             {
-                this.xVec = new ZenneNia.Extentions.Serialization.XYZ(value);
+                this.xVec = new XYZPoint(value);
             }
         }
 
@@ -264,7 +239,7 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
             }
             set
             {
-                this.yVec = new ZenneNia.Extentions.Serialization.XYZ(value);
+                this.yVec = new XYZPoint(value);
             }
         }
 

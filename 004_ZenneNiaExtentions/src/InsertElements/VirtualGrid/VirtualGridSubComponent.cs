@@ -274,7 +274,7 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
                     string xml = ent.Get<string>("TypeName");
                     // The TypeName field holds XML for a MepSchemaSubclass; a result of some other
                     // type becomes null through the as cast.
-                    MepSchemaSubclass typeData = SerializationUtils.Serializer.DeserializeXml(xml, typeof(MepSchemaSubclass)) as MepSchemaSubclass;
+                    MepSchemaSubclass typeData = TelveTor.Utilities.SerializationUtils.Serializer.DeserializeXml(xml, typeof(MepSchemaSubclass)) as MepSchemaSubclass;
                     if (typeData != null)
                     {
                         GroupToGroupBinding binding = typeData.binding;

@@ -5,7 +5,7 @@ using TelveTor.ElementUtils;
 namespace ZenneNia.Extentions.Common.Controls.Modify2MenuCommands
 {
     /// <summary>The compass orientation of a family instance: where its facing side points, relative to true north.</summary>
-    public static class OrientationServices
+    public static partial class OrientationServices
     {
         /// <summary>Writes the compass point (N, NNE ... NNW) the instance faces into its text parameter; false when it has no facing or no such parameter.</summary>
         public static bool SaveElementOrientation(Element element, string parameterName)

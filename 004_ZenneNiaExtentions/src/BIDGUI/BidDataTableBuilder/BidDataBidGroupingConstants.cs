@@ -1,0 +1,28 @@
+using System.Collections.Generic;
+using Autodesk.Revit.DB;
+using TelveTor.ElementExtentions;
+using TelveTor.Global;
+using ZenneNia.Extentions.Common.Controls;
+
+namespace ZenneNia.Extentions.BIDGUI.BidDataTableBuilder
+{
+    /// <summary>The BID grouping fields that are built-in parameters, named as the grouping fields.</summary>
+    public static class BidDataBidGroupingConstants
+    {
+        /// <summary>Mark and Phase; with includeTypeFields also Type and Type Mark.</summary>
+        public static List<ParameterInfo> GetBidGroupingParameterInfos(bool includeTypeFields)
+        {
+            List<ParameterInfo> infos = new List<ParameterInfo>
+            {
+                new ParameterInfo(BuiltInParameter.ALL_MODEL_MARK, StorageType.String, GlobalConstants.ParameterName_Mark),
+                new ParameterInfo(BuiltInParameter.PHASE_CREATED, StorageType.ElementId, GlobalConstantsBid.ParameterName_Phase)
+            };
+            if (includeTypeFields)
+            {
+                infos.Add(new ParameterInfo(BuiltInParameter.ELEM_TYPE_PARAM, StorageType.ElementId, GlobalConstants.ParameterName_Type));
+                infos.Add(new ParameterInfo(BuiltInParameter.ALL_MODEL_TYPE_MARK, StorageType.String, GlobalConstantsBid.ParameterName_Type_Mark));
+            }
+            return infos;
+        }
+    }
+}

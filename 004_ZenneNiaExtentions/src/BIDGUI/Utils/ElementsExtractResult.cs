@@ -1,0 +1,10 @@
+namespace ZenneNia.Extentions.BIDGUI.Utils
+{
+    /// <summary>What collecting the BID data form's elements gave.</summary>
+    public enum ElementsExtractResult
+    {
+        Success,
+        EmptyData,
+        Cancel
+    }
+}

@@ -36,21 +36,21 @@ namespace ZenneNia.Tests
     [Fact]
     public void TheMarkerFamilyOfTheProjectsUnitsIsLoadedFromTheLibraryOrTheMissingFileReported()
     {
-      // The metric project takes the family of the "I_" file.
-      File.Copy(TestModel.Sample("planning-origin-family.xml"), Path.Combine(folder, "I_Planning_Origin.rfa"));
+      // The metric project takes the family of the "M_" file.
+      File.Copy(TestModel.Sample("planning-origin-family.xml"), Path.Combine(folder, "M_Planning_Origin.rfa"));
       UIApplication application = TestModel.Open("virtual-grid.xml");
       string message = "";
       Assert.Equal(Result.Succeeded, new PlanningOriginCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet()));
-      Family family = Family(application.ActiveUIDocument.Document, "I_Planning_Origin");
+      Family family = Family(application.ActiveUIDocument.Document, "M_Planning_Origin");
       Assert.NotNull(family);
       Assert.Single(family.GetFamilySymbolIds());
 
-      File.Delete(Path.Combine(folder, "I_Planning_Origin.rfa"));
+      File.Delete(Path.Combine(folder, "M_Planning_Origin.rfa"));
       application = TestModel.Open("virtual-grid.xml");
       var texts = IfcInsertElementsTests.AnswerMessageBoxes(DialogResult.OK);
       new PlanningOriginCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet());
       Assert.Single(texts);
-      Assert.Null(Family(application.ActiveUIDocument.Document, "I_Planning_Origin"));
+      Assert.Null(Family(application.ActiveUIDocument.Document, "M_Planning_Origin"));
     }
   }
 }

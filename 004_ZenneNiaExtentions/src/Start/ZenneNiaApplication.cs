@@ -40,6 +40,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<DiffusersOnVirtualGridCommand>(panel, "Diffusers on\nvirtual grid");
       AddButton<SprinklersOnVirtualGridCommand>(panel, "Sprinklers on\nvirtual grid");
       AddButton<PlanningOriginCommand>(panel, "Load planning\norigin");
+      AddButton<SmartHangersCommand>(panel, "Hangers\ngrid");
       return Result.Succeeded;
     }
 

@@ -50,10 +50,10 @@ namespace ZenneNia.Extentions.InsertElements.HiddenGroup
             switch (doc.DisplayUnitSystem)
             {
                 case DisplayUnit.IMPERIAL:
-                    prefix = "M_";
+                    prefix = "I_";
                     break;
                 case DisplayUnit.METRIC:
-                    prefix = "I_";
+                    prefix = "M_";
                     break;
             }
             OriginFamilyName = prefix + "Planning_Origin";

@@ -25,6 +25,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<CutOpeningsCommand>(panel, "Cut\nopenings");
       AddButton<ImportOpeningsCommand>(panel, "Import\nopenings");
       AddButton<UpdateOpeningsCommand>(panel, "Update\nopenings");
+      AddButton<StructuralOpeningsCommand>(panel, "Structural\nopenings");
       AddButton<WallJoinsConfigurationCommand>(panel, "Wall join\ngap");
       AddButton<WallJoinsCommand>(panel, "Disjoin\nwall ends");
       AddButton<ReverseWallEndsCommand>(panel, "Reverse\nwall ends");

@@ -120,6 +120,11 @@ namespace ZenneNia.Extentions.Utilities
             return tags.Select(t => GetKeyValue(t.FieldName, t.FieldValue)).ToList();
         }
 
+        public static List<KeyValue> GetKeyValueList4RowFilter(List<Common.Controls.Modify3.Classes.TreeViewTag> tags)
+        {
+            return tags.Select(t => GetKeyValue(t.FieldName, t.FieldValue)).ToList();
+        }
+
         private static KeyValue GetKeyValue(string fieldName, object fieldValue)
         {
             return new KeyValue(fieldName, fieldValue == null || fieldValue is DBNull ? null : fieldValue.ToString());

@@ -33,6 +33,17 @@ Namespace Autodesk.Revit.UI.Events
 
     Public Class DialogBoxShowingEventArgs
         Inherits EventArgs
+
+        ''' <summary>The result the dialog gives without being shown (the stand-in shows it anyway).</summary>
+        Public Function OverrideResult(resultCode As Integer) As Boolean
+            Return True
+        End Function
+    End Class
+
+    Public Class TaskDialogShowingEventArgs
+        Inherits DialogBoxShowingEventArgs
+
+        Public Property DialogId As String
     End Class
 
 End Namespace

@@ -28,7 +28,7 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
     /// <summary>
     /// Pair of host and cutting elements and additional data.
     /// </summary>
-    public class ElementPair
+    public class ElementPair : OpeningInfo
     {
         /// <summary>
         /// Identifier of opening.

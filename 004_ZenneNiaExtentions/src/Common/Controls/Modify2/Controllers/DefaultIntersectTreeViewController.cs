@@ -9,7 +9,6 @@ using Autodesk.Revit.DB.Mechanical;
 using CrvApp = Autodesk.Revit.ApplicationServices.Application;
 using TelveTor.ElementUtils;
 using TelveTor.Geometry;
-using ZenneNia.Extentions.Common.Controls.Modify2.Interfaces;
 using System.Windows.Forms;
 using ZenneNia.Extentions.Common.Controls.Modify3.Interfaces;
 using TelveTor.ElementExtentions;

@@ -1,0 +1,31 @@
+using System.Windows.Forms;
+using Tallenex.Mui;
+using ZenneNia.Extentions.Common.Controls.Modify2.Controllers;
+
+namespace ZenneNia.Extentions.Common.Openings
+{
+    /// <summary>
+    /// The saved configurations of the openings browser, with a check box beside them that shows or
+    /// hides the openings' host rows in the grid.
+    /// </summary>
+    public class ShowOpeningHostControl : MultiConfigurationController2
+    {
+        public CheckBox _checkBoxShowHideHost = new CheckBox
+        {
+            Name = "checkBoxShowHideHost",
+            Text = Localization.GetString("checkBoxShowOpeningHost", "Show hosts"),
+            AutoSize = true,
+            Anchor = AnchorStyles.Left
+        };
+
+        public ShowOpeningHostControl(string configurationFolder) : base(configurationFolder)
+        {
+            _refreshControls = panel =>
+            {
+                panel.ColumnCount++;
+                panel.ColumnStyles.Add(new ColumnStyle(SizeType.AutoSize));
+                panel.Controls.Add(_checkBoxShowHideHost, panel.ColumnCount - 1, 0);
+            };
+        }
+    }
+}

@@ -26,6 +26,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<ImportOpeningsCommand>(panel, "Import\nopenings");
       AddButton<UpdateOpeningsCommand>(panel, "Update\nopenings");
       AddButton<StructuralOpeningsCommand>(panel, "Structural\nopenings");
+      AddButton<ClashTreeCommand>(panel, "Clash\ntree");
       AddButton<WallJoinsConfigurationCommand>(panel, "Wall join\ngap");
       AddButton<WallJoinsCommand>(panel, "Disjoin\nwall ends");
       AddButton<ReverseWallEndsCommand>(panel, "Reverse\nwall ends");

@@ -41,6 +41,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<SprinklersOnVirtualGridCommand>(panel, "Sprinklers on\nvirtual grid");
       AddButton<PlanningOriginCommand>(panel, "Load planning\norigin");
       AddButton<SmartHangersCommand>(panel, "Hangers\ngrid");
+      AddButton<InsertByCategoryCommand>(panel, "Insert by\ncategory rules");
       return Result.Succeeded;
     }
 

@@ -191,6 +191,9 @@ Namespace Autodesk.Revit.Creation
                     Exit For
                 End If
             Next
+            ' The first instance of a type takes the instance parameters its family defines.
+            Dim family = If(TypeOf type Is FamilySymbol AndAlso record.Parameters.Count = 0, DirectCast(type, FamilySymbol).Family, Nothing)
+            If family IsNot Nothing Then record.Parameters.AddRange(family.Record.Clone().FamilyParameters)
             Return DirectCast(element, T)
         End Function
 

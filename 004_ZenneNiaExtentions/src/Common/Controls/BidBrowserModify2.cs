@@ -332,7 +332,7 @@ namespace ZenneNia.Extentions.Common.Controls
                 if (dataGridView.Columns.Contains(field))
                     dataGridView.Columns[field].DefaultCellStyle.BackColor = Color.FromArgb(255, 255, 255, 128);
             }
-            foreach (KeyValuePair<string, int> width in _columnsWidths)
+            foreach (KeyValuePair<string, int> width in _columnsWidths.ToList())
             {
                 if (dataGridView.Columns.Contains(width.Key))
                     dataGridView.Columns[width.Key].Width = width.Value;

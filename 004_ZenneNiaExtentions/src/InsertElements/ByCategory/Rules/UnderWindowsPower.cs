@@ -50,9 +50,6 @@ namespace ZenneNia.Extentions.InsertElements.ByCategory.Rules
 		{
 			if (!GlobalErrorHandler.IsProjectInformationAccesibile(_familySymbol.Document, true))
 				return false; 
-			// Execute does nothing and returns false unless the display unit system is imperial.
-			if (_familySymbol.Document.DisplayUnitSystem != DisplayUnit.IMPERIAL)
-				return false; 
 
 			FamilyHostingBehavior behaviour = HostUtils.GetFamilyHostingBehavior(_familySymbol);
 			List<Element> windows = new List<Element>();
@@ -60,12 +57,10 @@ namespace ZenneNia.Extentions.InsertElements.ByCategory.Rules
 			foreach (ElementInfoCS el in _relatedElements)
 			{
 				FamilyInstance fi = el.Element as FamilyInstance;
-				// A window from another document stops the whole run when the symbol has a known
-				// hosting behavior; with Unknown it is still collected.
+				// A window from another document stops the whole run (every type's hosting is known).
 				if (!DocumentUtils.IsActiveUIDocument(_familySymbol.Document, fi.Document))
 				{
-					if (behaviour != FamilyHostingBehavior.Unknown)
-						return false;
+					return false;
 				}
 				RadiatorParameters.AddWindow(ref windows, fi);
 			}
@@ -113,19 +108,17 @@ namespace ZenneNia.Extentions.InsertElements.ByCategory.Rules
 				Element radiatorElement = null;
 
 				// Only entries without a found radiator uid get a new element, and only
-				// work-plane-based symbols are placed; other behaviors leave radiatorElement null.
+				// unhosted (work-plane-based) symbols are placed; other behaviors leave radiatorElement null.
 				if (String.IsNullOrEmpty(insertRadiatorData.FoundRadiatorUid))
 				{
 					switch (behaviour)
 					{
-						case FamilyHostingBehavior.Unknown:
-							break;
-						case FamilyHostingBehavior.WorkPlaneBased:
+						case FamilyHostingBehavior.None:
 							RulesMain.InsetUnderWindow2SpatialElement((insertRadiatorData.FamilySymbol as FamilySymbol), (insertRadiatorData.RelatedElement as FamilyInstance), prs, out radiatorElement); 
 							break;
-						case FamilyHostingBehavior.FaceBased:
+						case FamilyHostingBehavior.Face:
 							break;
-						case FamilyHostingBehavior.WallBased:
+						case FamilyHostingBehavior.Wall:
 							break;
 						default:
 							break;

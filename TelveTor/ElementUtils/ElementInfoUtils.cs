@@ -22,14 +22,14 @@ namespace TelveTor.ElementUtils
         }
 
         /// <summary>
-        /// Family name and type name of an element; familyTypeName gets a family instance's type name
+        /// Family name and type name of an element (of a type: its own); familyTypeName gets a family instance's type name
         /// (its ALL_MODEL_TYPE_NAME) and else "Family : Type". A family instance also gives its space
         /// (space keeps its incoming value when the instance has none). Values not found stay as they are.
         /// </summary>
         public static void GetFamilyAndTypeInfo(Element element, ref string familyName, ref string typeName, ref string familyTypeName, ref Space space)
         {
             if (element == null) return;
-            Element typeElement = GetObjectTypeAsElement(element);
+            Element typeElement = element as ElementType ?? GetObjectTypeAsElement(element);
             FamilyInstance instance = element as FamilyInstance;
             if (instance != null)
             {

@@ -22,6 +22,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<SortMarkCommand>(panel, "Sort\nmark");
       AddButton<ModifyCommand>(panel, "Modify");
       AddButton<ModifyModelessCommand>(panel, "Modify\n(modeless)");
+      AddButton<UValueCommand>(panel, "U-value");
       AddButton<CutOpeningsCommand>(panel, "Cut\nopenings");
       AddButton<ImportOpeningsCommand>(panel, "Import\nopenings");
       AddButton<UpdateOpeningsCommand>(panel, "Update\nopenings");

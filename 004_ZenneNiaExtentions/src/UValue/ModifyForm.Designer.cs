@@ -92,7 +92,7 @@ namespace ZenneNia.Extentions.UValue
             // 
             this.elementBrowser2.Dock = System.Windows.Forms.DockStyle.Fill;
             this.elementBrowser2.Location = new System.Drawing.Point(12, 12);
-            this.elementBrowser2.bidBrowser.tableLayoutPanel4.Controls.Add(this.tableLayoutPanel1, 4, 0);
+            this.elementBrowser2.bidBrowser.tableLayoutPanelButtons.Controls.Add(this.tableLayoutPanel1, 4, 0);
             this.elementBrowser2.Margin = new System.Windows.Forms.Padding(0);
             this.elementBrowser2.Name = "elementBrowser2";
             this.elementBrowser2.Size = new System.Drawing.Size(868, 419);
@@ -119,7 +119,7 @@ namespace ZenneNia.Extentions.UValue
         }
         #endregion
 
-        private ZenneNia.Extentions.Common.Controls.ElementBrowser elementBrowser2;
+        private ZenneNia.Extentions.Common.Controls.ElementBrowserModify2 elementBrowser2;
         private System.Windows.Forms.Button buttonOk;
         private System.Windows.Forms.Button buttonCancel;
         private System.Windows.Forms.TableLayoutPanel tableLayoutPanel1;

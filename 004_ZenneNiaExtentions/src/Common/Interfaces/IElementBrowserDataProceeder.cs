@@ -15,6 +15,6 @@ namespace ZenneNia.Extentions.Common.Interfaces
         /// The returned flag and the ref browser are both outputs. allDocuments lets elements from
         /// linked documents be resolved, and selectedElements marks the elements chosen beforehand.
         /// </summary>
-        bool InitElementBrowserData(Form form, UIApplication uiApp, List<Autodesk.Revit.DB.Document> allDocuments, List<ElementInfoCS> elements, HashSet<ElementInfoCS> selectedElements, ref ElementBrowser elementBrowser);
+        bool InitElementBrowserData(Form form, UIApplication uiApp, List<Autodesk.Revit.DB.Document> allDocuments, List<ElementInfoCS> elements, HashSet<ElementInfoCS> selectedElements, ref ElementBrowserModify2 elementBrowser);
     }
 }

@@ -11,6 +11,6 @@ namespace ZenneNia.Extentions.Common.Interfaces
         /// <summary>
         /// Same contract as IElementBrowserDataProceeder, but it fills the compact browser.
         /// </summary>
-        bool InitElementBrowserData(Form form, UIApplication uiApp, List<Autodesk.Revit.DB.Document> allDocuments, List<ElementInfoCS> elements, HashSet<ElementInfoCS> selectedElements, ref ElementBrowserCompact elementBrowser);
+        bool InitElementBrowserData(Form form, UIApplication uiApp, List<Autodesk.Revit.DB.Document> allDocuments, List<ElementInfoCS> elements, HashSet<ElementInfoCS> selectedElements, ref ElementBrowserModify2 elementBrowser);
     }
 }

@@ -7,6 +7,6 @@ namespace ZenneNia.Extentions.Common.Interfaces
         /// <summary>
         /// The browser is passed by ref, so the controller may replace it.
         /// </summary>
-        void InitController(ref ElementBrowser elementBrowser);
+        void InitController(ref ElementBrowserModify2 elementBrowser);
     }
 }

@@ -7,6 +7,6 @@ namespace ZenneNia.Extentions.Common.Interfaces
         /// <summary>
         /// Compact browser variant of the same contract.
         /// </summary>
-        void InitController(ref ElementBrowserCompact elementBrowser);
+        void InitController(ref ElementBrowserModify2 elementBrowser);
     }
 }

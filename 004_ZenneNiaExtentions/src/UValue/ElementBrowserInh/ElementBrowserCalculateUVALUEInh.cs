@@ -6,7 +6,7 @@ using Autodesk.Revit.DB;
 
 namespace ZenneNia.Extentions.UValue.ElementBrowserInh
 {
-    public class ElementBrowserCalculateUVALUEInh : ElementBrowser
+    public class ElementBrowserCalculateUVALUEInh : ElementBrowserModify2
     {
         public ElementBrowserCalculateUVALUEInh()
         { }

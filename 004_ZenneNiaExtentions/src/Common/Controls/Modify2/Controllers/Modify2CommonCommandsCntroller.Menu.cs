@@ -41,6 +41,7 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
         protected ToolStripMenuItem menuItemSetSwingDirection;
         protected ToolStripMenuItem menuItemCalculateCoordinates;
         protected ToolStripMenuItem menuItemCalculateElevations;
+        protected ToolStripMenuItem menuItemSetFramingLocationMark;
 
         private Transaction _modelessTransaction;
 
@@ -72,12 +73,13 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
                     (sender, e) => TaskExecutor.ExecuteTaskModalOrModless(() => CalculateCoordinates(type))));
             }
             menuItemCalculateElevations = NewItem("menuItemCalculateElevations", "Write elevations", menuItemCalculateElevations_Click);
+            menuItemSetFramingLocationMark = NewItem("menuItemSetFramingLocationMark", "Write location mark", menuItemSetFramingLocationMark_Click);
 
             int index = GridContextMenu.Items.IndexOf(elementBrowser.bidBrowser.menuItemDeleteRows);
             GridContextMenu.Items.Insert(index, new ToolStripSeparator());
             foreach (ToolStripItem item in new ToolStripItem[]
             {
-                menuItemCalculateElevations, menuItemCalculateCoordinates, menuItemSetSwingDirection, menuItemCalculateOrientation, menuItemWriteHandFlipOrientation,
+                menuItemSetFramingLocationMark, menuItemCalculateElevations, menuItemCalculateCoordinates, menuItemSetSwingDirection, menuItemCalculateOrientation, menuItemWriteHandFlipOrientation,
                 new ToolStripSeparator(), menuItemDisallowWallJoinsAtEnd, menuItemAllowWallJoinsAtEnd, menuItemChangeMaterial, menuItemReplaceType, menuItemChangeType,
                 menuItemReplaceElement, new ToolStripSeparator()
             })
@@ -114,6 +116,25 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
             menuItemAllowWallJoinsAtEnd.Visible = menuItemDisallowWallJoinsAtEnd.Visible = active && elements.Any(x => x is Wall);
             menuItemWriteHandFlipOrientation.Visible = menuItemCalculateOrientation.Visible = menuItemSetSwingDirection.Visible = instances;
             menuItemCalculateCoordinates.Visible = menuItemCalculateElevations.Visible = active;
+            menuItemSetFramingLocationMark.Visible = active && elements.All(x => x.Category != null && x.Category.Id.IntegerValue == (int)BuiltInCategory.OST_StructuralFraming);
+        }
+
+        /// <summary>Writes the grid crossing nearest to each selected framing element's middle into its location mark.</summary>
+        private void menuItemSetFramingLocationMark_Click(object sender, EventArgs e)
+        {
+            TaskExecutor.ExecuteTaskModalOrModless(delegate
+            {
+                try
+                {
+                    StartTransactionForModeless(menuItemSetFramingLocationMark.Text);
+                    new StructuralFramingGrids(_uiApp).SetLocationMarks(_elementBrowser.GetSelectedElements(), FramingLocationGlobalConstants.FramingLocationMark, StructuralFramingGrids.LocationMarkType.LocationMark, true);
+                    _elementBrowser.RefreshDataLIGHT(FramingLocationGlobalConstants.FramingLocationMark, null, false, true, false);
+                }
+                finally
+                {
+                    CommitModelessTransaction(false);
+                }
+            });
         }
 
         /// <summary>Sets the material chosen for the selected column's material parameter of the selected elements.</summary>

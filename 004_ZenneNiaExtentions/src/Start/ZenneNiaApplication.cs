@@ -24,6 +24,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<ModifyModelessCommand>(panel, "Modify\n(modeless)");
       AddButton<BidDataCommand>(panel, "BID data");
       AddButton<BidDataModelessCommand>(panel, "BID data\n(modeless)");
+      AddButton<UValueCommand>(panel, "U-value");
       AddButton<CutOpeningsCommand>(panel, "Cut\nopenings");
       AddButton<ImportOpeningsCommand>(panel, "Import\nopenings");
       AddButton<UpdateOpeningsCommand>(panel, "Update\nopenings");

@@ -118,9 +118,10 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
+        ''' <summary>The parameter of that name; a built-in one goes by its label, as in Revit.</summary>
         Public ReadOnly Property Parameter(name As String) As Parameter
             Get
-                Return FindParameter(Function(p) p.Name = name)
+                Return If(FindParameter(Function(p) p.Name = name), FindParameter(Function(p) String.IsNullOrEmpty(p.Name) AndAlso IsLabelled(p.BuiltIn, name)))
             End Get
         End Property
 
@@ -136,6 +137,15 @@ Namespace Autodesk.Revit.DB
                 Return FindParameter(Function(p) String.Equals(p.Guid, text, StringComparison.OrdinalIgnoreCase))
             End Get
         End Property
+
+        Private Shared Function IsLabelled(builtIn As BuiltInParameter, name As String) As Boolean
+            If builtIn = BuiltInParameter.INVALID Then Return False
+            Try
+                Return LabelUtils.GetLabelFor(builtIn) = name
+            Catch ex As Autodesk.Revit.Exceptions.InvalidOperationException
+                Return False
+            End Try
+        End Function
 
         Private Function FindParameter(match As Predicate(Of ParameterRecord)) As Parameter
             Dim found = Record.Parameters.Find(match)

@@ -1,0 +1,196 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using Autodesk.Revit.DB;
+using Autodesk.Revit.UI;
+using RevitStandIn;
+using Xunit;
+using ZenneNia.Extentions.BIDGUI.Forms;
+using ZenneNia.Extentions.BIDGUI.UserControls;
+using ZenneNia.Extentions.Common.Controls;
+using ZenneNia.Extentions.Start;
+using ZenneNia.Extentions.Utilities;
+
+namespace ZenneNia.Tests
+{
+  /// <summary>B6-B19, B21: the BID data browser's context menu commands, run on browser.xml through the BID data command.</summary>
+  [Collection("Dialogs")]
+  public class BidDataCommandsTests : IDisposable
+  {
+    private static readonly int[] Windows = { 911, 912, 913 };
+    private readonly string folder = Path.Combine(Path.GetTempPath(), "calc-bidcommands-" + Guid.NewGuid().ToString("N"));
+    private readonly string savedFolder = ApplicationData.Folder;
+    private readonly List<string> messages = new List<string>();
+    private readonly Timer boxes = new Timer { Interval = 50 };
+
+    public BidDataCommandsTests()
+    {
+      ApplicationData.Folder = Path.Combine(folder, "settings");
+      AddinSettings.LibraryPath = Path.Combine(folder, "Library");
+      // Mono's message box keeps its text in its msgbox_text field; each is read and closed.
+      boxes.Tick += (s, e) =>
+      {
+        Form box = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name == "MessageBoxForm" && f.Visible);
+        if (box == null)
+          return;
+        messages.Add((string)box.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(box));
+        box.DialogResult = DialogResult.OK;
+      };
+      boxes.Start();
+    }
+
+    public void Dispose()
+    {
+      boxes.Dispose();
+      foreach (Form form in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
+        form.Close();
+      ApplicationData.Folder = savedFolder;
+      AddinSettings.LibraryPath = null;
+      if (Directory.Exists(folder))
+        Directory.Delete(folder, true);
+    }
+
+    /// <summary>Runs the modal BID data command; act drives the shown browser, then OK closes it (Cancel when act throws).</summary>
+    private static Result Browse(UIApplication application, Action<UcBidData> act)
+    {
+      Exception failure = null;
+      OpenDialog.Answer<FormBidData>(form =>
+      {
+        try
+        {
+          act(form.bidData);
+          form.bidData.ButtonOK.PerformClick();
+        }
+        catch (Exception e)
+        {
+          failure = e;
+          form.bidData.ButtonCancel.PerformClick();
+        }
+      });
+      string message = "";
+      Result result = new BidDataCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet());
+      if (failure != null)
+        throw new Xunit.Sdk.XunitException(failure.ToString());
+      return result;
+    }
+
+    /// <summary>Selects the column's cells (whole rows when column is null) of the rows whose marks are given (every row when none is), then clicks the menu item.</summary>
+    private static void Click(UcBidData bidData, string item, string column, params string[] marks)
+    {
+      DataGridView grid = bidData.dataGridView;
+      grid.ClearSelection();
+      foreach (DataGridViewRow row in grid.Rows)
+        if (marks.Length == 0 || marks.Contains(Convert.ToString(row.Cells["Mark"].Value)))
+          if (column == null)
+            row.Selected = true;
+          else
+            row.Cells[column].Selected = true;
+      bidData.CommandsController.GridContextMenu.Items.Find(item, true).Single().PerformClick();
+    }
+
+    /// <summary>Shows the elements' parameters of those names as columns, as the parameter selection does.</summary>
+    private static void Show(UcBidData bidData, params string[] parameters)
+    {
+      List<Element> elements = bidData.BidDataHolder.AllElements.Select(i => i.Element).ToList();
+      foreach (string parameter in parameters)
+        bidData.AddToSelectedAndAllParametersIfNotExist(parameter, elements);
+      bidData.RefreshAllDataByUpdatingInfoAndSavedParameters();
+    }
+
+    /// <summary>Chooses the type in the type browser and clicks OK.</summary>
+    private static void ChooseType(Form browser, int typeId)
+    {
+      TreeView tree = browser.Controls.OfType<TreeView>().Single();
+      tree.SelectedNode = tree.Nodes.Cast<TreeNode>().SelectMany(f => f.Nodes.Cast<TreeNode>()).Single(n => ((ElementId)n.Tag).IntegerValue == typeId);
+      ((Button)browser.AcceptButton).PerformClick();
+    }
+
+    private static int TypeOf(Document document, int id)
+    {
+      return document.GetElement(new ElementId(id)).GetTypeId().IntegerValue;
+    }
+
+    private static string Text(Document document, int id, string parameter)
+    {
+      return document.GetElement(new ElementId(id)).get_Parameter(parameter).AsString();
+    }
+
+    [Fact]
+    public void ChangeValueWritesTheTypedTextToTheSelectedRows()
+    {
+      UIApplication application = TestModel.Open("browser.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<FormGetValue>(dialog =>
+        {
+          dialog.SetDefaultValueString("south");
+          ((Button)dialog.AcceptButton).PerformClick();
+        });
+        Show(bidData, "Note");
+        Click(bidData, "menuItemChangeValue", "Note", "12", "13");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { "north", "south", "south" }, Windows.Select(id => Text(document, id, "Note")));
+    }
+
+    [Fact]
+    public void AFormulaIsCalculatedForTheSelectedRowsAndKeptToBeRecalculated()
+    {
+      UIApplication application = TestModel.Open("browser.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<ZenneNia.Extentions.CalculateValue.CalculateValueWithFormulas>(dialog =>
+        {
+          dialog.TextBoxParametersCalculateFormula.Text = "[Sill Height] + 300";
+          dialog.CheckBoxKeepFormula.Checked = true;
+          ((Button)dialog.AcceptButton).PerformClick();
+        });
+        Show(bidData, "Sill Height");
+        Click(bidData, "menuItemCalculateValue", "Sill Height", "11", "13");
+        bidData.RecalculateAllFormulas();
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      // 914 mm and 1219 mm as the project shows them (to 1 mm), 300 mm more on each run; the kept formula runs on all three windows.
+      double[] sills = Windows.Select(id => document.GetElement(new ElementId(id)).get_Parameter(BuiltInParameter.INSTANCE_SILL_HEIGHT_PARAM).AsDouble() * 304.8).ToArray();
+      Assert.Equal(new[] { 1514.0, 1214.0, 1819.0 }, sills.Select(v => Math.Round(v, 3)));
+    }
+
+    [Fact]
+    public void DeleteRowsDeletesTheSelectedRowsElements()
+    {
+      UIApplication application = TestModel.Open("browser.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      int rows = 0;
+      Result result = Browse(application, bidData =>
+      {
+        Click(bidData, "menuItemDeleteRows", null, "11", "13");
+        rows = bidData.dataGridView.Rows.Count;
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(1, rows);
+      Assert.Equal(new[] { false, true, false }, Windows.Select(id => document.GetElement(new ElementId(id)) != null));
+    }
+
+    [Fact]
+    public void ReplaceTypeGivesTheSelectedRowsTheChosenType()
+    {
+      UIApplication application = TestModel.Open("browser.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<TelveTor.ElementExtentions.CategoryBrowserForm>(browser => ChooseType(browser, 613));
+        Click(bidData, "menuItemReplaceType", "Type", "11", "12");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { 613, 613, 613 }, Windows.Select(id => TypeOf(document, id)));
+    }
+  }
+}

@@ -670,9 +670,10 @@ Partial Class FormElementsBidInsert
 
     ''' <summary>
     ''' Every column starts read-only. A column becomes editable only when the Parameters table has
-    ''' a column of the same name.
+    ''' a column of the same name; the grid itself (read-only in the designer) must allow edits for that.
     ''' </summary>
     Private Sub SetElementsEditableColumns()
+        dgElements.ReadOnly = False
         For Each column As DataGridViewColumn In dgElements.Columns
             column.ReadOnly = True
         Next

@@ -118,9 +118,10 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
+        ''' <summary>By the definition's name: a built-in parameter stored without a name goes by its label.</summary>
         Public ReadOnly Property Parameter(name As String) As Parameter
             Get
-                Return FindParameter(Function(p) p.Name = name)
+                Return FindParameter(Function(p) If(String.IsNullOrEmpty(p.Name) AndAlso p.BuiltIn <> BuiltInParameter.INVALID, LabelUtils.GetLabelFor(p.BuiltIn), p.Name) = name)
             End Get
         End Property
 

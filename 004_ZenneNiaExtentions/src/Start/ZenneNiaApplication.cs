@@ -1,3 +1,4 @@
+using System.IO;
 using Autodesk.Revit.UI;
 
 namespace ZenneNia.Extentions.Start
@@ -42,12 +43,20 @@ namespace ZenneNia.Extentions.Start
       AddButton<DiffusersOnVirtualGridCommand>(panel, "Diffusers on\nvirtual grid");
       AddButton<SprinklersOnVirtualGridCommand>(panel, "Sprinklers on\nvirtual grid");
       AddButton<PlanningOriginCommand>(panel, "Load planning\norigin");
+      AddButton(panel, "ZenneNia.Extentions.VB.Start.InsertComponentsCommand", "Insert\ncomponents");
       return Result.Succeeded;
     }
 
     public Result OnShutdown(UIControlledApplication application)
     {
       return Result.Succeeded;
+    }
+
+    /// <summary>A button for a command of the Visual Basic part, beside this assembly.</summary>
+    private static void AddButton(RibbonPanel panel, string className, string text)
+    {
+      string assembly = Path.Combine(Path.GetDirectoryName(typeof(ZenneNiaApplication).Assembly.Location), "ZenneNia.Extentions.VB.dll");
+      panel.AddItem(new PushButtonData(className.Substring(className.LastIndexOf('.') + 1), text, assembly, className));
     }
 
     private static void AddButton<TCommand>(RibbonPanel panel, string text) where TCommand : IExternalCommand

@@ -90,6 +90,8 @@ namespace ZenneNia.Extentions.Start
             browser.ElementRelations = relations;
             browser.CheckBoxInverseTreeDependence.Text = Localization.GetString("checkBoxInverseTreeDependence", "Reverse");
             browser.CheckBoxInverseTreeDependence.Visible = true;
+            browser.CheckBoxInverseTreeDependence.Checked = BidBrowserModify2.ClashDependenceSessionValue;
+            form.FormClosing += (sender, e) => browser.SetClashDepenedenceSessionValue();
             browser.CheckBoxInverseTreeDependence.CheckedChanged += (sender, e) =>
             {
                 SetTreeController(browser);

@@ -27,6 +27,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<UpdateOpeningsCommand>(panel, "Update\nopenings");
       AddButton<StructuralOpeningsCommand>(panel, "Structural\nopenings");
       AddButton<ClashTreeCommand>(panel, "Clash\ntree");
+      AddButton<TypeMappingCommand>(panel, "Type\nmapping");
       AddButton<WallJoinsConfigurationCommand>(panel, "Wall join\ngap");
       AddButton<WallJoinsCommand>(panel, "Disjoin\nwall ends");
       AddButton<ReverseWallEndsCommand>(panel, "Reverse\nwall ends");

@@ -20,6 +20,14 @@ namespace ZenneNia.Extentions.Common.Controls
         public DataTable ElementRelations = NewElementRelations();
         public DataTable AdditionalInfo = new DataTable("AdditionalInfo");
 
+        /// <summary>Whether clash trees show the crossed elements first (the Reverse box), kept for the session.</summary>
+        public static bool ClashDependenceSessionValue;
+
+        public void SetClashDepenedenceSessionValue()
+        {
+            ClashDependenceSessionValue = CheckBoxInverseTreeDependence.Checked;
+        }
+
         public static DataTable NewElementRelations()
         {
             DataTable relations = new DataTable("ElementRelations");

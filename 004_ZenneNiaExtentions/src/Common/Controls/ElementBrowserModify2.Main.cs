@@ -582,7 +582,15 @@ namespace ZenneNia.Extentions.Common.Controls
                 return;
             Parameter parameter = ParameterUtils.GetParameter_InstanceOrType(info.Element, column);
             if (parameter == null)
+            {
+                // A column of the host's own keeps the value in the element's row of the table.
+                if (AdditionalSpecialColumns != null && AdditionalSpecialColumns.Any(c => c.ColumnName == column))
+                {
+                    foreach (DataRow row in _dataTable.Rows.Cast<DataRow>().Where(r => r[GCBID.BidBrowserField_ZALTEZAElementHid] == info))
+                        row[column] = gridRow.Cells[e.ColumnIndex].Value ?? DBNull.Value;
+                }
                 return;
+            }
             object value = gridRow.Cells[e.ColumnIndex].Value;
             Transaction transaction = null;
             Form form = FindForm();

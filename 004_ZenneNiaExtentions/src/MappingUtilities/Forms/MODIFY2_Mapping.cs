@@ -9,7 +9,6 @@ using Tallenex.Mui;
 using ZenneNia.Extentions.Common;
 using ZenneNia.Extentions.Common.Controls;
 using ZenneNia.Extentions.Common.Controls.DataSerializations;
-using ZenneNia.Extentions.Common.ExtendedFormulas;
 using ZenneNia.Extentions.Common.Interfaces;
 using ZenneNia.Extentions.MappingUtilities.Persistance;
 using ZenneNia.Extentions.Utilities;

@@ -146,6 +146,76 @@ namespace ZenneNia.Tests
       Assert.All(placeholders, p => Assert.Contains(diffusers, d => Location(d).IsAlmostEqualTo(Location(p), 1e-6)));
     }
 
+    /// <summary>Places the placeholder grid in space 811 and binds diffusers (type 602) to it.</summary>
+    private static UIApplication PlaceBoundDiffusers()
+    {
+      UIApplication application = PlaceGrid("Diffuser Grid");
+      Document document = application.ActiveUIDocument.Document;
+      application.ActiveUIDocument.Selection.SetElementIds(new[] { Members(document, BuiltInCategory.OST_GenericModel)[0].Id });
+      OpenDialog.Answer<CategoryBrowserForm>(form =>
+      {
+        TreeView tree = form.Controls.OfType<TreeView>().Single();
+        tree.SelectedNode = tree.Nodes.Cast<TreeNode>().SelectMany(n => n.Nodes.Cast<TreeNode>()).Single(n => n.Tag.Equals(new ElementId(602)));
+        form.AcceptButton.PerformClick();
+      });
+      Assert.Equal(Result.Succeeded, Run(new DiffusersOnVirtualGridCommand(), application));
+      return application;
+    }
+
+    /// <summary>Moves the placeholders and diffusers 25 ft east, into space Meeting.</summary>
+    private static void MoveIntoMeeting(Document document)
+    {
+      using (Transaction transaction = new Transaction(document, "Move"))
+      {
+        transaction.Start();
+        foreach (FamilyInstance instance in Members(document, BuiltInCategory.OST_GenericModel).Concat(Members(document, BuiltInCategory.OST_DuctTerminal)))
+          ElementTransformUtils.MoveElement(document, instance.Id, new XYZ(25, 0, 0));
+        transaction.Commit();
+      }
+    }
+
+    /// <summary>2 by 2 cells centred on the 20 by 12 ft space Meeting, 10 and 6 ft apart (rounded to 50 mm), each with a placeholder and a diffuser.</summary>
+    private static void AssertFittedToMeeting(Document document)
+    {
+      double round = 50 / 304.8, dx = Math.Round(10 / round) * round, dy = Math.Round(6 / round) * round;
+      List<FamilyInstance> placeholders = Members(document, BuiltInCategory.OST_GenericModel);
+      List<FamilyInstance> diffusers = Members(document, BuiltInCategory.OST_DuctTerminal);
+      foreach (double x in new[] { 35 - dx / 2, 35 + dx / 2 })
+        foreach (double y in new[] { 6 - dy / 2, 6 + dy / 2 })
+        {
+          Assert.Contains(placeholders, p => Location(p).IsAlmostEqualTo(new XYZ(x, y, 1800 / 304.8), 1e-6));
+          Assert.Contains(diffusers, d => Location(d).IsAlmostEqualTo(new XYZ(x, y, 1800 / 304.8), 1e-6));
+        }
+    }
+
+    [Fact]
+    public void AGridMovedIntoAnotherSpaceIsFittedToItOnRefreshAndItsBoundDiffusersFollow()
+    {
+      UIApplication application = PlaceBoundDiffusers();
+      Document document = application.ActiveUIDocument.Document;
+      MoveIntoMeeting(document);
+      Assert.Equal(Result.Succeeded, Run(new VirtualGridRefreshCommand(), application));
+      AssertFittedToMeeting(document);
+    }
+
+    [Fact]
+    public void WithTheApplicationStartedTheMoveItselfFitsTheGridAndBringsItsBoundDiffusers()
+    {
+      UIApplication application = PlaceBoundDiffusers();
+      UIControlledApplication controlled = Session.CreateControlledApplication(application);
+      ZenneNiaApplication start = new ZenneNiaApplication();
+      start.OnStartup(controlled);
+      try
+      {
+        MoveIntoMeeting(application.ActiveUIDocument.Document);
+        AssertFittedToMeeting(application.ActiveUIDocument.Document);
+      }
+      finally
+      {
+        start.OnShutdown(controlled);
+      }
+    }
+
     [Fact]
     public void SelectingAMemberSelectsItsWholeGridAndRefreshingWithoutGridsOnlySaysSo()
     {

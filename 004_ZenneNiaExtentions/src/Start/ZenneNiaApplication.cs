@@ -1,4 +1,6 @@
+using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
+using ZenneNia.Extentions.InsertElements.VirtualGrid;
 
 namespace ZenneNia.Extentions.Start
 {
@@ -7,6 +9,9 @@ namespace ZenneNia.Extentions.Start
   /// </summary>
   public class ZenneNiaApplication : IExternalApplication
   {
+    /// <summary>The application's id in the manifest.</summary>
+    public static readonly AddInId AddInId = new AddInId(new System.Guid("3f1d6c52-8a0e-4b7e-9a51-2d9f0c6e7a10"));
+
     public Result OnStartup(UIControlledApplication application)
     {
       RibbonPanel panel = application.CreateRibbonPanel("ZenneNia");
@@ -42,11 +47,13 @@ namespace ZenneNia.Extentions.Start
       AddButton<PlanningOriginCommand>(panel, "Load planning\norigin");
       AddButton<SmartHangersCommand>(panel, "Hangers\ngrid");
       AddButton<InsertByCategoryCommand>(panel, "Insert by\ncategory rules");
+      VirtualGridUpdater.Register(AddInId);
       return Result.Succeeded;
     }
 
     public Result OnShutdown(UIControlledApplication application)
     {
+      VirtualGridUpdater.Unregister(AddInId);
       return Result.Succeeded;
     }
 

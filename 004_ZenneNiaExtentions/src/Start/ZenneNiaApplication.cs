@@ -1,5 +1,7 @@
 using System.IO;
+using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
+using ZenneNia.Extentions.InsertElements.VirtualGrid;
 
 namespace ZenneNia.Extentions.Start
 {
@@ -8,6 +10,9 @@ namespace ZenneNia.Extentions.Start
   /// </summary>
   public class ZenneNiaApplication : IExternalApplication
   {
+    /// <summary>The application's id in the manifest.</summary>
+    public static readonly AddInId AddInId = new AddInId(new System.Guid("3f1d6c52-8a0e-4b7e-9a51-2d9f0c6e7a10"));
+
     public Result OnStartup(UIControlledApplication application)
     {
       RibbonPanel panel = application.CreateRibbonPanel("ZenneNia");
@@ -50,11 +55,13 @@ namespace ZenneNia.Extentions.Start
       AddButton<SmartHangersCommand>(panel, "Hangers\ngrid");
       AddButton<InsertByCategoryCommand>(panel, "Insert by\ncategory rules");
       AddButton(panel, "ZenneNia.Extentions.VB.Start.InsertComponentsCommand", "Insert\ncomponents");
+      VirtualGridUpdater.Register(AddInId);
       return Result.Succeeded;
     }
 
     public Result OnShutdown(UIControlledApplication application)
     {
+      VirtualGridUpdater.Unregister(AddInId);
       return Result.Succeeded;
     }
 

@@ -120,9 +120,18 @@ Namespace Autodesk.Revit.DB
 
         Public ReadOnly Property Parameter(name As String) As Parameter
             Get
-                Return FindParameter(Function(p) p.Name = name)
+                Return FindParameter(Function(p) p.Name = name OrElse (String.IsNullOrEmpty(p.Name) AndAlso p.BuiltIn <> BuiltInParameter.INVALID AndAlso ShownName(p.BuiltIn) = name))
             End Get
         End Property
+
+        ''' <summary>A built-in parameter's shown name, as Revit finds it by name too; Nothing where it has no label.</summary>
+        Private Shared Function ShownName(builtIn As BuiltInParameter) As String
+            Try
+                Return LabelUtils.GetLabelFor(builtIn)
+            Catch ex As Autodesk.Revit.Exceptions.InvalidOperationException
+                Return Nothing
+            End Try
+        End Function
 
         Public ReadOnly Property Parameter(parameterId As BuiltInParameter) As Parameter
             Get

@@ -14,6 +14,7 @@ Namespace Autodesk.Revit.DB
         UT_Area = 1
         UT_Volume = 2
         UT_Angle = 3
+        UT_Number = 4
         UT_HVAC_Velocity = 14
         UT_HVAC_DuctSize = 16
         UT_PipeSize = 43
@@ -33,6 +34,7 @@ Namespace Autodesk.Revit.DB
         DUT_CUBIC_FEET = 13
         DUT_CUBIC_METERS = 14
         DUT_DECIMAL_DEGREES = 15
+        DUT_GENERAL = 17
         DUT_FEET_PER_MINUTE = 60
         DUT_METERS_PER_SECOND = 61
     End Enum
@@ -120,7 +122,7 @@ Namespace Autodesk.Revit.DB
                 Case DisplayUnitType.DUT_MILLIMETERS : Return 304.8
                 Case DisplayUnitType.DUT_DECIMAL_FEET, DisplayUnitType.DUT_FEET_FRACTIONAL_INCHES : Return 1
                 Case DisplayUnitType.DUT_FRACTIONAL_INCHES, DisplayUnitType.DUT_DECIMAL_INCHES : Return 12
-                Case DisplayUnitType.DUT_SQUARE_FEET, DisplayUnitType.DUT_CUBIC_FEET : Return 1
+                Case DisplayUnitType.DUT_SQUARE_FEET, DisplayUnitType.DUT_CUBIC_FEET, DisplayUnitType.DUT_GENERAL : Return 1
                 Case DisplayUnitType.DUT_SQUARE_METERS : Return 0.3048 * 0.3048
                 Case DisplayUnitType.DUT_CUBIC_METERS : Return 0.3048 * 0.3048 * 0.3048
                 Case DisplayUnitType.DUT_DECIMAL_DEGREES : Return 180 / Math.PI
@@ -147,6 +149,7 @@ Namespace Autodesk.Revit.DB
                 Case UnitType.UT_Area : Return If(metric, DisplayUnitType.DUT_SQUARE_METERS, DisplayUnitType.DUT_SQUARE_FEET)
                 Case UnitType.UT_Volume : Return If(metric, DisplayUnitType.DUT_CUBIC_METERS, DisplayUnitType.DUT_CUBIC_FEET)
                 Case UnitType.UT_Angle : Return DisplayUnitType.DUT_DECIMAL_DEGREES
+                Case UnitType.UT_Number : Return DisplayUnitType.DUT_GENERAL
                 Case UnitType.UT_HVAC_Velocity : Return If(metric, DisplayUnitType.DUT_METERS_PER_SECOND, DisplayUnitType.DUT_FEET_PER_MINUTE)
             End Select
             Return DisplayUnitType.DUT_UNDEFINED

@@ -300,7 +300,7 @@ namespace ZenneNia.Extentions.Common.Controls
             // The executor picks how the task runs depending on whether the form is modal or
             // modeless.
             ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessFormControls.TaskExecutor.ExecuteTaskModalOrModless(
-                () => this.menuItemCopyValue_ClickTask(sender, e));
+                () => this.menuItemCopyValue_ClickCutOpeningTask(sender, e));
         }
     }
 }

@@ -10,6 +10,8 @@ using RevitStandIn;
 using Xunit;
 using ZenneNia.Extentions.BIDGUI.Forms;
 using ZenneNia.Extentions.BIDGUI.UserControls;
+using ZenneNia.Extentions.Common.Controls;
+using ZenneNia.Extentions.Common.Forms;
 using ZenneNia.Extentions.Start;
 using ZenneNia.Extentions.Utilities;
 
@@ -45,22 +47,32 @@ namespace ZenneNia.Tests
       return command.Execute(Session.CreateCommandData(application), ref message, new ElementSet());
     }
 
-    /// <summary>Runs the modal command; look sees the shown form, then OK closes it (Cancel when look throws).</summary>
-    private static Result RunModal(UIApplication application, Action<UcBidData> look)
+    private Exception failure;
+
+    /// <summary>Answers the next dialog of that type; when answer throws, the dialog is cancelled and the test fails.</summary>
+    private void Answer<T>(Action<T> answer) where T : Form
     {
-      Exception failure = null;
-      OpenDialog.Answer<FormBidData>(form =>
+      OpenDialog.Answer<T>(form =>
       {
         try
         {
-          look(form.bidData);
-          form.bidData.ButtonOK.PerformClick();
+          answer(form);
         }
         catch (Exception e)
         {
-          failure = e;
-          form.bidData.ButtonCancel.PerformClick();
+          failure = failure ?? e;
+          form.DialogResult = DialogResult.Cancel;
         }
+      });
+    }
+
+    /// <summary>Runs the modal command; look sees the shown form, then OK closes it (Cancel when look throws).</summary>
+    private Result RunModal(UIApplication application, Action<UcBidData> look)
+    {
+      Answer<FormBidData>(form =>
+      {
+        look(form.bidData);
+        form.bidData.ButtonOK.PerformClick();
       });
       Result result = Run(new BidDataCommand(), application);
       if (failure != null)
@@ -93,6 +105,239 @@ namespace ZenneNia.Tests
       Assert.Equal(Result.Succeeded, result);
       Assert.Equal(new[] { "Level 1", "Level 2" }, levels);
       Assert.Equal(new[] { "1", "11", "12", "13", "2", "W-01", "W-02", "W-03" }, marks.OrderBy(m => m, StringComparer.Ordinal));
+    }
+    private static void Click(UcBidData bidData, string menuItem)
+    {
+      bidData.CommandsController._contextMenuItems[menuItem].PerformClick();
+    }
+
+    private static void SelectRows(UcBidData bidData, string column, params string[] values)
+    {
+      List<DataGridViewCell> cells = bidData.dataGridView.Rows.Cast<DataGridViewRow>().Select(r => r.Cells[column])
+        .Where(c => values.Contains(Convert.ToString(c.Value))).ToList();
+      bidData.dataGridView.CurrentCell = cells[0];
+      bidData.dataGridView.ClearSelection();
+      foreach (DataGridViewCell cell in cells)
+        cell.Selected = true;
+    }
+
+    private static Button FindButton(Control control, string name)
+    {
+      return (Button)control.Controls.Find(name, true)[0];
+    }
+
+    [Fact]
+    public void TheModelessBrowserFollowsAChangeMadeInTheModelWhileItIsOpen()
+    {
+      UIApplication application = TestModel.Open("browser.xml", 701, 702, 703);
+      Document document = application.ActiveUIDocument.Document;
+
+      Result result = Run(new BidDataModelessCommand(), application);
+      Session.RaiseIdling(application);
+      FormBidData form = Application.OpenForms.OfType<FormBidData>().Single();
+      using (Transaction transaction = new Transaction(document, "Mark"))
+      {
+        transaction.Start();
+        document.GetElement(new ElementId(702)).get_Parameter(BuiltInParameter.ALL_MODEL_MARK).Set("W-22");
+        transaction.Commit();
+      }
+      string[] marks = Column(form.bidData, "Mark");
+      form.bidData.ButtonCancel.PerformClick();
+      Session.RaiseIdling(application);
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { "W-01", "W-03", "W-22" }, marks.OrderBy(m => m));
+      Assert.True(form.IsDisposed);
+      Assert.False(Session.HasIdlingHandlers(application));
+    }
+
+    [Fact]
+    public void AFieldAddedInTheGroupingDialogRegroupsTheTree()
+    {
+      UIApplication application = TestModel.Open("browser.xml", All);
+      string[] underLevel1 = null;
+
+      RunModal(application, bidData =>
+      {
+        Answer<FormConfgirueGrouping>(grouping =>
+        {
+          ListView fields = (ListView)grouping.Controls.Find("listViewFields", true)[0];
+          fields.Items.Cast<ListViewItem>().Single(x => (string)x.Tag == "Category").Checked = true;
+          FindButton(grouping, "buttonOK").PerformClick();
+        });
+        FindButton(bidData, "buttonConfigureGrouping").PerformClick();
+        underLevel1 = Children(bidData.treeView.Nodes[0].Nodes[0]);
+      });
+
+      Assert.Equal(new[] { "Doors", "Walls", "Windows" }, underLevel1.OrderBy(n => n));
+    }
+
+    [Fact]
+    public void AConfigurationIsSavedRenamedAndDeletedAsItsFiles()
+    {
+      UIApplication application = TestModel.Open("browser.xml", 911, 912, 913);
+      string categoryFolder = Path.Combine(ApplicationData.Folder, TelveTor.Global.GlobalConstants.Folder_MultiConfigurations, "Windows");
+      string[] afterSave = null, afterRename = null, afterDelete = null;
+
+      RunModal(application, bidData =>
+      {
+        var configurations = bidData.FormMultiConfigurationController;
+        Answer<FormGetValue>(name => { name.SetDefaultValueString("North"); ((Button)name.AcceptButton).PerformClick(); });
+        configurations.SaveFileAs();
+        afterSave = Directory.GetFiles(categoryFolder).Select(Path.GetFileName).OrderBy(n => n).ToArray();
+        Answer<FormGetValue>(name => { name.SetDefaultValueString("South"); ((Button)name.AcceptButton).PerformClick(); });
+        configurations.RenameClick();
+        afterRename = Directory.GetFiles(categoryFolder).Select(Path.GetFileName).OrderBy(n => n).ToArray();
+        IfcInsertElementsTests.AnswerMessageBoxes(DialogResult.Yes, DialogResult.OK);
+        configurations.DeleteClick();
+        afterDelete = Directory.GetFiles(categoryFolder).Select(Path.GetFileName).ToArray();
+      });
+
+      Assert.Equal(new[] { "sg_North.xml", "sp_North.xml" }, afterSave);
+      Assert.Equal(new[] { "sg_South.xml", "sp_South.xml" }, afterRename);
+      Assert.Empty(afterDelete);
+    }
+
+    [Fact]
+    public void RowsAreFilteredBySelectedCellsAndByDistinctValuesAndSortedByTheChosenColumn()
+    {
+      UIApplication application = TestModel.Open("browser.xml", All);
+      string[] bySelected = null, byDistinct = null, sorted = null;
+
+      RunModal(application, bidData =>
+      {
+        SelectRows(bidData, "Mark", "11", "12");
+        Click(bidData, "menuItemFilterBySelectedData");
+        bySelected = Column(bidData, "Mark");
+        Click(bidData, "menuItemRemoveFilter");
+        SelectRows(bidData, "Level", "Level 2");
+        Answer<FormShowData>(distinct =>
+        {
+          distinct.dataGrid.ClearSelection();
+          distinct.dataGrid.Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells["Level"].Value == "Level 2").Cells["Level"].Selected = true;
+          distinct.DialogResult = DialogResult.OK;
+        });
+        Click(bidData, "menuItemDistinctValues");
+        byDistinct = Column(bidData, "Mark");
+        Click(bidData, "menuItemRemoveFilter");
+        Answer<FormSortDgv>(sort =>
+        {
+          ListView fields = (ListView)sort.Controls.Find("listViewFields", true)[0];
+          fields.Items.Cast<ListViewItem>().Single(x => (string)x.Tag == "Mark").Checked = true;
+          FindButton(sort, "buttonOK").PerformClick();
+        });
+        Click(bidData, "menuItemSort");
+        sorted = Column(bidData, "Mark");
+      });
+
+      Assert.Equal(new[] { "11", "12" }, bySelected.OrderBy(m => m));
+      Assert.Equal(new[] { "W-02" }, byDistinct);
+      Assert.Equal(new[] { "1", "11", "12", "13", "2", "W-01", "W-02", "W-03" }, sorted);
+    }
+
+    [Fact]
+    public void SelectedRowsAreSelectedAndIsolatedInTheActiveViewAndUnhiddenAgain()
+    {
+      UIApplication application = TestModel.Open("browser.xml", All);
+      Document document = application.ActiveUIDocument.Document;
+      Autodesk.Revit.DB.View view = document.ActiveView;
+      int[] selected = null;
+      bool[] hiddenWhileIsolated = null, hiddenAfterUnhide = null;
+      Func<bool[]> hidden = () => new[] { 901, 902, 701 }.Select(id => document.GetElement(new ElementId(id)).IsHidden(view)).ToArray();
+
+      RunModal(application, bidData =>
+      {
+        SelectRows(bidData, "Mark", "1", "2");
+        bidData._elementViewControl.SelectElementsInProject();
+        selected = application.ActiveUIDocument.Selection.GetElementIds().Select(id => id.IntegerValue).OrderBy(i => i).ToArray();
+        Click(bidData, TelveTor.Global.GlobalConstants.menuItemIsolateSelectedElementsInActiveView);
+        hiddenWhileIsolated = hidden();
+        Click(bidData, TelveTor.Global.GlobalConstants.menuItemUnhideHiddenElements);
+        hiddenAfterUnhide = hidden();
+      });
+
+      Assert.Equal(new[] { 901, 902 }, selected);
+      Assert.Equal(new[] { false, false, true }, hiddenWhileIsolated);
+      Assert.Equal(new[] { false, false, false }, hiddenAfterUnhide);
+    }
+
+    [Fact]
+    public void TheGridIsDrawnAsATableInTheActiveLegendView()
+    {
+      UIApplication application = TestModel.Open("legend.xml", 701, 702, 703, 704);
+      Document document = application.ActiveUIDocument.Document;
+
+      RunModal(application, bidData => FindButton(bidData, "buttonDrawTable").PerformClick());
+
+      List<string> texts = new FilteredElementCollector(document, document.ActiveView.Id).OfClass(typeof(TextNote)).Cast<TextNote>().Select(t => t.Text).ToList();
+      Assert.Contains("Mark", texts);
+      Assert.Equal(4, texts.Count(t => t == "Level 1"));
+    }
+
+    [Fact]
+    public void TheShownColumnsAreThoseChosenInTheParametersDialog()
+    {
+      UIApplication application = TestModel.Open("browser.xml", 901, 902);
+      bool hadNote = true, hasNote = false;
+
+      RunModal(application, bidData =>
+      {
+        hadNote = bidData.dataGridView.Columns.Contains("Note");
+        Answer<FormShowData>(parameters =>
+        {
+          parameters.dataGrid.ClearSelection();
+          parameters.dataGrid.Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells["Name"].Value == "Note").Selected = true;
+          parameters.DialogResult = DialogResult.OK;
+        });
+        FindButton(bidData, "buttonSelectParameters").PerformClick();
+        hasNote = bidData.dataGridView.Columns.Contains("Note");
+      });
+
+      Assert.False(hadNote);
+      Assert.True(hasNote);
+    }
+
+    [Fact]
+    public void WithNothingSelectedTheBrowserShowsTheCategoriesChosenInItsCategoryDialog()
+    {
+      UIApplication application = TestModel.Open("browser.xml");
+      string caption = null;
+      int rows = 0;
+      Answer<FormShowData>(categories =>
+      {
+        categories.dataGrid.ClearSelection();
+        categories.dataGrid.Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells["Name"].Value == "Doors").Selected = true;
+        categories.DialogResult = DialogResult.OK;
+      });
+
+      RunModal(application, bidData =>
+      {
+        caption = bidData.FindForm().Text;
+        rows = bidData.dataGridView.Rows.Count;
+      });
+
+      Assert.EndsWith("Doors", caption);
+      Assert.Equal(2, rows);
+    }
+
+    [Fact]
+    public void ASelectionOfSeveralCategoriesIsRefusedWhereOneIsAllowed()
+    {
+      UIApplication application = TestModel.Open("browser.xml", 701, 901);
+      var manager = new BidDataShowManger(application) { FormDialogType = ZenneNia.Extentions.BIDGUI.Utils.FormDialogType.modal, AllowMultiCategory = false };
+      string text = null;
+      Answer<Form>(box =>
+      {
+        // The box's message is a text field of the box (it shows no control for it).
+        text = string.Join(" ", box.GetType().GetFields(System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)
+          .Where(f => f.FieldType == typeof(string)).Select(f => (string)f.GetValue(box)));
+        box.DialogResult = DialogResult.OK;
+      });
+
+      bool shown = manager.InitBidDataForm(AddinSettings.LibraryPath);
+
+      Assert.False(shown);
+      Assert.Contains(Tallenex.Mui.Localization.GetString("messageBoxMultipleCategoriesSelected"), text);
     }
   }
 }

@@ -14,7 +14,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
     public class UcSortDgv : UserControl
     {
         private ElementFilter _filter;
-        private readonly ListView listViewFields = new ListView { View = View.Details, CheckBoxes = true, FullRowSelect = true, HideSelection = false, MultiSelect = false, HeaderStyle = ColumnHeaderStyle.None, Dock = DockStyle.Fill };
+        private readonly ListView listViewFields = new ListView { Name = "listViewFields", View = View.Details, CheckBoxes = true, FullRowSelect = true, HideSelection = false, MultiSelect = false, HeaderStyle = ColumnHeaderStyle.None, Dock = DockStyle.Fill };
         private readonly Button buttonUp = new Button { Name = "buttonUp", Text = "▲", Width = 30 };
         private readonly Button buttonDown = new Button { Name = "buttonDown", Text = "▼", Width = 30 };
         private readonly Button buttonOK = new Button { Name = "buttonOK", Text = Localization.GetString("buttonOK", "OK") };

@@ -66,6 +66,30 @@ namespace ZenneNia.Tests
       });
     }
 
+    /// <summary>Answers the next dialog that the test's thread opens and that is not the browser itself (a file dialog, a message box).</summary>
+    private void AnswerOther(Action<Form> answer)
+    {
+      var timer = new Timer { Interval = 50 };
+      timer.Tick += (s, e) =>
+      {
+        Form form = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Visible && !f.InvokeRequired && !(f is FormBidData));
+        if (form == null)
+          return;
+        timer.Stop();
+        timer.Dispose();
+        try
+        {
+          answer(form);
+        }
+        catch (Exception exception)
+        {
+          failure = failure ?? exception;
+          form.DialogResult = DialogResult.Cancel;
+        }
+      };
+      timer.Start();
+    }
+
     /// <summary>Runs the modal command; look sees the shown form, then OK closes it (Cancel when look throws).</summary>
     private Result RunModal(UIApplication application, Action<UcBidData> look)
     {
@@ -119,6 +143,11 @@ namespace ZenneNia.Tests
       bidData.dataGridView.ClearSelection();
       foreach (DataGridViewCell cell in cells)
         cell.Selected = true;
+    }
+
+    private static IEnumerable<Control> Descendants(Control control)
+    {
+      return control.Controls.Cast<Control>().SelectMany(c => new[] { c }.Concat(Descendants(c)));
     }
 
     private static Button FindButton(Control control, string name)
@@ -188,7 +217,6 @@ namespace ZenneNia.Tests
         Answer<FormGetValue>(name => { name.SetDefaultValueString("South"); ((Button)name.AcceptButton).PerformClick(); });
         configurations.RenameClick();
         afterRename = Directory.GetFiles(categoryFolder).Select(Path.GetFileName).OrderBy(n => n).ToArray();
-        IfcInsertElementsTests.AnswerMessageBoxes(DialogResult.Yes, DialogResult.OK);
         configurations.DeleteClick();
         afterDelete = Directory.GetFiles(categoryFolder).Select(Path.GetFileName).ToArray();
       });
@@ -196,6 +224,40 @@ namespace ZenneNia.Tests
       Assert.Equal(new[] { "sg_North.xml", "sp_North.xml" }, afterSave);
       Assert.Equal(new[] { "sg_South.xml", "sp_South.xml" }, afterRename);
       Assert.Empty(afterDelete);
+    }
+
+    [Fact]
+    public void AConfigurationOpenedInTheModelessBrowserBringsBackItsSavedFilter()
+    {
+      UIApplication application = TestModel.Open("browser.xml", 911, 912, 913);
+      Run(new BidDataModelessCommand(), application);
+      Session.RaiseIdling(application);
+      FormBidData form = Application.OpenForms.OfType<FormBidData>().Single();
+      UcBidData bidData = form.bidData;
+      try
+      {
+        SelectRows(bidData, "Mark", "11", "12");
+        Click(bidData, "menuItemFilterBySelectedData");
+        Answer<FormGetValue>(name => { name.SetDefaultValueString("Two"); ((Button)name.AcceptButton).PerformClick(); });
+        bidData.FormMultiConfigurationController.SaveFileAs();
+        Click(bidData, "menuItemRemoveFilter");
+        string[] unfiltered = Column(bidData, "Mark");
+        ComboBox configurations = Descendants(bidData.tableLayoutPanelMainControl).OfType<ComboBox>().First();
+        int two = Enumerable.Range(0, configurations.Items.Count).Single(i => configurations.GetItemText(configurations.Items[i]) == "Two");
+        configurations.SelectedIndex = two == 0 ? 1 : 0;
+        Session.RaiseIdling(application);
+        configurations.SelectedIndex = two;
+        Session.RaiseIdling(application);
+
+        Assert.Equal(3, unfiltered.Length);
+        Assert.Equal(new[] { "11", "12" }, Column(bidData, "Mark").OrderBy(m => m));
+        Assert.Null(failure);
+      }
+      finally
+      {
+        form.Close();
+        Session.RaiseIdling(application);
+      }
     }
 
     [Fact]
@@ -259,6 +321,33 @@ namespace ZenneNia.Tests
       Assert.Equal(new[] { 901, 902 }, selected);
       Assert.Equal(new[] { false, false, true }, hiddenWhileIsolated);
       Assert.Equal(new[] { false, false, false }, hiddenAfterUnhide);
+    }
+
+    [Fact]
+    public void TheGridIsExportedToAnExcelWorkbookWithItsShownRows()
+    {
+      UIApplication application = TestModel.Open("browser.xml", 911, 912, 913);
+      string workbook = Path.Combine(folder, "windows.xlsx");
+      Directory.CreateDirectory(folder);
+
+      RunModal(application, bidData =>
+      {
+        // The file dialog: its file name box is the one editable combo box.
+        AnswerOther(dialog =>
+        {
+          Descendants(dialog).OfType<ComboBox>().Single(c => c.DropDownStyle == ComboBoxStyle.DropDown).Text = workbook;
+          Descendants(dialog).OfType<Button>().Single(b => b.Text.Replace("&", "") == "Save").PerformClick();
+        });
+        FindButton(bidData, "buttonExport2Excel").PerformClick();
+      });
+
+      using (var book = new ClosedXML.Excel.XLWorkbook(workbook))
+      {
+        var sheet = book.Worksheets.First();
+        int mark = sheet.Row(1).CellsUsed().Single(c => c.GetString() == "Mark").Address.ColumnNumber;
+        Assert.Equal(new[] { "11", "12", "13" }, Enumerable.Range(2, 3).Select(r => sheet.Cell(r, mark).GetString()).OrderBy(m => m));
+        Assert.True(sheet.Cell(5, mark).IsEmpty());
+      }
     }
 
     [Fact]
@@ -326,7 +415,7 @@ namespace ZenneNia.Tests
       UIApplication application = TestModel.Open("browser.xml", 701, 901);
       var manager = new BidDataShowManger(application) { FormDialogType = ZenneNia.Extentions.BIDGUI.Utils.FormDialogType.modal, AllowMultiCategory = false };
       string text = null;
-      Answer<Form>(box =>
+      AnswerOther(box =>
       {
         // The box's message is a text field of the box (it shows no control for it).
         text = string.Join(" ", box.GetType().GetFields(System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)

@@ -112,6 +112,11 @@ namespace ZenneNia.Tests
       return document.GetElement(new ElementId(id)).GetTypeId().IntegerValue;
     }
 
+    private static double Number(Document document, int id, string parameter)
+    {
+      return document.GetElement(new ElementId(id)).get_Parameter(parameter).AsDouble();
+    }
+
     private static string Text(Document document, int id, string parameter)
     {
       return document.GetElement(new ElementId(id)).get_Parameter(parameter).AsString();
@@ -191,6 +196,43 @@ namespace ZenneNia.Tests
 
       Assert.Equal(Result.Succeeded, result);
       Assert.Equal(new[] { 613, 613, 613 }, Windows.Select(id => TypeOf(document, id)));
+    }
+
+    [Fact]
+    public void CalculateAreasWritesTheWindowsOpeningsIntoTheSelectedAreaColumn()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        Show(bidData, "Opening Area");
+        Click(bidData, "menuItemCalculateAreas", "Opening Area", "11", "13");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { 20.0, 0, 6 }, Windows.Select(id => Number(document, id, "Opening Area")));
+    }
+
+    [Fact]
+    public void HostMarksOrientationsAndFlipStatesAreWrittenIntoTheSelectedTextColumn()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      var written = new List<string[]>();
+      Result result = Browse(application, bidData =>
+      {
+        Show(bidData, "Note");
+        foreach (string item in new[] { "menuItemCopyHostElementMark", "menuItemCalculateOrientation", "menuItemWriteHandFlipOrientation" })
+        {
+          Click(bidData, item, "Note", written.Count < 2 ? new[] { "11", "12" } : new[] { "12", "13" });
+          written.Add(Windows.Select(id => Text(document, id, "Note")).ToArray());
+        }
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { "W-01", "W-02", "" }, written[0]);
+      Assert.Equal(new[] { "N", "E", "" }, written[1]);
+      Assert.Equal(new[] { "N", "Not flipped", "Flipped" }, written[2]);
     }
   }
 }

@@ -87,7 +87,10 @@ namespace ZenneNia.Tests
             row.Selected = true;
           else
             row.Cells[column].Selected = true;
-      bidData.CommandsController.GridContextMenu.Items.Find(item, true).Single().PerformClick();
+      ToolStripItemCollection items = bidData.CommandsController.GridContextMenu.Items;
+      // Mono's Find does not look into submenus.
+      items.Cast<ToolStripItem>().Concat(items.OfType<ToolStripMenuItem>().SelectMany(m => m.DropDownItems.Cast<ToolStripItem>()))
+        .Single(i => i.Name == item).PerformClick();
     }
 
     /// <summary>Shows the elements' parameters of those names as columns, as the parameter selection does.</summary>
@@ -233,6 +236,28 @@ namespace ZenneNia.Tests
       Assert.Equal(new[] { "W-01", "W-02", "" }, written[0]);
       Assert.Equal(new[] { "N", "E", "" }, written[1]);
       Assert.Equal(new[] { "N", "Not flipped", "Flipped" }, written[2]);
+    }
+
+    [Fact]
+    public void ElevationsAndCoordinatesAreWrittenIntoTheSelectedColumns()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      var levelTops = new double[0];
+      Result result = Browse(application, bidData =>
+      {
+        Show(bidData, "Note", "Top Elevation");
+        Click(bidData, "menuItemCalculateElevationsLevelTop", "Top Elevation", "11", "13");
+        levelTops = Windows.Select(id => Number(document, id, "Top Elevation")).ToArray();
+        Click(bidData, "menuItemCalculateElevationsSharedTop", "Top Elevation", "11", "13");
+        Click(bidData, "menuItemCalculateCoordinatesSharedByMiddlePoint", "Note", "11", "12");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { 8.0, 0, 7 }, levelTops);
+      Assert.Equal(new[] { 108.0, 0, 117 }, Windows.Select(id => Number(document, id, "Top Elevation")));
+      // Millimetres from the survey point: 1000 ft east, 2000 ft north and 100 ft up of the internal origin.
+      Assert.Equal(new[] { "310896; 609600; 31394", "313944; 612648; 34442", "" }, Windows.Select(id => Text(document, id, "Note")));
     }
   }
 }

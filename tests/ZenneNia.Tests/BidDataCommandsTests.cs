@@ -259,5 +259,46 @@ namespace ZenneNia.Tests
       // Millimetres from the survey point: 1000 ft east, 2000 ft north and 100 ft up of the internal origin.
       Assert.Equal(new[] { "310896; 609600; 31394", "313944; 612648; 34442", "" }, Windows.Select(id => Text(document, id, "Note")));
     }
+
+    [Fact]
+    public void FramingLocationMarksAreWrittenFromTheGridLinesTheBeamsLieOn()
+    {
+      UIApplication application = TestModel.Open("framing.xml", 31, 32);
+      Document document = application.ActiveUIDocument.Document;
+      var marks = new List<string>();
+      Result result = Browse(application, bidData =>
+      {
+        Show(bidData, "Location Mark");
+        foreach (string item in new[] { "menuItemSetFramingLocationMarkStart", "menuItemSetFramingLocationMark", "menuItemSetFramingLocationMarkEnd" })
+        {
+          Click(bidData, item, "Location Mark", "B1", "B2");
+          marks.AddRange(new[] { 31, 32 }.Select(id => Text(document, id, "Location Mark")));
+        }
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      // Start, middle (nearest crossing: the start one) and end of the beams along grids 1 and 2 from A to B.
+      Assert.Equal(new[] { "A-1", "A-2", "A-1", "A-2", "B-1", "B-2" }, marks);
+    }
+
+    [Fact]
+    public void AreaBoundariesAreDrawnFromTheSelectedLines()
+    {
+      UIApplication application = TestModel.Open("framing.xml", 41, 42);
+      Document document = application.ActiveUIDocument.Document;
+      int rows = -1;
+      Result result = Browse(application, bidData =>
+      {
+        Click(bidData, "menuItemDrawAreaBoundaries", "Id");
+        rows = bidData.dataGridView.Rows.Count;
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Contains("2 area boundary lines have been added.", messages.Single());
+      // The deleted lines' rows leave the grid.
+      Assert.Equal(0, rows);
+      Assert.Null(document.GetElement(new ElementId(41)));
+      Assert.Equal(2, new FilteredElementCollector(document).OfCategory(BuiltInCategory.OST_AreaSchemeLines).ToElements().Count);
+    }
   }
 }

@@ -281,6 +281,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
                     if (res == Autodesk.Revit.UI.Result.Succeeded)
                     {
                         EndTransaction(false, false);
+                        RefreshTreeByEliminatingDestryedElementsInMainTable();
                     }
                 }
             }

@@ -1,9 +1,11 @@
 using System;
 using System.Collections.Generic;
+using System.Data;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
 using Autodesk.Revit.DB;
+using Autodesk.Revit.DB.Mechanical;
 using Autodesk.Revit.UI;
 using RevitStandIn;
 using Xunit;
@@ -299,6 +301,51 @@ namespace ZenneNia.Tests
       Assert.Equal(0, rows);
       Assert.Null(document.GetElement(new ElementId(41)));
       Assert.Equal(2, new FilteredElementCollector(document).OfCategory(BuiltInCategory.OST_AreaSchemeLines).ToElements().Count);
+    }
+
+    [Fact]
+    public void TheSelectedSpacesGoIntoANewZoneAndTheEmptiedZoneIsDeleted()
+    {
+      UIApplication application = TestModel.Open("rooms.xml", 811, 812);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<Tallenex.Mui.FormListSelector>(list =>
+        {
+          ListBox zones = list.Controls.OfType<ListBox>().Single();
+          zones.SelectedIndex = zones.Items.Count - 1;
+          OpenDialog.Answer<FormGetValue>(name =>
+          {
+            name.SetDefaultValueString("Zone B");
+            ((Button)name.AcceptButton).PerformClick();
+          });
+          ((Button)list.AcceptButton).PerformClick();
+        });
+        Click(bidData, "menuItemSetZone", "Id");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { "Zone B", "Zone B" }, new[] { 811, 812 }.Select(id => ((Space)document.GetElement(new ElementId(id))).Zone.Name));
+      Assert.Null(document.GetElement(new ElementId(902)));
+    }
+
+    [Fact]
+    public void RoomWallDataShowsTheWallsAroundTheSelectedRooms()
+    {
+      UIApplication application = TestModel.Open("rooms.xml", 801, 802);
+      var walls = new List<string>();
+      Browse(application, bidData =>
+      {
+        OpenDialog.Answer<ZenneNia.Extentions.Common.Controls.RoomData.Forms.FormShowRoomsData>(form =>
+        {
+          foreach (DataRow row in ((DataTable)form.dataGrid.DataSource).Rows)
+            walls.Add(row["RoomId"] + "/" + row["WallId"]);
+          form.Close();
+        });
+        Click(bidData, "menuItemShowRoomDataLessWall", "Id");
+      });
+
+      Assert.Equal(new[] { "801/701", "801/702", "801/704", "801/705", "802/702", "802/703", "802/704", "802/705" }, walls.OrderBy(w => w));
     }
   }
 }

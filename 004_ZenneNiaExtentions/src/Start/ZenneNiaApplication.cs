@@ -44,6 +44,8 @@ namespace ZenneNia.Extentions.Start
       AddButton<SprinklersOnVirtualGridCommand>(panel, "Sprinklers on\nvirtual grid");
       AddButton<PlanningOriginCommand>(panel, "Load planning\norigin");
       AddButton(panel, "ZenneNia.Extentions.VB.Start.InsertComponentsCommand", "Insert\ncomponents");
+      AddButton(panel, "ZenneNia.Extentions.VB.Start.InsertElementsCommand", "Element\ntable");
+      AddButton(panel, "ZenneNia.Extentions.VB.Start.AnalyzeQuantitiesCommand", "Analyse\nquantities");
       return Result.Succeeded;
     }
 

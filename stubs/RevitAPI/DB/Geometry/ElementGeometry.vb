@@ -173,6 +173,9 @@ Namespace RevitStandIn
                     record.Location.Rotation = If(angle < 0, angle + 2 * Math.PI, angle)
                 End If
             End If
+            ' A text note stands at its Coord.
+            Dim coord = element.GetProperty("Coord")
+            If coord IsNot Nothing Then element.SetProperty("Coord", LocationRecord.Format(transform.OfPoint(LocationRecord.Parse(coord))))
             If record.Extent IsNot Nothing Then
                 Dim sizes = LocationRecord.Parse(record.Extent.Max) - LocationRecord.Parse(record.Extent.Min)
                 Dim mapped = New Solid(SolidKind.Box, transform.Multiply(Transform.CreateTranslation(LocationRecord.Parse(record.Extent.Min))), sizes.X, sizes.Y, sizes.Z)

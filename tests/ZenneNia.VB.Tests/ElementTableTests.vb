@@ -1,0 +1,45 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.UI
+Imports ZenneNia.Extentions.Utilities
+Imports ZenneNia.Extentions.VB.Start
+
+''' <summary>G8: the selected elements' category in the grouped element table, edited in place.</summary>
+Public Class ElementTableTests
+    Implements IDisposable
+
+    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "vb-table-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly savedFolder As String = ApplicationData.Folder
+
+    Public Sub New()
+        ApplicationData.Folder = folder
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ApplicationData.Folder = savedFolder
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+    End Sub
+
+    <Fact>
+    Public Sub AnEditedCellIsWrittenToTheElementAndKeptOnOK()
+        Dim application = TestModel.Open("house.xml", 901)
+        Dim rows As Integer = -1
+        TestModel.Answer("FormElementsBidInsert",
+            Sub(form)
+                Dim grid = TestModel.Find(Of DataGridView)(form, "dgElements")
+                rows = grid.Rows.Count
+                grid.CurrentCell = grid.Rows(0).Cells("Mark")
+                grid.CurrentCell.Value = "D-7"
+                TestModel.Find(Of Button)(form, "buttonOK").PerformClick()
+            End Sub)
+
+        Dim result = TestModel.Run(New InsertElementsCommand(), application)
+
+        TestModel.CheckAnswers()
+        Assert.Equal(Result.Succeeded, result)
+        Assert.Equal(1, rows)
+        Dim door = application.ActiveUIDocument.Document.GetElement(New ElementId(901))
+        Assert.Equal("D-7", door.Parameter(BuiltInParameter.ALL_MODEL_MARK).AsString())
+    End Sub
+End Class

@@ -1,0 +1,45 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.UI
+Imports ZenneNia.Extentions.Utilities
+Imports ZenneNia.Extentions.VB.Start
+
+''' <summary>D2: the family types of the selected elements' categories counted per grouping.</summary>
+Public Class QuantityTests
+    Implements IDisposable
+
+    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "vb-quantity-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly savedFolder As String = ApplicationData.Folder
+
+    Public Sub New()
+        ApplicationData.Folder = folder
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ApplicationData.Folder = savedFolder
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+    End Sub
+
+    <Fact>
+    Public Sub EachTypeOfTheSelectedCategoriesIsCountedPerLevel()
+        Dim application = TestModel.Open("house.xml", 901, 701)
+        Dim counts As New Dictionary(Of String, Object)
+        TestModel.Answer("FormAnalyseQuantity",
+            Sub(form)
+                Dim grid = TestModel.Find(Of DataGridView)(form, "dgData")
+                Dim row = grid.Rows(0)
+                For Each column As DataGridViewColumn In grid.Columns
+                    counts(column.Name) = row.Cells(column.Index).Value
+                Next
+                form.Close()
+            End Sub)
+
+        TestModel.Run(New AnalyzeQuantitiesCommand(), application)
+
+        TestModel.CheckAnswers()
+        Assert.Equal("Level 1", counts.Values.First())
+        Assert.Equal(1, counts.Single(Function(c) c.Key.StartsWith("Doors")).Value)
+        Assert.Equal(4, counts.Single(Function(c) c.Key.StartsWith("Walls")).Value)
+    End Sub
+End Class

@@ -42,4 +42,34 @@ Public Class ElementTableTests
         Dim door = application.ActiveUIDocument.Document.GetElement(New ElementId(901))
         Assert.Equal("D-7", door.Parameter(BuiltInParameter.ALL_MODEL_MARK).AsString())
     End Sub
+
+    <Fact>
+    Public Sub AnotherCategoryChosenInTheTableListsAllItsElements()
+        Dim application = TestModel.Open("house.xml", 901)
+        Dim doors As Integer = -1
+        Dim walls As Integer = -1
+        TestModel.Answer("FormElementsBidInsert",
+            Sub(table)
+                doors = TestModel.Find(Of DataGridView)(table, "dgElements").Rows.Count
+                TestModel.Answer("ModifyElementsCategories",
+                    Sub(categories)
+                        Dim list = categories.Controls.OfType(Of CheckedListBox)().Single()
+                        list.SetItemChecked(list.Items.Cast(Of Object)().ToList().FindIndex(Function(i) i.ToString() = "Walls"), True)
+                        TestModel.Find(Of Button)(categories, "buttonOK").PerformClick()
+                    End Sub)
+                TestModel.Answer("FormElementsBidInsert",
+                    Sub(again)
+                        walls = TestModel.Find(Of DataGridView)(again, "dgElements").Rows.Count
+                        TestModel.Find(Of Button)(again, "buttonCancel").PerformClick()
+                    End Sub)
+                TestModel.Find(Of Button)(table, "buttonSelectCategory").PerformClick()
+            End Sub)
+
+        Dim result = TestModel.Run(New InsertElementsCommand(), application)
+
+        TestModel.CheckAnswers()
+        Assert.Equal(Result.Cancelled, result)
+        Assert.Equal(1, doors)
+        Assert.Equal(4, walls)
+    End Sub
 End Class

@@ -175,6 +175,8 @@ Show:
                 If elementRelated IsNot Nothing Then
                     oElement = elementRelated
                     oCategory = elementRelated.Category
+                    ' The kept filter names the previous category's rows.
+                    rowFilter = ""
                 End If
                 ' If the user cancels the picker, the previous category and element are kept.
                 PrepareElements(bForceElementParameters, oCategory, bRunAgain, oElement, oFormData, rowFilter, groupingFileName, dtSelectedElements, "RunAgain")

@@ -4,8 +4,8 @@ Imports System.Windows.Forms
 Imports ZenneNia.Extentions.VB.PelreLiaSerialization
 
 ''' <summary>
-''' One instance, built on first use, holds the saved settings for every form class. The settings
-''' reach the file only when Dispose runs.
+''' One instance, built on first use, holds the saved settings for every form class; each save
+''' writes them to the file (its own: the C# manager's file holds another value type).
 ''' </summary>
 Friend Class FormSettingsManager
     Implements IDisposable
@@ -19,23 +19,25 @@ Friend Class FormSettingsManager
     End Property
 
     Public Items As New SerializableDictionary(Of String, zaltezaFormData)
+    Private Const FileName As String = "FormSettingsManagerVB.xml"
 
 
     Private Sub New()
         ' A missing or unreadable file is ignored, and the empty dictionary is kept.
-        Try : Items = CType(ApplicationData.DeserializeXml(Items.GetType(), "FormSettingsManager.xml"), SerializableDictionary(Of String, zaltezaFormData))
+        Try : Items = CType(ApplicationData.DeserializeXml(Items.GetType(), FileName), SerializableDictionary(Of String, zaltezaFormData))
         Catch : End Try
         If Items Is Nothing Then Items = New SerializableDictionary(Of String, zaltezaFormData)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ApplicationData.SerializeXml(Items, "FormSettingsManager.xml")
+        ApplicationData.SerializeXml(Items, FileName)
     End Sub
 
     Public Shared Sub SaveFormData(form As Form)
         ' Entries are keyed by the full type name, so there is one entry per form class and the
         ' last save wins.
         Instance.Items(form.GetType.FullName) = New zaltezaFormData(form)
+        Instance.Dispose()
     End Sub
 
     Public Shared Sub LoadFormData(form As Form)

@@ -72,4 +72,19 @@ Public Class ElementTableTests
         Assert.Equal(1, doors)
         Assert.Equal(4, walls)
     End Sub
+
+    <Fact>
+    Public Sub TheTableComesBackAtItsKeptPlaceAndSize()
+        Dim kept As New System.Drawing.Rectangle(40, 30, 1000, 520)
+        Dim shown As System.Drawing.Rectangle
+        TestModel.Answer("FormElementsBidInsert", Sub(table) table.Bounds = kept)
+        TestModel.Run(New InsertElementsCommand(), TestModel.Open("house.xml", 901))
+        TestModel.Answer("FormElementsBidInsert", Sub(table) shown = table.Bounds)
+
+        TestModel.Run(New InsertElementsCommand(), TestModel.Open("house.xml", 901))
+
+        TestModel.CheckAnswers()
+        Assert.Equal(kept, shown)
+        Assert.Contains("FormElementsBidInsert", File.ReadAllText(Path.Combine(folder, "FormSettingsManagerVB.xml")))
+    End Sub
 End Class

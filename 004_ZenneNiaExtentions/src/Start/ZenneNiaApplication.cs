@@ -55,6 +55,8 @@ namespace ZenneNia.Extentions.Start
       AddButton<SmartHangersCommand>(panel, "Hangers\ngrid");
       AddButton<InsertByCategoryCommand>(panel, "Insert by\ncategory rules");
       AddButton(panel, "ZenneNia.Extentions.VB.Start.InsertComponentsCommand", "Insert\ncomponents");
+      AddButton(panel, "ZenneNia.Extentions.VB.Start.InsertElementsCommand", "Element\ntable");
+      AddButton(panel, "ZenneNia.Extentions.VB.Start.AnalyzeQuantitiesCommand", "Analyse\nquantities");
       VirtualGridUpdater.Register(AddInId);
       return Result.Succeeded;
     }

@@ -1,0 +1,90 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.UI
+Imports ZenneNia.Extentions.Utilities
+Imports ZenneNia.Extentions.VB.Start
+
+''' <summary>G8: the selected elements' category in the grouped element table, edited in place.</summary>
+Public Class ElementTableTests
+    Implements IDisposable
+
+    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "vb-table-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly savedFolder As String = ApplicationData.Folder
+
+    Public Sub New()
+        ApplicationData.Folder = folder
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ApplicationData.Folder = savedFolder
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+    End Sub
+
+    <Fact>
+    Public Sub AnEditedCellIsWrittenToTheElementAndKeptOnOK()
+        Dim application = TestModel.Open("house.xml", 901)
+        Dim rows As Integer = -1
+        TestModel.Answer("FormElementsBidInsert",
+            Sub(form)
+                Dim grid = TestModel.Find(Of DataGridView)(form, "dgElements")
+                rows = grid.Rows.Count
+                grid.CurrentCell = grid.Rows(0).Cells("Mark")
+                grid.CurrentCell.Value = "D-7"
+                TestModel.Find(Of Button)(form, "buttonOK").PerformClick()
+            End Sub)
+
+        Dim result = TestModel.Run(New InsertElementsCommand(), application)
+
+        TestModel.CheckAnswers()
+        Assert.Equal(Result.Succeeded, result)
+        Assert.Equal(1, rows)
+        Dim door = application.ActiveUIDocument.Document.GetElement(New ElementId(901))
+        Assert.Equal("D-7", door.Parameter(BuiltInParameter.ALL_MODEL_MARK).AsString())
+    End Sub
+
+    <Fact>
+    Public Sub AnotherCategoryChosenInTheTableListsAllItsElements()
+        Dim application = TestModel.Open("house.xml", 901)
+        Dim doors As Integer = -1
+        Dim walls As Integer = -1
+        TestModel.Answer("FormElementsBidInsert",
+            Sub(table)
+                doors = TestModel.Find(Of DataGridView)(table, "dgElements").Rows.Count
+                TestModel.Answer("ModifyElementsCategories",
+                    Sub(categories)
+                        Dim list = categories.Controls.OfType(Of CheckedListBox)().Single()
+                        list.SetItemChecked(list.Items.Cast(Of Object)().ToList().FindIndex(Function(i) i.ToString() = "Walls"), True)
+                        TestModel.Find(Of Button)(categories, "buttonOK").PerformClick()
+                    End Sub)
+                TestModel.Answer("FormElementsBidInsert",
+                    Sub(again)
+                        walls = TestModel.Find(Of DataGridView)(again, "dgElements").Rows.Count
+                        TestModel.Find(Of Button)(again, "buttonCancel").PerformClick()
+                    End Sub)
+                TestModel.Find(Of Button)(table, "buttonSelectCategory").PerformClick()
+            End Sub)
+
+        Dim result = TestModel.Run(New InsertElementsCommand(), application)
+
+        TestModel.CheckAnswers()
+        Assert.Equal(Result.Cancelled, result)
+        Assert.Equal(1, doors)
+        Assert.Equal(4, walls)
+    End Sub
+
+    <Fact>
+    Public Sub TheTableComesBackAtItsKeptPlaceAndSize()
+        Dim kept As New System.Drawing.Rectangle(40, 30, 1000, 520)
+        Dim shown As System.Drawing.Rectangle
+        TestModel.Answer("FormElementsBidInsert", Sub(table) table.Bounds = kept)
+        TestModel.Run(New InsertElementsCommand(), TestModel.Open("house.xml", 901))
+        TestModel.Answer("FormElementsBidInsert", Sub(table) shown = table.Bounds)
+
+        TestModel.Run(New InsertElementsCommand(), TestModel.Open("house.xml", 901))
+
+        TestModel.CheckAnswers()
+        Assert.Equal(kept, shown)
+        Assert.Contains("FormElementsBidInsert", File.ReadAllText(Path.Combine(folder, "FormSettingsManagerVB.xml")))
+    End Sub
+End Class

@@ -1,0 +1,182 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.UI
+Imports RevitStandIn
+Imports Tallenex.Mui
+Imports ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration
+Imports ZenneNia.Extentions.InsertElements.InsertElements
+Imports ZenneNia.Extentions.Utilities
+Imports ZenneNia.Extentions.VB
+
+''' <summary>
+''' G9: components inserted by rules from the insert tab that the "Insert components" command opens
+''' on insert-rules.xml (windows W1 1002 and W2 1004 selected, so the table lists the windows).
+''' </summary>
+Public Class InsertComponentsTests
+    Implements IDisposable
+
+    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "vb-rules-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _savedFolder As String = ApplicationData.Folder
+    Private ReadOnly _messages As New List(Of String)
+
+    Public Sub New()
+        ApplicationData.Folder = _folder
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ApplicationData.Folder = _savedFolder
+        If Directory.Exists(_folder) Then Directory.Delete(_folder, True)
+    End Sub
+
+    ''' <summary>The per-user rules file with one rule: the desk (a point-based family) at the windows.</summary>
+    Private Shared Sub SaveRules(ByVal relatedCategory As BuiltInCategory, ByVal rule As ElementInserRulesType)
+        Dim configuration As New ZenneNia.Extentions.VB.RulesConfiguration With {.Items = New List(Of RulesConfigurationItem)}
+        configuration.Items.Add(New RulesConfigurationItem With {.RuleUID = Guid.NewGuid(), .RuleName = "Desk at windows",
+            .RelatedCategory = relatedCategory, .InsertFamilyType = HostType.PointBased, .Rule = rule})
+        ApplicationData.SerializeXml(configuration, "_RulesConfiguration.xml")
+    End Sub
+
+    ''' <summary>
+    ''' Runs the command; act gets the insert table once it shows, while message boxes are
+    ''' recorded and closed. Every form still open afterwards is closed, so no failure leaves one.
+    ''' </summary>
+    Private Function Run(ByVal act As Action(Of FormElementsBidInsert)) As Document
+        Dim application As UIApplication = Session.CreateApplication()
+        Dim uiDocument = application.OpenAndActivateDocument(Path.Combine(RepoRoot, "stubs", "RevitHost", "samples", "insert-rules.xml"))
+        uiDocument.Selection.SetElementIds(New List(Of ElementId) From {New ElementId(1002), New ElementId(1004)})
+        Dim started As Boolean = False
+        Dim boxes As New Timer With {.Interval = 100}
+        AddHandler boxes.Tick,
+            Sub()
+                For Each box As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.GetType().Name = "MessageBoxForm").ToList()
+                    _messages.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
+                    ' A Yes/No/Cancel question (the rules form's "Save Changes ?") is answered No.
+                    Dim no = box.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = "No")
+                    If no IsNot Nothing Then no.PerformClick() Else box.Close()
+                Next
+            End Sub
+        boxes.Start()
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick,
+            Sub()
+                Dim form = System.Windows.Forms.Application.OpenForms.OfType(Of FormElementsBidInsert)().FirstOrDefault(Function(f) f.Visible)
+                If form Is Nothing OrElse started Then Return
+                started = True
+                Try
+                    act(form)
+                Finally
+                    If form.Visible Then form.Close()
+                End Try
+            End Sub
+        timer.Start()
+        Try
+            Dim message As String = ""
+            Call New Start.InsertComponentsCommand().Execute(Session.CreateCommandData(application), message, New ElementSet())
+        Finally
+            timer.Stop()
+            boxes.Stop()
+            For Each form As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form)().ToList()
+                form.Close()
+            Next
+        End Try
+        Assert.True(started)
+        Return uiDocument.Document
+    End Function
+
+    ''' <summary>Selects the desk type in the components tree and moves it to the selected components.</summary>
+    Private Shared Sub AddDesk(ByVal control As InsertElementsControl)
+        Dim category = control.tvComponents.Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Furniture")
+        control.InsertElementsControler.BeforeExpand(category)
+        Dim family = category.Nodes(0)
+        control.InsertElementsControler.BeforeExpand(family)
+        control.InsertElementsControler.AfterSelect(family.Nodes(0))
+        control.buttonAddPlus1.PerformClick()
+    End Sub
+
+    ''' <summary>The configured rule that the first selected component's row holds.</summary>
+    Private Shared Function RuleOf(ByVal control As InsertElementsControl) As RulesConfigurationItem
+        Return control.InsertElementsControler.GetRulesConfigurationItem(CInt(control.dataGridViewSelectedComponents.Rows(0).Cells("Id").Value))
+    End Function
+
+    Private Shared Function Desks(ByVal document As Document) As List(Of FamilyInstance)
+        Return New FilteredElementCollector(document).OfClass(GetType(FamilyInstance)).Cast(Of FamilyInstance)().Where(Function(i) i.Symbol.Id.IntegerValue = 622).ToList()
+    End Function
+
+    <Fact>
+    Public Sub TheCommandPlacesTheDeskAtBothWindowsByItsRuleAndKeepsItOnOK()
+        SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.LocationPoint)
+
+        Dim document = Run(Sub(form)
+                               AddDesk(form.ControlInsertElements)
+                               Assert.Equal("Desk at windows", RuleOf(form.ControlInsertElements).RuleName)
+                               form.ControlInsertElements.buttonInsert2Model.PerformClick()
+                               Assert.Equal("2", form.ControlInsertElements.labelInsertedElements.Text)
+                               form.buttonOK.PerformClick()
+                           End Sub)
+
+        Dim points = Desks(document).Select(Function(d) CType(d.Location, LocationPoint).Point).ToList()
+        Assert.Equal(2, points.Count)
+        Assert.Contains(points, Function(p) p.IsAlmostEqualTo(New XYZ(0, 10, 2.9527559055118111)))
+        Assert.Contains(points, Function(p) p.IsAlmostEqualTo(New XYZ(30, 5, 2.9527559055118111)))
+    End Sub
+
+    <Fact>
+    Public Sub AComponentWithNoRuleForTheListedCategoryIsNotAddedAndTheCodesMessageShows()
+        SaveRules(BuiltInCategory.OST_Doors, ElementInserRulesType.LocationPoint)
+
+        Dim document = Run(Sub(form)
+                               AddDesk(form.ControlInsertElements)
+                               Assert.Equal(0, form.ControlInsertElements.dataGridViewSelectedComponents.Rows.Count)
+                               form.ControlInsertElements.buttonInsert2Model.PerformClick()
+                               form.buttonOK.PerformClick()
+                           End Sub)
+
+        Assert.Equal({Localization.GetString("labeNoRules"), Localization.GetString("messageNoElementsSelected")}, _messages)
+        Assert.Empty(Desks(document))
+    End Sub
+
+    <Fact>
+    Public Sub RulesEditedAndSavedInTheRulesFormAreReadBackByTheInsertTab()
+        SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.LocationPoint)
+        Dim saved As ZenneNia.Extentions.VB.RulesConfiguration = Nothing
+        Dim ruleName As Object = Nothing
+
+        Run(Sub(form)
+                Dim rulesTimer As New Timer With {.Interval = 100}
+                AddHandler rulesTimer.Tick,
+                    Sub()
+                        Dim rulesForm = System.Windows.Forms.Application.OpenForms.OfType(Of ConfigureRulesForm)().FirstOrDefault(Function(f) f.Visible)
+                        If rulesForm Is Nothing Then Return
+                        rulesTimer.Stop()
+                        Try
+                            Dim grid = rulesForm.ucConfigureRules.dgData
+                            grid.Rows(0).Cells("RuleName").Value = "Desk by window"
+                            grid.Rows(0).Cells("Elevation").Value = 0.75
+                            rulesForm.buttonSave.PerformClick()
+                        Finally
+                            rulesForm.Close()
+                        End Try
+                    End Sub
+                rulesTimer.Start()
+                form.ControlInsertElements.buttonConfigureRules.PerformClick()
+                rulesTimer.Stop()
+                saved = ZenneNia.Extentions.VB.RulesConfiguration.Deserialize(ApplicationData.GetFileName("_RulesConfiguration.xml"))
+                AddDesk(form.ControlInsertElements)
+                ruleName = RuleOf(form.ControlInsertElements).RuleName
+            End Sub)
+
+        Dim item = saved.Items.Single()
+        Assert.Equal("Desk by window", item.RuleName)
+        Assert.Equal(0.75, item.Elevation, 6)
+        Assert.Equal(ElementInserRulesType.LocationPoint, item.Rule)
+        Assert.Equal("Desk by window", ruleName)
+    End Sub
+
+    Private Shared ReadOnly Property RepoRoot As String
+        Get
+            Return GetType(InsertComponentsTests).Assembly.GetCustomAttributes(Of AssemblyMetadataAttribute)().Single(Function(a) a.Key = "RepoRoot").Value
+        End Get
+    End Property
+End Class

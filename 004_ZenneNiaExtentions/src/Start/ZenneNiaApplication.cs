@@ -31,6 +31,9 @@ namespace ZenneNia.Extentions.Start
       AddButton<RestoreWallEndsCommand>(panel, "Restore\nwall ends");
       AddButton<ChangeWallGapCommand>(panel, "Change\nwall gap");
       AddButton<RadiatorsUnderWindowsCommand>(panel, "Radiators under\nwindows");
+      AddButton<OpeningAreasCommand>(panel, "Opening\nareas");
+      AddButton<FloorElevationsCommand>(panel, "Floor\nelevations");
+      AddButton<AreaSettingsCommand>(panel, "Area\nsettings");
       AddButton<FormulaDataCommand>(panel, "Recalculate\nformulas");
       AddButton<VirtualGridInSpaceCommand>(panel, "Virtual grid\nin space");
       AddButton<VirtualGridOnWallCommand>(panel, "Virtual grid\non wall");

@@ -223,6 +223,7 @@ namespace ZenneNia.Extentions.Calculate.Areas
                         set = InitDefaultSet();
                         set.Serialize(_serializationName);
                     }
+                    set.SerializationName = _serializationName;
 
                     f = new FormExtendedRuleParameters(set, _transactionName, false, _document);
                     f.HideButtons();
@@ -238,8 +239,7 @@ namespace ZenneNia.Extentions.Calculate.Areas
                     if (f.ExitCode != TelveTor.Global.FormExitCodes.SuccessfulyLoadFromConfigParameterFile)
                         break;
 
-                    // This reads _formRuleParameterSetSet, which nothing in this class assigns.
-                    p = _formRuleParameterSetSet.Location;
+                    p = f.Location;
                     _formRuleParameterSetSet = null;
                 }
                 if (f.DialogResult == System.Windows.Forms.DialogResult.OK)

@@ -77,6 +77,7 @@ Namespace RevitStandIn
             ElseIf TypeOf element Is FamilyInstance Then
                 Dim solid = InstanceBox(DirectCast(element, FamilyInstance))
                 If solid IsNot Nothing Then
+                    solid.Owner = element ' the instance geometry's faces take its material
                     Dim symbolGeometry As New GeometryElement()
                     symbolGeometry.Objects.Add(solid)
                     result.Objects.Add(New GeometryInstance(symbolGeometry, InstanceFrame(element)))

@@ -259,7 +259,8 @@ namespace ZenneNia.Extentions.Common.Serializations.RuleParameters
         }
 
         /// <summary>
-        /// A choice of several rows of the table, picked into the Selected table of its data set.
+        /// A choice of several rows of the table, picked into the Selected table of its data set
+        /// (empty at first).
         /// </summary>
         public RuleParameter AddRuleParameter1(string name, string caption, DataTable dataTable, string displayName, string valueName,
             string sortName, string objectValueName, string valueString)
@@ -267,6 +268,7 @@ namespace ZenneNia.Extentions.Common.Serializations.RuleParameters
             DataSet dataSet = new DataSet();
             dataSet.Tables.Add(dataTable.Copy());
             DataSourceData dataSource = new DataSourceData(dataSet, displayName, valueName, sortName, objectValueName);
+            dataSource.SetData(dataTable, Selected_TableName);
             return AddDataSourceParameter(name, caption, dataSource, valueString);
         }
 

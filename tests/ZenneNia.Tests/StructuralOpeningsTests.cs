@@ -96,6 +96,15 @@ namespace ZenneNia.Tests
         // Read again: the three openings, nothing new.
         Assert.DoesNotContain(Nodes(browser), n => n.Text == "New Opening");
         Assert.Equal(3, Nodes(browser).Count(n => n.Text == "Opening"));
+        // The grid lists the openings, with their wall on request; a row selects its opening in the model.
+        DataGridView grid = browser.elementBrowser.bidBrowser.dataGridView;
+        Assert.Equal(3, grid.Rows.Count);
+        ((ShowOpeningHostControl)browser.FormMultiConfigurationController)._checkBoxShowHideHost.CheckState = CheckState.Checked;
+        Assert.Equal(4, grid.Rows.Count);
+        grid.CurrentCell = grid.Rows.Cast<DataGridViewRow>().First(r => r.Cells["ZALTEZAElementHid"].Value is TelveTor.ElementExtentions.ElementInfoCS
+          && ((TelveTor.ElementExtentions.ElementInfoCS)r.Cells["ZALTEZAElementHid"].Value).Element is FamilyInstance).Cells[1];
+        ElementId selected = application.ActiveUIDocument.Selection.GetElementIds().Single();
+        Assert.Contains(openings, o => o.Id == selected);
 
         using (Transaction transaction = new Transaction(document, "move"))
         {

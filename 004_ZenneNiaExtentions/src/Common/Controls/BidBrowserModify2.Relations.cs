@@ -28,6 +28,14 @@ namespace ZenneNia.Extentions.Common.Controls
             ClashDependenceSessionValue = CheckBoxInverseTreeDependence.Checked;
         }
 
+        /// <summary>Shows the rows of the selected node again (the grid's table built anew) and repaints.</summary>
+        public new void Refresh()
+        {
+            if (treeView.SelectedNode != null)
+                ShowNodeRows(treeView.SelectedNode);
+            base.Refresh();
+        }
+
         public static DataTable NewElementRelations()
         {
             DataTable relations = new DataTable("ElementRelations");

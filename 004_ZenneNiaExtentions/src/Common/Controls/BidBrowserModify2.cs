@@ -304,7 +304,7 @@ namespace ZenneNia.Extentions.Common.Controls
             return value == null || value is DBNull ? "" : value.ToString();
         }
 
-        /// <summary>The rows of the node and of every node under it.</summary>
+        /// <summary>The rows of the node and of every node under it, each once (a tree controller may list a row under a node and its child).</summary>
         public List<DataRow> GetNodeRows(TreeNode node)
         {
             List<DataRow> rows = new List<DataRow>();
@@ -313,7 +313,7 @@ namespace ZenneNia.Extentions.Common.Controls
                 rows.AddRange(own);
             foreach (TreeNode child in node.Nodes)
                 rows.AddRange(GetNodeRows(child));
-            return rows;
+            return rows.Distinct().ToList();
         }
 
         public void ShowTmpTable(DataTable table)

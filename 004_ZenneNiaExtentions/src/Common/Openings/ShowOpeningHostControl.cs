@@ -1,5 +1,6 @@
 using System.Windows.Forms;
 using Tallenex.Mui;
+using ZenneNia.Extentions.Common.Controls;
 using ZenneNia.Extentions.Common.Controls.Modify2.Controllers;
 
 namespace ZenneNia.Extentions.Common.Openings
@@ -20,12 +21,17 @@ namespace ZenneNia.Extentions.Common.Openings
 
         public ShowOpeningHostControl(string configurationFolder) : base(configurationFolder)
         {
-            _refreshControls = panel =>
-            {
-                panel.ColumnCount++;
-                panel.ColumnStyles.Add(new ColumnStyle(SizeType.AutoSize));
-                panel.Controls.Add(_checkBoxShowHideHost, panel.ColumnCount - 1, 0);
-            };
+        }
+
+        /// <summary>The check box stands beside the tree's grouping button.</summary>
+        public override void InitController(ref ElementBrowserModify2 elementBrowser, bool full = true)
+        {
+            base.InitController(ref elementBrowser, full);
+            TableLayoutPanel panel = elementBrowser.bidBrowser.tableLayoutPanelGrouping;
+            if (panel.Controls.Contains(_checkBoxShowHideHost))
+                return;
+            panel.ColumnCount++;
+            panel.Controls.Add(_checkBoxShowHideHost, panel.ColumnCount - 1, 0);
         }
     }
 }

@@ -24,12 +24,14 @@ namespace TelveTor.ElementUtils
         /// <summary>
         /// Family name and type name of an element; familyTypeName gets a family instance's type name
         /// (its ALL_MODEL_TYPE_NAME) and else "Family : Type". A family instance also gives its space
-        /// (space keeps its incoming value when the instance has none). Values not found stay as they are.
+        /// (space keeps its incoming value when the instance has none); a type gives its own names. Values not
+        /// found stay as they are.
         /// </summary>
         public static void GetFamilyAndTypeInfo(Element element, ref string familyName, ref string typeName, ref string familyTypeName, ref Space space)
         {
             if (element == null) return;
-            Element typeElement = GetObjectTypeAsElement(element);
+            // A type gives its own family and type name.
+            Element typeElement = GetObjectTypeAsElement(element) ?? element as ElementType;
             FamilyInstance instance = element as FamilyInstance;
             if (instance != null)
             {

@@ -48,7 +48,7 @@ namespace ZenneNia.Extentions.Start
                 InitialElements = new HashSet<ElementInfoCS>(),
                 AllDocuments = new List<Document> { document },
                 PredefinedCategories = new HashSet<int>(runTypes.Select(type => type.Element.Category.Id.IntegerValue)),
-                DefaulGroupingFields = new List<string> { Common.Controls.GlobalConstantsBid.ParameterName_Category },
+                DefaulGroupingFields = new List<string> { Common.Controls.GlobalConstantsBid.ParameterName_Category, Common.Controls.GlobalConstantsBid.ParameterName_Family, TelveTor.Global.GlobalConstants.ParameterName_Type },
                 EnableMultipleCategories = true,
                 mappingColumnData = new List<MappingColumnData>
                 {

@@ -564,10 +564,28 @@ namespace ZenneNia.Extentions.Common.Controls
                 ? null : row[GCBID.ZALTEZAElementHIDParameters_ParameterName] as HashSet<string>;
             ElementInfoCS info = row == null || !row.Table.Columns.Contains(GCBID.BidBrowserField_ZALTEZAElementHid)
                 ? null : row[GCBID.BidBrowserField_ZALTEZAElementHid] as ElementInfoCS;
-            if (editable == null || info == null || info.ReadOnly || !editable.Contains(column))
+            // A column of the host's own is the host's to allow (its CellBeginEdit).
+            if ((editable == null || info == null || info.ReadOnly || !editable.Contains(column)) && !IsSpecialColumn(column))
                 e.Cancel = true;
             if (CellBeginEdit != null)
                 CellBeginEdit(sender, e);
+        }
+
+        /// <summary>The cell's value; for a combo box cell whose value came back as an item's text (as under Mono), that item.</summary>
+        private static object ComboBoxItem(DataGridViewCell cell)
+        {
+            DataGridViewComboBoxCell comboBox = cell as DataGridViewComboBoxCell;
+            string text = cell.Value as string;
+            System.Collections.IEnumerable items = comboBox == null ? null : comboBox.DataSource as System.Collections.IEnumerable;
+            if (text == null || items == null || string.IsNullOrEmpty(comboBox.DisplayMember))
+                return cell.Value;
+            object item = items.Cast<object>().FirstOrDefault(i => Equals(i.GetType().GetProperty(comboBox.DisplayMember)?.GetValue(i), text));
+            return item ?? cell.Value;
+        }
+
+        private bool IsSpecialColumn(string column)
+        {
+            return AdditionalSpecialColumns != null && AdditionalSpecialColumns.Any(c => c.ColumnName == column);
         }
 
         /// <summary>Writes a changed cell to its element's parameter and to the table; a value the parameter refuses is read back.</summary>
@@ -584,10 +602,11 @@ namespace ZenneNia.Extentions.Common.Controls
             if (parameter == null)
             {
                 // A column of the host's own keeps the value in the element's row of the table.
-                if (AdditionalSpecialColumns != null && AdditionalSpecialColumns.Any(c => c.ColumnName == column))
+                if (IsSpecialColumn(column))
                 {
+                    object cellValue = ComboBoxItem(gridRow.Cells[e.ColumnIndex]);
                     foreach (DataRow row in _dataTable.Rows.Cast<DataRow>().Where(r => r[GCBID.BidBrowserField_ZALTEZAElementHid] == info))
-                        row[column] = gridRow.Cells[e.ColumnIndex].Value ?? DBNull.Value;
+                        row[column] = cellValue ?? DBNull.Value;
                 }
                 return;
             }

@@ -146,6 +146,25 @@ namespace ZenneNia.Tests
       Assert.All(placeholders, p => Assert.Contains(diffusers, d => Location(d).IsAlmostEqualTo(Location(p), 1e-6)));
     }
 
+    [Fact]
+    public void FixturesPlacedOnAWallGridFollowTheCountsAlongTheWallFace()
+    {
+      UIApplication application = TestModel.Open("virtual-grid.xml", 811);
+      Session.SetPickAnswers(new[] { 701 });
+      ChooseType("Supply Diffuser");
+      SetGridValues("Number_X", "4", "Number_Y", "2");
+      Assert.Equal(Result.Succeeded, Run(new VirtualGridOnWallCommand(), application));
+      List<FamilyInstance> members = Members(application.ActiveUIDocument.Document, BuiltInCategory.OST_DuctTerminal);
+      // 4 by 2 cells on the space's face of wall 701 (y = 0): along its 20.66 ft length and up its
+      // 9 ft height, centred, their spacing rounded to 50 mm.
+      double round = 50 / 304.8, length = 20 + 2 * 0.328083989501312;
+      double dx = Math.Round(length / 4 / round) * round, dz = Math.Round(4.5 / round) * round;
+      Assert.Equal(8, members.Count);
+      foreach (double x in new[] { -1.5, -0.5, 0.5, 1.5 })
+        foreach (double z in new[] { -0.5, 0.5 })
+          Assert.Contains(members, m => Location(m).IsAlmostEqualTo(new XYZ(10 + x * dx, 0, 4.5 + z * dz), 1e-6));
+    }
+
     /// <summary>Places the placeholder grid in space 811 and binds diffusers (type 602) to it.</summary>
     private static UIApplication PlaceBoundDiffusers()
     {
@@ -230,6 +249,27 @@ namespace ZenneNia.Tests
       application = TestModel.Open("virtual-grid.xml");
       List<string> texts = IfcInsertElementsTests.AnswerMessageBoxes(DialogResult.OK);
       Assert.Equal(Result.Succeeded, Run(new VirtualGridRefreshCommand(), application));
+      Assert.Single(texts);
+    }
+
+    [Fact]
+    public void ASpaceTooSmallForACellOrASelectionOutsideSpacesGivesTheirMessages()
+    {
+      // Grids kept 1 ft from the walls: the 1 ft square Shaft has no room for a cell.
+      File.WriteAllText(ApplicationData.GetFileName("VirtualGridDefaultsSpace.xml"),
+        "<VirtualGridInfoDefaults><Min_Distance_From_Wall>1</Min_Distance_From_Wall></VirtualGridInfoDefaults>");
+      UIApplication application = TestModel.Open("virtual-grid.xml", 813);
+      Session.SetPickAnswers(new[] { 701 });
+      ChooseType("Supply Diffuser");
+      List<string> texts = IfcInsertElementsTests.AnswerMessageBoxes(DialogResult.OK);
+      Assert.Equal(Result.Succeeded, Run(new VirtualGridInSpaceCommand(), application));
+      Assert.Single(texts);
+      Assert.Empty(Members(application.ActiveUIDocument.Document, BuiltInCategory.OST_DuctTerminal));
+
+      // The level lies in no space.
+      application = TestModel.Open("virtual-grid.xml", 301);
+      texts = IfcInsertElementsTests.AnswerMessageBoxes(DialogResult.OK);
+      Assert.Equal(Result.Failed, Run(new VirtualGridInSpaceCommand(), application));
       Assert.Single(texts);
     }
 

@@ -224,11 +224,14 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
         /// <summary>
         /// The number of cells over a side and their spacing: the wanted number (kept to 1 ..
         /// maximum), or as many as keep the spacing at most the wanted one, the spacing rounded to
-        /// Distances_Round_To.
+        /// Distances_Round_To; none where the side leaves no room within the distance from the walls.
         /// </summary>
         private int CellCount(double side, int number, double wanted, int maximum, out double spacing)
         {
             double usable = Math.Max(0, side - 2 * Min_Distance_From_Wall);
+            spacing = 0;
+            if (usable <= 0)
+                return 0;
             int count = Use_Predefined_Number || wanted <= 0 ? number : (int)Math.Ceiling(usable / wanted - 1e-9);
             count = Math.Max(1, Math.Min(count, Math.Max(1, maximum)));
             spacing = usable / count;

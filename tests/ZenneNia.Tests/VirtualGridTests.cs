@@ -218,6 +218,28 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void ABoundDiffuserDeletedByHandIsPlacedAgainWhenItsGridIsEdited()
+    {
+      UIApplication application = PlaceBoundDiffusers();
+      Document document = application.ActiveUIDocument.Document;
+      using (Transaction transaction = new Transaction(document, "Delete"))
+      {
+        transaction.Start();
+        document.Delete(Members(document, BuiltInCategory.OST_DuctTerminal)[0].Id);
+        transaction.Commit();
+      }
+      Assert.Equal(3, Members(document, BuiltInCategory.OST_DuctTerminal).Count);
+
+      application.ActiveUIDocument.Selection.SetElementIds(new[] { Members(document, BuiltInCategory.OST_GenericModel)[0].Id });
+      SetGridValues();
+      Assert.Equal(Result.Succeeded, Run(new VirtualGridEditCommand(), application));
+      List<FamilyInstance> placeholders = Members(document, BuiltInCategory.OST_GenericModel);
+      List<FamilyInstance> diffusers = Members(document, BuiltInCategory.OST_DuctTerminal);
+      Assert.Equal(4, diffusers.Count);
+      Assert.All(placeholders, p => Assert.Contains(diffusers, d => Location(d).IsAlmostEqualTo(Location(p), 1e-6)));
+    }
+
+    [Fact]
     public void WithTheApplicationStartedTheMoveItselfFitsTheGridAndBringsItsBoundDiffusers()
     {
       UIApplication application = PlaceBoundDiffusers();

@@ -41,8 +41,9 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
 
         public void Execute(UpdaterData data)
         {
-            // The refresh changes members itself; those changes start nothing more.
-            if (_running)
+            // The refresh changes members itself; those changes start nothing more. A grid command
+            // running in the shared transaction refreshes and binds its grid itself.
+            if (_running || GlobalTransaction.Transaction != null)
                 return;
             _running = true;
             try

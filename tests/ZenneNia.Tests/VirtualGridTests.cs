@@ -218,6 +218,27 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void SprinklersPlacedOnASprinklerGridPlaceholderTakeItsCellsAndAreBoundToIt()
+    {
+      UIApplication application = PlaceGrid("Sprinkler Grid");
+      Document document = application.ActiveUIDocument.Document;
+      List<FamilyInstance> placeholders = Members(document, BuiltInCategory.OST_GenericModel);
+      application.ActiveUIDocument.Selection.SetElementIds(new[] { placeholders[0].Id });
+      OpenDialog.Answer<CategoryBrowserForm>(form =>
+      {
+        TreeView tree = form.Controls.OfType<TreeView>().Single();
+        tree.SelectedNode = tree.Nodes.Cast<TreeNode>().SelectMany(n => n.Nodes.Cast<TreeNode>()).Single(n => n.Tag.Equals(new ElementId(622)));
+        form.AcceptButton.PerformClick();
+      });
+      Assert.Equal(Result.Succeeded, Run(new SprinklersOnVirtualGridCommand(), application));
+
+      List<FamilyInstance> sprinklers = Members(document, BuiltInCategory.OST_Sprinklers);
+      Assert.Equal(placeholders.Count, sprinklers.Count);
+      Assert.All(placeholders, p => Assert.Contains(sprinklers, d => Location(d).IsAlmostEqualTo(Location(p), 1e-6)));
+      Assert.Equal(RvtGroup.GetGroup(sprinklers[0]), new VirtualGridManager(placeholders[0], new DiffuserInsertManager(), null, true).Binding.BindsToGroup);
+    }
+
+    [Fact]
     public void ABoundDiffuserDeletedByHandIsPlacedAgainWhenItsGridIsEdited()
     {
       UIApplication application = PlaceBoundDiffusers();

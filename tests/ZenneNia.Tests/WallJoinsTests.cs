@@ -56,22 +56,32 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
-    public void TheGapIsTypedInTheProjectsUnitAndKeptInFeetWithTheEnds()
+    public void TheDialogShowsTheSavedEndsOrBothAndOKKeepsThemWithTheGapTypedInTheProjectsUnit()
     {
       UIApplication application = TestModel.Open("rooms.xml");
+      string shown = null;
       OpenDialog.Answer<FormGetValueComboBoxEPP>(form =>
       {
         Assert.Equal("0", form.tbValue.Text);
-        form.comboBoxValues.SelectedIndex = 0; // AtStartPoint: Mono's combo box selects no bound row by SelectedValue
+        shown = form.comboBoxValues.Text;
         form.tbValue.Text = "50";
         ((Button)form.AcceptButton).PerformClick();
       });
 
       Assert.Equal(Result.Succeeded, Run(new WallJoinsConfigurationCommand(), application));
+      Assert.Equal(Localization.GetString("globalCaptionBothEnds"), shown);
+      Assert.Equal(WallShorteningType.AtBothEnds, WallJoinsConfiguration.GetConfiguration().ShorteringType);
+      Assert.Equal(50 / 304.8, WallJoinsConfiguration.GetConfiguration().GapDistanceInFeet, 9);
 
-      WallJoinsConfiguration configuration = WallJoinsConfiguration.GetConfiguration();
-      Assert.Equal(WallShorteningType.AtStartPoint, configuration.ShorteringType);
-      Assert.Equal(50 / 304.8, configuration.GapDistanceInFeet, 9);
+      Configure(WallShorteningType.AtStartPoint, 0.1);
+      OpenDialog.Answer<FormGetValueComboBoxEPP>(form =>
+      {
+        shown = form.comboBoxValues.Text;
+        ((Button)form.AcceptButton).PerformClick();
+      });
+      Run(new WallJoinsConfigurationCommand(), application);
+      Assert.Equal(Localization.GetString("globalCaptionStartPoint"), shown);
+      Assert.Equal(WallShorteningType.AtStartPoint, WallJoinsConfiguration.GetConfiguration().ShorteringType);
     }
 
     [Fact]

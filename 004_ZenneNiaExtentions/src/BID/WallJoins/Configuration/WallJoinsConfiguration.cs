@@ -65,12 +65,12 @@ namespace ZenneNia.Extentions.BID.WallJoins.Configuration
                 // Rounded to three decimals only for display; the stored value keeps full
                 // precision.
                 f.tbValue.Text = Math.Round(ZenneNia.UnitUtilities.MyUnit.CovertFromAPI(fo.DisplayUnits, config.GapDistanceInFeet), 3).ToString();
-                f.comboBoxValues.SelectedValue = config.ShorteringType;
+                f.comboBoxValues.SelectedValue = (int)config.ShorteringType; // the table keeps an enum column's values as Int32
             }
             else
             {
                 f.tbValue.Text = "0";
-                f.comboBoxValues.SelectedValue = WallShorteningType.AtBothEnds;
+                f.comboBoxValues.SelectedValue = (int)WallShorteningType.AtBothEnds;
             }
 
             if (f.ShowDialog() == System.Windows.Forms.DialogResult.OK)

@@ -38,15 +38,16 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
-    public void ARecordedRadiatorMovesUnderItsWindowUnlessItsSizeIsLocked()
+    public void TheSamplesRecordedRadiatorsMoveUnderTheirWindowUnlessSizeLockedOrAreDeletedWithoutIt()
     {
       UIApplication application = TestModel.Open("radiators.xml");
-      Document document = Record(application);
+      Document document = application.ActiveUIDocument.Document;
 
       Assert.Equal(Result.Succeeded, Run(application));
 
       Assert.True(Point(document, 1101).IsAlmostEqualTo(new XYZ(0.328083989501312, 10, 0.5)));
       Assert.True(Point(document, 1102).IsAlmostEqualTo(new XYZ(3, 12, 0.5)));
+      Assert.Null(document.GetElement(new ElementId(1103)));
     }
 
     [Fact]

@@ -59,5 +59,20 @@ namespace ZenneNia.Tests
       Assert.Single(reverse);
       Assert.Equal(new[] { "5001", "5002" }, reverse["2001"]);
     }
+
+    [Fact]
+    public void AModelWithoutCrossingsSaysSoAndShowsNoTree()
+    {
+      UIApplication application = TestModel.Open("sample.xml");
+      bool said = false;
+      OpenDialog.Answer<Form>(form =>
+      {
+        said = !(form is MODIFY2_TEST);
+        form.Close();
+      });
+      string message = "";
+      Assert.Equal(Result.Cancelled, new ClashTreeCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet()));
+      Assert.True(said);
+    }
   }
 }

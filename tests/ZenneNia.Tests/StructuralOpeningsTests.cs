@@ -121,5 +121,22 @@ namespace ZenneNia.Tests
         CloseBrowser(application);
       }
     }
+
+    [Fact]
+    public void AModelWithoutWindowsOrDoorsSaysSoAndShowsNoBrowser()
+    {
+      UIApplication application = TestModel.Open("pipe-through-wall.xml");
+      bool said = false;
+      OpenDialog.Answer<Form>(form =>
+      {
+        said = !(form is MODIFY2_TEST);
+        form.Close();
+      });
+      string message = "";
+      Assert.Equal(Result.Succeeded, new StructuralOpeningsCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet()));
+      Session.RaiseIdling(application);
+      Assert.True(said);
+      Assert.DoesNotContain(Application.OpenForms.OfType<MODIFY2_TEST>(), f => f.Name == "ModlessInsertUpdate");
+    }
   }
 }

@@ -96,6 +96,9 @@ namespace ZenneNia.Tests
         // Read again: the three openings, nothing new.
         Assert.DoesNotContain(Nodes(browser), n => n.Text == "New Opening");
         Assert.Equal(3, Nodes(browser).Count(n => n.Text == "Opening"));
+        // Built anew as other categories or a saved configuration do: the same openings.
+        browser.elementBrowser.RefreshDataHEAVY(false, true);
+        Assert.Equal(3, Nodes(browser).Count(n => n.Text == "Opening"));
         // The grid lists the openings, with their wall on request; a row selects its opening in the model.
         DataGridView grid = browser.elementBrowser.bidBrowser.dataGridView;
         Assert.Equal(3, grid.Rows.Count);

@@ -38,7 +38,7 @@ namespace ZenneNia.Extentions.Common.Controls
             if (!Prepare(uiApp, allDocuments, elements, selectedElements, categorySelectedParametersXmlFile))
                 return false;
             SetOpenings(virtualRows, elementRelations, additionalInfo);
-            elementBrowser.bidBrowser.treeViewController = new OpeningsTreeView { bidBrowser = elementBrowser.bidBrowser };
+            elementBrowser.bidBrowser.treeViewController = new OpeningsTree { Form = this, Tree = new OpeningsTreeView { bidBrowser = elementBrowser.bidBrowser } };
             elementBrowser.bidBrowser.UpdateTree();
             return allOpenings != null && allOpenings.Count > 0;
         }
@@ -50,13 +50,35 @@ namespace ZenneNia.Extentions.Common.Controls
             ITreeViewController tree = browser.treeViewController;
             browser.treeViewController = null;
             elementBrowser._allElements = elements;
+            elementBrowser._selectedCategories = elementBrowser.GetAllElementsCategories().Values.ToList();
             elementBrowser.RefreshDataHEAVY(false, false);
             SetOpenings(virtualRows, elementRelations, additionalInfo);
             browser.treeViewController = tree;
         }
 
+        /// <summary>
+        /// The openings tree over a table the browser may have built anew (a saved configuration
+        /// loaded, other categories picked): the new table gets the openings' values first.
+        /// </summary>
+        private class OpeningsTree : ITreeViewController
+        {
+            public MODIFY2_TEST Form;
+            public OpeningsTreeView Tree;
+
+            public void UpdateTree(List<string> groupFields)
+            {
+                BidBrowserModify2 browser = Form.elementBrowser.bidBrowser;
+                if (!Form.elementBrowser._dataTable.Columns.Contains(GlobalConstantsBid.ColumnName_UNIQUE_ID))
+                    Form.SetOpenings(Form._virtualRows, browser.ElementRelations, browser.AdditionalInfo);
+                Tree.UpdateTree(groupFields);
+            }
+        }
+
+        private List<Tuple<ElementInfoCS, DataRow>> _virtualRows = new List<Tuple<ElementInfoCS, DataRow>>();
+
         private void SetOpenings(List<Tuple<ElementInfoCS, DataRow>> virtualRows, DataTable elementRelations, DataTable additionalInfo)
         {
+            _virtualRows = virtualRows;
             BidBrowserModify2 browser = elementBrowser.bidBrowser;
             browser.ElementRelations = elementRelations;
             browser.AdditionalInfo = additionalInfo;

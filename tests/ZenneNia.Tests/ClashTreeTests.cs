@@ -36,6 +36,8 @@ namespace ZenneNia.Tests
     public void TheTreeListsEachPipeWithTheWallItCrossesAndReversedTheWallWithBothPipes()
     {
       UIApplication application = TestModel.Open("clash-tree.xml");
+      // The Reverse box starts as the last clash tree of the session left it.
+      BidBrowserModify2.ClashDependenceSessionValue = false;
       Dictionary<string, List<string>> forward = null, reverse = null;
       OpenDialog.Answer<MODIFY2_TEST>(form =>
       {

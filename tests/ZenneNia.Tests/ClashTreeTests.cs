@@ -36,6 +36,8 @@ namespace ZenneNia.Tests
     public void TheTreeListsEachPipeWithTheWallItCrossesAndReversedTheWallWithBothPipes()
     {
       UIApplication application = TestModel.Open("clash-tree.xml");
+      // The Reverse box starts as the last clash tree of the session left it.
+      BidBrowserModify2.ClashDependenceSessionValue = false;
       Dictionary<string, List<string>> forward = null, reverse = null;
       OpenDialog.Answer<MODIFY2_TEST>(form =>
       {
@@ -58,6 +60,21 @@ namespace ZenneNia.Tests
       Assert.Equal(new[] { "2001" }, forward["5002"]);
       Assert.Single(reverse);
       Assert.Equal(new[] { "5001", "5002" }, reverse["2001"]);
+    }
+
+    [Fact]
+    public void AModelWithoutCrossingsSaysSoAndShowsNoTree()
+    {
+      UIApplication application = TestModel.Open("sample.xml");
+      bool said = false;
+      OpenDialog.Answer<Form>(form =>
+      {
+        said = !(form is MODIFY2_TEST);
+        form.Close();
+      });
+      string message = "";
+      Assert.Equal(Result.Cancelled, new ClashTreeCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet()));
+      Assert.True(said);
     }
   }
 }

@@ -96,6 +96,9 @@ namespace ZenneNia.Tests
         // Read again: the three openings, nothing new.
         Assert.DoesNotContain(Nodes(browser), n => n.Text == "New Opening");
         Assert.Equal(3, Nodes(browser).Count(n => n.Text == "Opening"));
+        // Built anew as other categories or a saved configuration do: the same openings.
+        browser.elementBrowser.RefreshDataHEAVY(false, true);
+        Assert.Equal(3, Nodes(browser).Count(n => n.Text == "Opening"));
         // The grid lists the openings, with their wall on request; a row selects its opening in the model.
         DataGridView grid = browser.elementBrowser.bidBrowser.dataGridView;
         Assert.Equal(3, grid.Rows.Count);
@@ -120,6 +123,23 @@ namespace ZenneNia.Tests
       {
         CloseBrowser(application);
       }
+    }
+
+    [Fact]
+    public void AModelWithoutWindowsOrDoorsSaysSoAndShowsNoBrowser()
+    {
+      UIApplication application = TestModel.Open("pipe-through-wall.xml");
+      bool said = false;
+      OpenDialog.Answer<Form>(form =>
+      {
+        said = !(form is MODIFY2_TEST);
+        form.Close();
+      });
+      string message = "";
+      Assert.Equal(Result.Succeeded, new StructuralOpeningsCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet()));
+      Session.RaiseIdling(application);
+      Assert.True(said);
+      Assert.DoesNotContain(Application.OpenForms.OfType<MODIFY2_TEST>(), f => f.Name == "ModlessInsertUpdate");
     }
   }
 }

@@ -118,17 +118,20 @@ namespace ZenneNia.Tests
     public void TheModalBrowserGroupsTheSelectedElementsByLevelWithTheirMarks()
     {
       UIApplication application = TestModel.Open("browser.xml", All);
-      string[] levels = null, marks = null;
+      string[] levels = null, marks = null, shown = null;
 
       Result result = RunModal(application, bidData =>
       {
         levels = Children(bidData.treeView.Nodes[0]);
         marks = Column(bidData, "Mark");
+        shown = bidData.dataGridView.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).Select(c => c.Name).ToArray();
       });
 
       Assert.Equal(Result.Succeeded, result);
       Assert.Equal(new[] { "Level 1", "Level 2" }, levels);
       Assert.Equal(new[] { "1", "11", "12", "13", "2", "W-01", "W-02", "W-03" }, marks.OrderBy(m => m, StringComparer.Ordinal));
+      Assert.Contains("Mark", shown);
+      Assert.DoesNotContain(ZenneNia.Extentions.Common.Controls.GlobalConstantsBid.BidBrowserField_ZALTEZAElementHid, shown);
     }
     private static void Click(UcBidData bidData, string menuItem)
     {

@@ -55,6 +55,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
             // Values written into the grid by the control itself are no user edits; a user edit
             // starts with the cell's editing.
             dataGridView.CellBeginEdit += (s, e) => allowCellValueChanged = true;
+            dataGridView.DataBindingComplete += (s, e) => HideObjectColumns();
         }
 
         public DocumentContainer DocumentHolder
@@ -275,11 +276,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
                 _newOldRows[table.Rows[table.Rows.Count - 1]] = row;
             }
             dataGridView.DataSource = table;
-            foreach (DataGridViewColumn column in dataGridView.Columns)
-            {
-                Type type = table.Columns[column.DataPropertyName].DataType;
-                column.Visible = type == typeof(string) || type.IsPrimitive;
-            }
+            HideObjectColumns();
 
             FilterAndSortControl.OnTreeNodeSelected(node);
             if (FilterAndSortControl._resetRowFilterGrid)
@@ -291,6 +288,24 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
             FilterAndSortControl.SortDataGridView(FilterAndSortControl.Sort);
             ColorCells();
             UpdateSelectedItemsLabel();
+        }
+
+        /// <summary>
+        /// Only the text and number columns are shown (the element, its info and its parameters stay
+        /// hidden); also after the grid makes its columns anew once it is shown.
+        /// </summary>
+        private void HideObjectColumns()
+        {
+            DataTable table = dataGridView.DataSource as DataTable;
+            if (table == null)
+                return;
+            foreach (DataGridViewColumn column in dataGridView.Columns)
+            {
+                if (!table.Columns.Contains(column.DataPropertyName))
+                    continue;
+                Type type = table.Columns[column.DataPropertyName].DataType;
+                column.Visible = type == typeof(string) || type.IsPrimitive;
+            }
         }
 
         private IEnumerable<DataRow> GetNodeRows(TreeNode node)

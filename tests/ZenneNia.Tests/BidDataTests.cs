@@ -166,6 +166,9 @@ namespace ZenneNia.Tests
 
       Result result = Run(new BidDataModelessCommand(), application);
       Session.RaiseIdling(application);
+      // A second start while the browser is open brings that one to the front.
+      Run(new BidDataModelessCommand(), application);
+      Session.RaiseIdling(application);
       FormBidData form = Application.OpenForms.OfType<FormBidData>().Single();
       using (Transaction transaction = new Transaction(document, "Mark"))
       {

@@ -200,6 +200,7 @@ namespace ZenneNia.Extentions.BIDGUI.Forms
         {
             formBidData.bidData.LibraryLocation = libraryLocation;
             formBidData.bidData.AllowMultiCategory = AllowMultiCategory;
+            formBidData.bidData.CategoryMultiSelect = CategoryMultiSelect;
             
             formBidData.bidData.DocumentHolder = _docHolder;
 
@@ -237,7 +238,7 @@ namespace ZenneNia.Extentions.BIDGUI.Forms
                 {  
                     // If a window with this name is already open, it is brought to front, and no
                     // second Idling handler or form is created.
-                    if (!FormUtilities.CheckIfFormIsAlreadyOpenAndBringToFron("FormBimData"))
+                    if (!FormUtilities.CheckIfFormIsAlreadyOpenAndBringToFron("FormBidData"))
                     {
                         formBidData.bidData.ButtonCancel.Text = Mui.Localization.GetString("buttonClose");
 

@@ -90,13 +90,13 @@ namespace ZenneNia.Tests
       timer.Start();
     }
 
-    /// <summary>Runs the modal command; look sees the shown form, then OK closes it (Cancel when look throws).</summary>
-    private Result RunModal(UIApplication application, Action<UcBidData> look)
+    /// <summary>Runs the modal command; look sees the shown form, then OK (or Cancel) closes it (Cancel when look throws).</summary>
+    private Result RunModal(UIApplication application, Action<UcBidData> look, bool ok = true)
     {
       Answer<FormBidData>(form =>
       {
         look(form.bidData);
-        form.bidData.ButtonOK.PerformClick();
+        (ok ? form.bidData.ButtonOK : form.bidData.ButtonCancel).PerformClick();
       });
       Result result = Run(new BidDataCommand(), application);
       if (failure != null)
@@ -367,6 +367,24 @@ namespace ZenneNia.Tests
       List<string> texts = new FilteredElementCollector(document, document.ActiveView.Id).OfClass(typeof(TextNote)).Cast<TextNote>().Select(t => t.Text).ToList();
       Assert.Contains("Mark", texts);
       Assert.Equal(4, texts.Count(t => t == "Level 1"));
+    }
+
+    [Fact]
+    public void CancelUndoesWhatTheModalBrowserChanged()
+    {
+      UIApplication application = TestModel.Open("legend.xml", 701, 702, 703, 704);
+      Document document = application.ActiveUIDocument.Document;
+      int drawn = 0;
+
+      Result result = RunModal(application, bidData =>
+      {
+        FindButton(bidData, "buttonDrawTable").PerformClick();
+        drawn = new FilteredElementCollector(document).OfClass(typeof(TextNote)).ToElements().Count;
+      }, false);
+
+      Assert.Equal(Result.Cancelled, result);
+      Assert.True(drawn > 0);
+      Assert.Equal(0, new FilteredElementCollector(document).OfClass(typeof(TextNote)).ToElements().Count);
     }
 
     [Fact]

@@ -90,13 +90,13 @@ namespace ZenneNia.Tests
       timer.Start();
     }
 
-    /// <summary>Runs the modal command; look sees the shown form, then OK closes it (Cancel when look throws).</summary>
-    private Result RunModal(UIApplication application, Action<UcBidData> look)
+    /// <summary>Runs the modal command; look sees the shown form, then OK (or Cancel) closes it (Cancel when look throws).</summary>
+    private Result RunModal(UIApplication application, Action<UcBidData> look, bool ok = true)
     {
       Answer<FormBidData>(form =>
       {
         look(form.bidData);
-        form.bidData.ButtonOK.PerformClick();
+        (ok ? form.bidData.ButtonOK : form.bidData.ButtonCancel).PerformClick();
       });
       Result result = Run(new BidDataCommand(), application);
       if (failure != null)
@@ -118,17 +118,20 @@ namespace ZenneNia.Tests
     public void TheModalBrowserGroupsTheSelectedElementsByLevelWithTheirMarks()
     {
       UIApplication application = TestModel.Open("browser.xml", All);
-      string[] levels = null, marks = null;
+      string[] levels = null, marks = null, shown = null;
 
       Result result = RunModal(application, bidData =>
       {
         levels = Children(bidData.treeView.Nodes[0]);
         marks = Column(bidData, "Mark");
+        shown = bidData.dataGridView.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).Select(c => c.Name).ToArray();
       });
 
       Assert.Equal(Result.Succeeded, result);
       Assert.Equal(new[] { "Level 1", "Level 2" }, levels);
       Assert.Equal(new[] { "1", "11", "12", "13", "2", "W-01", "W-02", "W-03" }, marks.OrderBy(m => m, StringComparer.Ordinal));
+      Assert.Contains("Mark", shown);
+      Assert.DoesNotContain(ZenneNia.Extentions.Common.Controls.GlobalConstantsBid.BidBrowserField_ZALTEZAElementHid, shown);
     }
     private static void Click(UcBidData bidData, string menuItem)
     {
@@ -162,6 +165,9 @@ namespace ZenneNia.Tests
       Document document = application.ActiveUIDocument.Document;
 
       Result result = Run(new BidDataModelessCommand(), application);
+      Session.RaiseIdling(application);
+      // A second start while the browser is open brings that one to the front.
+      Run(new BidDataModelessCommand(), application);
       Session.RaiseIdling(application);
       FormBidData form = Application.OpenForms.OfType<FormBidData>().Single();
       using (Transaction transaction = new Transaction(document, "Mark"))
@@ -361,6 +367,24 @@ namespace ZenneNia.Tests
       List<string> texts = new FilteredElementCollector(document, document.ActiveView.Id).OfClass(typeof(TextNote)).Cast<TextNote>().Select(t => t.Text).ToList();
       Assert.Contains("Mark", texts);
       Assert.Equal(4, texts.Count(t => t == "Level 1"));
+    }
+
+    [Fact]
+    public void CancelUndoesWhatTheModalBrowserChanged()
+    {
+      UIApplication application = TestModel.Open("legend.xml", 701, 702, 703, 704);
+      Document document = application.ActiveUIDocument.Document;
+      int drawn = 0;
+
+      Result result = RunModal(application, bidData =>
+      {
+        FindButton(bidData, "buttonDrawTable").PerformClick();
+        drawn = new FilteredElementCollector(document).OfClass(typeof(TextNote)).ToElements().Count;
+      }, false);
+
+      Assert.Equal(Result.Cancelled, result);
+      Assert.True(drawn > 0);
+      Assert.Equal(0, new FilteredElementCollector(document).OfClass(typeof(TextNote)).ToElements().Count);
     }
 
     [Fact]

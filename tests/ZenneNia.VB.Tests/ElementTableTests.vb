@@ -87,4 +87,31 @@ Public Class ElementTableTests
         Assert.Equal(kept, shown)
         Assert.Contains("FormElementsBidInsert", File.ReadAllText(Path.Combine(folder, "FormSettingsManagerVB.xml")))
     End Sub
+
+    <Fact>
+    Public Sub TheSectionBoxOfTheActive3DViewFollowsTheChosenGroup()
+        ' The house with its 3D view active: the box spans the chosen rows' level up to the next one.
+        Dim model = Path.Combine(folder, "house-3d.xml")
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(model, File.ReadAllText(TestModel.Sample("house.xml")).Replace("ActiveViewId=""401""", "ActiveViewId=""402"""))
+        Dim application = RevitStandIn.Session.CreateApplication()
+        application.OpenAndActivateDocument(model).Selection.SetElementIds(New List(Of ElementId) From {New ElementId(701), New ElementId(702)})
+        Dim view = CType(application.ActiveUIDocument.Document.GetElement(New ElementId(402)), View3D)
+        Dim before = view.GetSectionBox()
+        Dim during As BoundingBoxXYZ = Nothing
+        TestModel.Answer("FormElementsBidInsert",
+            Sub(table)
+                TestModel.Find(Of CheckBox)(table, "checkBoxDynamicSectionBox").Checked = True
+                Dim tree = TestModel.Find(Of TreeView)(table, "tvFilterData")
+                tree.SelectedNode = tree.Nodes(0).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Level 1")
+                during = view.GetSectionBox()
+            End Sub)
+
+        TestModel.Run(New InsertElementsCommand(), application)
+
+        TestModel.CheckAnswers()
+        Assert.Equal(-2.0, during.Min.Z, 6)
+        Assert.Equal(9.8425196850393704 - 2, during.Max.Z, 6)
+        Assert.Equal(before.Max.Z, view.GetSectionBox().Max.Z, 6)
+    End Sub
 End Class

@@ -56,4 +56,38 @@ Public Class LegendTests
         Assert.Contains("<Family>", kept)
         Assert.Contains(copy.UniqueId, kept)
     End Sub
+
+    <Fact>
+    Public Sub ATemplateWithoutTheLegendParameterTextIsRefusedWithTheCodesMessage()
+        Dim application = TestModel.Open("legend.xml", 902, 903)
+        ' The type name text and the spacing line, but no legend parameter text.
+        Session.SetPickAnswers(New Integer() {1202, 1204})
+        Dim messages As Integer = 0
+        TestModel.Answer("FormAnalyseQuantity",
+            Sub(quantities)
+                TestModel.Answer("FormArrayLevelDataTable",
+                    Sub(legend)
+                        TestModel.Answer("MessageBoxForm",
+                            Sub(box)
+                                messages += 1
+                                TestModel.Answer("FormArrayLevelDataTable",
+                                    Sub(again)
+                                        TestModel.Answer("FormAnalyseQuantity", Sub(shown) TestModel.Find(Of Button)(shown, "buttonOK").PerformClick())
+                                        TestModel.Find(Of Button)(again, "buttonOK").PerformClick()
+                                    End Sub)
+                                box.DialogResult = DialogResult.OK
+                            End Sub)
+                        TestModel.Find(Of Button)(legend, "buttonFamilyRight").PerformClick()
+                    End Sub)
+                TestModel.Find(Of Button)(quantities, "buttonUpdateLegend").PerformClick()
+            End Sub)
+
+        TestModel.Run(New AnalyzeQuantitiesCommand(), application)
+
+        TestModel.CheckAnswers()
+        Assert.Equal(1, messages)
+        Dim document = application.ActiveUIDocument.Document
+        Assert.Single(New FilteredElementCollector(document).OfClass(GetType(TextNote)))
+        Assert.True(String.IsNullOrEmpty(document.GetElement(New ElementId(403)).Parameter("BID_LegendBlock")?.AsString()))
+    End Sub
 End Class

@@ -101,7 +101,7 @@ Public Class InsertComponentsTests
     End Function
 
     Private Shared Function Desks(ByVal document As Document) As List(Of FamilyInstance)
-        Return New FilteredElementCollector(document).OfClass(GetType(FamilyInstance)).Cast(Of FamilyInstance)().Where(Function(i) i.Symbol.Id.IntegerValue = 622).ToList()
+        Return New FilteredElementCollector(document).OfClass(GetType(FamilyInstance)).Cast(Of FamilyInstance)().Where(Function(i) i.Symbol.Id.IntegerValue = 622 AndAlso i.Id.IntegerValue <> 1201).ToList()
     End Function
 
     <Fact>
@@ -116,10 +116,11 @@ Public Class InsertComponentsTests
                                form.buttonOK.PerformClick()
                            End Sub)
 
-        Dim points = Desks(document).Select(Function(d) CType(d.Location, LocationPoint).Point).ToList()
-        Assert.Equal(2, points.Count)
-        Assert.Contains(points, Function(p) p.IsAlmostEqualTo(New XYZ(0, 10, 2.9527559055118111)))
-        Assert.Contains(points, Function(p) p.IsAlmostEqualTo(New XYZ(30, 5, 2.9527559055118111)))
+        ' Each desk stands at its window's point and takes the window's Zone (a model property).
+        Dim placed = Desks(document).ToDictionary(Function(d) d.Parameter("Zone").AsString(), Function(d) CType(d.Location, LocationPoint).Point)
+        Assert.Equal(2, placed.Count)
+        Assert.True(placed("West").IsAlmostEqualTo(New XYZ(0, 10, 2.9527559055118111)))
+        Assert.True(placed("East").IsAlmostEqualTo(New XYZ(30, 5, 2.9527559055118111)))
     End Sub
 
     <Fact>

@@ -30,11 +30,15 @@ Public Class InsertComponentsTests
         If Directory.Exists(_folder) Then Directory.Delete(_folder, True)
     End Sub
 
-    ''' <summary>The per-user rules file with one rule: the desk (a point-based family) at the windows.</summary>
-    Private Shared Sub SaveRules(ByVal relatedCategory As BuiltInCategory, ByVal rule As ElementInserRulesType)
+    ''' <summary>The per-user rules file with one rule for the desk (a point-based family).</summary>
+    Private Shared Sub SaveRules(ByVal relatedCategory As BuiltInCategory, ByVal rule As ElementInserRulesType, Optional ByVal item As RulesConfigurationItem = Nothing)
         Dim configuration As New ZenneNia.Extentions.VB.RulesConfiguration With {.Items = New List(Of RulesConfigurationItem)}
-        configuration.Items.Add(New RulesConfigurationItem With {.RuleUID = Guid.NewGuid(), .RuleName = "Desk at windows",
-            .RelatedCategory = relatedCategory, .InsertFamilyType = HostType.PointBased, .Rule = rule})
+        item = If(item, New RulesConfigurationItem With {.RuleName = "Desk at windows"})
+        item.RuleUID = Guid.NewGuid()
+        item.RelatedCategory = relatedCategory
+        item.InsertFamilyType = HostType.PointBased
+        item.Rule = rule
+        configuration.Items.Add(item)
         ApplicationData.SerializeXml(configuration, "_RulesConfiguration.xml")
     End Sub
 
@@ -42,10 +46,10 @@ Public Class InsertComponentsTests
     ''' Runs the command; act gets the insert table once it shows, while message boxes are
     ''' recorded and closed. Every form still open afterwards is closed, so no failure leaves one.
     ''' </summary>
-    Private Function Run(ByVal act As Action(Of FormElementsBidInsert)) As Document
+    Private Function Run(ByVal act As Action(Of FormElementsBidInsert), Optional ByVal selected As Integer() = Nothing) As Document
         Dim application As UIApplication = Session.CreateApplication()
         Dim uiDocument = application.OpenAndActivateDocument(Path.Combine(RepoRoot, "stubs", "RevitHost", "samples", "insert-rules.xml"))
-        uiDocument.Selection.SetElementIds(New List(Of ElementId) From {New ElementId(1002), New ElementId(1004)})
+        uiDocument.Selection.SetElementIds(If(selected, {1002, 1004}).Select(Function(id) New ElementId(id)).ToList())
         Dim started As Boolean = False
         Dim boxes As New Timer With {.Interval = 100}
         AddHandler boxes.Tick,
@@ -121,6 +125,27 @@ Public Class InsertComponentsTests
         Assert.Equal(2, placed.Count)
         Assert.True(placed("West").IsAlmostEqualTo(New XYZ(0, 10, 2.9527559055118111)))
         Assert.True(placed("East").IsAlmostEqualTo(New XYZ(30, 5, 2.9527559055118111)))
+    End Sub
+
+    <Fact>
+    Public Sub TheLineRuleSpacesTheDesksAlongTheWallAtTheRulesSideOffsetWithoutItsEnds()
+        ' Five points along the west wall (0,0)-(0,20): with no start/end option the two at its ends
+        ' are dropped; each desk stands off the wall's line by the side offset and is hosted by it.
+        SaveRules(BuiltInCategory.OST_Walls, ElementInserRulesType.ElementsOnLine,
+                  New RulesConfigurationItem With {.RuleName = "Desks along the wall", .LayoutRule = LayoutRule.FixedNumber, .LayoutRuleValue = 5, .Offset = 0.5})
+
+        Dim document = Run(Sub(form)
+                               AddDesk(form.ControlInsertElements)
+                               form.ControlInsertElements.buttonInsert2Model.PerformClick()
+                               form.buttonOK.PerformClick()
+                           End Sub, {701})
+
+        Dim placed = Desks(document)
+        Assert.All(placed, Sub(d) Assert.Equal(701, d.Host.Id.IntegerValue))
+        Assert.Equal({5.0, 10.0, 15.0}, placed.Select(Function(d) CType(d.Location, LocationPoint).Point).Select(Function(p)
+                                                                                                                     Assert.Equal(0.5, p.X, 6)
+                                                                                                                     Return Math.Round(p.Y, 6)
+                                                                                                                 End Function).OrderBy(Function(y) y))
     End Sub
 
     <Fact>

@@ -67,7 +67,7 @@ namespace ZenneNia.Extentions.Common.Controls
             List<Element> elements = GetSelectedElements(uiDocument.Document);
             SelectionUtils.SelectElements(uiDocument, elements, true);
             if (CheckBoxDynamicSectionBox != null && CheckBoxDynamicSectionBox.Checked && elements.Count > 0)
-                SetSectionBox(uiDocument.Document.ActiveView as View3D, elements);
+                Tallenex.Gui.Controls.SearchControl.BackgroundGroupingProgress.DynamicSectionBoxCreator.SetSectionBox(uiDocument.Document.ActiveView as View3D, elements);
             if (refreshView)
                 uiDocument.RefreshActiveView();
         }
@@ -86,37 +86,6 @@ namespace ZenneNia.Extentions.Common.Controls
                     elements.Add(element);
             }
             return elements;
-        }
-
-        /// <summary>Cuts the 3D view to the elements' box, one foot wider on every side.</summary>
-        private static void SetSectionBox(View3D view, List<Element> elements)
-        {
-            if (view == null)
-                return;
-            XYZ min = null, max = null;
-            foreach (Element element in elements)
-            {
-                BoundingBoxXYZ box = element.get_BoundingBox(null);
-                if (box == null)
-                    continue;
-                min = min == null ? box.Min : new XYZ(System.Math.Min(min.X, box.Min.X), System.Math.Min(min.Y, box.Min.Y), System.Math.Min(min.Z, box.Min.Z));
-                max = max == null ? box.Max : new XYZ(System.Math.Max(max.X, box.Max.X), System.Math.Max(max.Y, box.Max.Y), System.Math.Max(max.Z, box.Max.Z));
-            }
-            if (min == null)
-                return;
-            BoundingBoxXYZ sectionBox = new BoundingBoxXYZ { Min = min - new XYZ(1, 1, 1), Max = max + new XYZ(1, 1, 1) };
-            Document document = view.Document;
-            if (document.IsModifiable)
-            {
-                view.SetSectionBox(sectionBox);
-                return;
-            }
-            using (Transaction transaction = new Transaction(document, Localization.GetString("checkBoxDynamicSectionBox", "Dynamic section box")))
-            {
-                transaction.Start();
-                view.SetSectionBox(sectionBox);
-                transaction.Commit();
-            }
         }
     }
 }

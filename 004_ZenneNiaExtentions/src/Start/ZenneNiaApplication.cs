@@ -22,6 +22,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<SortMarkCommand>(panel, "Sort\nmark");
       AddButton<ModifyCommand>(panel, "Modify");
       AddButton<ModifyModelessCommand>(panel, "Modify\n(modeless)");
+      AddButton<AnalyseQuantitiesCommand>(panel, "Analyse\nquantities");
       AddButton<BidDataCommand>(panel, "BID data");
       AddButton<BidDataModelessCommand>(panel, "BID data\n(modeless)");
       AddButton<CutOpeningsCommand>(panel, "Cut\nopenings");

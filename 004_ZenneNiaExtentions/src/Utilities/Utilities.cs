@@ -1,4 +1,5 @@
 using Autodesk.Revit.DB;
+using ZenneNia.Extentions.Common.Controls;
 
 namespace ZenneNia.Extentions.Utilities
 {
@@ -11,6 +12,20 @@ namespace ZenneNia.Extentions.Utilities
         {
             Category found = document.Settings.Categories[category];
             return found != null ? found.Name : category.ToString();
+        }
+
+        /// <summary>
+        /// Shows the rows of the tree node in the browser (its node becomes the selected one);
+        /// clearSelect leaves no grid row selected.
+        /// </summary>
+        public static void SetRowFilter(ElementBrowserModify2 browser, System.Windows.Forms.TreeNode node, bool clearSelect)
+        {
+            if (browser.bidBrowser.treeView.SelectedNode != node)
+                browser.bidBrowser.treeView.SelectedNode = node;
+            else
+                browser.bidBrowser.treeView_AfterSelect(browser.bidBrowser.treeView, null);
+            if (clearSelect)
+                browser.bidBrowser.dataGridView.ClearSelection();
         }
     }
 }

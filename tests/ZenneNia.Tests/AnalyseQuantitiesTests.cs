@@ -1,12 +1,15 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
 using RevitStandIn;
+using TelveTor.ElementExtentions;
 using Xunit;
 using ZenneNia.Extentions.BID.AnalyzeQuantities;
+using ZenneNia.Extentions.Common.Controls;
 using ZenneNia.Extentions.Start;
 using ZenneNia.Extentions.Utilities;
 
@@ -68,6 +71,35 @@ namespace ZenneNia.Tests
       Assert.Equal(2, windowRows);
       Assert.Equal(FormAnalyseQuantities1.ExitCodes.AdjustView, exitCode);
       Assert.Equal(new[] { 1002 }, application.ActiveUIDocument.Selection.GetElementIds().Select(id => id.IntegerValue));
+    }
+      [Fact]
+    public void TheConfiguredGroupingAndParameterColumnsAreShownInTheProjectsUnits()
+    {
+      ElementInfoControlerAQ1.SerializeSelected(new List<string> { "Category", "Type" });
+      ApplicationData.SerializeXml(new List<ParameterInfo> { new ParameterInfo("Mark", StorageType.String, "Mark"), new ParameterInfo("Width", StorageType.Double, "Width") },
+        GlobalConstantsBid.File_sp_Default);
+      UIApplication application = TestModel.Open("areas.xml", 1001, 1002, 1003, 1004);
+      string tree = null, widths = null;
+      OpenDialog.Answer<FormAnalyseQuantities1>(form =>
+      {
+        try
+        {
+          TreeNode root = form.elementBrowser.bidBrowser.treeView.Nodes[0];
+          tree = string.Join("; ", root.Nodes.Cast<TreeNode>().Select(c => c.Text + " > " + c.Nodes[0].Text + " (" + c.Nodes[0].Nodes.Count + ")"));
+          widths = string.Join(" ", form.elementBrowser.bidBrowser.dataGridView.Rows.Cast<DataGridViewRow>()
+            .Select(r => r.Cells["Mark"].Value + "=" + r.Cells["Width"].Value).OrderBy(t => t));
+        }
+        finally
+        {
+          form.Close();
+        }
+      });
+
+      string message = "";
+      Assert.Equal(Result.Succeeded, new AnalyseQuantitiesCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet()));
+
+      Assert.Equal("Doors > 0915 x 2134mm (0); Windows > 1200 x 1500mm (0)", tree);
+      Assert.Equal("D1=915 D2=915 W1=1200 W2=1200", widths);
     }
   }
 }

@@ -127,9 +127,26 @@ Namespace Autodesk.Revit.DB
 
         Public ReadOnly Property Parameter(parameterId As BuiltInParameter) As Parameter
             Get
-                Return FindParameter(Function(p) p.BuiltIn = parameterId)
+                Return If(FindParameter(Function(p) p.BuiltIn = parameterId), TypeParameter(parameterId))
             End Get
         End Property
+
+        ''' <summary>What Revit gives every element unstored: an instance's type id, a type's name and family name.</summary>
+        Private Function TypeParameter(parameterId As BuiltInParameter) As Parameter
+            Dim value As String = Nothing
+            Dim storage = StorageType.String
+            Dim type = TryCast(Me, ElementType)
+            Select Case parameterId
+                Case BuiltInParameter.ELEM_TYPE_PARAM
+                    If Record.TypeId > 0 Then value = Record.TypeId.ToString(CultureInfo.InvariantCulture) : storage = StorageType.ElementId
+                Case BuiltInParameter.SYMBOL_NAME_PARAM
+                    If type IsNot Nothing Then value = type.Name
+                Case BuiltInParameter.SYMBOL_FAMILY_NAME_PARAM
+                    If type IsNot Nothing Then value = type.FamilyName
+            End Select
+            If value Is Nothing Then Return Nothing
+            Return New Parameter(Me, New ParameterRecord With {.BuiltIn = parameterId, .Storage = storage, .ReadOnly = True, .Value = value})
+        End Function
 
         Public ReadOnly Property Parameter(guid As Guid) As Parameter
             Get

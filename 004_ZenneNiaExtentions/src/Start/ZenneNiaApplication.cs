@@ -1,5 +1,7 @@
 using System.IO;
+using Autodesk.Revit.DB;
 using Autodesk.Revit.UI;
+using ZenneNia.Extentions.InsertElements.VirtualGrid;
 
 namespace ZenneNia.Extentions.Start
 {
@@ -8,6 +10,9 @@ namespace ZenneNia.Extentions.Start
   /// </summary>
   public class ZenneNiaApplication : IExternalApplication
   {
+    /// <summary>The application's id in the manifest.</summary>
+    public static readonly AddInId AddInId = new AddInId(new System.Guid("3f1d6c52-8a0e-4b7e-9a51-2d9f0c6e7a10"));
+
     public Result OnStartup(UIControlledApplication application)
     {
       RibbonPanel panel = application.CreateRibbonPanel("ZenneNia");
@@ -25,15 +30,22 @@ namespace ZenneNia.Extentions.Start
       AddButton<ModifyModelessCommand>(panel, "Modify\n(modeless)");
       AddButton<BidDataCommand>(panel, "BID data");
       AddButton<BidDataModelessCommand>(panel, "BID data\n(modeless)");
+      AddButton<UValueCommand>(panel, "U-value");
       AddButton<CutOpeningsCommand>(panel, "Cut\nopenings");
       AddButton<ImportOpeningsCommand>(panel, "Import\nopenings");
       AddButton<UpdateOpeningsCommand>(panel, "Update\nopenings");
+      AddButton<StructuralOpeningsCommand>(panel, "Structural\nopenings");
+      AddButton<ClashTreeCommand>(panel, "Clash\ntree");
+      AddButton<TypeMappingCommand>(panel, "Type\nmapping");
       AddButton<WallJoinsConfigurationCommand>(panel, "Wall join\ngap");
       AddButton<WallJoinsCommand>(panel, "Disjoin\nwall ends");
       AddButton<ReverseWallEndsCommand>(panel, "Reverse\nwall ends");
       AddButton<RestoreWallEndsCommand>(panel, "Restore\nwall ends");
       AddButton<ChangeWallGapCommand>(panel, "Change\nwall gap");
       AddButton<RadiatorsUnderWindowsCommand>(panel, "Radiators under\nwindows");
+      AddButton<OpeningAreasCommand>(panel, "Opening\nareas");
+      AddButton<FloorElevationsCommand>(panel, "Floor\nelevations");
+      AddButton<AreaSettingsCommand>(panel, "Area\nsettings");
       AddButton<FormulaDataCommand>(panel, "Recalculate\nformulas");
       AddButton<VirtualGridInSpaceCommand>(panel, "Virtual grid\nin space");
       AddButton<VirtualGridOnWallCommand>(panel, "Virtual grid\non wall");
@@ -43,14 +55,18 @@ namespace ZenneNia.Extentions.Start
       AddButton<DiffusersOnVirtualGridCommand>(panel, "Diffusers on\nvirtual grid");
       AddButton<SprinklersOnVirtualGridCommand>(panel, "Sprinklers on\nvirtual grid");
       AddButton<PlanningOriginCommand>(panel, "Load planning\norigin");
+      AddButton<SmartHangersCommand>(panel, "Hangers\ngrid");
+      AddButton<InsertByCategoryCommand>(panel, "Insert by\ncategory rules");
       AddButton(panel, "ZenneNia.Extentions.VB.Start.InsertComponentsCommand", "Insert\ncomponents");
       AddButton(panel, "ZenneNia.Extentions.VB.Start.InsertElementsCommand", "Element\ntable");
       AddButton(panel, "ZenneNia.Extentions.VB.Start.AnalyzeQuantitiesCommand", "Analyse\nquantities");
+      VirtualGridUpdater.Register(AddInId);
       return Result.Succeeded;
     }
 
     public Result OnShutdown(UIControlledApplication application)
     {
+      VirtualGridUpdater.Unregister(AddInId);
       return Result.Succeeded;
     }
 

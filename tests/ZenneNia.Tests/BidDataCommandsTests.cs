@@ -1,0 +1,351 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using Autodesk.Revit.DB;
+using Autodesk.Revit.DB.Mechanical;
+using Autodesk.Revit.UI;
+using RevitStandIn;
+using Xunit;
+using ZenneNia.Extentions.BIDGUI.Forms;
+using ZenneNia.Extentions.BIDGUI.UserControls;
+using ZenneNia.Extentions.Common.Controls;
+using ZenneNia.Extentions.Start;
+using ZenneNia.Extentions.Utilities;
+
+namespace ZenneNia.Tests
+{
+  /// <summary>B6-B19, B21: the BID data browser's context menu commands, run on browser.xml through the BID data command.</summary>
+  [Collection("Dialogs")]
+  public class BidDataCommandsTests : IDisposable
+  {
+    private static readonly int[] Windows = { 911, 912, 913 };
+    private readonly string folder = Path.Combine(Path.GetTempPath(), "calc-bidcommands-" + Guid.NewGuid().ToString("N"));
+    private readonly string savedFolder = ApplicationData.Folder;
+    private readonly List<string> messages = new List<string>();
+    private readonly Timer boxes = new Timer { Interval = 50 };
+
+    public BidDataCommandsTests()
+    {
+      ApplicationData.Folder = Path.Combine(folder, "settings");
+      AddinSettings.LibraryPath = Path.Combine(folder, "Library");
+      // Mono's message box keeps its text in its msgbox_text field; each is read and closed.
+      boxes.Tick += (s, e) =>
+      {
+        Form box = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.GetType().Name == "MessageBoxForm" && f.Visible);
+        if (box == null)
+          return;
+        messages.Add((string)box.GetType().GetField("msgbox_text", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(box));
+        box.DialogResult = DialogResult.OK;
+      };
+      boxes.Start();
+    }
+
+    public void Dispose()
+    {
+      boxes.Dispose();
+      foreach (Form form in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
+        form.Close();
+      ApplicationData.Folder = savedFolder;
+      AddinSettings.LibraryPath = null;
+      if (Directory.Exists(folder))
+        Directory.Delete(folder, true);
+    }
+
+    /// <summary>Runs the modal BID data command; act drives the shown browser, then OK closes it (Cancel when act throws).</summary>
+    private static Result Browse(UIApplication application, Action<UcBidData> act)
+    {
+      Exception failure = null;
+      OpenDialog.Answer<FormBidData>(form =>
+      {
+        try
+        {
+          act(form.bidData);
+          form.bidData.ButtonOK.PerformClick();
+        }
+        catch (Exception e)
+        {
+          failure = e;
+          form.bidData.ButtonCancel.PerformClick();
+        }
+      });
+      string message = "";
+      Result result = new BidDataCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet());
+      if (failure != null)
+        throw new Xunit.Sdk.XunitException(failure.ToString());
+      return result;
+    }
+
+    /// <summary>Selects the column's cells (whole rows when column is null) of the rows whose marks are given (every row when none is), then clicks the menu item.</summary>
+    private static void Click(UcBidData bidData, string item, string column, params string[] marks)
+    {
+      DataGridView grid = bidData.dataGridView;
+      grid.ClearSelection();
+      foreach (DataGridViewRow row in grid.Rows)
+        if (marks.Length == 0 || marks.Contains(Convert.ToString(row.Cells["Mark"].Value)))
+          if (column == null)
+            row.Selected = true;
+          else
+            row.Cells[column].Selected = true;
+      ToolStripItemCollection items = bidData.CommandsController.GridContextMenu.Items;
+      // Mono's Find does not look into submenus.
+      items.Cast<ToolStripItem>().Concat(items.OfType<ToolStripMenuItem>().SelectMany(m => m.DropDownItems.Cast<ToolStripItem>()))
+        .Single(i => i.Name == item).PerformClick();
+    }
+
+    /// <summary>Shows the elements' parameters of those names as columns, as the parameter selection does.</summary>
+    private static void Show(UcBidData bidData, params string[] parameters)
+    {
+      List<Element> elements = bidData.BidDataHolder.AllElements.Select(i => i.Element).ToList();
+      foreach (string parameter in parameters)
+        bidData.AddToSelectedAndAllParametersIfNotExist(parameter, elements);
+      bidData.RefreshAllDataByUpdatingInfoAndSavedParameters();
+    }
+
+    /// <summary>Chooses the type in the type browser and clicks OK.</summary>
+    private static void ChooseType(Form browser, int typeId)
+    {
+      TreeView tree = browser.Controls.OfType<TreeView>().Single();
+      tree.SelectedNode = tree.Nodes.Cast<TreeNode>().SelectMany(f => f.Nodes.Cast<TreeNode>()).Single(n => ((ElementId)n.Tag).IntegerValue == typeId);
+      ((Button)browser.AcceptButton).PerformClick();
+    }
+
+    private static int TypeOf(Document document, int id)
+    {
+      return document.GetElement(new ElementId(id)).GetTypeId().IntegerValue;
+    }
+
+    private static double Number(Document document, int id, string parameter)
+    {
+      return document.GetElement(new ElementId(id)).get_Parameter(parameter).AsDouble();
+    }
+
+    private static string Text(Document document, int id, string parameter)
+    {
+      return document.GetElement(new ElementId(id)).get_Parameter(parameter).AsString();
+    }
+
+    [Fact]
+    public void ChangeValueWritesTheTypedTextToTheSelectedRows()
+    {
+      UIApplication application = TestModel.Open("browser.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<FormGetValue>(dialog =>
+        {
+          dialog.SetDefaultValueString("south");
+          ((Button)dialog.AcceptButton).PerformClick();
+        });
+        Show(bidData, "Note");
+        Click(bidData, "menuItemChangeValue", "Note", "12", "13");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { "north", "south", "south" }, Windows.Select(id => Text(document, id, "Note")));
+    }
+
+    [Fact]
+    public void AFormulaIsCalculatedForTheSelectedRowsAndKeptToBeRecalculated()
+    {
+      UIApplication application = TestModel.Open("browser.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<ZenneNia.Extentions.CalculateValue.CalculateValueWithFormulas>(dialog =>
+        {
+          dialog.TextBoxParametersCalculateFormula.Text = "[Sill Height] + 300";
+          dialog.CheckBoxKeepFormula.Checked = true;
+          ((Button)dialog.AcceptButton).PerformClick();
+        });
+        Show(bidData, "Sill Height");
+        Click(bidData, "menuItemCalculateValue", "Sill Height", "11", "13");
+        bidData.RecalculateAllFormulas();
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      // 914 mm and 1219 mm as the project shows them (to 1 mm), 300 mm more on each run; the kept formula runs on all three windows.
+      double[] sills = Windows.Select(id => document.GetElement(new ElementId(id)).get_Parameter(BuiltInParameter.INSTANCE_SILL_HEIGHT_PARAM).AsDouble() * 304.8).ToArray();
+      Assert.Equal(new[] { 1514.0, 1214.0, 1819.0 }, sills.Select(v => Math.Round(v, 3)));
+    }
+
+    [Fact]
+    public void DeleteRowsDeletesTheSelectedRowsElements()
+    {
+      UIApplication application = TestModel.Open("browser.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      int rows = 0;
+      Result result = Browse(application, bidData =>
+      {
+        Click(bidData, "menuItemDeleteRows", null, "11", "13");
+        rows = bidData.dataGridView.Rows.Count;
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(1, rows);
+      Assert.Equal(new[] { false, true, false }, Windows.Select(id => document.GetElement(new ElementId(id)) != null));
+    }
+
+    [Fact]
+    public void ReplaceTypeGivesTheSelectedRowsTheChosenType()
+    {
+      UIApplication application = TestModel.Open("browser.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<TelveTor.ElementExtentions.CategoryBrowserForm>(browser => ChooseType(browser, 613));
+        Click(bidData, "menuItemReplaceType", "Type", "11", "12");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { 613, 613, 613 }, Windows.Select(id => TypeOf(document, id)));
+    }
+
+    [Fact]
+    public void CalculateAreasWritesTheWindowsOpeningsIntoTheSelectedAreaColumn()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        Show(bidData, "Opening Area");
+        Click(bidData, "menuItemCalculateAreas", "Opening Area", "11", "13");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { 20.0, 0, 6 }, Windows.Select(id => Number(document, id, "Opening Area")));
+    }
+
+    [Fact]
+    public void HostMarksOrientationsAndFlipStatesAreWrittenIntoTheSelectedTextColumn()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      var written = new List<string[]>();
+      Result result = Browse(application, bidData =>
+      {
+        Show(bidData, "Note");
+        foreach (string item in new[] { "menuItemCopyHostElementMark", "menuItemCalculateOrientation", "menuItemWriteHandFlipOrientation" })
+        {
+          Click(bidData, item, "Note", written.Count < 2 ? new[] { "11", "12" } : new[] { "12", "13" });
+          written.Add(Windows.Select(id => Text(document, id, "Note")).ToArray());
+        }
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { "W-01", "W-02", "" }, written[0]);
+      Assert.Equal(new[] { "N", "E", "" }, written[1]);
+      Assert.Equal(new[] { "N", "Not flipped", "Flipped" }, written[2]);
+    }
+
+    [Fact]
+    public void ElevationsAndCoordinatesAreWrittenIntoTheSelectedColumns()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      var levelTops = new double[0];
+      Result result = Browse(application, bidData =>
+      {
+        Show(bidData, "Note", "Top Elevation");
+        Click(bidData, "menuItemCalculateElevationsLevelTop", "Top Elevation", "11", "13");
+        levelTops = Windows.Select(id => Number(document, id, "Top Elevation")).ToArray();
+        Click(bidData, "menuItemCalculateElevationsSharedTop", "Top Elevation", "11", "13");
+        Click(bidData, "menuItemCalculateCoordinatesSharedByMiddlePoint", "Note", "11", "12");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { 8.0, 0, 7 }, levelTops);
+      Assert.Equal(new[] { 108.0, 0, 117 }, Windows.Select(id => Number(document, id, "Top Elevation")));
+      // Millimetres from the survey point: 1000 ft east, 2000 ft north and 100 ft up of the internal origin.
+      Assert.Equal(new[] { "310896; 609600; 31394", "313944; 612648; 34442", "" }, Windows.Select(id => Text(document, id, "Note")));
+    }
+
+    [Fact]
+    public void FramingLocationMarksAreWrittenFromTheGridLinesTheBeamsLieOn()
+    {
+      UIApplication application = TestModel.Open("framing.xml", 31, 32);
+      Document document = application.ActiveUIDocument.Document;
+      var marks = new List<string>();
+      Result result = Browse(application, bidData =>
+      {
+        Show(bidData, "Location Mark");
+        foreach (string item in new[] { "menuItemSetFramingLocationMarkStart", "menuItemSetFramingLocationMark", "menuItemSetFramingLocationMarkEnd" })
+        {
+          Click(bidData, item, "Location Mark", "B1", "B2");
+          marks.AddRange(new[] { 31, 32 }.Select(id => Text(document, id, "Location Mark")));
+        }
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      // Start, middle (nearest crossing: the start one) and end of the beams along grids 1 and 2 from A to B.
+      Assert.Equal(new[] { "A-1", "A-2", "A-1", "A-2", "B-1", "B-2" }, marks);
+    }
+
+    [Fact]
+    public void AreaBoundariesAreDrawnFromTheSelectedLines()
+    {
+      UIApplication application = TestModel.Open("framing.xml", 41, 42);
+      Document document = application.ActiveUIDocument.Document;
+      int rows = -1;
+      Result result = Browse(application, bidData =>
+      {
+        Click(bidData, "menuItemDrawAreaBoundaries", "Id");
+        rows = bidData.dataGridView.Rows.Count;
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Contains("2 area boundary lines have been added.", messages.Single());
+      // The deleted lines' rows leave the grid.
+      Assert.Equal(0, rows);
+      Assert.Null(document.GetElement(new ElementId(41)));
+      Assert.Equal(2, new FilteredElementCollector(document).OfCategory(BuiltInCategory.OST_AreaSchemeLines).ToElements().Count);
+    }
+
+    [Fact]
+    public void TheSelectedSpacesGoIntoANewZoneAndTheEmptiedZoneIsDeleted()
+    {
+      UIApplication application = TestModel.Open("rooms.xml", 811, 812);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<Tallenex.Mui.FormListSelector>(list =>
+        {
+          ListBox zones = list.Controls.OfType<ListBox>().Single();
+          zones.SelectedIndex = zones.Items.Count - 1;
+          OpenDialog.Answer<FormGetValue>(name =>
+          {
+            name.SetDefaultValueString("Zone B");
+            ((Button)name.AcceptButton).PerformClick();
+          });
+          ((Button)list.AcceptButton).PerformClick();
+        });
+        Click(bidData, "menuItemSetZone", "Id");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { "Zone B", "Zone B" }, new[] { 811, 812 }.Select(id => ((Space)document.GetElement(new ElementId(id))).Zone.Name));
+      Assert.Null(document.GetElement(new ElementId(902)));
+    }
+
+    [Fact]
+    public void RoomWallDataShowsTheWallsAroundTheSelectedRooms()
+    {
+      UIApplication application = TestModel.Open("rooms.xml", 801, 802);
+      var walls = new List<string>();
+      Browse(application, bidData =>
+      {
+        OpenDialog.Answer<ZenneNia.Extentions.Common.Controls.RoomData.Forms.FormShowRoomsData>(form =>
+        {
+          foreach (DataRow row in ((DataTable)form.dataGrid.DataSource).Rows)
+            walls.Add(row["RoomId"] + "/" + row["WallId"]);
+          form.Close();
+        });
+        Click(bidData, "menuItemShowRoomDataLessWall", "Id");
+      });
+
+      Assert.Equal(new[] { "801/701", "801/702", "801/704", "801/705", "802/702", "802/703", "802/704", "802/705" }, walls.OrderBy(w => w));
+    }
+  }
+}

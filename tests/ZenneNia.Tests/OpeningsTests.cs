@@ -63,6 +63,43 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void CutOpeningsCutsTheReportsCrossingWithThePipesSize()
+    {
+      UIApplication application = TestModel.Open("pipe-through-wall.xml");
+      string asked = null;
+      OpenDialog.Answer<System.Windows.Forms.Form>(form => { asked = form.Text; form.DialogResult = System.Windows.Forms.DialogResult.OK; });
+
+      Assert.Equal(Result.Succeeded, CutOpeningsCommand.Cut(application, TestModel.Sample("pipe-through-wall.html")));
+
+      FamilyInstance opening = Openings(application.ActiveUIDocument.Document).Single();
+      Assert.Equal(2001, opening.Host.Id.IntegerValue);
+      Assert.True(((LocationPoint)opening.Location).Point.IsAlmostEqualTo(Crossing));
+      Assert.Equal(0.36089238845144356, opening.get_Parameter("D").AsDouble(), 9);
+      Assert.Equal(ZenneNia.Extentions.Common.ConfigAppDomain.GetComponentName(), asked);
+    }
+
+    [Fact]
+    public void AReportNamingElementsNotInTheModelIsRefusedWithItsMessage()
+    {
+      UIApplication application = TestModel.Open("pipe-through-wall.xml");
+      string report = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "report-" + System.Guid.NewGuid().ToString("N") + ".html");
+      System.IO.File.WriteAllText(report, System.IO.File.ReadAllText(TestModel.Sample("pipe-through-wall.html")).Replace("ID 5001", "ID 5999").Replace("ID 2001", "ID 2999"));
+      string shown = null;
+      OpenDialog.Answer<System.Windows.Forms.Form>(form => { shown = form.Text; form.Close(); });
+      try
+      {
+        Assert.Equal(Result.Failed, CutOpeningsCommand.Cut(application, report));
+      }
+      finally
+      {
+        System.IO.File.Delete(report);
+      }
+
+      Assert.Equal(ZenneNia.Extentions.Common.ConfigAppDomain.GetComponentName(), shown);
+      Assert.Empty(Openings(application.ActiveUIDocument.Document));
+    }
+
+    [Fact]
     public void UpdateTakesAMovedOpeningIntoItsRecordOrPutsItBack()
     {
       UIApplication application = TestModel.Open("pipe-through-wall.xml");

@@ -96,8 +96,8 @@ namespace ZenneNia.Extentions.CutOpening.HtmlParser
                 {
                 }
 
-                // find link to inverse document
-                var rows = htmlDoc.GetElementsByTagName("tr");
+                // find link to inverse document; each row as its cells' texts (read from the file where the browser gives no document)
+                var rows = htmlDoc != null ? htmlDoc.GetElementsByTagName("tr").Cast<HtmlElement>().Select(r => r.Children.Cast<HtmlElement>().Select(c => c.InnerText).ToArray()).ToList() : ReadRows(fullFilePath);
 
                 // Check if html is correct
                 var isLinkedInverseDoc = false;
@@ -168,16 +168,16 @@ namespace ZenneNia.Extentions.CutOpening.HtmlParser
         /// space-separated word of the last colon segment. Rows that don't match this pattern are
         /// skipped.
         /// </summary>
-        private List<ElementPair> CollectRelatedElementPairs(HtmlElementCollection htmlTableRowElems, int pipeColumnIndex, int hostColumnIndex)
+        private List<ElementPair> CollectRelatedElementPairs(List<string[]> htmlTableRowElems, int pipeColumnIndex, int hostColumnIndex)
         {
             var result = new List<ElementPair>();
-            foreach (HtmlElement htmlRowElem in htmlTableRowElems)
+            foreach (string[] htmlRowElem in htmlTableRowElems)
             {
                 // У каждого элемента есть своя ссылка на файл Revit
-                var pipeCell = htmlRowElem.Children[pipeColumnIndex];
-                if (pipeCell.InnerText != null)
+                var pipeCell = htmlRowElem[pipeColumnIndex];
+                if (pipeCell != null)
                 {
-                    var pipeCellSplit = pipeCell.InnerText.Split(':');
+                    var pipeCellSplit = pipeCell.Split(':');
                     if (pipeCellSplit.Length > 1)
                     {
                         var idStr = pipeCellSplit[pipeCellSplit.Length - 1].Trim();
@@ -186,8 +186,8 @@ namespace ZenneNia.Extentions.CutOpening.HtmlParser
                         if (idSplit.Length == 2 && int.TryParse(idSplit[1], out id))
                         {
                             var elementId = new ElementId(id);
-                            var hostCell = htmlRowElem.Children[hostColumnIndex].InnerText.Split(':');
-                            var pipeCell2 = htmlRowElem.Children[pipeColumnIndex].InnerText.Split(':');
+                            var hostCell = htmlRowElem[hostColumnIndex].Split(':');
+                            var pipeCell2 = htmlRowElem[pipeColumnIndex].Split(':');
                             // The first colon segment is used as the document title to pick the
                             // source document for each side.
                             var pipeDocument = this.CutDocuments.GetDocumentByTitleOrDefault(pipeCell2[0]);
@@ -213,26 +213,36 @@ namespace ZenneNia.Extentions.CutOpening.HtmlParser
             return result;
         }
 
+        /// <summary>The table rows of the report file, each as its cells' texts.</summary>
+        private static List<string[]> ReadRows(string fullFilePath)
+        {
+            var document = new HtmlAgilityPack.HtmlDocument();
+            document.Load(fullFilePath);
+            var rows = document.DocumentNode.SelectNodes("//tr");
+            return rows == null ? new List<string[]>() : rows.Select(r => r.ChildNodes.Where(c => c.NodeType == HtmlAgilityPack.HtmlNodeType.Element)
+                .Select(c => HtmlAgilityPack.HtmlEntity.DeEntitize(c.InnerText)).ToArray()).ToList();
+        }
+
         #region Validation
         /// <summary>
         ///     Checks the table rows and tells whether the second column holds cutting elements (inverse document).
         /// </summary>
-        private bool CheckForHTMLFormat(HtmlElementCollection htmlElems, ref bool htmlWasChecked)
+        private bool CheckForHTMLFormat(List<string[]> htmlElems, ref bool htmlWasChecked)
         {
             var validFormat = true;
-            foreach (HtmlElement element in htmlElems)
+            foreach (string[] element in htmlElems)
             {
-                if (element != null && element.Children != null && element.Children.Count > 2)
+                if (element != null && element.Length > 2)
                 {
                     try
                     {
-                        var cell = element.Children[2];
+                        var cell = element[2];
                         var isValidCell = false;
 
                         // Check PIPE cell
-                        if (cell.InnerText != null)
+                        if (cell != null)
                         {
-                            var reSplit = cell.InnerText.Split(':');
+                            var reSplit = cell.Split(':');
                             if (reSplit.Length > 1)
                             {
                                 var idStr = reSplit[reSplit.Length - 1].Trim();

@@ -46,11 +46,24 @@ namespace ZenneNia.Extentions.BIDGUI.Utils
             return element != null && element.Document.GetElement(element.Id) != null;
         }
 
-        public static ElementInfoCS GetElementInfoFromDataGridRow(DataRow row)
+        public static ElementInfoCS GetElementInfoFromDataGridRow(this DataRow row)
         {
             if (row == null || !row.Table.Columns.Contains(GlobalConstantsBid.BidBrowserField_ZALTEZAElementHid))
                 return null;
             return row[GlobalConstantsBid.BidBrowserField_ZALTEZAElementHid] as ElementInfoCS;
+        }
+
+        /// <summary>
+        /// The element info in the grid row's cell of columnName (by default the hidden element column);
+        /// with validOnly, null when its element is no longer in its document.
+        /// </summary>
+        public static ElementInfoCS GetElementInfoFromDataGridRow(this DataGridViewRow row, string columnName = null, bool validOnly = true)
+        {
+            columnName = columnName ?? GlobalConstantsBid.BidBrowserField_ZALTEZAElementHid;
+            if (row == null || row.Index < 0 || !row.DataGridView.Columns.Contains(columnName))
+                return null;
+            ElementInfoCS info = row.Cells[columnName].Value as ElementInfoCS;
+            return info == null || !validOnly || info.Element == null || IsValid(info.Element) ? info : null;
         }
 
         /// <summary>The rows of the selected cells, each once, top to bottom.</summary>

@@ -59,4 +59,13 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
             return info == null ? null : element.GetParameter(info.Name);
         }
     }
+
+    public static class ParameterInfoBaseExtensions
+    {
+        /// <summary>The element's parameter of the info's name, or null.</summary>
+        public static Parameter GetParameter(this Element element, ParameterInfoBase info)
+        {
+            return ParameterInfoBase.GetParameter(element, info);
+        }
+    }
 }

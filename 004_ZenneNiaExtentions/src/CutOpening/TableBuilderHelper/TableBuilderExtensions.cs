@@ -17,6 +17,7 @@ using TelveTor.ElementExtentions;
 using ZenneNia.Extentions.Common.Openings;
 using ZenneNia.UnitUtilities;
 using ZenneNia.Extentions.Common.Enums;
+using ZenneNia.Extentions.Common.Controls;
 
 using RevitApplication = Autodesk.Revit.ApplicationServices.Application;
 using BidElement = Autodesk.Revit.DB.Element;

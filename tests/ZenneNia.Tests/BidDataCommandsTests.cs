@@ -347,5 +347,42 @@ namespace ZenneNia.Tests
 
       Assert.Equal(new[] { "801/701", "801/702", "801/704", "801/705", "802/702", "802/703", "802/704", "802/705" }, walls.OrderBy(w => w));
     }
+
+    [Fact]
+    public void AScheduleIsMadeForTheSavedConfigurationAndUpdatedLater()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      bool updaterOn = false;
+      Result result = Browse(application, bidData =>
+      {
+        Click(bidData, "menuItemCreateUpdateSchedule", "Id");
+        OpenDialog.Answer<FormGetValue>(name =>
+        {
+          name.SetDefaultValueString("Windows");
+          ((Button)name.AcceptButton).PerformClick();
+        });
+        // The configuration groups by mark; the tree's node of mark 12 is chosen.
+        ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilter filter;
+        ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilterSelected grouping;
+        bidData.FormContentController.GetFilter(out filter, out grouping);
+        filter.SerializeSelected(new ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilterSelected { Fields = new List<string> { "Mark" }, Groups = new List<string>() });
+        bidData.RefreshConfiguration();
+        bidData.FormMultiConfigurationController.SaveFileAs();
+        Click(bidData, "menuItemCreateUpdateSchedule", "Id");
+        bidData.treeView.SelectedNode = bidData.treeView.Nodes[0].Nodes.Cast<TreeNode>().Single(n => n.Text == "12");
+        Click(bidData, "menuItemCreateUpdateSchedule", "Id");
+        updaterOn = bidData.ExecuteUpdater;
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal("Save the configuration first: a schedule is made for a saved configuration.", messages.Single());
+      ViewSchedule schedule = new FilteredElementCollector(document).OfClass(typeof(ViewSchedule)).Cast<ViewSchedule>().Single();
+      Assert.Equal("Windows", schedule.Name);
+      Assert.Equal(new[] { "Mark" }, Enumerable.Range(0, schedule.Definition.GetFieldCount()).Select(i => schedule.Definition.GetField(i).GetName()));
+      Assert.Equal(1, schedule.Definition.GetSortGroupFieldCount());
+      Assert.Equal("12", schedule.Definition.GetFilter(0).GetStringValue());
+      Assert.True(updaterOn);
+    }
   }
 }

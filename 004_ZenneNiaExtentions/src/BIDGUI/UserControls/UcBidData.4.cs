@@ -344,6 +344,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
                     if (string.IsNullOrWhiteSpace(_activeConfigurationName))
                     {
                         MessageBoxUtilities.ShowMessage1(Localization.GetString("messageNoScheduleSavedConf"), MessageBoxIcon.Warning, true, false);
+                        ExecuteUpdater = true;
                         return;
                     }
 
@@ -396,7 +397,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
                     }
                 }
             }
-            ExecuteUpdater = false;
+            ExecuteUpdater = true;
         }
 
         /// <summary>

@@ -384,5 +384,28 @@ namespace ZenneNia.Tests
       Assert.Equal("12", schedule.Definition.GetFilter(0).GetStringValue());
       Assert.True(updaterOn);
     }
+
+    [Fact]
+    public void ASharedParameterIsAddedToTheFileAndBoundToTheSelectedRowsCategories()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", 701, 911, 912);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<ZenneNia.Extentions.BIDGUI.BidDataTableBuilder.FormAddSharedParameter>(form =>
+        {
+          form.textBoxName.Text = "Fire Rating";
+          form.checkBoxUseGeneral.Checked = true;
+          form.buttonOK.PerformClick();
+        });
+        Click(bidData, "menuItemCreateSharedParameters", "Id");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Contains("Parameters created:\nFire Rating", messages.Single());
+      Assert.All(new[] { 701, 911, 913 }, id => Assert.NotNull(document.GetElement(new ElementId(id)).get_Parameter("Fire Rating")));
+      string file = Directory.GetFiles(folder, ZenneNia.Extentions.Utilities.SharedParameters.tools4RevitSharedFile, SearchOption.AllDirectories).Single();
+      Assert.Contains("Fire Rating", File.ReadAllText(file));
+    }
   }
 }

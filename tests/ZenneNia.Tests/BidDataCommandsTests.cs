@@ -78,13 +78,13 @@ namespace ZenneNia.Tests
       return result;
     }
 
-    /// <summary>Selects the column's cells (whole rows when column is null) of the rows whose marks are given (every row when none is), then clicks the menu item.</summary>
+    /// <summary>Selects the column's cells (whole rows when column is null) of the rows whose marks (or ids) are given (every row when none is), then clicks the menu item.</summary>
     private static void Click(UcBidData bidData, string item, string column, params string[] marks)
     {
       DataGridView grid = bidData.dataGridView;
       grid.ClearSelection();
       foreach (DataGridViewRow row in grid.Rows)
-        if (marks.Length == 0 || marks.Contains(Convert.ToString(row.Cells["Mark"].Value)))
+        if (marks.Length == 0 || marks.Contains(Convert.ToString(row.Cells["Mark"].Value)) || marks.Contains(Convert.ToString(row.Cells["Id"].Value)))
           if (column == null)
             row.Selected = true;
           else
@@ -406,6 +406,29 @@ namespace ZenneNia.Tests
       Assert.All(new[] { 701, 911, 913 }, id => Assert.NotNull(document.GetElement(new ElementId(id)).get_Parameter("Fire Rating")));
       string file = Directory.GetFiles(folder, ZenneNia.Extentions.Utilities.SharedParameters.tools4RevitSharedFile, SearchOption.AllDirectories).Single();
       Assert.Contains("Fire Rating", File.ReadAllText(file));
+    }
+
+    [Fact]
+    public void SortMarkNumbersTheSelectedRowsInTheChosenOrder()
+    {
+      UIApplication application = TestModel.Open("marks.xml", 31, 32, 33, 34);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<ZenneNia.Extentions.Common.Controls.SortMark.Forms.FormSortMark>(form =>
+        {
+          form.listBoxParameters.SelectedItem = form.listBoxParameters.Items.Cast<ZenneNia.Extentions.Common.Controls.SortMark.Config.SMParameter>().Single(p => p.InternalName == "PositionX");
+          form.buttonAddSort.PerformClick();
+          form.textBoxPrefix.Text = "D";
+          form.numericDigits.Value = 2;
+          form.buttonOK.PerformClick();
+        });
+        Show(bidData, "Door Number");
+        Click(bidData, "menuItemSortMark", "Door Number", "31", "32", "34");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { "D03", "D01", "", "D02" }, new[] { 31, 32, 33, 34 }.Select(id => Text(document, id, "Door Number")));
     }
   }
 }

@@ -78,13 +78,13 @@ namespace ZenneNia.Tests
       return result;
     }
 
-    /// <summary>Selects the column's cells (whole rows when column is null) of the rows whose marks are given (every row when none is), then clicks the menu item.</summary>
+    /// <summary>Selects the column's cells (whole rows when column is null) of the rows whose marks (or ids) are given (every row when none is), then clicks the menu item.</summary>
     private static void Click(UcBidData bidData, string item, string column, params string[] marks)
     {
       DataGridView grid = bidData.dataGridView;
       grid.ClearSelection();
       foreach (DataGridViewRow row in grid.Rows)
-        if (marks.Length == 0 || marks.Contains(Convert.ToString(row.Cells["Mark"].Value)))
+        if (marks.Length == 0 || marks.Contains(Convert.ToString(row.Cells["Mark"].Value)) || marks.Contains(Convert.ToString(row.Cells["Id"].Value)))
           if (column == null)
             row.Selected = true;
           else
@@ -346,6 +346,89 @@ namespace ZenneNia.Tests
       });
 
       Assert.Equal(new[] { "801/701", "801/702", "801/704", "801/705", "802/702", "802/703", "802/704", "802/705" }, walls.OrderBy(w => w));
+    }
+
+    [Fact]
+    public void AScheduleIsMadeForTheSavedConfigurationAndUpdatedLater()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      bool updaterOn = false;
+      Result result = Browse(application, bidData =>
+      {
+        Click(bidData, "menuItemCreateUpdateSchedule", "Id");
+        OpenDialog.Answer<FormGetValue>(name =>
+        {
+          name.SetDefaultValueString("Windows");
+          ((Button)name.AcceptButton).PerformClick();
+        });
+        // The configuration groups by mark; the tree's node of mark 12 is chosen.
+        ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilter filter;
+        ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilterSelected grouping;
+        bidData.FormContentController.GetFilter(out filter, out grouping);
+        filter.SerializeSelected(new ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilterSelected { Fields = new List<string> { "Mark" }, Groups = new List<string>() });
+        bidData.RefreshConfiguration();
+        bidData.FormMultiConfigurationController.SaveFileAs();
+        Click(bidData, "menuItemCreateUpdateSchedule", "Id");
+        bidData.treeView.SelectedNode = bidData.treeView.Nodes[0].Nodes.Cast<TreeNode>().Single(n => n.Text == "12");
+        Click(bidData, "menuItemCreateUpdateSchedule", "Id");
+        updaterOn = bidData.ExecuteUpdater;
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal("Save the configuration first: a schedule is made for a saved configuration.", messages.Single());
+      ViewSchedule schedule = new FilteredElementCollector(document).OfClass(typeof(ViewSchedule)).Cast<ViewSchedule>().Single();
+      Assert.Equal("Windows", schedule.Name);
+      Assert.Equal(new[] { "Mark" }, Enumerable.Range(0, schedule.Definition.GetFieldCount()).Select(i => schedule.Definition.GetField(i).GetName()));
+      Assert.Equal(1, schedule.Definition.GetSortGroupFieldCount());
+      Assert.Equal("12", schedule.Definition.GetFilter(0).GetStringValue());
+      Assert.True(updaterOn);
+    }
+
+    [Fact]
+    public void ASharedParameterIsAddedToTheFileAndBoundToTheSelectedRowsCategories()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", 701, 911, 912);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<ZenneNia.Extentions.BIDGUI.BidDataTableBuilder.FormAddSharedParameter>(form =>
+        {
+          form.textBoxName.Text = "Fire Rating";
+          form.checkBoxUseGeneral.Checked = true;
+          form.buttonOK.PerformClick();
+        });
+        Click(bidData, "menuItemCreateSharedParameters", "Id");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Contains("Parameters created:\nFire Rating", messages.Single());
+      Assert.All(new[] { 701, 911, 913 }, id => Assert.NotNull(document.GetElement(new ElementId(id)).get_Parameter("Fire Rating")));
+      string file = Directory.GetFiles(folder, ZenneNia.Extentions.Utilities.SharedParameters.tools4RevitSharedFile, SearchOption.AllDirectories).Single();
+      Assert.Contains("Fire Rating", File.ReadAllText(file));
+    }
+
+    [Fact]
+    public void SortMarkNumbersTheSelectedRowsInTheChosenOrder()
+    {
+      UIApplication application = TestModel.Open("marks.xml", 31, 32, 33, 34);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<ZenneNia.Extentions.Common.Controls.SortMark.Forms.FormSortMark>(form =>
+        {
+          form.listBoxParameters.SelectedItem = form.listBoxParameters.Items.Cast<ZenneNia.Extentions.Common.Controls.SortMark.Config.SMParameter>().Single(p => p.InternalName == "PositionX");
+          form.buttonAddSort.PerformClick();
+          form.textBoxPrefix.Text = "D";
+          form.numericDigits.Value = 2;
+          form.buttonOK.PerformClick();
+        });
+        Show(bidData, "Door Number");
+        Click(bidData, "menuItemSortMark", "Door Number", "31", "32", "34");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { "D03", "D01", "", "D02" }, new[] { 31, 32, 33, 34 }.Select(id => Text(document, id, "Door Number")));
     }
   }
 }

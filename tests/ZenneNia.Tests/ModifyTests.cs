@@ -303,8 +303,8 @@ namespace ZenneNia.Tests
         form.buttonOK.PerformClick();
       });
 
-      Assert.Equal(Tallenex.Mui.Localization.GetString("globalCaptionNotFlippedMirrored"), Text(doors, 901, "Note"));
-      Assert.Equal(Tallenex.Mui.Localization.GetString("globalCaptionFlippedMirrored"), Text(doors, 902, "Note"));
+      Assert.Equal("Not flipped", Text(doors, 901, "Note"));
+      Assert.Equal("Flipped", Text(doors, 902, "Note"));
       Assert.Equal("310896; 609600; 31394", Text(windows, 911, "Note"));
     }
   }

@@ -75,6 +75,25 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void ARoundPipePlaceholderBecomesAPipeOfItsDiameterAlongItsAxis()
+    {
+      UIApplication application = TestModel.Open("ifc-placeholders.xml", 3003);
+      Document document = application.ActiveUIDocument.Document;
+      AnswerMessageBoxes(DialogResult.Yes, DialogResult.OK);
+
+      Assert.Equal(Result.Succeeded, Run(new IfcToPipesCommand(), application));
+
+      Assert.Null(document.GetElement(new ElementId(3003)));
+      Pipe pipe = new FilteredElementCollector(document).OfClass(typeof(Pipe)).Cast<Pipe>().Single();
+      Line line = (Line)((LocationCurve)pipe.Location).Curve;
+      XYZ[] ends = { line.GetEndPoint(0), line.GetEndPoint(1) };
+      Assert.Contains(ends, p => p.IsAlmostEqualTo(new XYZ(0, 10, 8)));
+      Assert.Contains(ends, p => p.IsAlmostEqualTo(new XYZ(10, 10, 8)));
+      // 0.5 ft is 152.4 mm, rounded to whole millimetres.
+      Assert.Equal(152 / 304.8, pipe.get_Parameter(BuiltInParameter.RBS_PIPE_DIAMETER_PARAM).AsDouble(), 6);
+    }
+
+    [Fact]
     public void NothingChangesWhenTheQuestionIsCancelledOrNoTypeFitsTheShape()
     {
       UIApplication application = TestModel.Open("ifc-placeholders.xml", 3001);

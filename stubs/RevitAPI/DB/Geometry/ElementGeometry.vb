@@ -5,7 +5,8 @@
 '     its +Y side facing Orientation;
 '   family instance: a box "Width" along HandOrientation, "Depth" along FacingOrientation (a hosted
 '     instance without one takes its wall's width), "Height" up, centred on the location point,
-'     read as a GeometryInstance;
+'     read as a GeometryInstance; one with a "Diameter" and a "Length" is a cylinder of them instead,
+'     its axis along HandOrientation through the location point;
 '   other curve-located elements (ducts, pipes, trays): a cylinder of "Outside Diameter"/"Diameter"
 '     where the MEP curve's shape is round (other elements: where they have one), else a box
 '     "Width" across by "Height", centred on the location line;
@@ -119,6 +120,9 @@ Namespace RevitStandIn
         End Function
 
         Private Function InstanceBox(instance As FamilyInstance) As Solid
+            Dim diameter = Size(instance, New String() {}, New String() {"Diameter"})
+            Dim length = Size(instance, New String() {"INSTANCE_LENGTH_PARAM"}, New String() {"Length"})
+            If diameter > 0 AndAlso length > 0 Then Return New Solid(SolidKind.Cylinder, New Transform(New XYZ(-length / 2, 0, 0), XYZ.BasisY, XYZ.BasisZ, XYZ.BasisX), diameter / 2, diameter / 2, length)
             Dim width = Size(instance, New String() {"FAMILY_WIDTH_PARAM", "DOOR_WIDTH", "WINDOW_WIDTH", "INSTANCE_WIDTH_PARAM", "FURNITURE_WIDTH", "GENERIC_WIDTH"}, New String() {"Width"})
             Dim height = Size(instance, New String() {"FAMILY_HEIGHT_PARAM", "DOOR_HEIGHT", "WINDOW_HEIGHT", "INSTANCE_HEIGHT_PARAM", "FURNITURE_HEIGHT", "GENERIC_HEIGHT"}, New String() {"Height"})
             Dim depth = Size(instance, New String() {"GENERIC_DEPTH", "FURNITURE_DEPTH", "FAMILY_THICKNESS_PARAM"}, New String() {"Depth", "Thickness"})

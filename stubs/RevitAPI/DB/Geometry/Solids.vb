@@ -2,7 +2,7 @@
 ' GeometryElement, GeometryInstance, Options, ViewDetailLevel and Reference (Revit API, not available
 ' here). The stand-in's solids are boxes and cylinders given by a frame (local to model) and sizes:
 ' a box spans 0..SizeX, 0..SizeY, 0..SizeZ of its frame; a cylinder has its base centre at the frame
-' origin, its axis along the frame's Z, radius SizeX and length SizeZ.
+' origin, its axis along the frame's Z, radius SizeX and length SizeZ, its side two half-cylinders.
 Imports RevitStandIn
 
 Namespace Autodesk.Revit.DB
@@ -121,7 +121,7 @@ Namespace Autodesk.Revit.DB
 
         Friend ReadOnly Property FaceCount As Integer
             Get
-                Return If(Kind = SolidKind.Box, 6, 3)
+                Return If(Kind = SolidKind.Box, 6, 4)
             End Get
         End Property
 
@@ -226,21 +226,28 @@ Namespace Autodesk.Revit.DB
             Dim axis = Frame.BasisZ.Normalize()
             Dim bottomCenter = Frame.Origin
             Dim topCenter = Frame.OfPoint(New XYZ(0, 0, SizeZ))
-            Dim bottom As New Edge(Arc.Create(bottomCenter, radius, 0, 2 * Math.PI, x, y))
-            Dim top As New Edge(Arc.Create(topCenter, radius, 0, 2 * Math.PI, x, y))
-            Dim side As New CylindricalFace(bottomCenter, axis, x * radius, y * radius, SizeZ * Frame.Scale)
+            ' As Revit does, the side is two half-cylinders joined along two straight seams, each end
+            ' bounded by two half circles.
+            Dim bottom0 As New Edge(Arc.Create(bottomCenter, radius, 0, Math.PI, x, y))
+            Dim bottom1 As New Edge(Arc.Create(bottomCenter, radius, Math.PI, 2 * Math.PI, x, y))
+            Dim top0 As New Edge(Arc.Create(topCenter, radius, 0, Math.PI, x, y))
+            Dim top1 As New Edge(Arc.Create(topCenter, radius, Math.PI, 2 * Math.PI, x, y))
+            Dim seam0 As New Edge(Line.CreateBound(bottomCenter + x * radius, topCenter + x * radius))
+            Dim seam1 As New Edge(Line.CreateBound(bottomCenter - x * radius, topCenter - x * radius))
+            Dim side0 As New CylindricalFace(bottomCenter, axis, x * radius, y * radius, SizeZ * Frame.Scale)
+            Dim side1 As New CylindricalFace(bottomCenter, axis, x.Negate() * radius, y.Negate() * radius, SizeZ * Frame.Scale)
             Dim topFace As New PlanarFace(topCenter, x, y, axis, 0, 0, radius)
             Dim bottomFace As New PlanarFace(bottomCenter, y, x, axis.Negate(), 0, 0, radius)
-            For Each pair In New Object()() {New Object() {side, bottom}, New Object() {side, top}, New Object() {topFace, top}, New Object() {bottomFace, bottom}}
+            For Each pair In New Object()() {New Object() {side0, seam0, bottom0, seam1, top0}, New Object() {side1, seam1, bottom1, seam0, top1},
+                                              New Object() {topFace, top0, top1}, New Object() {bottomFace, bottom0, bottom1}}
                 Dim face = DirectCast(pair(0), Face)
-                Dim edge = DirectCast(pair(1), Edge)
                 Dim edgeLoop As New EdgeArray()
-                edgeLoop.Items.Add(edge)
+                For i = 1 To pair.Length - 1
+                    edgeLoop.Items.Add(DirectCast(pair(i), Edge))
+                Next
                 face.Loops.Items.Add(edgeLoop)
+                _faces.Items.Add(face)
             Next
-            _faces.Items.Add(side)
-            _faces.Items.Add(topFace)
-            _faces.Items.Add(bottomFace)
         End Sub
     End Class
 
@@ -454,7 +461,7 @@ Namespace Autodesk.Revit.DB
 
         Public Overrides ReadOnly Property Area As Double
             Get
-                Return 2 * Math.PI * RadiusLength * _length
+                Return Math.PI * RadiusLength * _length
             End Get
         End Property
 
@@ -464,7 +471,7 @@ Namespace Autodesk.Revit.DB
 
         Friend Overrides Sub ParameterRange(ByRef low As UV, ByRef high As UV)
             low = UV.Zero
-            high = New UV(2 * Math.PI, _length)
+            high = New UV(Math.PI, _length)
         End Sub
 
         Public Overrides Function ComputeNormal(point As UV) As XYZ
@@ -478,8 +485,10 @@ Namespace Autodesk.Revit.DB
             Return New UV(angle, d.DotProduct(_axis))
         End Function
 
+        ''' <summary>Within the half turn from the first radius towards the second, and the length.</summary>
         Friend Overrides Function Contains(params As UV) As Boolean
-            Return params.V >= -Curve.Tolerance AndAlso params.V <= _length + Curve.Tolerance
+            Dim turn = Curve.Tolerance / RadiusLength
+            Return (params.U <= Math.PI + turn OrElse params.U >= 2 * Math.PI - turn) AndAlso params.V >= -Curve.Tolerance AndAlso params.V <= _length + Curve.Tolerance
         End Function
 
         ''' <summary>Solves |w + t d| = r for the parts of w and d across the axis.</summary>

@@ -158,6 +158,35 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void ASavedConfigurationBringsBackItsColumnsAndGridFilter()
+    {
+      UIApplication application = TestModel.Open("browser.xml", 911, 912, 913);
+      List<string> columnsAfterLoad = null;
+      int rowsBeforeLoad = 0, rowsAfterLoad = 0;
+
+      Run(application, form =>
+      {
+        Select(form, "Mark", 912);
+        MenuItem(form, "menuItemFilterBySelectedData").PerformClick();
+        OpenDialog.Answer<FormGetValue>(name => { name.SetDefaultValueString("Only 12"); ((Button)name.AcceptButton).PerformClick(); });
+        form.FormMultiConfigurationController.SaveFileAs();
+        MenuItem(form, "menuItemRemoveFilter").PerformClick();
+        form.elementBrowser.AddToSelectedParameters("Note");
+        rowsBeforeLoad = Grid(form).Rows.Count;
+        ComboBox configurations = (ComboBox)form.Controls.Find("comboBoxSavedConfiguration", true)[0];
+        configurations.SelectedIndex = 0; // the saved configuration stays selected after saving: choose it again
+        configurations.SelectedIndex = configurations.Items.Cast<DataRowView>().ToList().FindIndex(r => (string)r["Files"] == "Only 12");
+        columnsAfterLoad = Grid(form).Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).Select(c => c.Name).ToList();
+        rowsAfterLoad = Grid(form).Rows.Count;
+      });
+
+      Assert.True(File.Exists(Path.Combine(folder, "MultiConfigurations", "Windows", "sp_Only 12.xml")));
+      Assert.Equal(3, rowsBeforeLoad);
+      Assert.DoesNotContain("Note", columnsAfterLoad);
+      Assert.Equal(1, rowsAfterLoad);
+    }
+
+    [Fact]
     public void CopyValueWritesTheChosenColumnsShownTextIntoTheSelectedTextColumn()
     {
       UIApplication application = TestModel.Open("browser.xml", 911, 913);

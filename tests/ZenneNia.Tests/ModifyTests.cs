@@ -74,6 +74,19 @@ namespace ZenneNia.Tests
         Row(form, id).Cells[column].Selected = true;
     }
 
+    /// <summary>Answers the next pick list with the row whose column holds the value (Cancel where none does).</summary>
+    private static void Pick(string column, string value)
+    {
+      OpenDialog.Answer<FormShowData>(pick =>
+      {
+        DataGridViewRow row = pick.dataGrid.Rows.Cast<DataGridViewRow>().FirstOrDefault(r => r.Cells[column].Value as string == value);
+        pick.dataGrid.ClearSelection();
+        if (row != null)
+          row.Selected = true;
+        pick.DialogResult = row != null ? DialogResult.OK : DialogResult.Cancel;
+      });
+    }
+
     private static ToolStripMenuItem MenuItem(MODIFY2_TEST form, string name)
     {
       return Items(form.elementBrowser.bidBrowser.GridContextMenu.Items).Single(i => i.Name == name);
@@ -196,12 +209,7 @@ namespace ZenneNia.Tests
         form.elementBrowser.AddToSelectedParameters("Sill Height");
         form.elementBrowser.AddToSelectedParameters("Note");
         Select(form, "Note", 911, 913);
-        OpenDialog.Answer<FormShowData>(pick =>
-        {
-          pick.dataGrid.ClearSelection();
-          pick.dataGrid.Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells[GlobalConstantsBid.ColumnName_Parameter_Name].Value == "Sill Height").Selected = true;
-          pick.DialogResult = DialogResult.OK;
-        });
+        Pick(GlobalConstantsBid.ColumnName_Parameter_Name, "Sill Height");
         MenuItem(form, "menuItemCopyValue").PerformClick();
         form.buttonOK.PerformClick();
       });
@@ -264,21 +272,11 @@ namespace ZenneNia.Tests
       Run(application, form =>
       {
         Select(form, "Mark", 912);
-        OpenDialog.Answer<FormShowData>(pick =>
-        {
-          pick.dataGrid.ClearSelection();
-          pick.dataGrid.Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells["FamilySymbolName"].Value == "0600 x 0900mm").Selected = true;
-          pick.DialogResult = DialogResult.OK;
-        });
+        Pick("FamilySymbolName", "0600 x 0900mm");
         MenuItem(form, "menuItemChangeType").PerformClick();
         form.elementBrowser.AddToSelectedParameters("Frame Material");
         Select(form, "Frame Material", 911);
-        OpenDialog.Answer<FormShowData>(pick =>
-        {
-          pick.dataGrid.ClearSelection();
-          pick.dataGrid.Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells["CategoryName"].Value == "Pine").Selected = true;
-          pick.DialogResult = DialogResult.OK;
-        });
+        Pick("CategoryName", "Pine");
         MenuItem(form, "menuItemChangeMaterial").PerformClick();
         form.buttonOK.PerformClick();
       });

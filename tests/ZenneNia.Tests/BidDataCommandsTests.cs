@@ -430,5 +430,44 @@ namespace ZenneNia.Tests
       Assert.Equal(Result.Succeeded, result);
       Assert.Equal(new[] { "D03", "D01", "", "D02" }, new[] { 31, 32, 33, 34 }.Select(id => Text(document, id, "Door Number")));
     }
+
+    [Fact]
+    public void ReplaceWindowOffersNoSkylightFamilyForWindowsAndGivesThemTheChosenType()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      string[] families = null;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<TelveTor.ElementExtentions.CategoryBrowserForm>(browser =>
+        {
+          families = browser.Controls.OfType<TreeView>().Single().Nodes.Cast<TreeNode>().Select(n => n.Text).ToArray();
+          ChooseType(browser, 613);
+        });
+        Click(bidData, "menuItemReplaceWindow", "Type", "11", "12");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { "Fixed" }, families);
+      Assert.Equal(new[] { 613, 613, 613 }, new FilteredElementCollector(document).OfCategory(BuiltInCategory.OST_Windows).WhereElementIsNotElementType().ToElements().Select(w => w.GetTypeId().IntegerValue));
+    }
+
+    [Fact]
+    public void ANestedTypeIsReplacedFromItsMenuItemAndFromChangeValue()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        Show(bidData, "Panel");
+        OpenDialog.Answer<TelveTor.ElementExtentions.CategoryBrowserForm>(browser => ChooseType(browser, 633));
+        Click(bidData, "menuItemReplaceNestedType", "Panel", "11");
+        OpenDialog.Answer<TelveTor.ElementExtentions.CategoryBrowserForm>(browser => ChooseType(browser, 633));
+        Click(bidData, "menuItemChangeValue", "Panel", "12", "13");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { 633, 633, 633 }, Windows.Select(id => document.GetElement(new ElementId(id)).get_Parameter("Panel").AsElementId().IntegerValue));
+    }
   }
 }

@@ -24,6 +24,7 @@ namespace ZenneNia.Tests
     public void Dispose()
     {
       ApplicationData.Folder = savedFolder;
+      ConstantsIfc.ParameterSet = null; // the IFC settings the test changed are not the next test's
       if (Directory.Exists(folder))
         Directory.Delete(folder, true);
     }

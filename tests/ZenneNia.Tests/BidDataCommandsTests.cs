@@ -469,5 +469,40 @@ namespace ZenneNia.Tests
       Assert.Equal(Result.Succeeded, result);
       Assert.Equal(new[] { 633, 633, 633 }, Windows.Select(id => document.GetElement(new ElementId(id)).get_Parameter("Panel").AsElementId().IntegerValue));
     }
+
+    [Fact]
+    public void CopiedCellsArePastedDownAColumnAndAParameterIsCopiedIntoAnother()
+    {
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      string[] pasted = null;
+      Result result = Browse(application, bidData =>
+      {
+        Show(bidData, "Note", "Sill Height");
+        bidData.dataGridView.Sort(bidData.dataGridView.Columns["Mark"], System.ComponentModel.ListSortDirection.Ascending);
+        Click(bidData, "menuItemCopy", "Mark", "11", "12");
+        Click(bidData, "menuItemPaste", "Note", "12");
+        pasted = Windows.Select(id => Text(document, id, "Note")).ToArray();
+        bidData.dataGridView.ClearSelection();
+        bidData.CommandsController.GridContextMenu.Items["menuItemCopyValue"].PerformClick();
+        OpenDialog.Answer<ZenneNia.Extentions.Common.Forms.FormShowData>(form =>
+        {
+          try
+          {
+            form.dataGrid.Rows.Cast<DataGridViewRow>().Single(r => ((Parameter)r.Cells["Parameter"].Value).Definition.Name == "Sill Height").Selected = true;
+          }
+          finally
+          {
+            form.DialogResult = DialogResult.OK;
+          }
+        });
+        Click(bidData, "menuItemCopyValue", "Note", "11", "13");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { "", "11", "12" }, pasted);
+      Assert.Equal("No elements are selected in the table.", messages.Single());
+      Assert.Equal(new[] { "914", "11", "1219" }, Windows.Select(id => Text(document, id, "Note")));
+    }
   }
 }

@@ -149,6 +149,31 @@ Public Class InsertComponentsTests
     End Sub
 
     <Fact>
+    Public Sub RadiatorsUnderTheWindowsTakeTheTypeThatCoversTheirRoomsLoad()
+        SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.ElementsUnderWindowPower,
+                  New RulesConfigurationItem With {.RuleName = "Radiators by power", .LayoutRuleValue = 2})
+
+        ' R1 under W1 (Office, 2000 W) and R2 under W2 (Meeting, 900 W) are recorded as placed under
+        ' their windows; the rule (layout value 2: types at least 0.75 of the window's width) gives
+        ' each the narrowest type whose power covers its room's load: 2400 W and 1200 W.
+        Dim document = Run(Sub(form)
+                               Dim d As Document = CType(form.dgElements.DataSource, System.Data.DataTable).Rows(0)("ElementObject").Document
+                               Dim records = ZenneNia.Extentions.Calculate.Heating.InsertedRadiatorDataPersistence.Init(d, Nothing, True)
+                               records.AddInsertedRadiatorData(d.GetElement(New ElementId(1101)), d.GetElement(New ElementId(1002)))
+                               records.AddInsertedRadiatorData(d.GetElement(New ElementId(1102)), d.GetElement(New ElementId(1004)), True)
+                               Dim category = form.ControlInsertElements.tvComponents.Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Mechanical Equipment")
+                               form.ControlInsertElements.InsertElementsControler.BeforeExpand(category)
+                               form.ControlInsertElements.InsertElementsControler.BeforeExpand(category.Nodes(0))
+                               form.ControlInsertElements.InsertElementsControler.AfterSelect(category.Nodes(0).Nodes(0))
+                               form.ControlInsertElements.buttonAddPlus1.PerformClick()
+                               form.ControlInsertElements.buttonInsert2Model.PerformClick()
+                               form.buttonOK.PerformClick()
+                           End Sub)
+        Assert.Equal(634, document.GetElement(New ElementId(1101)).GetTypeId().IntegerValue)
+        Assert.Equal(633, document.GetElement(New ElementId(1102)).GetTypeId().IntegerValue)
+    End Sub
+
+    <Fact>
     Public Sub AComponentWithNoRuleForTheListedCategoryIsNotAddedAndTheCodesMessageShows()
         SaveRules(BuiltInCategory.OST_Doors, ElementInserRulesType.LocationPoint)
 

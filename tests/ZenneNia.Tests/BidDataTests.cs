@@ -374,6 +374,7 @@ namespace ZenneNia.Tests
     {
       UIApplication application = TestModel.Open("legend.xml", 701, 702, 703, 704);
       Document document = application.ActiveUIDocument.Document;
+      int before = new FilteredElementCollector(document).OfClass(typeof(TextNote)).ToElements().Count;
       int drawn = 0;
 
       Result result = RunModal(application, bidData =>
@@ -383,8 +384,8 @@ namespace ZenneNia.Tests
       }, false);
 
       Assert.Equal(Result.Cancelled, result);
-      Assert.True(drawn > 0);
-      Assert.Equal(0, new FilteredElementCollector(document).OfClass(typeof(TextNote)).ToElements().Count);
+      Assert.True(drawn > before);
+      Assert.Equal(before, new FilteredElementCollector(document).OfClass(typeof(TextNote)).ToElements().Count);
     }
 
     [Fact]

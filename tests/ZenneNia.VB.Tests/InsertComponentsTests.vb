@@ -189,6 +189,37 @@ Public Class InsertComponentsTests
     End Sub
 
     <Fact>
+    Public Sub AComponentWhoseFamilyIsNoLongerLoadedOrARoomWithNoWindowPlacesNothing()
+        ' (a) the desk's type is deleted from the model after it was chosen: the row is skipped.
+        SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.LocationPoint)
+        Dim document = Run(Sub(form)
+                               AddDesk(form.ControlInsertElements)
+                               Dim d As Document = CType(form.dgElements.DataSource, System.Data.DataTable).Rows(0)("ElementObject").Document
+                               d.Delete(New ElementId(622))
+                               form.ControlInsertElements.buttonInsert2Model.PerformClick()
+                               Assert.Equal("0", form.ControlInsertElements.labelInsertedElements.Text)
+                           End Sub)
+        Assert.Empty(_messages)
+        Assert.Empty(Desks(document))
+
+        ' (b) the under-window rule run for a room (no window): nothing is placed, no radiator retyped.
+        SaveRules(BuiltInCategory.OST_Rooms, ElementInserRulesType.ElementsUnderWindowPower,
+                  New RulesConfigurationItem With {.RuleName = "Radiators by power", .LayoutRuleValue = 2})
+        document = Run(Sub(form)
+                           Dim category = form.ControlInsertElements.tvComponents.Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Mechanical Equipment")
+                           form.ControlInsertElements.InsertElementsControler.BeforeExpand(category)
+                           form.ControlInsertElements.InsertElementsControler.BeforeExpand(category.Nodes(0))
+                           form.ControlInsertElements.InsertElementsControler.AfterSelect(category.Nodes(0).Nodes(0))
+                           form.ControlInsertElements.buttonAddPlus1.PerformClick()
+                           form.ControlInsertElements.buttonInsert2Model.PerformClick()
+                           Assert.Equal("0", form.ControlInsertElements.labelInsertedElements.Text)
+                       End Sub, {801})
+        Assert.Empty(_messages)
+        Assert.Equal({632, 632}, {1101, 1102}.Select(Function(id) document.GetElement(New ElementId(id)).GetTypeId().IntegerValue))
+        Assert.Equal(2, New FilteredElementCollector(document).OfCategory(BuiltInCategory.OST_MechanicalEquipment).OfClass(GetType(FamilyInstance)).Count())
+    End Sub
+
+    <Fact>
     Public Sub RulesEditedAndSavedInTheRulesFormAreReadBackByTheInsertTab()
         SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.LocationPoint)
         Dim saved As ZenneNia.Extentions.VB.RulesConfiguration = Nothing

@@ -329,6 +329,51 @@ namespace ZenneNia.Tests
       Assert.Null(document.GetElement(new ElementId(902)));
     }
 
+    /// <summary>Right-clicks the tree's selected node and clicks the item of that text in the menu it shows.</summary>
+    private static void TreeMenu(TreeView tree, string item)
+    {
+      typeof(Control).GetMethod("OnMouseClick", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+        .Invoke(tree, new object[] { new MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0) });
+      // The menu is held by no field: Mono's ToolStripManager lists every tool strip.
+      var strips = (List<WeakReference>)typeof(ToolStripManager).GetField("toolstrips", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).GetValue(null);
+      ContextMenuStrip menu = strips.Select(w => w.Target).OfType<ContextMenuStrip>().Last(m => m.Visible);
+      try
+      {
+        menu.Items.Cast<ToolStripItem>().Single(i => i.Text == item).PerformClick();
+      }
+      finally
+      {
+        menu.Close();
+      }
+    }
+
+    [Fact]
+    public void HeatGainTypedOnAPhaseNodeIsWrittenToItsSpaces()
+    {
+      UIApplication application = TestModel.Open("rooms.xml", 811, 812);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        // The root named as the setting's phase node: its level nodes get the heat-gain menu.
+        bidData.TreeViewRootName = "Phase";
+        bidData.UpdateTree();
+        bidData.treeView.SelectedNode = bidData.treeView.Nodes[0].Nodes[0];
+        OpenDialog.Answer<FormGetValue>(dialog =>
+        {
+          dialog.SetDefaultValueString("12.5");
+          ((Button)dialog.AcceptButton).PerformClick();
+        });
+        TreeMenu(bidData.treeView, "Set max heat gain per sq ft");
+        // No space has a per-cfm parameter.
+        TreeMenu(bidData.treeView, "Set max heat gain per cfm");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Equal(new[] { 12.5, 12.5 }, new[] { 811, 812 }.Select(id => Number(document, id, "MaxHeatGainPerSqFt")));
+      Assert.Equal(0, Number(document, 811, "MinHeatGainPerSqFt"));
+      Assert.Equal("No elements are selected in the table.", messages.Single());
+    }
+
     [Fact]
     public void RoomWallDataShowsTheWallsAroundTheSelectedRooms()
     {

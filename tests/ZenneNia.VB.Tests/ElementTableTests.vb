@@ -7,19 +7,7 @@ Imports ZenneNia.Extentions.VB.Start
 
 ''' <summary>G8: the selected elements' category in the grouped element table, edited in place.</summary>
 Public Class ElementTableTests
-    Implements IDisposable
-
-    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "vb-table-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly savedFolder As String = ApplicationData.Folder
-
-    Public Sub New()
-        ApplicationData.Folder = folder
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        ApplicationData.Folder = savedFolder
-        If Directory.Exists(folder) Then Directory.Delete(folder, True)
-    End Sub
+    Inherits TempSettingsFolderTests
 
     <Fact>
     Public Sub AnEditedCellIsWrittenToTheElementAndKeptOnOK()

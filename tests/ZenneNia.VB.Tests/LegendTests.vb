@@ -8,19 +8,11 @@ Imports ZenneNia.Extentions.VB.Start
 
 ''' <summary>D3: the quantity legend arrayed from its template row in the active legend view.</summary>
 Public Class LegendTests
-    Implements IDisposable
+    Inherits TempSettingsFolderTests
 
-    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "vb-legend-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly savedFolder As String = ApplicationData.Folder
-
-    Public Sub New()
-        ApplicationData.Folder = folder
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        ApplicationData.Folder = savedFolder
+    Public Overrides Sub Dispose()
         Session.SetPickAnswers(New Integer() {})
-        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        MyBase.Dispose()
     End Sub
 
     <Fact>

@@ -7,19 +7,7 @@ Imports ZenneNia.Extentions.VB.Start
 
 ''' <summary>D2: the family types of the selected elements' categories counted per grouping.</summary>
 Public Class QuantityTests
-    Implements IDisposable
-
-    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "vb-quantity-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly savedFolder As String = ApplicationData.Folder
-
-    Public Sub New()
-        ApplicationData.Folder = folder
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        ApplicationData.Folder = savedFolder
-        If Directory.Exists(folder) Then Directory.Delete(folder, True)
-    End Sub
+    Inherits TempSettingsFolderTests
 
     <Fact>
     Public Sub EachTypeOfTheSelectedCategoriesIsCountedPerLevel()

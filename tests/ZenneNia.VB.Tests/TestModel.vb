@@ -4,6 +4,7 @@ Imports System.Reflection
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 Imports RevitStandIn
+Imports ZenneNia.Extentions.Utilities
 
 ' Mono's Windows Forms serves one thread's dialogs at a time reliably: no test runs beside another.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -61,3 +62,20 @@ Friend Module TestModel
         Return CType(form.Controls.Find(name, True).Single(), T)
     End Function
 End Module
+
+''' <summary>A test class whose settings go to a folder of its own, removed after each test.</summary>
+Public MustInherit Class TempSettingsFolderTests
+    Implements IDisposable
+
+    Protected ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "vb-tests-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly savedFolder As String = ApplicationData.Folder
+
+    Protected Sub New()
+        ApplicationData.Folder = folder
+    End Sub
+
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        ApplicationData.Folder = savedFolder
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+    End Sub
+End Class

@@ -17,23 +17,8 @@ namespace ZenneNia.Tests
 {
   /// <summary>D1 on areas.xml: the doors and windows (two of each) in the quantity browser.</summary>
   [Collection("Dialogs")]
-  public class AnalyseQuantitiesTests : IDisposable
+  public class AnalyseQuantitiesTests : TempSettingsFolder
   {
-    private readonly string folder = Path.Combine(Path.GetTempPath(), "quantities-" + Guid.NewGuid().ToString("N"));
-    private readonly string savedFolder = ApplicationData.Folder;
-
-    public AnalyseQuantitiesTests()
-    {
-      ApplicationData.Folder = folder;
-    }
-
-    public void Dispose()
-    {
-      ApplicationData.Folder = savedFolder;
-      if (Directory.Exists(folder))
-        Directory.Delete(folder, true);
-    }
-
     [Fact]
     public void TheCategoriesAreGroupedByFamilyAndTypeAndAdjustViewSelectsTheChosenElements()
     {

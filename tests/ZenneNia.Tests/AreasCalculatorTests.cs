@@ -20,25 +20,11 @@ namespace ZenneNia.Tests
   /// door D2 out, no floor), Store 803 (no opening); the rules set in the Area settings dialog.
   /// </summary>
   [Collection("Dialogs")]
-  public class AreasCalculatorTests : IDisposable
+  public class AreasCalculatorTests : TempSettingsFolder
   {
     private const double Window = 3.9370078740157481 * 4.9212598425196852;
     private const double Door = 3.0019685039370079 * 7.0013123359580054;
     private const double Level = 9.8425196850393704;
-    private readonly string folder = Path.Combine(Path.GetTempPath(), "areas-" + Guid.NewGuid().ToString("N"));
-    private readonly string savedFolder = ApplicationData.Folder;
-
-    public AreasCalculatorTests()
-    {
-      ApplicationData.Folder = folder;
-    }
-
-    public void Dispose()
-    {
-      ApplicationData.Folder = savedFolder;
-      if (Directory.Exists(folder))
-        Directory.Delete(folder, true);
-    }
 
     private static Result Run(IExternalCommand command, UIApplication application)
     {

@@ -15,23 +15,8 @@ namespace ZenneNia.Tests
 {
   /// <summary>C11: connection loads set on structural framing, and area boundaries drawn from lines, from the Modify browser's menu.</summary>
   [Collection("Dialogs")]
-  public class FramingConnectionsTests : IDisposable
+  public class FramingConnectionsTests : TempSettingsFolder
   {
-    private readonly string folder = Path.Combine(Path.GetTempPath(), "calc-framing-" + Guid.NewGuid().ToString("N"));
-    private readonly string savedFolder = ApplicationData.Folder;
-
-    public FramingConnectionsTests()
-    {
-      ApplicationData.Folder = folder;
-    }
-
-    public void Dispose()
-    {
-      ApplicationData.Folder = savedFolder;
-      if (Directory.Exists(folder))
-        Directory.Delete(folder, true);
-    }
-
     /// <summary>Clicks the browser's context menu item with its rows selected or not.</summary>
     private static void ClickMenu(MODIFY2_TEST form, string item, bool selectRows)
     {

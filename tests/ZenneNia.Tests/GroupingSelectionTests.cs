@@ -13,23 +13,8 @@ namespace ZenneNia.Tests
 {
   /// <summary>Choosing the grouping fields of a browser and their order (job C2), kept in its grouping file.</summary>
   [Collection("ApplicationData")]
-  public class GroupingSelectionTests : IDisposable
+  public class GroupingSelectionTests : TempSettingsFolder
   {
-    private readonly string folder = Path.Combine(Path.GetTempPath(), "core1-grouping-" + Guid.NewGuid().ToString("N"));
-    private readonly string savedFolder = ApplicationData.Folder;
-
-    public GroupingSelectionTests()
-    {
-      ApplicationData.Folder = folder;
-    }
-
-    public void Dispose()
-    {
-      ApplicationData.Folder = savedFolder;
-      if (Directory.Exists(folder))
-        Directory.Delete(folder, true);
-    }
-
     private static ElementFilter Filter()
     {
       var filter = new ElementFilter { Fields = new List<Field>(), Groups = new List<Group>(), SerializationName = "grouping_sp_Walls.xml" };

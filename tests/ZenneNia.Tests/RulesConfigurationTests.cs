@@ -11,23 +11,8 @@ namespace ZenneNia.Tests
 {
   /// <summary>The insert rules a family type is offered in the family-symbol browser (job G1).</summary>
   [Collection("ApplicationData")]
-  public class RulesConfigurationTests : IDisposable
+  public class RulesConfigurationTests : TempSettingsFolder
   {
-    private readonly string folder = Path.Combine(Path.GetTempPath(), "core1-rules-" + Guid.NewGuid().ToString("N"));
-    private readonly string savedFolder = ApplicationData.Folder;
-
-    public RulesConfigurationTests()
-    {
-      ApplicationData.Folder = folder;
-    }
-
-    public void Dispose()
-    {
-      ApplicationData.Folder = savedFolder;
-      if (Directory.Exists(folder))
-        Directory.Delete(folder, true);
-    }
-
     private static string Item(string name, string category, string hostType, string rule)
     {
       return "<RulesConfigurationItem><RuleUID>" + Guid.NewGuid() + "</RuleUID><RuleName>" + name + "</RuleName>"

@@ -34,4 +34,23 @@ namespace ZenneNia.Tests
       return application;
     }
   }
+
+  /// <summary>A test class whose settings go to a folder of its own, removed after each test.</summary>
+  public abstract class TempSettingsFolder : IDisposable
+  {
+    protected readonly string folder = Path.Combine(Path.GetTempPath(), "tests-" + Guid.NewGuid().ToString("N"));
+    private readonly string savedFolder = ZenneNia.Extentions.Utilities.ApplicationData.Folder;
+
+    protected TempSettingsFolder()
+    {
+      ZenneNia.Extentions.Utilities.ApplicationData.Folder = folder;
+    }
+
+    public void Dispose()
+    {
+      ZenneNia.Extentions.Utilities.ApplicationData.Folder = savedFolder;
+      if (Directory.Exists(folder))
+        Directory.Delete(folder, true);
+    }
+  }
 }

@@ -16,23 +16,8 @@ namespace ZenneNia.Tests
 {
   /// <summary>H1: the U-value browser on the types of the selection, or of the categories picked when nothing is selected.</summary>
   [Collection("Dialogs")]
-  public class UValueTests : IDisposable
+  public class UValueTests : TempSettingsFolder
   {
-    private readonly string folder = Path.Combine(Path.GetTempPath(), "calc-uvalue-" + Guid.NewGuid().ToString("N"));
-    private readonly string savedFolder = ApplicationData.Folder;
-
-    public UValueTests()
-    {
-      ApplicationData.Folder = folder;
-    }
-
-    public void Dispose()
-    {
-      ApplicationData.Folder = savedFolder;
-      if (Directory.Exists(folder))
-        Directory.Delete(folder, true);
-    }
-
     private static ElementBrowserModify2 Browser(Form form)
     {
       return (ElementBrowserModify2)form.Controls.Find("elementBrowser2", true).Single();

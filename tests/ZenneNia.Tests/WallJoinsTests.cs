@@ -15,23 +15,9 @@ namespace ZenneNia.Tests
 {
   /// <summary>E1 and E2: the wall-join gap, and wall ends disjoined with it, reversed, re-gapped and restored (rooms.xml: walls 200 mm wide).</summary>
   [Collection("Dialogs")]
-  public class WallJoinsTests : IDisposable
+  public class WallJoinsTests : TempSettingsFolder
   {
     private const double HalfWidth = 0.328083989501312;
-    private readonly string folder = Path.Combine(Path.GetTempPath(), "calc-walls-" + Guid.NewGuid().ToString("N"));
-    private readonly string savedFolder = ApplicationData.Folder;
-
-    public WallJoinsTests()
-    {
-      ApplicationData.Folder = folder;
-    }
-
-    public void Dispose()
-    {
-      ApplicationData.Folder = savedFolder;
-      if (Directory.Exists(folder))
-        Directory.Delete(folder, true);
-    }
 
     private static void Configure(WallShorteningType type, double gap)
     {

@@ -46,7 +46,7 @@ namespace ZenneNia.Tests
     {
       UIApplication application = TestModel.Open("radiators-by-rules.xml", 1002, 1003);
       Document document = application.ActiveUIDocument.Document;
-      List<string> symbolRows = null;
+      List<string> symbolRows = null, headers = null;
       Exception failure = null;
       OpenDialog.Answer<MODIFY2_TEST>(form =>
       {
@@ -55,6 +55,7 @@ namespace ZenneNia.Tests
           ElementBrowser4Symbols symbols = (ElementBrowser4Symbols)form.Controls.Find("elementBrowser4Symbols", true).Single();
           symbols.bidBrowser.dataGridView.ClearSelection();
           symbolRows = symbols.GetSelectedElementInfoCSList(true).Select(i => i.Element.Name).ToList();
+          headers = symbols.bidBrowser.dataGridView.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).Select(c => c.HeaderText).ToList();
           form.elementBrowser.bidBrowser.dataGridView.SelectAll();
           symbols.bidBrowser.dataGridView.Rows[0].Selected = true;
           symbols.bidBrowser.btGeneric.PerformClick();
@@ -74,6 +75,8 @@ namespace ZenneNia.Tests
       // Only the radiator types have a rule for windows.
       Assert.Equal(4, symbolRows.Count);
       Assert.All(symbolRows, n => Assert.StartsWith("Type 22", n));
+      // The computed columns show their texts, not their resource keys.
+      Assert.Equal(new[] { "Family", "Type", "Host type", "Insert rule" }, headers);
       // W1 (1200 mm) takes 1000 W of the room's 1500 W, W2 (600 mm) 500 W: the narrowest types
       // that cover them and are at least 75 % of their windows' widths, on the room's side of the
       // wall under each window, 150 mm above the level.

@@ -287,6 +287,9 @@ namespace ZenneNia.Extentions.Common.Controls
                     column.Visible = false;
                 else if (allParameters.TryGetValue(column.Name, out info) && info.StorageType == StorageType.ElementId)
                     column.ReadOnly = true;
+                // A column the browser computes is named by its resource key ("res_..."): its header shows the text.
+                if (column.Name.StartsWith("res_"))
+                    column.HeaderText = Localization.GetString(column.Name);
             }
             SetRowsCountCallBack(bidBrowser.dataGridView.RowCount, null);
         }

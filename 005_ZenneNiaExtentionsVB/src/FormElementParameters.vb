@@ -44,8 +44,8 @@ Friend Class FormElementParameters : Implements F1Help
         Me.New()
         Me._data = oDataSet
         Me._elementViewer = _elementViewer
-        ' Order matters: init binds the tables that init2 adds the TypeMl column to, and
-        ' initSystemProperties1 needs _availableParameters already set.
+        ' Order matters: init adds the TypeMl column and binds the tables that init2 then
+        ' labels, and initSystemProperties1 needs _availableParameters already set.
         Me.init()
         Me.init2()
         Me.initSystemProperties1()
@@ -116,10 +116,12 @@ Friend Class FormElementParameters : Implements F1Help
 
     Protected Sub init()
         Me._availableParameters = Me._data.Tables("ParametersList")
+        Me._availableParameters.Columns.Add("TypeMl")
         Me.dgAvailableParameters.DataSource = Me._availableParameters
         Me.dgAvailableParameters.Columns("ParameterGroup").Visible = False
 
         Me._selectedParameters = Me._data.Tables("SelectedParameters")
+        Me._selectedParameters.Columns.Add("TypeMl")
         Me.dgSelectedParameters.DataSource = Me._selectedParameters
         Me.dgSelectedParameters.Columns("ParameterGroup").Visible = False
 
@@ -140,7 +142,6 @@ Friend Class FormElementParameters : Implements F1Help
     Protected Sub init2()
 
         'add column with mutilanguage names
-        Me._availableParameters.Columns.Add("TypeMl")
         ' The available list translates only Instance and Type. System rows are only ever created
         ' in the selected list.
         MyDataSet.TranslateColumnValues(Me._availableParameters, "label", New String() {"Instance", "Type"}, "ParameterType", "TypeMl")
@@ -155,7 +156,6 @@ Friend Class FormElementParameters : Implements F1Help
         Me.dgAvailableParameters.Columns("IsReadOnly").Visible = False
 
 
-        Me._selectedParameters.Columns.Add("TypeMl")
         MyDataSet.TranslateColumnValues(Me._selectedParameters, "label", New String() {"Instance", "Type", "System"}, "ParameterType", "TypeMl")
         Me.dgSelectedParameters.Columns("Name").HeaderText = Mui.Localization.GetString("labelName")
         Me.dgSelectedParameters.Columns("Description").HeaderText = Mui.Localization.GetString("labelGroup")

@@ -45,10 +45,10 @@ namespace TelveTor.ElementUtils
             return categories.Where(c => c.AllowsBoundParameters).ToList();
         }
 
-        /// <summary>True when the element's category is a model category among the document's categories.</summary>
+        /// <summary>True when the element is placed (not a type) and its category is a model category among the document's categories.</summary>
         public static bool IsElementOfModelCategory(Element element, Categories categories)
         {
-            if (element == null || element.Category == null) return false;
+            if (element == null || element.Category == null || element is ElementType) return false;
             Category category = GetCategory(element.Document, element.Category.Id);
             return category != null && category.CategoryType == CategoryType.Model;
         }

@@ -36,6 +36,7 @@ Public Class ElementTableTests
         Dim application = TestModel.Open("house.xml", 901)
         Dim doors As Integer = -1
         Dim walls As Integer = -1
+        Dim marks As New List(Of Object)
         TestModel.Answer("FormElementsBidInsert",
             Sub(table)
                 doors = TestModel.Find(Of DataGridView)(table, "dgElements").Rows.Count
@@ -47,7 +48,9 @@ Public Class ElementTableTests
                     End Sub)
                 TestModel.Answer("FormElementsBidInsert",
                     Sub(again)
-                        walls = TestModel.Find(Of DataGridView)(again, "dgElements").Rows.Count
+                        Dim grid = TestModel.Find(Of DataGridView)(again, "dgElements")
+                        walls = grid.Rows.Count
+                        marks = grid.Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells("Mark").Value).OrderBy(Function(m) m).ToList()
                         TestModel.Find(Of Button)(again, "buttonCancel").PerformClick()
                     End Sub)
                 TestModel.Find(Of Button)(table, "buttonSelectCategory").PerformClick()
@@ -59,6 +62,56 @@ Public Class ElementTableTests
         Assert.Equal(Result.Cancelled, result)
         Assert.Equal(1, doors)
         Assert.Equal(4, walls)
+        ' The walls' table is seeded with a placed wall, not the wall type, so it has their marks.
+        Assert.Equal(New Object() {"W-01", "W-02", "W-03", "W-04"}, marks)
+    End Sub
+
+    <Fact>
+    Public Sub AParameterAddedInSelectParametersBecomesAColumnOfTheTable()
+        Dim application = TestModel.Open("house.xml", 901)
+        Dim sillHeight As Boolean = False
+        TestModel.Answer("FormElementsBidInsert",
+            Sub(table)
+                TestModel.Answer("FormElementParameters",
+                    Sub(parameters)
+                        Dim available = TestModel.Find(Of DataGridView)(parameters, "dgAvailableParameters")
+                        available.ClearSelection()
+                        available.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("Name").Value) = "Sill Height").Selected = True
+                        TestModel.Find(Of Button)(parameters, "buttonAddPlus1").PerformClick()
+                        TestModel.Answer("FormElementsBidInsert",
+                            Sub(again)
+                                sillHeight = TestModel.Find(Of DataGridView)(again, "dgElements").Columns.Contains("Sill Height")
+                                TestModel.Find(Of Button)(again, "buttonCancel").PerformClick()
+                            End Sub)
+                        TestModel.Find(Of Button)(parameters, "buttonOK").PerformClick()
+                    End Sub)
+                TestModel.Find(Of Button)(table, "buttonSelectParameters").PerformClick()
+            End Sub)
+
+        Dim result = TestModel.Run(New InsertElementsCommand(), application)
+
+        TestModel.CheckAnswers()
+        Assert.Equal(Result.Cancelled, result)
+        Assert.True(sillHeight)
+    End Sub
+
+    <Fact>
+    Public Sub ACategoryWithoutPlacedElementsEndsWithTheCodesMessageAndNoProgressWindow()
+        ' insert.xml's furniture type has no instances.
+        Dim application = TestModel.Open("insert.xml", 622)
+        Dim messages As Integer = 0
+        TestModel.Answer("MessageBoxForm",
+            Sub(box)
+                messages += 1
+                box.DialogResult = DialogResult.OK
+            End Sub)
+
+        Dim result = TestModel.Run(New InsertElementsCommand(), application)
+
+        TestModel.CheckAnswers()
+        Assert.Equal(Result.Cancelled, result)
+        Assert.Equal(1, messages)
+        Assert.False(Tallenex.Gui.Forms.Progress.IsShown)
     End Sub
 
     <Fact>

@@ -260,10 +260,12 @@ RunConfiguration:
         ' A missing or empty Elements table cancels the run.
         If _dsData.Tables.Contains("Elements") Then
             If _dsData.Tables("Elements").Rows.Count = 0 Then
+                UtilitiesVB.ShowMessage("messageNoElementsOfCategoryFound", New String() {oCategory.Name})
                 DynamicSectionBox.ResetSectionBox(_uiApp.ActiveUIDocument)
                 Return Result.Cancelled
             End If
         Else
+            Gui.Forms.Progress.Hide()
             DynamicSectionBox.ResetSectionBox(_uiApp.ActiveUIDocument)
             Return Result.Cancelled
         End If

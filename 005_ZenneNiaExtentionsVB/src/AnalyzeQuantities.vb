@@ -172,6 +172,8 @@ Public Class AnalyzeQuantities
         End If
 
         If elementSetCS.Count = 0 Then
+            UtilitiesVB.ShowMessage("messageNoElementsOfCategoryFound", New String() {String.Join(", ", categoriesAndGroups.Categories.Select(Function(c) c.Name))})
+            Return Result.Cancelled
         End If
 
         Dim form As Extentions.VB.FormAnalyseQuantity = Nothing

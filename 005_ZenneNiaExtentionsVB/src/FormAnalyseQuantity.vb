@@ -618,6 +618,7 @@ Friend Class FormAnalyseQuantity
 							' Selecting a node replaces the grid's whole RowFilter, so filters set
 							' from the context menu are lost.
 							Me._dataView.RowFilter = CStr(nodeCommand.Value)
+							HideEmptyColumns()
 						End If
 					Next
 				End If

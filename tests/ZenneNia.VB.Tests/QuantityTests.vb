@@ -30,4 +30,41 @@ Public Class QuantityTests
         Assert.Equal(1, counts.Single(Function(c) c.Key.StartsWith("Doors")).Value)
         Assert.Equal(4, counts.Single(Function(c) c.Key.StartsWith("Walls")).Value)
     End Sub
+
+    <Fact>
+    Public Sub ATreeNodeChosenKeepsTheCountColumnsOfItsRowsShown()
+        Dim application = TestModel.Open("house.xml", 901, 701)
+        Dim shown As New List(Of String)
+        TestModel.Answer("FormAnalyseQuantity",
+            Sub(form)
+                Dim tree = TestModel.Find(Of TreeView)(form, "tvFilterData")
+                tree.SelectedNode = tree.Nodes(0).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Level 1")
+                shown = TestModel.Find(Of DataGridView)(form, "dgData").Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Select(Function(c) c.Name).ToList()
+                form.Close()
+            End Sub)
+
+        TestModel.Run(New AnalyzeQuantitiesCommand(), application)
+
+        TestModel.CheckAnswers()
+        Assert.Contains(shown, Function(c) c.StartsWith("Doors"))
+        Assert.Contains(shown, Function(c) c.StartsWith("Walls"))
+    End Sub
+
+    <Fact>
+    Public Sub ATypeWithoutInstancesAloneEndsWithTheCodesMessage()
+        ' insert.xml's furniture type has no instances.
+        Dim application = TestModel.Open("insert.xml", 622)
+        Dim messages As Integer = 0
+        TestModel.Answer("MessageBoxForm",
+            Sub(box)
+                messages += 1
+                box.DialogResult = DialogResult.OK
+            End Sub)
+
+        Dim result = TestModel.Run(New AnalyzeQuantitiesCommand(), application)
+
+        TestModel.CheckAnswers()
+        Assert.Equal(Result.Cancelled, result)
+        Assert.Equal(1, messages)
+    End Sub
 End Class

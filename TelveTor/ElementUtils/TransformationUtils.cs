@@ -52,13 +52,15 @@ namespace TelveTor.ElementUtils
 
         /// <summary>
         /// Copies the elements count - 1 times, each copy one translation further (the originals count as
-        /// the first member); the copies are not grouped with the originals. Returns the copies.
+        /// the first member); the copies are not grouped with the originals. Returns the originals and
+        /// the copies, member by member.
         /// </summary>
         public static ElementSet ArrayElementsWithoutAssociation(View view, ElementSet elements, int count, XYZ translation)
         {
             ElementSet result = new ElementSet();
             if (elements == null || elements.IsEmpty || count < 2) return result;
             List<ElementId> ids = elements.Cast<Element>().Select(e => e.Id).ToList();
+            foreach (Element element in elements) result.Insert(element);
             Document document = elements.Cast<Element>().First().Document;
             for (int i = 1; i < count; i++)
                 foreach (ElementId id in ElementTransformUtils.CopyElements(document, ids, translation * i))

@@ -2,7 +2,10 @@ using System.Diagnostics;
 using System.IO;
 using System.Xml.Linq;
 using System.Linq;
+using Autodesk.Revit.UI;
+using RevitStandIn;
 using Xunit;
+using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
@@ -31,6 +34,18 @@ namespace ZenneNia.Tests
       Assert.Contains("Started ZenneNia: Succeeded", output);
       XElement family = XDocument.Load(saved).Root.Elements("Element").Single(e => (string)e.Attribute("Id") == "1001");
       Assert.Equal("WorkPlaneBased", family.Elements("Property").Single(p => (string)p.Attribute("Name") == "FamilyPlacementType").Attribute("Value").Value);
+    }
+
+    [Fact]
+    public void TheCSharpAndVisualBasicQuantityCommandsHaveRibbonCaptionsOfTheirOwn()
+    {
+      UIControlledApplication controlled = Session.CreateControlledApplication(Session.CreateApplication());
+      ZenneNiaApplication start = new ZenneNiaApplication();
+      start.OnStartup(controlled);
+      start.OnShutdown(controlled);
+
+      var captions = Session.GetPushButtons(controlled).ToDictionary(b => b.ClassName, b => b.Text);
+      Assert.NotEqual(captions[typeof(AnalyseQuantitiesCommand).FullName], captions["ZenneNia.Extentions.VB.Start.AnalyzeQuantitiesCommand"]);
     }
   }
 }

@@ -60,7 +60,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<InsertByCategoryCommand>(panel, "Insert by\ncategory rules");
       AddButton(panel, "ZenneNia.Extentions.VB.Start.InsertComponentsCommand", "Insert\ncomponents");
       AddButton(panel, "ZenneNia.Extentions.VB.Start.InsertElementsCommand", "Element\ntable");
-      AddButton(panel, "ZenneNia.Extentions.VB.Start.AnalyzeQuantitiesCommand", "Analyse\nquantities");
+      AddButton(panel, "ZenneNia.Extentions.VB.Start.AnalyzeQuantitiesCommand", "Quantities per\ntype");
       VirtualGridUpdater.Register(AddInId);
       return Result.Succeeded;
     }

@@ -172,6 +172,34 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void AFormulaKeptWithItsBoxTickedIsRecalculatedWhenTheBrowserOpensAgain()
+    {
+      UIApplication application = TestModel.Open("browser.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Func<UcBidData, CheckBox> box = bidData => (CheckBox)bidData.Controls.Find("checkBoxUpdateParametersByFormulas", true).Single();
+      Browse(application, bidData =>
+      {
+        OpenDialog.Answer<ZenneNia.Extentions.CalculateValue.CalculateValueWithFormulas>(dialog =>
+        {
+          dialog.TextBoxParametersCalculateFormula.Text = "[Sill Height] + 100";
+          dialog.CheckBoxKeepFormula.Checked = true;
+          ((Button)dialog.AcceptButton).PerformClick();
+        });
+        Show(bidData, "Sill Height");
+        Click(bidData, "menuItemCalculateValue", "Sill Height", "11");
+        box(bidData).Checked = true;
+      });
+      bool ticked = false;
+
+      Result result = Browse(application, bidData => ticked = box(bidData).Checked);
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.True(ticked);
+      // 914 mm and 1219 mm to start with: 100 mm more on 11 when calculated, on all three when opened again.
+      Assert.Equal(new[] { 1114.0, 1014.0, 1319.0 }, Windows.Select(id => Math.Round(Number(document, id, "Sill Height") * 304.8, 3)));
+    }
+
+    [Fact]
     public void DeleteRowsDeletesTheSelectedRowsElements()
     {
       UIApplication application = TestModel.Open("browser.xml", Windows);

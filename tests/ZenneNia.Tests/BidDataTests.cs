@@ -186,6 +186,18 @@ namespace ZenneNia.Tests
       Assert.False(Session.HasIdlingHandlers(application));
     }
 
+    /// <summary>Ticks (or unticks) the field in the grouping dialog and clicks OK.</summary>
+    private void GroupBy(UcBidData bidData, string field, bool on)
+    {
+      Answer<FormConfgirueGrouping>(grouping =>
+      {
+        ListView fields = (ListView)grouping.Controls.Find("listViewFields", true)[0];
+        fields.Items.Cast<ListViewItem>().Single(x => (string)x.Tag == field).Checked = on;
+        FindButton(grouping, "buttonOK").PerformClick();
+      });
+      FindButton(bidData, "buttonConfigureGrouping").PerformClick();
+    }
+
     [Fact]
     public void AFieldAddedInTheGroupingDialogRegroupsTheTree()
     {
@@ -194,13 +206,7 @@ namespace ZenneNia.Tests
 
       RunModal(application, bidData =>
       {
-        Answer<FormConfgirueGrouping>(grouping =>
-        {
-          ListView fields = (ListView)grouping.Controls.Find("listViewFields", true)[0];
-          fields.Items.Cast<ListViewItem>().Single(x => (string)x.Tag == "Category").Checked = true;
-          FindButton(grouping, "buttonOK").PerformClick();
-        });
-        FindButton(bidData, "buttonConfigureGrouping").PerformClick();
+        GroupBy(bidData, "Category", true);
         underLevel1 = Children(bidData.treeView.Nodes[0].Nodes[0]);
       });
 
@@ -264,6 +270,33 @@ namespace ZenneNia.Tests
         form.Close();
         Session.RaiseIdling(application);
       }
+    }
+
+    [Fact]
+    public void AConfigurationChosenInTheModalBrowserIsShownAtOnceWithItsGroupingAndFilter()
+    {
+      UIApplication application = TestModel.Open("browser.xml", All);
+      string[] marks = null, underLevel1 = null;
+
+      RunModal(application, bidData =>
+      {
+        GroupBy(bidData, "Category", true);
+        SelectRows(bidData, "Mark", "11", "12");
+        Click(bidData, "menuItemFilterBySelectedData");
+        Answer<FormGetValue>(name => { name.SetDefaultValueString("Two"); ((Button)name.AcceptButton).PerformClick(); });
+        bidData.FormMultiConfigurationController.SaveFileAs();
+        GroupBy(bidData, "Category", false);
+        Click(bidData, "menuItemRemoveFilter");
+        ComboBox configurations = Descendants(bidData.tableLayoutPanelMainControl).OfType<ComboBox>().First();
+        int two = Enumerable.Range(0, configurations.Items.Count).Single(i => configurations.GetItemText(configurations.Items[i]) == "Two");
+        configurations.SelectedIndex = two == 0 ? 1 : 0;
+        configurations.SelectedIndex = two;
+        marks = Column(bidData, "Mark");
+        underLevel1 = Children(bidData.treeView.Nodes[0].Nodes[0]);
+      });
+
+      Assert.Equal(new[] { "11", "12" }, marks.OrderBy(m => m));
+      Assert.Equal(new[] { "Doors", "Walls", "Windows" }, underLevel1.OrderBy(n => n));
     }
 
     [Fact]

@@ -229,6 +229,8 @@ namespace ZenneNia.Extentions.BIDGUI.BidDataFormMultiConfiguration
                     this.SetSavedConfiguration();
                     this.SetConfigurationControls();
                 }
+
+                this.OpenFormulasByCurrentSelectedParametersFile();
             }
         }
 
@@ -1284,10 +1286,12 @@ namespace ZenneNia.Extentions.BIDGUI.BidDataFormMultiConfiguration
         }
 
         /// <summary>
-        /// The close data refresh.
+        /// Shows the opened configuration at once: its columns and grouping, with its saved sort and filter.
         /// </summary>
         public virtual void CloseDataRefresh()
         {
+            this._bidData.RefreshConfiguration();
+            this.SetSortFilter();
         }
 
         /// <summary>

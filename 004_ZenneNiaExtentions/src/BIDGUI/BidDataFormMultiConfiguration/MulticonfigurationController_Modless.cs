@@ -16,11 +16,7 @@ namespace ZenneNia.Extentions.BIDGUI.BidDataFormMultiConfiguration
 
         public override void CloseDataRefresh()
         {
-            TaskExecutor.ExecuteTaskModalOrModless(() =>
-            {
-                _bidData.RefreshConfiguration();
-                SetSortFilter();
-            }, _bidData.ModelessDomainName);
+            TaskExecutor.ExecuteTaskModalOrModless(base.CloseDataRefresh, _bidData.ModelessDomainName);
         }
     }
 }

@@ -435,15 +435,10 @@ namespace ZenneNia.Tests
           name.SetDefaultValueString("Windows");
           ((Button)name.AcceptButton).PerformClick();
         });
-        // The configuration groups by mark; the tree's node of mark 12 is chosen.
-        ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilter filter;
-        ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilterSelected grouping;
-        bidData.FormContentController.GetFilter(out filter, out grouping);
-        filter.SerializeSelected(new ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilterSelected { Fields = new List<string> { "Mark" }, Groups = new List<string>() });
-        bidData.RefreshConfiguration();
+        // The configuration groups by level, as by default; the tree's node of Level 2 is chosen.
         bidData.FormMultiConfigurationController.SaveFileAs();
         Click(bidData, "menuItemCreateUpdateSchedule", "Id");
-        bidData.treeView.SelectedNode = bidData.treeView.Nodes[0].Nodes.Cast<TreeNode>().Single(n => n.Text == "12");
+        bidData.treeView.SelectedNode = bidData.treeView.Nodes[0].Nodes.Cast<TreeNode>().Single(n => n.Text == "Level 2");
         Click(bidData, "menuItemCreateUpdateSchedule", "Id");
         updaterOn = bidData.ExecuteUpdater;
       });
@@ -452,9 +447,9 @@ namespace ZenneNia.Tests
       Assert.Equal("Save the configuration first: a schedule is made for a saved configuration.", messages.Single());
       ViewSchedule schedule = new FilteredElementCollector(document).OfClass(typeof(ViewSchedule)).Cast<ViewSchedule>().Single();
       Assert.Equal("Windows", schedule.Name);
-      Assert.Equal(new[] { "Mark" }, Enumerable.Range(0, schedule.Definition.GetFieldCount()).Select(i => schedule.Definition.GetField(i).GetName()));
+      Assert.Equal(new[] { "Level" }, Enumerable.Range(0, schedule.Definition.GetFieldCount()).Select(i => schedule.Definition.GetField(i).GetName()));
       Assert.Equal(1, schedule.Definition.GetSortGroupFieldCount());
-      Assert.Equal("12", schedule.Definition.GetFilter(0).GetStringValue());
+      Assert.Equal("Level 2", schedule.Definition.GetFilter(0).GetStringValue());
       Assert.True(updaterOn);
     }
 

@@ -131,14 +131,16 @@ Namespace Autodesk.Revit.DB
             End Get
         End Property
 
-        ''' <summary>What Revit gives every element unstored: an instance's type id, a type's name and family name.</summary>
+        ''' <summary>What Revit gives every element unstored: an instance's type id (also as its family), a family instance's level, a type's name and family name.</summary>
         Private Function TypeParameter(parameterId As BuiltInParameter) As Parameter
             Dim value As String = Nothing
             Dim storage = StorageType.String
             Dim type = TryCast(Me, ElementType)
             Select Case parameterId
-                Case BuiltInParameter.ELEM_TYPE_PARAM
+                Case BuiltInParameter.ELEM_TYPE_PARAM, BuiltInParameter.ELEM_FAMILY_PARAM
                     If Record.TypeId > 0 Then value = Record.TypeId.ToString(CultureInfo.InvariantCulture) : storage = StorageType.ElementId
+                Case BuiltInParameter.SCHEDULE_LEVEL_PARAM
+                    If TypeOf Me Is FamilyInstance AndAlso Record.LevelId > 0 Then value = Record.LevelId.ToString(CultureInfo.InvariantCulture) : storage = StorageType.ElementId
                 Case BuiltInParameter.SYMBOL_NAME_PARAM
                     If type IsNot Nothing Then value = type.Name
                 Case BuiltInParameter.SYMBOL_FAMILY_NAME_PARAM

@@ -65,6 +65,7 @@ Namespace Autodesk.Revit.DB
                     Return AsInteger().ToString(CultureInfo.CurrentCulture)
                 Case StorageType.ElementId
                     Dim target = _element.Document.GetElement(AsElementId())
+                    If Record.BuiltIn = BuiltInParameter.ELEM_FAMILY_PARAM AndAlso TypeOf target Is ElementType Then Return DirectCast(target, ElementType).FamilyName
                     Return If(target Is Nothing, Nothing, target.Name)
                 Case StorageType.String
                     Return Record.Value

@@ -130,6 +130,10 @@ Namespace Autodesk.Revit.DB
                 Not TypeOf e Is ElementType AndAlso (category = -1 OrElse e.Category.Id.IntegerValue = category)).ToList()
             Add(result, instances, ScheduleFieldType.Instance)
             Add(result, instances.Select(Function(e) document.GetElement(e.GetTypeId())).Where(Function(t) t IsNot Nothing), ScheduleFieldType.ElementType)
+            ' The unstored parameters Revit schedules offer too.
+            For Each builtIn In {BuiltInParameter.SCHEDULE_LEVEL_PARAM, BuiltInParameter.ELEM_FAMILY_PARAM, BuiltInParameter.ELEM_TYPE_PARAM}
+                If instances.Exists(Function(e) e.Parameter(builtIn) IsNot Nothing) Then result.Add(New SchedulableField(ScheduleFieldType.Instance, New ElementId(builtIn)))
+            Next
             Return result
         End Function
 

@@ -224,6 +224,7 @@ Namespace Autodesk.Revit.DB
             {BuiltInParameter.ROOF_LEVEL_OFFSET_PARAM, "Base Offset From Level"}, {BuiltInParameter.ACTUAL_MAX_RIDGE_HEIGHT_PARAM, "Maximum Ridge Height"},
             {BuiltInParameter.SYMBOL_NAME_PARAM, "Type Name"}, {BuiltInParameter.SYMBOL_FAMILY_NAME_PARAM, "Family Name"},
             {BuiltInParameter.SYMBOL_FAMILY_AND_TYPE_NAMES_PARAM, "Family and Type"}, {BuiltInParameter.ELEM_TYPE_PARAM, "Type"},
+            {BuiltInParameter.ELEM_FAMILY_PARAM, "Family"}, {BuiltInParameter.SCHEDULE_LEVEL_PARAM, "Level"},
             {BuiltInParameter.FAMILY_HOSTING_BEHAVIOR, "Host"}, {BuiltInParameter.FAMILY_TYPE_IS_SKYLIGHT, "Skylight"},
             {BuiltInParameter.DATUM_TEXT, "Name"}, {BuiltInParameter.ROOM_NAME, "Name"}, {BuiltInParameter.ROOM_NUMBER, "Number"},
             {BuiltInParameter.ROOM_AREA, "Area"}, {BuiltInParameter.ROOM_DEPARTMENT, "Department"}, {BuiltInParameter.ROOM_PERIMETER, "Perimeter"},

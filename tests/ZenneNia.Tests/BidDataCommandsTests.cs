@@ -467,13 +467,47 @@ namespace ZenneNia.Tests
           form.buttonOK.PerformClick();
         });
         Click(bidData, "menuItemCreateSharedParameters", "Id");
+        // A second time the name is taken: the form says so and stays open.
+        OpenDialog.Answer<ZenneNia.Extentions.BIDGUI.BidDataTableBuilder.FormAddSharedParameter>(form =>
+        {
+          form.textBoxName.Text = "Fire Rating";
+          form.buttonOK.PerformClick();
+          form.Close();
+        });
+        Click(bidData, "menuItemCreateSharedParameters", "Id");
       });
 
       Assert.Equal(Result.Succeeded, result);
-      Assert.Contains("Parameters created:\nFire Rating", messages.Single());
+      Assert.Equal(2, messages.Count);
+      Assert.Contains("Parameters created:\nFire Rating", messages[0]);
+      Assert.Equal("Parameters that exist already:\nFire Rating", messages[1]);
       Assert.All(new[] { 701, 911, 913 }, id => Assert.NotNull(document.GetElement(new ElementId(id)).get_Parameter("Fire Rating")));
       string file = Directory.GetFiles(folder, ZenneNia.Extentions.Utilities.SharedParameters.tools4RevitSharedFile, SearchOption.AllDirectories).Single();
       Assert.Contains("Fire Rating", File.ReadAllText(file));
+    }
+
+    [Fact]
+    public void CreateParametersBindsTheChosenStandardsParametersToTheSelectedRowsCategory()
+    {
+      // The library as the build ships it, beside the add-in.
+      AddinSettings.LibraryPath = Path.Combine(TestModel.HostBin, "Addins", "Library");
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<ZenneNia.Extentions.Common.Forms.FormShowData>(standards =>
+        {
+          standards.dataGrid.ClearSelection();
+          standards.dataGrid.Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells["Directories"].Value == "EN").Selected = true;
+          standards.DialogResult = DialogResult.OK;
+        });
+        Click(bidData, "menuItemShowGeneralParameterCreationForm", "Id", "11");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Empty(messages);
+      Assert.All(Windows, id => Assert.NotNull(document.GetElement(new ElementId(id)).get_Parameter("PV_M_U")));
+      Assert.Null(document.GetElement(new ElementId(701)).get_Parameter("PV_M_U"));
     }
 
     [Fact]

@@ -104,7 +104,7 @@ namespace ZenneNia.Extentions.BIDGUI.BidDataTableBuilder
                 return;
             if (_existingParameters.Contains(name))
             {
-                MessageBoxUtilities.ShowText(Localization.GetString("messageSharedParametersExist", name), MessageBoxIcon.Exclamation);
+                MessageBoxUtilities.ShowText(string.Format(Localization.GetString("messageSharedParametersExist"), name), MessageBoxIcon.Exclamation);
                 return;
             }
             ParameterForCreation = new ParameterInfo

@@ -81,7 +81,7 @@ namespace ZenneNia.Extentions.Common.Normatives
             }
             if (!bound)
             {
-                MessageBoxUtilities.ShowText(Localization.GetString("messageNoNormativeParameters", action + ": " + Standard), MessageBoxIcon.Exclamation);
+                MessageBoxUtilities.ShowText(string.Format(Localization.GetString("messageNoNormativeParameters"), action + ": " + Standard), MessageBoxIcon.Exclamation);
                 return Result.Failed;
             }
             return Result.Succeeded;

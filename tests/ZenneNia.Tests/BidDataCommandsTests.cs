@@ -172,6 +172,34 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void AFormulaKeptWithItsBoxTickedIsRecalculatedWhenTheBrowserOpensAgain()
+    {
+      UIApplication application = TestModel.Open("browser.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Func<UcBidData, CheckBox> box = bidData => (CheckBox)bidData.Controls.Find("checkBoxUpdateParametersByFormulas", true).Single();
+      Browse(application, bidData =>
+      {
+        OpenDialog.Answer<ZenneNia.Extentions.CalculateValue.CalculateValueWithFormulas>(dialog =>
+        {
+          dialog.TextBoxParametersCalculateFormula.Text = "[Sill Height] + 100";
+          dialog.CheckBoxKeepFormula.Checked = true;
+          ((Button)dialog.AcceptButton).PerformClick();
+        });
+        Show(bidData, "Sill Height");
+        Click(bidData, "menuItemCalculateValue", "Sill Height", "11");
+        box(bidData).Checked = true;
+      });
+      bool ticked = false;
+
+      Result result = Browse(application, bidData => ticked = box(bidData).Checked);
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.True(ticked);
+      // 914 mm and 1219 mm to start with: 100 mm more on 11 when calculated, on all three when opened again.
+      Assert.Equal(new[] { 1114.0, 1014.0, 1319.0 }, Windows.Select(id => Math.Round(Number(document, id, "Sill Height") * 304.8, 3)));
+    }
+
+    [Fact]
     public void DeleteRowsDeletesTheSelectedRowsElements()
     {
       UIApplication application = TestModel.Open("browser.xml", Windows);
@@ -407,15 +435,10 @@ namespace ZenneNia.Tests
           name.SetDefaultValueString("Windows");
           ((Button)name.AcceptButton).PerformClick();
         });
-        // The configuration groups by mark; the tree's node of mark 12 is chosen.
-        ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilter filter;
-        ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilterSelected grouping;
-        bidData.FormContentController.GetFilter(out filter, out grouping);
-        filter.SerializeSelected(new ZenneNia.Extentions.Common.Controls.DataSerializations.ElementFilterSelected { Fields = new List<string> { "Mark" }, Groups = new List<string>() });
-        bidData.RefreshConfiguration();
+        // The configuration groups by level, as by default; the tree's node of Level 2 is chosen.
         bidData.FormMultiConfigurationController.SaveFileAs();
         Click(bidData, "menuItemCreateUpdateSchedule", "Id");
-        bidData.treeView.SelectedNode = bidData.treeView.Nodes[0].Nodes.Cast<TreeNode>().Single(n => n.Text == "12");
+        bidData.treeView.SelectedNode = bidData.treeView.Nodes[0].Nodes.Cast<TreeNode>().Single(n => n.Text == "Level 2");
         Click(bidData, "menuItemCreateUpdateSchedule", "Id");
         updaterOn = bidData.ExecuteUpdater;
       });
@@ -424,9 +447,9 @@ namespace ZenneNia.Tests
       Assert.Equal("Save the configuration first: a schedule is made for a saved configuration.", messages.Single());
       ViewSchedule schedule = new FilteredElementCollector(document).OfClass(typeof(ViewSchedule)).Cast<ViewSchedule>().Single();
       Assert.Equal("Windows", schedule.Name);
-      Assert.Equal(new[] { "Mark" }, Enumerable.Range(0, schedule.Definition.GetFieldCount()).Select(i => schedule.Definition.GetField(i).GetName()));
+      Assert.Equal(new[] { "Level" }, Enumerable.Range(0, schedule.Definition.GetFieldCount()).Select(i => schedule.Definition.GetField(i).GetName()));
       Assert.Equal(1, schedule.Definition.GetSortGroupFieldCount());
-      Assert.Equal("12", schedule.Definition.GetFilter(0).GetStringValue());
+      Assert.Equal("Level 2", schedule.Definition.GetFilter(0).GetStringValue());
       Assert.True(updaterOn);
     }
 
@@ -444,13 +467,47 @@ namespace ZenneNia.Tests
           form.buttonOK.PerformClick();
         });
         Click(bidData, "menuItemCreateSharedParameters", "Id");
+        // A second time the name is taken: the form says so and stays open.
+        OpenDialog.Answer<ZenneNia.Extentions.BIDGUI.BidDataTableBuilder.FormAddSharedParameter>(form =>
+        {
+          form.textBoxName.Text = "Fire Rating";
+          form.buttonOK.PerformClick();
+          form.Close();
+        });
+        Click(bidData, "menuItemCreateSharedParameters", "Id");
       });
 
       Assert.Equal(Result.Succeeded, result);
-      Assert.Contains("Parameters created:\nFire Rating", messages.Single());
+      Assert.Equal(2, messages.Count);
+      Assert.Contains("Parameters created:\nFire Rating", messages[0]);
+      Assert.Equal("Parameters that exist already:\nFire Rating", messages[1]);
       Assert.All(new[] { 701, 911, 913 }, id => Assert.NotNull(document.GetElement(new ElementId(id)).get_Parameter("Fire Rating")));
       string file = Directory.GetFiles(folder, ZenneNia.Extentions.Utilities.SharedParameters.tools4RevitSharedFile, SearchOption.AllDirectories).Single();
       Assert.Contains("Fire Rating", File.ReadAllText(file));
+    }
+
+    [Fact]
+    public void CreateParametersBindsTheChosenStandardsParametersToTheSelectedRowsCategory()
+    {
+      // The library as the build ships it, beside the add-in.
+      AddinSettings.LibraryPath = Path.Combine(TestModel.HostBin, "Addins", "Library");
+      UIApplication application = TestModel.Open("bid-commands.xml", Windows);
+      Document document = application.ActiveUIDocument.Document;
+      Result result = Browse(application, bidData =>
+      {
+        OpenDialog.Answer<ZenneNia.Extentions.Common.Forms.FormShowData>(standards =>
+        {
+          standards.dataGrid.ClearSelection();
+          standards.dataGrid.Rows.Cast<DataGridViewRow>().Single(r => (string)r.Cells["Directories"].Value == "EN").Selected = true;
+          standards.DialogResult = DialogResult.OK;
+        });
+        Click(bidData, "menuItemShowGeneralParameterCreationForm", "Id", "11");
+      });
+
+      Assert.Equal(Result.Succeeded, result);
+      Assert.Empty(messages);
+      Assert.All(Windows, id => Assert.NotNull(document.GetElement(new ElementId(id)).get_Parameter("PV_M_U")));
+      Assert.Null(document.GetElement(new ElementId(701)).get_Parameter("PV_M_U"));
     }
 
     [Fact]

@@ -151,12 +151,12 @@ namespace ZenneNia.Tests
     {
       UIApplication application = TestModel.Open("virtual-grid.xml", 811);
       Session.SetPickAnswers(new[] { 701 });
-      ChooseType("Supply Diffuser");
+      ChooseType("Wall Diffuser");
       SetGridValues("Number_X", "4", "Number_Y", "2");
       Assert.Equal(Result.Succeeded, Run(new VirtualGridOnWallCommand(), application));
       List<FamilyInstance> members = Members(application.ActiveUIDocument.Document, BuiltInCategory.OST_DuctTerminal);
-      // 4 by 2 cells on the space's face of wall 701 (y = 0): along its 20.66 ft length and up its
-      // 9 ft height, centred, their spacing rounded to 50 mm.
+      // 4 by 2 cells of the wall-hosted diffuser on the space's face of wall 701 (y = 0): along its
+      // 20.66 ft length and up its 9 ft height, centred, their spacing rounded to 50 mm.
       double round = 50 / 304.8, length = 20 + 2 * 0.328083989501312;
       double dx = Math.Round(length / 4 / round) * round, dz = Math.Round(4.5 / round) * round;
       Assert.Equal(8, members.Count);

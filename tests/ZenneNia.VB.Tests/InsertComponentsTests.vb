@@ -130,9 +130,10 @@ Public Class InsertComponentsTests
     <Fact>
     Public Sub TheLineRuleSpacesTheDesksAlongTheWallAtTheRulesSideOffsetWithoutItsEnds()
         ' Five points along the west wall (0,0)-(0,20): with no start/end option the two at its ends
-        ' are dropped; each desk stands off the wall's line by the side offset and is hosted by it.
+        ' are dropped; each desk stands off the wall's line by the side offset, at the rule's
+        ' elevation (its "Elevation from Level", a level-based family), and is hosted by it.
         SaveRules(BuiltInCategory.OST_Walls, ElementInserRulesType.ElementsOnLine,
-                  New RulesConfigurationItem With {.RuleName = "Desks along the wall", .LayoutRule = LayoutRule.FixedNumber, .LayoutRuleValue = 5, .Offset = 0.5})
+                  New RulesConfigurationItem With {.RuleName = "Desks along the wall", .LayoutRule = LayoutRule.FixedNumber, .LayoutRuleValue = 5, .Offset = 0.5, .Elevation = 1.5})
 
         Dim document = Run(Sub(form)
                                AddDesk(form.ControlInsertElements)
@@ -144,6 +145,7 @@ Public Class InsertComponentsTests
         Assert.All(placed, Sub(d) Assert.Equal(701, d.Host.Id.IntegerValue))
         Assert.Equal({5.0, 10.0, 15.0}, placed.Select(Function(d) CType(d.Location, LocationPoint).Point).Select(Function(p)
                                                                                                                      Assert.Equal(0.5, p.X, 6)
+                                                                                                                     Assert.Equal(1.5, p.Z, 6)
                                                                                                                      Return Math.Round(p.Y, 6)
                                                                                                                  End Function).OrderBy(Function(y) y))
     End Sub

@@ -2,7 +2,8 @@
 ' new family instances, floors, ducts, pipes, unions, groups, reference planes and zones in the
 ' in-memory model. A new element takes its category from its type, its level from the caller, its
 ' host or the point (the highest level at or below it), and the parameters (with their values) of an
-' element of the same type already in the model, as Revit's "Create Similar" does.
+' element of the same type already in the model, as Revit's "Create Similar" does; a placed instance
+' has its height: "Elevation from Level" when level-based, "Offset from Host" when hosted.
 Imports System.Linq
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.DB.Mechanical
@@ -150,6 +151,12 @@ Namespace Autodesk.Revit.Creation
             If point Is Nothing Then Throw New ArgumentNullException(NameOf(point))
             Dim instance = NewElement(Of FamilyInstance)(symbol, symbol.Record.Category, point, host, level)
             instance.Record.Location = New LocationRecord With {.Point = LocationRecord.Format(point), .Rotation = rotation}
+            ' As in Revit: a level-based instance has its "Elevation from Level", a hosted one its "Offset from Host".
+            Dim levelBased = host Is Nothing OrElse (symbol.Family IsNot Nothing AndAlso symbol.Family.FamilyPlacementType = FamilyPlacementType.OneLevelBased)
+            Dim base = TryCast(_document.GetElement(instance.LevelId), Level)
+            instance.Record.Parameters.RemoveAll(Function(p) p.BuiltIn = BuiltInParameter.INSTANCE_ELEVATION_PARAM OrElse p.BuiltIn = BuiltInParameter.INSTANCE_FREE_HOST_OFFSET_PARAM)
+            instance.Record.Parameters.Add(New ParameterRecord With {.BuiltIn = If(levelBased, BuiltInParameter.INSTANCE_ELEVATION_PARAM, BuiltInParameter.INSTANCE_FREE_HOST_OFFSET_PARAM), .Storage = StorageType.Double, .Unit = UnitType.UT_Length.ToString(),
+                .Value = If(levelBased AndAlso base IsNot Nothing, point.Z - base.Elevation, 0.0).ToString("R", System.Globalization.CultureInfo.InvariantCulture)})
             Return instance
         End Function
 

@@ -133,6 +133,10 @@ Namespace Autodesk.Revit.DB
             If Record.ReadOnly Then Throw New Autodesk.Revit.Exceptions.InvalidOperationException("The parameter is read-only.")
             If _element IsNot Nothing AndAlso _element.Document IsNot Nothing Then _element.Document.AssertModifiable()
             If Record.Storage <> kind Then Return False
+            ' A family instance's elevation from its level or offset from its host moves it, as in Revit.
+            If TypeOf _element Is FamilyInstance AndAlso (Record.BuiltIn = BuiltInParameter.INSTANCE_ELEVATION_PARAM OrElse Record.BuiltIn = BuiltInParameter.INSTANCE_FREE_HOST_OFFSET_PARAM) Then
+                ElementGeometry.MoveElement(_element, New XYZ(0, 0, Double.Parse(text, CultureInfo.InvariantCulture) - AsDouble()))
+            End If
             Record.Value = text
             Return True
         End Function

@@ -173,7 +173,11 @@ Namespace RevitStandIn
                 If record.Location.IsCurve Then
                     record.Location.SetCurve(record.Location.GetCurve().MapBy(transform))
                 Else
-                    record.Location.Point = LocationRecord.Format(transform.OfPoint(LocationRecord.Parse(record.Location.Point)))
+                    Dim before = LocationRecord.Parse(record.Location.Point)
+                    record.Location.Point = LocationRecord.Format(transform.OfPoint(before))
+                    ' As in Revit, an instance's elevation from its level follows it up or down.
+                    Dim elevation = record.Parameters.Find(Function(p) p.BuiltIn = BuiltInParameter.INSTANCE_ELEVATION_PARAM AndAlso p.Value <> "")
+                    If elevation IsNot Nothing Then elevation.Value = (Double.Parse(elevation.Value, CultureInfo.InvariantCulture) + transform.OfPoint(before).Z - before.Z).ToString("R", CultureInfo.InvariantCulture)
                     Dim angle = (record.Location.Rotation + rotation) Mod (2 * Math.PI)
                     record.Location.Rotation = If(angle < 0, angle + 2 * Math.PI, angle)
                 End If

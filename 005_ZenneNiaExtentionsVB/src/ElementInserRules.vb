@@ -241,8 +241,8 @@ Partial Public Class ElementInserRules
                                TransformationUtils.RotateFamilyInstanceAlongLocationLineAndHandOrientation(_uiApp, lineSymbolOffset, radiatorFamilyInstance, -Math.PI)
 
                                DocumentRefreshUtils.RegenerateDocument(uiApp)
-                           ' These host types place nothing, so radiatorFamilyInstance stays
-                           ' Nothing for the steps below.
+                           ' These host types place nothing (1, point-based, is Spatial above), so
+                           ' radiatorFamilyInstance stays Nothing for the steps below.
                            Case 0
                            Case 1
                            Case 2

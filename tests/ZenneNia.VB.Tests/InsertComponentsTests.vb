@@ -176,6 +176,30 @@ Public Class InsertComponentsTests
     End Sub
 
     <Fact>
+    Public Sub WindowsWithNoRecordedRadiatorGetANewOneOfTheTypeThatCoversTheirRoomsLoad()
+        SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.ElementsUnderWindowPower,
+                  New RulesConfigurationItem With {.RuleName = "Radiators by power", .LayoutRuleValue = 2, .Elevation = 0.5})
+
+        ' Nothing is recorded, so a radiator (a level-based family) is placed at each window, on
+        ' its wall at the rule's elevation: 2400 W under W1 (Office) and 1200 W under W2 (Meeting).
+        Dim document = Run(Sub(form)
+                               Dim category = form.ControlInsertElements.tvComponents.Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Mechanical Equipment")
+                               form.ControlInsertElements.InsertElementsControler.BeforeExpand(category)
+                               form.ControlInsertElements.InsertElementsControler.BeforeExpand(category.Nodes(0))
+                               form.ControlInsertElements.InsertElementsControler.AfterSelect(category.Nodes(0).Nodes(0))
+                               form.ControlInsertElements.buttonAddPlus1.PerformClick()
+                               form.ControlInsertElements.buttonInsert2Model.PerformClick()
+                               Assert.Equal("2", form.ControlInsertElements.labelInsertedElements.Text)
+                               form.buttonOK.PerformClick()
+                           End Sub)
+        Dim placed = New FilteredElementCollector(document).OfCategory(BuiltInCategory.OST_MechanicalEquipment).OfClass(GetType(FamilyInstance)).Cast(Of FamilyInstance)().Where(Function(r) r.Id.IntegerValue > 1201).ToDictionary(Function(r) r.Host.Id.IntegerValue)
+        Assert.Equal(634, placed(701).Symbol.Id.IntegerValue)
+        Assert.True(CType(placed(701).Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(0, 10, 0.5)))
+        Assert.Equal(633, placed(703).Symbol.Id.IntegerValue)
+        Assert.True(CType(placed(703).Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(30, 5, 0.5)))
+    End Sub
+
+    <Fact>
     Public Sub AComponentWithNoRuleForTheListedCategoryIsNotAddedAndTheCodesMessageShows()
         SaveRules(BuiltInCategory.OST_Doors, ElementInserRulesType.LocationPoint)
 

@@ -3,7 +3,8 @@ namespace ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration
     /// <summary>
     /// How an inserted family is hosted. The rules grid offers the *Based values of the family's
     /// hosting; the placement rules name the same hostings LocationPoint, Line, Face, Wall, Ceiling
-    /// (and By*, Point, Place).
+    /// (and By*, Point, Place). Spatial is the point-based hosting as the under-window rules name it: a
+    /// level-based family, placed in the window's room.
     /// </summary>
     public enum HostType
     {
@@ -19,12 +20,12 @@ namespace ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration
         Element = 9,
         ReferenceInView = 10,
         Room = 11,
-        Spatial = 12,
 
         LocationPoint = PointBased,
         Point = PointBased,
         ByPoint = PointBased,
         Place = PointBased,
+        Spatial = PointBased,
         Line = LineBased,
         ByLine = LineBased,
         Face = FaceBased,

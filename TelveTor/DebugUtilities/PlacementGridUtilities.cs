@@ -12,9 +12,10 @@ namespace TelveTor.DebugUtilities
     {
         /// <summary>
         /// Moves each element in plan onto the grid point of its cell (1-based XIndex, YIndex);
-        /// its height is kept. Elements without a location point or whose cell is empty stay.
+        /// its height is kept unless withElevation. Elements without a location point or whose
+        /// cell is empty stay.
         /// </summary>
-        public static void MoveXYElementsToPoints(List<InsertedElement> elements, XYZ[,] coords)
+        public static void MoveXYElementsToPoints(List<InsertedElement> elements, XYZ[,] coords, bool withElevation = false)
         {
             if (elements == null || coords == null)
                 return;
@@ -29,7 +30,7 @@ namespace TelveTor.DebugUtilities
                 LocationPoint location = element.Fi.Location as LocationPoint;
                 if (location == null)
                     continue;
-                XYZ translation = new XYZ(coords[x, y].X - location.Point.X, coords[x, y].Y - location.Point.Y, 0);
+                XYZ translation = new XYZ(coords[x, y].X - location.Point.X, coords[x, y].Y - location.Point.Y, withElevation ? coords[x, y].Z - location.Point.Z : 0);
                 if (!translation.IsZeroLength())
                     ElementTransformUtils.MoveElement(element.Fi.Document, element.Fi.Id, translation);
             }

@@ -147,6 +147,19 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void AGridsNewElevationTypedInItsEditReachesItsMembersAndTheAddedOnes()
+    {
+      UIApplication application = PlaceGrid("Supply Diffuser");
+      Document document = application.ActiveUIDocument.Document;
+      application.ActiveUIDocument.Selection.SetElementIds(new[] { Members(document, BuiltInCategory.OST_DuctTerminal)[0].Id });
+      SetGridValues("Number_X", "3", "Diffuser_Elevation", "2400");
+      Assert.Equal(Result.Succeeded, Run(new VirtualGridEditCommand(), application));
+      List<FamilyInstance> members = Members(document, BuiltInCategory.OST_DuctTerminal);
+      Assert.Equal(6, members.Count);
+      Assert.All(members, m => Assert.Equal(2400 / 304.8, Location(m).Z, 6));
+    }
+
+    [Fact]
     public void FixturesPlacedOnAWallGridFollowTheCountsAlongTheWallFace()
     {
       UIApplication application = TestModel.Open("virtual-grid.xml", 811);

@@ -171,7 +171,8 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
         /// <summary>
         /// Takes gridInfo as the grid's settings and gives the grid as many members as it has points:
         /// members past the grid are deleted, missing ones placed; every member keeps the new
-        /// settings, and with moveElements goes to its point.
+        /// settings, and with moveElements goes to its point (at the grid's elevation where
+        /// CanChangeElementElevation holds).
         /// </summary>
         public void UpdateVirtualGridProxy(VirtualGridInfo gridInfo, string vGridId, GroupToGroupBinding binding, bool moveElements)
         {
@@ -190,7 +191,7 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
             members = RvtGroup.UpdateGroupElementsXYAuto(InsertManager, ref master, members, RealSubComponentCount, coords, Doc, binding == null ? null : binding.BindsToGroup,
                 LevelUtils.GetLevel(master), false, false, false, this, true);
             if (moveElements)
-                PlacementGridUtilities.MoveXYElementsToPoints(members, coords);
+                PlacementGridUtilities.MoveXYElementsToPoints(members, coords, CanChangeElementElevation);
             VgElements = members;
             VgSubComponent = master;
         }

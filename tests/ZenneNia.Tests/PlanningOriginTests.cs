@@ -52,5 +52,19 @@ namespace ZenneNia.Tests
       Assert.Single(texts);
       Assert.Null(Family(application.ActiveUIDocument.Document, "M_Planning_Origin"));
     }
+
+    [Fact]
+    public void TheLibraryBesideTheAddinHoldsTheMarkerFamilyOfBothUnitSystems()
+    {
+      // The library the add-in ships, as the host loads it.
+      AddinSettings.LibraryPath = Path.Combine(TestModel.HostBin, "Addins", "Library");
+      foreach (var (model, name) in new[] { ("virtual-grid.xml", "M_Planning_Origin"), ("insert-rules.xml", "I_Planning_Origin") })
+      {
+        UIApplication application = TestModel.Open(model);
+        string message = "";
+        Assert.Equal(Result.Succeeded, new PlanningOriginCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet()));
+        Assert.NotNull(Family(application.ActiveUIDocument.Document, name));
+      }
+    }
   }
 }

@@ -11,7 +11,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>G6: the hangers grid writes each hanger's elevation above its host's level.</summary>
+  /// <summary>G6: the hangers grid writes each hanger's elevation above its host's level; smart hangers are brought in line with their hosts.</summary>
   [Collection("Dialogs")]
   public class SmartHangersTests
   {
@@ -46,6 +46,19 @@ namespace ZenneNia.Tests
       // The pipes run 9 ft and 7 ft above their level at 3 ft.
       Assert.Equal(9, document.GetElement(new ElementId(8001)).get_Parameter("Elevation From Host Level").AsDouble(), 9);
       Assert.Equal(7, document.GetElement(new ElementId(8002)).get_Parameter("Elevation From Host Level").AsDouble(), 9);
+    }
+
+    [Fact]
+    public void UpdateHangersLeavesTheHangerOfTheLengthenedPipeToItsRuleAndAttachesTheMovedOneAgain()
+    {
+      UIApplication application = TestModel.Open("hangers.xml");
+      Document document = application.ActiveUIDocument.Document;
+      string message = "";
+      Assert.Equal(Result.Succeeded, new UpdateHangersCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet()));
+      // 8001's pipe is longer than its record holds: it is deleted for its rule to place anew.
+      // 8002's pipe was moved down: it now hangs 4 ft below the deck.
+      Assert.Null(document.GetElement(new ElementId(8001)));
+      Assert.Equal(4, document.GetElement(new ElementId(8002)).get_Parameter("Distance To Deck").AsDouble(), 9);
     }
   }
 }

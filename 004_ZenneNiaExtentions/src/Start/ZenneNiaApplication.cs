@@ -57,6 +57,7 @@ namespace ZenneNia.Extentions.Start
       AddButton<SprinklersOnVirtualGridCommand>(panel, "Sprinklers on\nvirtual grid");
       AddButton<PlanningOriginCommand>(panel, "Load planning\norigin");
       AddButton<SmartHangersCommand>(panel, "Hangers\ngrid");
+      AddButton<UpdateHangersCommand>(panel, "Update\nhangers");
       AddButton<InsertByCategoryCommand>(panel, "Insert by\ncategory rules");
       AddButton(panel, "ZenneNia.Extentions.VB.Start.InsertComponentsCommand", "Insert\ncomponents");
       AddButton(panel, "ZenneNia.Extentions.VB.Start.InsertElementsCommand", "Element\ntable");

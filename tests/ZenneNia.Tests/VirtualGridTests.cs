@@ -147,16 +147,29 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void AGridsNewElevationTypedInItsEditReachesItsMembersAndTheAddedOnes()
+    {
+      UIApplication application = PlaceGrid("Supply Diffuser");
+      Document document = application.ActiveUIDocument.Document;
+      application.ActiveUIDocument.Selection.SetElementIds(new[] { Members(document, BuiltInCategory.OST_DuctTerminal)[0].Id });
+      SetGridValues("Number_X", "3", "Diffuser_Elevation", "2400");
+      Assert.Equal(Result.Succeeded, Run(new VirtualGridEditCommand(), application));
+      List<FamilyInstance> members = Members(document, BuiltInCategory.OST_DuctTerminal);
+      Assert.Equal(6, members.Count);
+      Assert.All(members, m => Assert.Equal(2400 / 304.8, Location(m).Z, 6));
+    }
+
+    [Fact]
     public void FixturesPlacedOnAWallGridFollowTheCountsAlongTheWallFace()
     {
       UIApplication application = TestModel.Open("virtual-grid.xml", 811);
       Session.SetPickAnswers(new[] { 701 });
-      ChooseType("Supply Diffuser");
+      ChooseType("Wall Diffuser");
       SetGridValues("Number_X", "4", "Number_Y", "2");
       Assert.Equal(Result.Succeeded, Run(new VirtualGridOnWallCommand(), application));
       List<FamilyInstance> members = Members(application.ActiveUIDocument.Document, BuiltInCategory.OST_DuctTerminal);
-      // 4 by 2 cells on the space's face of wall 701 (y = 0): along its 20.66 ft length and up its
-      // 9 ft height, centred, their spacing rounded to 50 mm.
+      // 4 by 2 cells of the wall-hosted diffuser on the space's face of wall 701 (y = 0): along its
+      // 20.66 ft length and up its 9 ft height, centred, their spacing rounded to 50 mm.
       double round = 50 / 304.8, length = 20 + 2 * 0.328083989501312;
       double dx = Math.Round(length / 4 / round) * round, dz = Math.Round(4.5 / round) * round;
       Assert.Equal(8, members.Count);

@@ -130,9 +130,10 @@ Public Class InsertComponentsTests
     <Fact>
     Public Sub TheLineRuleSpacesTheDesksAlongTheWallAtTheRulesSideOffsetWithoutItsEnds()
         ' Five points along the west wall (0,0)-(0,20): with no start/end option the two at its ends
-        ' are dropped; each desk stands off the wall's line by the side offset and is hosted by it.
+        ' are dropped; each desk stands off the wall's line by the side offset, at the rule's
+        ' elevation (its "Elevation from Level", a level-based family), and is hosted by it.
         SaveRules(BuiltInCategory.OST_Walls, ElementInserRulesType.ElementsOnLine,
-                  New RulesConfigurationItem With {.RuleName = "Desks along the wall", .LayoutRule = LayoutRule.FixedNumber, .LayoutRuleValue = 5, .Offset = 0.5})
+                  New RulesConfigurationItem With {.RuleName = "Desks along the wall", .LayoutRule = LayoutRule.FixedNumber, .LayoutRuleValue = 5, .Offset = 0.5, .Elevation = 1.5})
 
         Dim document = Run(Sub(form)
                                AddDesk(form.ControlInsertElements)
@@ -144,6 +145,7 @@ Public Class InsertComponentsTests
         Assert.All(placed, Sub(d) Assert.Equal(701, d.Host.Id.IntegerValue))
         Assert.Equal({5.0, 10.0, 15.0}, placed.Select(Function(d) CType(d.Location, LocationPoint).Point).Select(Function(p)
                                                                                                                      Assert.Equal(0.5, p.X, 6)
+                                                                                                                     Assert.Equal(1.5, p.Z, 6)
                                                                                                                      Return Math.Round(p.Y, 6)
                                                                                                                  End Function).OrderBy(Function(y) y))
     End Sub
@@ -171,6 +173,30 @@ Public Class InsertComponentsTests
                            End Sub)
         Assert.Equal(634, document.GetElement(New ElementId(1101)).GetTypeId().IntegerValue)
         Assert.Equal(633, document.GetElement(New ElementId(1102)).GetTypeId().IntegerValue)
+    End Sub
+
+    <Fact>
+    Public Sub WindowsWithNoRecordedRadiatorGetANewOneOfTheTypeThatCoversTheirRoomsLoad()
+        SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.ElementsUnderWindowPower,
+                  New RulesConfigurationItem With {.RuleName = "Radiators by power", .LayoutRuleValue = 2, .Elevation = 0.5})
+
+        ' Nothing is recorded, so a radiator (a level-based family) is placed at each window, on
+        ' its wall at the rule's elevation: 2400 W under W1 (Office) and 1200 W under W2 (Meeting).
+        Dim document = Run(Sub(form)
+                               Dim category = form.ControlInsertElements.tvComponents.Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Mechanical Equipment")
+                               form.ControlInsertElements.InsertElementsControler.BeforeExpand(category)
+                               form.ControlInsertElements.InsertElementsControler.BeforeExpand(category.Nodes(0))
+                               form.ControlInsertElements.InsertElementsControler.AfterSelect(category.Nodes(0).Nodes(0))
+                               form.ControlInsertElements.buttonAddPlus1.PerformClick()
+                               form.ControlInsertElements.buttonInsert2Model.PerformClick()
+                               Assert.Equal("2", form.ControlInsertElements.labelInsertedElements.Text)
+                               form.buttonOK.PerformClick()
+                           End Sub)
+        Dim placed = New FilteredElementCollector(document).OfCategory(BuiltInCategory.OST_MechanicalEquipment).OfClass(GetType(FamilyInstance)).Cast(Of FamilyInstance)().Where(Function(r) r.Id.IntegerValue > 1201).ToDictionary(Function(r) r.Host.Id.IntegerValue)
+        Assert.Equal(634, placed(701).Symbol.Id.IntegerValue)
+        Assert.True(CType(placed(701).Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(0, 10, 0.5)))
+        Assert.Equal(633, placed(703).Symbol.Id.IntegerValue)
+        Assert.True(CType(placed(703).Location, LocationPoint).Point.IsAlmostEqualTo(New XYZ(30, 5, 0.5)))
     End Sub
 
     <Fact>

@@ -79,6 +79,21 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void CutOpeningsCutsADuctsCrossingWithTheDuctsWidthAndHeight()
+    {
+      // duct-through-wall.xml: the duct is 1 ft wide and 0.5 ft high (RBS_CURVE_WIDTH_PARAM, RBS_CURVE_HEIGHT_PARAM).
+      UIApplication application = TestModel.Open("duct-through-wall.xml");
+      OpenDialog.Answer<System.Windows.Forms.Form>(form => form.DialogResult = System.Windows.Forms.DialogResult.OK);
+
+      Assert.Equal(Result.Succeeded, CutOpeningsCommand.Cut(application, TestModel.Sample("duct-through-wall.html")));
+
+      FamilyInstance opening = Openings(application.ActiveUIDocument.Document).Single();
+      Assert.Equal(2001, opening.Host.Id.IntegerValue);
+      Assert.Equal(1, opening.get_Parameter("b").AsDouble(), 9);
+      Assert.Equal(0.5, opening.get_Parameter("h").AsDouble(), 9);
+    }
+
+    [Fact]
     public void AReportNamingElementsNotInTheModelIsRefusedWithItsMessage()
     {
       UIApplication application = TestModel.Open("pipe-through-wall.xml");

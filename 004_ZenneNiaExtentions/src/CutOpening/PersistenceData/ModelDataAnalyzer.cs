@@ -496,8 +496,9 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
         /// Picks the opening shape and sizes. An outer diameter means round: inner diameter or 0,
         /// with wall thickness (outer − inner) / 2. Example: 110 outer and 100 inner give 5.
         /// Without an outer diameter, a rectangle needs width, height and duct sheet thickness;
-        /// cable trays need only width and height, with thickness 0. Anything else leaves the shape
-        /// and sizes untouched.
+        /// cable trays and ducts need only width and height, with thickness 0. Dim1 takes the
+        /// height and Dim2 the width, as an imported opening's. Anything else leaves the shape and
+        /// sizes untouched.
         /// </summary>
         private void FillDimmensionsAndElementForm(ElementPair oElementPair)
         {
@@ -510,10 +511,10 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
 
                 if (!pipeOuterDiameter.HasValue)
                 {
-                    double? width = oElementPair.CuttingElement.oElement.GetParameterValue(BuiltInParameter.GENERIC_WIDTH) as double?;
-                    double? height = oElementPair.CuttingElement.oElement.GetParameterValue(BuiltInParameter.GENERIC_HEIGHT) as double?;
-                    // Cable-tray parameters are read only when both generic width and height are
-                    // missing.
+                    double? width = (oElementPair.CuttingElement.oElement.GetParameterValue(BuiltInParameter.GENERIC_WIDTH) ?? oElementPair.CuttingElement.oElement.GetParameterValue(BuiltInParameter.RBS_CURVE_WIDTH_PARAM)) as double?;
+                    double? height = (oElementPair.CuttingElement.oElement.GetParameterValue(BuiltInParameter.GENERIC_HEIGHT) ?? oElementPair.CuttingElement.oElement.GetParameterValue(BuiltInParameter.RBS_CURVE_HEIGHT_PARAM)) as double?;
+                    // Cable-tray parameters are read only when both generic (or duct) width and
+                    // height are missing.
                     if (width == null && height == null && oElementPair.CuttingElement.oElement is CableTray)
                     {
                         width = oElementPair.CuttingElement.oElement.GetParameterValue(BuiltInParameter.RBS_CABLETRAY_WIDTH_PARAM) as double?;
@@ -525,13 +526,13 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                     {
                         oElementPair.ElementForm = OpeningShape.Rectangle;
                         oElementPair.CurrentElementForm = oElementPair.ElementForm;
-                        oElementPair.Dimentions = new DimensionsInfo(width, height, thicknessFromDuct);
+                        oElementPair.Dimentions = new DimensionsInfo(height, width, thicknessFromDuct);
                     }
-                    else if (width.HasValue && height.HasValue && oElementPair.CuttingElement.oElement is CableTray)
+                    else if (width.HasValue && height.HasValue && (oElementPair.CuttingElement.oElement is CableTray || oElementPair.CuttingElement.oElement is Autodesk.Revit.DB.Mechanical.Duct))
                     {
                         oElementPair.ElementForm = OpeningShape.Rectangle;
                         oElementPair.CurrentElementForm = oElementPair.ElementForm;
-                        oElementPair.Dimentions = new DimensionsInfo(width, height, 0);
+                        oElementPair.Dimentions = new DimensionsInfo(height, width, 0);
 
                     }
                                         

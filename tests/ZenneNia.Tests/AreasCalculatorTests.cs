@@ -62,6 +62,16 @@ namespace ZenneNia.Tests
         .Invoke(form.dgData, new object[] { new DataGridViewCellEventArgs(cell.ColumnIndex, cell.RowIndex) });
     }
 
+    /// <summary>Picks an item of a rule's choice list in its cell's drop-down, as the user does.</summary>
+    private static void Choose(FormExtendedRuleParameters form, string name, string item)
+    {
+      form.dgData.CurrentCell = Row(form, name).Cells["Value"];
+      form.dgData.BeginEdit(true);
+      ComboBox list = (ComboBox)form.dgData.EditingControl;
+      list.SelectedIndex = list.FindStringExact(item);
+      form.dgData.EndEdit();
+    }
+
     /// <summary>Runs Area settings: the dialog's rules are changed by edit and kept with OK.</summary>
     private static void Configure(UIApplication application, Action<FormExtendedRuleParameters> edit = null)
     {
@@ -104,9 +114,11 @@ namespace ZenneNia.Tests
     public void ChangedRulesAreSavedAndGiveTheFloorElevationsOfTheNextRun()
     {
       UIApplication application = TestModel.Open("areas.xml");
+      Configure(application); // the first rules kept: both floor levels to Finished Floor Level
       Configure(application, form =>
       {
-        Row(form, "RoomParameter4FloorAltitudeRough").Cells["Value"].Value = "2"; // Rough Floor Level
+        Assert.Equal(true, Row(form, "IncludedDoors").Cells["Value"].Value); // the rule is on: its box shows ticked
+        Choose(form, "RoomParameter4FloorAltitudeRough", "Rough Floor Level");
         PickList(form, "FloorsMaterial", "Concrete");
       });
       string saved = File.ReadAllText(Path.Combine(folder, "_AreasCalculator5.xml"));

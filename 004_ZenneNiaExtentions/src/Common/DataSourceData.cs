@@ -225,6 +225,11 @@ namespace ZenneNia.Extentions.Common
         {
             try
             {
+                // A combo cell may hand back the picked item's display text (Mono): it stands for
+                // that item's value.
+                DataRow picked = DataSetUtilities.GetDataRow(DataTable, DisplayName, value);
+                if (picked != null)
+                    value = picked[ValueName].ToString();
                 System.Data.DataView dataView = DataSetUtilities.GetDataView(DataTable, this. ValueName, value);
                 if (dataView != null)
                 {

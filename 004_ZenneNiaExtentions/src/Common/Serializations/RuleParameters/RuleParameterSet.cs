@@ -126,7 +126,8 @@ namespace ZenneNia.Extentions.Common.Serializations.RuleParameters
         /// <summary>
         /// One row per parameter: Name, the RuleParameter itself, Caption and Value. With a
         /// document, unit values are shown from their internal value. A data source parameter
-        /// with no value yet shows its source's first value.
+        /// with no value yet shows its source's first value; a boolean one holds a bool for its
+        /// check box (a check box shows a bool as ticked or not, not the text "True").
         /// </summary>
         public DataTable ToDataTable(Document document)
         {
@@ -134,7 +135,7 @@ namespace ZenneNia.Extentions.Common.Serializations.RuleParameters
             table.Columns.Add("Name");
             table.Columns.Add("RuleParameter", typeof(RuleParameter));
             table.Columns.Add("Caption");
-            table.Columns.Add("Value");
+            table.Columns.Add("Value", typeof(object));
 
             foreach (RuleParameter parameter in RuleParameters)
             {
@@ -143,7 +144,9 @@ namespace ZenneNia.Extentions.Common.Serializations.RuleParameters
 
                 object value = parameter.ValueString;
                 if (string.IsNullOrEmpty(parameter.ValueString) && parameter.DataSource != null)
-                    value = parameter.DataSource.GetValue4Cell();
+                    value = parameter.DataSource.GetValue4Cell()?.ToString();
+                if (parameter.DataType == typeof(bool) && bool.TryParse(parameter.ValueString, out bool ticked))
+                    value = ticked;
 
                 table.Rows.Add(parameter.Name, parameter, parameter.Caption, value);
             }

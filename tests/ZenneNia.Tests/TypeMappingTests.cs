@@ -53,13 +53,16 @@ namespace ZenneNia.Tests
       Assert.Equal(601, pipeType.mappedTo.Single().Id);
 
       object shown = null;
+      object text = null;
       OpenDialog.Answer<MODIFY2_Mapping>(form =>
       {
         shown = PipeTypeRow(form).Cells[TypeMappingCommand.OpeningTypeColumn].Value;
+        text = PipeTypeRow(form).Cells[TypeMappingCommand.OpeningTypeColumn].FormattedValue;
         form.buttonCancel.PerformClick();
       });
       Assert.Equal(Result.Cancelled, Run(application));
       Assert.Equal(601, ((MappingElementInfo)shown).Id);
+      Assert.Equal("Opening Round : Opening Round", text); // the family and type, not the class name
     }
   }
 }

@@ -39,6 +39,14 @@ namespace ZenneNia.Extentions.MappingUtilities.Persistance
 
 
         /// <summary>
+        /// The family and type: what a combo cell holding this as its value shows under Mono.
+        /// </summary>
+        public override string ToString()
+        {
+            return FamilyAndType;
+        }
+
+        /// <summary>
         /// Returns the instance itself, so that it can be used as a bound member.
         /// </summary>
         public MappingElementInfo MappingElementInfoObject

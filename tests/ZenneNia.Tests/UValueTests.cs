@@ -67,6 +67,38 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void TheGroupingButtonOffersDocumentAndLevelAndGroupsByTheChoice()
+    {
+      UIApplication application = TestModel.Open("house.xml");
+      application.ActiveUIDocument.Selection.SetElementIds(new[] { new ElementId(701), new ElementId(902) });
+      string[] fields = null, groups = null;
+      OpenDialog.Answer<ModifyForm>(form =>
+      {
+        try
+        {
+          OpenDialog.Answer<FormConfgirueFilterModify2>(dialog =>
+          {
+            ElementFilterControlModify2 control = dialog.Controls.OfType<ElementFilterControlModify2>().Single();
+            fields = control.listViewFields.Items.Cast<ListViewItem>().Select(i => (string)i.Tag).ToArray();
+            control.listViewFields.Items.Cast<ListViewItem>().Single(i => (string)i.Tag == "Level").Checked = true;
+            ((Button)control.Controls.Find("buttonOK", true)[0]).PerformClick();
+          });
+          Browser(form).BidBrowser.buttonConfigureGrouping.PerformClick();
+          groups = Browser(form).BidBrowser.GroupFields.ToArray();
+        }
+        finally
+        {
+          Click(form, "buttonCancel");
+        }
+      });
+      string message = "";
+
+      Assert.Equal(Result.Cancelled, new UValueCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet()));
+      Assert.Equal(new[] { "Document", "Level" }, fields);
+      Assert.Equal(new[] { "Level" }, groups);
+    }
+
+    [Fact]
     public void WithNothingSelectedThePickedCategorysTypesAreShown()
     {
       UIApplication application = TestModel.Open("house.xml");

@@ -31,6 +31,22 @@ namespace ZenneNia.Extentions.UValue.ElementBrowserInh
                 groupStructural.Name = "Structural";
                 groupStructural.mlCode = "globalCaptionStructural";
                 ef.Groups.Add(groupStructural);
+                // Document and Level, as the base controller defines them: the grouping dialog
+                // (ElementFilterControlModify2) always lists these two first.
+                Field fieldDocument = new Field();
+                fieldDocument.Name = "Document";
+                fieldDocument.mlCode = "globalCaptionDocument";
+                fieldDocument.GroupCollection = new List<string>();
+                fieldDocument.GroupCollection.Add(groupArchitectural.Name);
+                fieldDocument.GroupCollection.Add(groupStructural.Name);
+                ef.Fields.Add(fieldDocument);
+                Field fieldLevel = new Field();
+                fieldLevel.Name = "Level";
+                fieldLevel.mlCode = "globalCaptionLevel";
+                fieldLevel.GroupCollection = new List<string>();
+                fieldLevel.GroupCollection.Add(groupArchitectural.Name);
+                fieldLevel.GroupCollection.Add(groupStructural.Name);
+                ef.Fields.Add(fieldLevel);
                 Field fieldCategory = new Field();
                 fieldCategory.Name = "Category";
                 fieldCategory.mlCode = "globalCaptionCategory";

@@ -220,6 +220,27 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void CopyValueIntoANumberColumnKeepsTheSourcesExactValueNotItsShownText()
+    {
+      UIApplication application = TestModel.Open("browser.xml", 911, 913);
+
+      Run(application, form =>
+      {
+        form.elementBrowser.AddToSelectedParameters("Sill Height");
+        form.elementBrowser.AddToSelectedParameters("Factor");
+        Select(form, "Sill Height", 911, 913);
+        Pick(GlobalConstantsBid.ColumnName_Parameter_Name, "Factor");
+        MenuItem(form, "menuItemCopyValue").PerformClick();
+        form.buttonOK.PerformClick();
+      });
+
+      // Factor is 2 ft and 3.5 ft, shown as 610 and 1067 mm.
+      Document document = application.ActiveUIDocument.Document;
+      Assert.Equal(2, document.GetElement(new ElementId(911)).get_Parameter(BuiltInParameter.INSTANCE_SILL_HEIGHT_PARAM).AsDouble(), 9);
+      Assert.Equal(3.5, document.GetElement(new ElementId(913)).get_Parameter(BuiltInParameter.INSTANCE_SILL_HEIGHT_PARAM).AsDouble(), 9);
+    }
+
+    [Fact]
     public void CalculateValueWritesTheFormulaInTheParametersDisplayUnits()
     {
       UIApplication application = TestModel.Open("browser.xml", 911, 913);

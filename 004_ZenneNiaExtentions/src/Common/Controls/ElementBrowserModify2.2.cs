@@ -194,8 +194,10 @@ namespace ZenneNia.Extentions.Common.Controls
                                         }
                                     }
                                     // The grid cell is updated directly so the table shows the new
-                                    // value before the refresh. A missing column throws and is
-                                    // ignored for that row.
+                                    // value before the refresh, without writing its shown (rounded)
+                                    // value back to the parameter set above. A missing column throws
+                                    // and is ignored for that row.
+                                    _writingCells = true;
                                     try
                                     {
                                         dataGridViewRow.Cells[selectedParameter.Definition.Name].Value = dataGridViewRow.Cells[tmpParameter].Value;
@@ -203,6 +205,7 @@ namespace ZenneNia.Extentions.Common.Controls
                                     catch
                                     {
                                     }
+                                    _writingCells = false;
                                 }
                             }
 

@@ -89,9 +89,9 @@ Public Class InsertComponentsTests
         Return uiDocument.Document
     End Function
 
-    ''' <summary>Selects the desk type in the components tree and moves it to the selected components.</summary>
-    Private Shared Sub AddDesk(ByVal control As InsertElementsControl)
-        Dim category = control.tvComponents.Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Furniture")
+    ''' <summary>Selects the first family type of the category in the components tree and moves it to the selected components.</summary>
+    Private Shared Sub AddFirstTypeOf(ByVal control As InsertElementsControl, ByVal categoryName As String)
+        Dim category = control.tvComponents.Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = categoryName)
         control.InsertElementsControler.BeforeExpand(category)
         Dim family = category.Nodes(0)
         control.InsertElementsControler.BeforeExpand(family)
@@ -113,7 +113,7 @@ Public Class InsertComponentsTests
         SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.LocationPoint)
 
         Dim document = Run(Sub(form)
-                               AddDesk(form.ControlInsertElements)
+                               AddFirstTypeOf(form.ControlInsertElements, "Furniture")
                                Assert.Equal("Desk at windows", RuleOf(form.ControlInsertElements).RuleName)
                                form.ControlInsertElements.buttonInsert2Model.PerformClick()
                                Assert.Equal("2", form.ControlInsertElements.labelInsertedElements.Text)
@@ -136,7 +136,7 @@ Public Class InsertComponentsTests
                   New RulesConfigurationItem With {.RuleName = "Desks along the wall", .LayoutRule = LayoutRule.FixedNumber, .LayoutRuleValue = 5, .Offset = 0.5, .Elevation = 1.5})
 
         Dim document = Run(Sub(form)
-                               AddDesk(form.ControlInsertElements)
+                               AddFirstTypeOf(form.ControlInsertElements, "Furniture")
                                form.ControlInsertElements.buttonInsert2Model.PerformClick()
                                form.buttonOK.PerformClick()
                            End Sub, {701})
@@ -163,11 +163,7 @@ Public Class InsertComponentsTests
                                Dim records = ZenneNia.Extentions.Calculate.Heating.InsertedRadiatorDataPersistence.Init(d, Nothing, True)
                                records.AddInsertedRadiatorData(d.GetElement(New ElementId(1101)), d.GetElement(New ElementId(1002)))
                                records.AddInsertedRadiatorData(d.GetElement(New ElementId(1102)), d.GetElement(New ElementId(1004)), True)
-                               Dim category = form.ControlInsertElements.tvComponents.Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Mechanical Equipment")
-                               form.ControlInsertElements.InsertElementsControler.BeforeExpand(category)
-                               form.ControlInsertElements.InsertElementsControler.BeforeExpand(category.Nodes(0))
-                               form.ControlInsertElements.InsertElementsControler.AfterSelect(category.Nodes(0).Nodes(0))
-                               form.ControlInsertElements.buttonAddPlus1.PerformClick()
+                               AddFirstTypeOf(form.ControlInsertElements, "Mechanical Equipment")
                                form.ControlInsertElements.buttonInsert2Model.PerformClick()
                                form.buttonOK.PerformClick()
                            End Sub)
@@ -183,11 +179,7 @@ Public Class InsertComponentsTests
         ' Nothing is recorded, so a radiator (a level-based family) is placed at each window, on
         ' its wall at the rule's elevation: 2400 W under W1 (Office) and 1200 W under W2 (Meeting).
         Dim document = Run(Sub(form)
-                               Dim category = form.ControlInsertElements.tvComponents.Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Mechanical Equipment")
-                               form.ControlInsertElements.InsertElementsControler.BeforeExpand(category)
-                               form.ControlInsertElements.InsertElementsControler.BeforeExpand(category.Nodes(0))
-                               form.ControlInsertElements.InsertElementsControler.AfterSelect(category.Nodes(0).Nodes(0))
-                               form.ControlInsertElements.buttonAddPlus1.PerformClick()
+                               AddFirstTypeOf(form.ControlInsertElements, "Mechanical Equipment")
                                form.ControlInsertElements.buttonInsert2Model.PerformClick()
                                Assert.Equal("2", form.ControlInsertElements.labelInsertedElements.Text)
                                form.buttonOK.PerformClick()
@@ -204,7 +196,7 @@ Public Class InsertComponentsTests
         SaveRules(BuiltInCategory.OST_Doors, ElementInserRulesType.LocationPoint)
 
         Dim document = Run(Sub(form)
-                               AddDesk(form.ControlInsertElements)
+                               AddFirstTypeOf(form.ControlInsertElements, "Furniture")
                                Assert.Equal(0, form.ControlInsertElements.dataGridViewSelectedComponents.Rows.Count)
                                form.ControlInsertElements.buttonInsert2Model.PerformClick()
                                form.buttonOK.PerformClick()
@@ -219,7 +211,7 @@ Public Class InsertComponentsTests
         ' (a) the desk's type is deleted from the model after it was chosen: the row is skipped.
         SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.LocationPoint)
         Dim document = Run(Sub(form)
-                               AddDesk(form.ControlInsertElements)
+                               AddFirstTypeOf(form.ControlInsertElements, "Furniture")
                                Dim d As Document = CType(form.dgElements.DataSource, System.Data.DataTable).Rows(0)("ElementObject").Document
                                d.Delete(New ElementId(622))
                                form.ControlInsertElements.buttonInsert2Model.PerformClick()
@@ -232,11 +224,7 @@ Public Class InsertComponentsTests
         SaveRules(BuiltInCategory.OST_Rooms, ElementInserRulesType.ElementsUnderWindowPower,
                   New RulesConfigurationItem With {.RuleName = "Radiators by power", .LayoutRuleValue = 2})
         document = Run(Sub(form)
-                           Dim category = form.ControlInsertElements.tvComponents.Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Mechanical Equipment")
-                           form.ControlInsertElements.InsertElementsControler.BeforeExpand(category)
-                           form.ControlInsertElements.InsertElementsControler.BeforeExpand(category.Nodes(0))
-                           form.ControlInsertElements.InsertElementsControler.AfterSelect(category.Nodes(0).Nodes(0))
-                           form.ControlInsertElements.buttonAddPlus1.PerformClick()
+                           AddFirstTypeOf(form.ControlInsertElements, "Mechanical Equipment")
                            form.ControlInsertElements.buttonInsert2Model.PerformClick()
                            Assert.Equal("0", form.ControlInsertElements.labelInsertedElements.Text)
                        End Sub, {801})
@@ -271,7 +259,7 @@ Public Class InsertComponentsTests
                 form.ControlInsertElements.buttonConfigureRules.PerformClick()
                 rulesTimer.Stop()
                 saved = ZenneNia.Extentions.VB.RulesConfiguration.Deserialize(ApplicationData.GetFileName("_RulesConfiguration.xml"))
-                AddDesk(form.ControlInsertElements)
+                AddFirstTypeOf(form.ControlInsertElements, "Furniture")
                 ruleName = RuleOf(form.ControlInsertElements).RuleName
             End Sub)
 

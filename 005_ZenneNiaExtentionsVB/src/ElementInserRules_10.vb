@@ -99,7 +99,7 @@ Partial Public Class ElementInserRules
                 ' +X, (1,0,0) x (0,0,1) = (0,-1,0).
                 Dim vectorCurve2 As XYZ = vectorCurve.CrossProduct(New XYZ(0, 0, 1)).Normalize
 
-                Dim listOfInsertionPoints As List(Of XYZ) = GetPointsOnLineByRuleParameters(oElement, el, linearSpacingAPI, SEExtension_int, IsCount, count, Offset_api, justificationEnm)
+                Dim listOfInsertionPoints As List(Of XYZ) = GetPointsOnLineByRuleParameters(oElement, el, SEExtension_int, SEExtension_int, IsCount, count, linearSpacingAPI, justificationEnm)
 
                 If listOfInsertionPoints Is Nothing = True Then Continue For
 

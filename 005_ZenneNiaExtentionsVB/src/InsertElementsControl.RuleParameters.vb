@@ -13,6 +13,8 @@ Partial Public Class InsertElementsControl
         If item Is Nothing Then Return
         Dim parameterSet = InsertElementsControler.GetParameterSetFromRulesConfiguration(item)
         If parameterSet Is Nothing Then Return
+        ' A set read back from the rule's saved changes has its data types as text only.
+        parameterSet.RuleParameters.ForEach(Sub(p) p.SetDataType())
         Using form As New FormRuleParameters(parameterSet)
             AddHandler form.Shown, AddressOf FormRuleParameters_Shown
             AddHandler form.dgData.CellValueChanged, AddressOf InsertElementsControler.FormRuleParameters_CellValueChanged

@@ -147,8 +147,9 @@ Friend Class UserControlRuleParameters
             If Not String.IsNullOrWhiteSpace(Me.ParameterSet.RuleParameters(r).ToolTipDescription) Then
                 For Each Cell As DataGridViewCell In Me.dgData.Rows(r).Cells
                     ' Tooltips are attached only to the visible Caption cell. Parameters whose
-                    ' names are not listed below get text without a footer image.
-                    If Cell.OwningColumn.Visible And Cell.OwningColumn.Name = "Caption" Then
+                    ' names are not listed below get text without a footer image. Mono's grid
+                    ' keeps a replaced cell at the row's end, with no column.
+                    If Cell.OwningColumn IsNot Nothing AndAlso Cell.OwningColumn.Visible AndAlso Cell.OwningColumn.Name = "Caption" Then
 
                         If GlobalConstantsIE.IsSmartHangers Then
                             Dim SuperToolTipInfoWrapper1 As New SuperToolTipInfoWrapper()

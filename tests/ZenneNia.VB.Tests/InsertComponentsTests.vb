@@ -151,6 +151,52 @@ Public Class InsertComponentsTests
     End Sub
 
     <Fact>
+    Public Sub TheLineRuleWithAFixedDistancePlacesTheDesksAtTheSpacing()
+        ' Every 4 ft along the west wall (0,0)-(0,20), its two end points dropped.
+        SaveRules(BuiltInCategory.OST_Walls, ElementInserRulesType.ElementsOnLineOffset,
+                  New RulesConfigurationItem With {.RuleName = "Desks along the wall", .LayoutRule = LayoutRule.FixedDistance, .LayoutRuleValue = 4})
+
+        Dim document = Run(Sub(form)
+                               AddFirstTypeOf(form.ControlInsertElements, "Furniture")
+                               form.ControlInsertElements.buttonInsert2Model.PerformClick()
+                               form.buttonOK.PerformClick()
+                           End Sub, {701})
+
+        Assert.Equal({4.0, 8.0, 12.0, 16.0}, Desks(document).Select(Function(d) Math.Round(CType(d.Location, LocationPoint).Point.Y, 6)).OrderBy(Function(y) y))
+    End Sub
+
+    <Fact>
+    Public Sub ADoubleClickOnAChosenComponentOpensItsRuleParametersAndOKBringsAChangedValueBack()
+        SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.LocationPoint, New RulesConfigurationItem With {.RuleName = "Desk at windows", .Elevation = 1})
+        Dim shown As Object = Nothing, kept As Object = Nothing
+
+        Run(Sub(form)
+                Dim control = form.ControlInsertElements
+                AddFirstTypeOf(control, "Furniture")
+                Dim dialogTimer As New Timer With {.Interval = 100}
+                AddHandler dialogTimer.Tick,
+                    Sub()
+                        Dim dialog = System.Windows.Forms.Application.OpenForms.OfType(Of FormRuleParameters)().FirstOrDefault(Function(f) f.Visible)
+                        If dialog Is Nothing Then Return
+                        dialogTimer.Stop()
+                        Dim row = dialog.dgData.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("Name").Value) = "Elevation")
+                        shown = row.Cells("Value").Value
+                        row.Cells("Value").Value = "2.5"
+                        dialog.buttonOK.PerformClick()
+                    End Sub
+                dialogTimer.Start()
+                ' Leaving the embedded grid keeps its values as the rule's changes, read back from their file.
+                GetType(Control).GetMethod("OnValidating", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control.userControlRuleParametersData.dgData, {New System.ComponentModel.CancelEventArgs()})
+                GetType(DataGridView).GetMethod("OnCellDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control.dataGridViewSelectedComponents, {New DataGridViewCellEventArgs(0, 0)})
+                dialogTimer.Stop()
+                kept = control.userControlRuleParametersData.dgData.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("Name").Value) = "Elevation").Cells("Value").Value
+            End Sub)
+
+        Assert.Equal("1", CStr(shown))
+        Assert.Equal("2.5", CStr(kept))
+    End Sub
+
+    <Fact>
     Public Sub RadiatorsUnderTheWindowsTakeTheTypeThatCoversTheirRoomsLoad()
         SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.ElementsUnderWindowPower,
                   New RulesConfigurationItem With {.RuleName = "Radiators by power", .LayoutRuleValue = 2})

@@ -179,7 +179,9 @@ namespace ZenneNia.Extentions.InsertElements.InsertElements
 
                 // Used when the component has no stored rule or its stored Guid is no longer in
                 // the table; an empty rules table throws here and is only logged.
-                _dataGridViewRules.CurrentCell = _dataGridViewRules.Rows[ 0 ].Cells[ "Name" ];
+                // Mono's grid raises SelectionChanged again when its current cell is set to itself.
+                if( _dataGridViewRules.CurrentCell != _dataGridViewRules.Rows[ 0 ].Cells[ "Name" ] )
+                    _dataGridViewRules.CurrentCell = _dataGridViewRules.Rows[ 0 ].Cells[ "Name" ];
                 var newGuid = (Guid)_dataGridViewRules.CurrentCell.OwningRow.Cells[ "Id" ].Value;
 
                 RulesSelection[ rowId ] = newGuid;

@@ -118,24 +118,10 @@ Friend Class FormElementParameters : Implements F1Help
         Me._availableParameters = Me._data.Tables("ParametersList")
         Me._availableParameters.Columns.Add("TypeMl")
         Me.dgAvailableParameters.DataSource = Me._availableParameters
-        Me.dgAvailableParameters.Columns("ParameterGroup").Visible = False
 
         Me._selectedParameters = Me._data.Tables("SelectedParameters")
         Me._selectedParameters.Columns.Add("TypeMl")
         Me.dgSelectedParameters.DataSource = Me._selectedParameters
-        Me.dgSelectedParameters.Columns("ParameterGroup").Visible = False
-
-        Me.dgAvailableParameters.Columns("Description").HeaderText = "Group"
-        Me.dgAvailableParameters.Columns("ParameterType").HeaderText = "Type"
-
-        Me.dgSelectedParameters.Columns("Description").HeaderText = "Group"
-        Me.dgSelectedParameters.Columns("ParameterType").HeaderText = "Type"
-
-        'disable of sorting only for selected parameter
-        Me.dgSelectedParameters.Columns("Name").SortMode = System.Windows.Forms.DataGridViewColumnSortMode.NotSortable
-        Me.dgSelectedParameters.Columns("ParameterGroup").SortMode = System.Windows.Forms.DataGridViewColumnSortMode.NotSortable
-        Me.dgSelectedParameters.Columns("Description").SortMode = System.Windows.Forms.DataGridViewColumnSortMode.NotSortable
-        Me.dgSelectedParameters.Columns("ParameterType").SortMode = System.Windows.Forms.DataGridViewColumnSortMode.NotSortable
 
     End Sub
 
@@ -145,27 +131,31 @@ Friend Class FormElementParameters : Implements F1Help
         ' The available list translates only Instance and Type. System rows are only ever created
         ' in the selected list.
         MyDataSet.TranslateColumnValues(Me._availableParameters, "label", New String() {"Instance", "Type"}, "ParameterType", "TypeMl")
-        Me.dgAvailableParameters.Columns("Name").HeaderText = Mui.Localization.GetString("labelName")
-        Me.dgAvailableParameters.Columns("Description").HeaderText = Mui.Localization.GetString("labelGroup")
-        Me.dgAvailableParameters.Columns("TypeMl").HeaderText = Mui.Localization.GetString("labelType")
-        Me.dgAvailableParameters.Columns("ParameterType").Visible = False
-        Me.dgAvailableParameters.Columns("ParameterGroup").Visible = False
-        Me.dgAvailableParameters.Columns("ParameterGroupEnum").Visible = False
-        Me.dgAvailableParameters.Columns("DisplayUnitType").Visible = False
-        Me.dgAvailableParameters.Columns("StorageType").Visible = False
-        Me.dgAvailableParameters.Columns("IsReadOnly").Visible = False
-
-
         MyDataSet.TranslateColumnValues(Me._selectedParameters, "label", New String() {"Instance", "Type", "System"}, "ParameterType", "TypeMl")
-        Me.dgSelectedParameters.Columns("Name").HeaderText = Mui.Localization.GetString("labelName")
-        Me.dgSelectedParameters.Columns("Description").HeaderText = Mui.Localization.GetString("labelGroup")
-        Me.dgSelectedParameters.Columns("TypeMl").HeaderText = Mui.Localization.GetString("labelType")
-        Me.dgSelectedParameters.Columns("ParameterType").Visible = False
-        Me.dgSelectedParameters.Columns("ParameterGroup").Visible = False
-        Me.dgSelectedParameters.Columns("ParameterGroupEnum").Visible = False
-        Me.dgSelectedParameters.Columns("DisplayUnitType").Visible = False
-        Me.dgSelectedParameters.Columns("StorageType").Visible = False
-        Me.dgSelectedParameters.Columns("IsReadOnly").Visible = False
+    End Sub
+
+    ''' <summary>
+    ''' Sets a grid's columns up after each binding: the grid also makes its columns anew once it is shown.
+    ''' </summary>
+    Private Sub dgParameters_DataBindingComplete(ByVal sender As Object, ByVal e As DataGridViewBindingCompleteEventArgs) Handles dgAvailableParameters.DataBindingComplete, dgSelectedParameters.DataBindingComplete
+        Dim grid As DataGridView = CType(sender, DataGridView)
+        grid.Columns("Name").HeaderText = Mui.Localization.GetString("labelName")
+        grid.Columns("Description").HeaderText = Mui.Localization.GetString("labelGroup")
+        grid.Columns("TypeMl").HeaderText = Mui.Localization.GetString("labelType")
+        grid.Columns("ParameterType").Visible = False
+        grid.Columns("ParameterGroup").Visible = False
+        grid.Columns("ParameterGroupEnum").Visible = False
+        grid.Columns("DisplayUnitType").Visible = False
+        grid.Columns("StorageType").Visible = False
+        grid.Columns("IsReadOnly").Visible = False
+
+        'disable of sorting only for selected parameter
+        If grid Is Me.dgSelectedParameters Then
+            grid.Columns("Name").SortMode = System.Windows.Forms.DataGridViewColumnSortMode.NotSortable
+            grid.Columns("ParameterGroup").SortMode = System.Windows.Forms.DataGridViewColumnSortMode.NotSortable
+            grid.Columns("Description").SortMode = System.Windows.Forms.DataGridViewColumnSortMode.NotSortable
+            grid.Columns("ParameterType").SortMode = System.Windows.Forms.DataGridViewColumnSortMode.NotSortable
+        End If
     End Sub
 
 #End Region

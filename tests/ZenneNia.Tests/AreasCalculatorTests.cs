@@ -139,6 +139,23 @@ namespace ZenneNia.Tests
     }
 
     [Fact]
+    public void TheRulesGridHidesItsNameColumnsAndItsChoiceListsShowTheChosenName()
+    {
+      UIApplication application = TestModel.Open("areas.xml");
+      bool[] shown = null;
+      object rough = null;
+      Configure(application, form =>
+      {
+        shown = new[] { form.dgData.Columns["Name"].Visible, form.dgData.Columns["RuleParameter"].Visible };
+        rough = Row(form, "RoomParameter4FloorAltitudeRough").Cells["Value"].FormattedValue;
+      });
+
+      Assert.Equal(new[] { false, false }, shown);
+      // The default rough floor level is the first room parameter, kept by its index.
+      Assert.Equal("Finished Floor Level", rough);
+    }
+
+    [Fact]
     public void AnOpeningToAnExcludedRoomCountsForTheOtherRoomAndTheExcludedRoomGetsNone()
     {
       UIApplication application = TestModel.Open("areas.xml");

@@ -70,11 +70,13 @@ Public Class ElementTableTests
     Public Sub AParameterAddedInSelectParametersBecomesAColumnOfTheTable()
         Dim application = TestModel.Open("house.xml", 901)
         Dim sillHeight As Boolean = False
+        Dim groupShown As Boolean = True
         TestModel.Answer("FormElementsBidInsert",
             Sub(table)
                 TestModel.Answer("FormElementParameters",
                     Sub(parameters)
                         Dim available = TestModel.Find(Of DataGridView)(parameters, "dgAvailableParameters")
+                        groupShown = available.Columns("ParameterGroup").Visible OrElse TestModel.Find(Of DataGridView)(parameters, "dgSelectedParameters").Columns("ParameterGroup").Visible
                         available.ClearSelection()
                         available.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("Name").Value) = "Sill Height").Selected = True
                         TestModel.Find(Of Button)(parameters, "buttonAddPlus1").PerformClick()
@@ -93,6 +95,7 @@ Public Class ElementTableTests
         TestModel.CheckAnswers()
         Assert.Equal(Result.Cancelled, result)
         Assert.True(sillHeight)
+        Assert.False(groupShown)
     End Sub
 
     <Fact>

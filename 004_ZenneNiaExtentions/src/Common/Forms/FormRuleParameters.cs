@@ -60,6 +60,8 @@ namespace ZenneNia.Extentions.Common.Forms
             buttonOK.Click += gOK_Click;
             buttonCancel.Click += gCancel_Click;
             dgData.CellValueChanged += dgData_CellValueChanged;
+            dgData.DataBindingComplete += dgData_DataBindingComplete;
+            dgData.CellFormatting += dgData_CellFormatting;
             Load += fRuleParameters_Load;
 
             ClientSize = new Size(360, 268);
@@ -78,6 +80,14 @@ namespace ZenneNia.Extentions.Common.Forms
             ParameterSet = parameterSet;
             _data = ParameterSet.ToDataTable(_document);
             dgData.DataSource = _data;
+            SetMultilanguage();
+        }
+
+        /// <summary>
+        /// Sets the columns up after each binding: the grid also makes its columns anew once it is shown.
+        /// </summary>
+        private void dgData_DataBindingComplete(object sender, DataGridViewBindingCompleteEventArgs e)
+        {
             dgData.Columns["Name"].Visible = false;
             dgData.Columns["RuleParameter"].Visible = false;
             dgData.Columns["Caption"].ReadOnly = true;
@@ -87,7 +97,8 @@ namespace ZenneNia.Extentions.Common.Forms
                 dgData.Columns["Caption"].Width = ParameterSet.CaptionWidth;
             if (ParameterSet.ValueWidth > 10)
                 dgData.Columns["Value"].Width = ParameterSet.ValueWidth;
-            SetMultilanguage();
+            dgData.Columns["Caption"].HeaderText = Localization.GetString("labelCaption");
+            dgData.Columns["Value"].HeaderText = Localization.GetString("labelValue");
         }
 
         /// <summary>Takes the grid's values into the set.</summary>
@@ -100,8 +111,6 @@ namespace ZenneNia.Extentions.Common.Forms
         private void SetMultilanguage()
         {
             Text = Localization.GetString("labelRuleParameters");
-            dgData.Columns["Caption"].HeaderText = Localization.GetString("labelCaption");
-            dgData.Columns["Value"].HeaderText = Localization.GetString("labelValue");
         }
 
         /// <summary>
@@ -167,6 +176,22 @@ namespace ZenneNia.Extentions.Common.Forms
 
         protected virtual void dgData_CellValueChanged(object sender, DataGridViewCellEventArgs e)
         {
+        }
+
+        /// <summary>A choice list shows its item's name: Mono's combo cell shows the stored value itself.</summary>
+        private void dgData_CellFormatting(object sender, DataGridViewCellFormattingEventArgs e)
+        {
+            DataGridViewComboBoxCell cell = e.RowIndex < 0 ? null : dgData.Rows[e.RowIndex].Cells[e.ColumnIndex] as DataGridViewComboBoxCell;
+            if (cell == null || cell.DataSource == null)
+                return;
+            foreach (DataRowView item in cell.Items)
+            {
+                if (Convert.ToString(item[cell.ValueMember]) == Convert.ToString(e.Value))
+                {
+                    e.Value = Convert.ToString(item[cell.DisplayMember]);
+                    e.FormattingApplied = true;
+                }
+            }
         }
 
         public void OpenHelp(object sender, HelpEventArgs hlpevent)

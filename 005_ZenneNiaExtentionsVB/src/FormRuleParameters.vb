@@ -56,22 +56,8 @@ Partial Friend Class FormRuleParameters
         ' makes the Columns lookups below fail.
         _data = ParameterSet.ToDataTable(Nothing)
         dgData.DataSource = _data
-        dgData.Columns("Name").Visible = False
-        dgData.Columns("Name").ReadOnly = True
-        dgData.Columns("RuleParameter").Visible = False
-        dgData.Columns("RuleParameter").ReadOnly = True
-        dgData.Columns("Caption").ReadOnly = True
-        dgData.Columns("Value").ReadOnly = False
 
         dgData.ColumnHeadersVisible = columnHeadersVisible
-        ' Widths of 10 or less count as unset, so the designer width stays, e.g. CaptionWidth 0.
-        If ParameterSet.CaptionWidth > 10 Then
-            dgData.Columns("Caption").Width = ParameterSet.CaptionWidth
-        End If
-
-        If ParameterSet.ValueWidth > 10 Then
-            dgData.Columns("Value").Width = ParameterSet.ValueWidth
-        End If
 
         SetMultilanguage()
         ' Applied after SetMultilanguage, which would otherwise overwrite the caller's title.
@@ -89,11 +75,32 @@ Partial Friend Class FormRuleParameters
         Try
             ' Errors are swallowed, so missing strings leave the designer texts.
             Me.Text = Localization.GetString("labelRuleParameters")
-            dgData.Columns("Caption").HeaderText = Localization.GetString("labelCaption")
-            dgData.Columns("Value").HeaderText = Localization.GetString("labelValue")
         Catch ex As Exception
 
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Sets the columns up after each binding: the grid also makes its columns anew once it is shown.
+    ''' </summary>
+    Private Sub dgData_DataBindingComplete(sender As Object, e As DataGridViewBindingCompleteEventArgs) Handles dgData.DataBindingComplete
+        dgData.Columns("Name").Visible = False
+        dgData.Columns("Name").ReadOnly = True
+        dgData.Columns("RuleParameter").Visible = False
+        dgData.Columns("RuleParameter").ReadOnly = True
+        dgData.Columns("Caption").ReadOnly = True
+        dgData.Columns("Value").ReadOnly = False
+
+        ' Widths of 10 or less count as unset, so the designer width stays, e.g. CaptionWidth 0.
+        If ParameterSet.CaptionWidth > 10 Then
+            dgData.Columns("Caption").Width = ParameterSet.CaptionWidth
+        End If
+
+        If ParameterSet.ValueWidth > 10 Then
+            dgData.Columns("Value").Width = ParameterSet.ValueWidth
+        End If
+        dgData.Columns("Caption").HeaderText = Localization.GetString("labelCaption")
+        dgData.Columns("Value").HeaderText = Localization.GetString("labelValue")
     End Sub
 
     Private Sub gCancel_Click(sender As Object, e As EventArgs) Handles buttonCancel.Click

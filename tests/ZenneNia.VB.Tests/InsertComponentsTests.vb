@@ -168,7 +168,7 @@ Public Class InsertComponentsTests
     <Fact>
     Public Sub ADoubleClickOnAChosenComponentOpensItsRuleParametersAndOKBringsAChangedValueBack()
         SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.LocationPoint, New RulesConfigurationItem With {.RuleName = "Desk at windows", .Elevation = 1})
-        Dim shown As Object = Nothing, kept As Object = Nothing
+        Dim shown As Object = Nothing, kept As Object = Nothing, columnShown As Boolean = True
 
         Run(Sub(form)
                 Dim control = form.ControlInsertElements
@@ -181,6 +181,7 @@ Public Class InsertComponentsTests
                         dialogTimer.Stop()
                         Dim row = dialog.dgData.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("Name").Value) = "Elevation")
                         shown = row.Cells("Value").Value
+                        columnShown = dialog.dgData.Columns("RuleParameter").Visible
                         row.Cells("Value").Value = "2.5"
                         dialog.buttonOK.PerformClick()
                     End Sub
@@ -193,6 +194,7 @@ Public Class InsertComponentsTests
             End Sub)
 
         Assert.Equal("1", CStr(shown))
+        Assert.False(columnShown)
         Assert.Equal("2.5", CStr(kept))
     End Sub
 

@@ -173,26 +173,22 @@ Public Class InsertComponentsTests
         Run(Sub(form)
                 Dim control = form.ControlInsertElements
                 AddFirstTypeOf(control, "Furniture")
-                Dim dialogTimer As New Timer With {.Interval = 100}
-                AddHandler dialogTimer.Tick,
-                    Sub()
-                        Dim dialog = System.Windows.Forms.Application.OpenForms.OfType(Of FormRuleParameters)().FirstOrDefault(Function(f) f.Visible)
-                        If dialog Is Nothing Then Return
-                        dialogTimer.Stop()
+                TestModel.Answer("FormRuleParameters",
+                    Sub(answered)
+                        Dim dialog = CType(answered, FormRuleParameters)
                         Dim row = dialog.dgData.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("Name").Value) = "Elevation")
                         shown = row.Cells("Value").Value
                         columnShown = dialog.dgData.Columns("RuleParameter").Visible
                         row.Cells("Value").Value = "2.5"
                         dialog.buttonOK.PerformClick()
-                    End Sub
-                dialogTimer.Start()
+                    End Sub)
                 ' Leaving the embedded grid keeps its values as the rule's changes, read back from their file.
                 GetType(Control).GetMethod("OnValidating", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control.userControlRuleParametersData.dgData, {New System.ComponentModel.CancelEventArgs()})
                 GetType(DataGridView).GetMethod("OnCellDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(control.dataGridViewSelectedComponents, {New DataGridViewCellEventArgs(0, 0)})
-                dialogTimer.Stop()
                 kept = control.userControlRuleParametersData.dgData.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("Name").Value) = "Elevation").Cells("Value").Value
             End Sub)
 
+        TestModel.CheckAnswers()
         Assert.Equal("1", CStr(shown))
         Assert.False(columnShown)
         Assert.Equal("2.5", CStr(kept))
@@ -288,28 +284,19 @@ Public Class InsertComponentsTests
         Dim ruleName As Object = Nothing
 
         Run(Sub(form)
-                Dim rulesTimer As New Timer With {.Interval = 100}
-                AddHandler rulesTimer.Tick,
-                    Sub()
-                        Dim rulesForm = System.Windows.Forms.Application.OpenForms.OfType(Of ConfigureRulesForm)().FirstOrDefault(Function(f) f.Visible)
-                        If rulesForm Is Nothing Then Return
-                        rulesTimer.Stop()
-                        Try
-                            Dim grid = rulesForm.ucConfigureRules.dgData
-                            grid.Rows(0).Cells("RuleName").Value = "Desk by window"
-                            grid.Rows(0).Cells("Elevation").Value = 0.75
-                            rulesForm.buttonSave.PerformClick()
-                        Finally
-                            rulesForm.Close()
-                        End Try
-                    End Sub
-                rulesTimer.Start()
+                TestModel.Answer("ConfigureRulesForm",
+                    Sub(rulesForm)
+                        Dim grid = CType(rulesForm, ConfigureRulesForm).ucConfigureRules.dgData
+                        grid.Rows(0).Cells("RuleName").Value = "Desk by window"
+                        grid.Rows(0).Cells("Elevation").Value = 0.75
+                        CType(rulesForm, ConfigureRulesForm).buttonSave.PerformClick()
+                    End Sub)
                 form.ControlInsertElements.buttonConfigureRules.PerformClick()
-                rulesTimer.Stop()
                 saved = ZenneNia.Extentions.VB.RulesConfiguration.Deserialize(ApplicationData.GetFileName("_RulesConfiguration.xml"))
                 AddFirstTypeOf(form.ControlInsertElements, "Furniture")
                 ruleName = RuleOf(form.ControlInsertElements).RuleName
             End Sub)
+        TestModel.CheckAnswers()
 
         Dim item = saved.Items.Single()
         Assert.Equal("Desk by window", item.RuleName)

@@ -35,6 +35,7 @@ Class ConfigureRulesControl
         If Not DesignMode Then
             Tallenex.Mui.Localization.SetControlsText(Me)
         End If
+        TelveTor.Utilities.DgvUtils.SetComboBoxCellMembers(dgData)
 
     End Sub
 

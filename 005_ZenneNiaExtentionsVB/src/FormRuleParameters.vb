@@ -40,6 +40,7 @@ Partial Friend Class FormRuleParameters
         If Me.DesignMode Then Exit Sub
         Localization.SetControlsText(Me)
         AddHandler HelpRequested, AddressOf OpenHelp
+        TelveTor.Utilities.DgvUtils.SetComboBoxCellMembers(dgData)
     End Sub
     Public Sub New(ByVal oParameterSet As RuleParameterSet, _
                    Optional ByVal formText As String = Nothing, _

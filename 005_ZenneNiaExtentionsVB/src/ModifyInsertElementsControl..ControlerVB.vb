@@ -1519,6 +1519,7 @@ Public Class InsertElementsControler
     AddHandler Me._ruleParametersData.dgData.CellValueChanged, AddressOf FormRuleParameters_CellValueChanged
     AddHandler _ruleParametersData.dgData.CellClick, AddressOf DgvUtils.DataGridViewComboBox_CellClick
     AddHandler Me._ruleParametersData.dgData.CurrentCellDirtyStateChanged, AddressOf DgvUtils.DataGridViewComboBox_CurrentCellDirtyStateChanged
+    DgvUtils.SetComboBoxCellMembers(Me._ruleParametersData.dgData)
     AddHandler Me._ruleParametersData.dgData.CellFormatting, AddressOf FormRuleParameters_CellFormatting
 
     SetControls1()

@@ -1,5 +1,7 @@
 using System;
+using System.Collections;
 using System.Collections.Generic;
+using System.ComponentModel;
 using System.Linq;
 using System.Windows.Forms;
 
@@ -92,6 +94,93 @@ namespace TelveTor.Utilities
             var dataGridView = sender as DataGridView;
             if (dataGridView != null && dataGridView.IsCurrentCellDirty && dataGridView.CurrentCell is DataGridViewComboBoxCell)
                 dataGridView.CommitEdit(DataGridViewDataErrorContexts.Commit);
+        }
+
+        /// <summary>
+        /// Lets the grid's combo box cells that take their items from a data source show the item's
+        /// name, open their list at their item and keep the item's key. Mono's grid shows a cell's
+        /// value as it is, opens the list at the first item and commits the item's name; under .NET
+        /// the cells already do this and the handlers leave them alone. Mono's grid also binds anew,
+        /// and moves its current cell, when its form first makes a binding context, which a combo
+        /// box cell's list does as it opens; the context is made once the grid is shown instead.
+        /// </summary>
+        public static void SetComboBoxCellMembers(DataGridView dataGridView)
+        {
+            dataGridView.HandleCreated += (sender, e) => { var bindingContext = dataGridView.BindingContext; };
+            dataGridView.CellFormatting += DataGridViewComboBox_CellFormatting;
+            dataGridView.EditingControlShowing += DataGridViewComboBox_EditingControlShowing;
+            dataGridView.CellValueChanged += DataGridViewComboBox_CellValueChanged;
+        }
+
+        /// <summary>
+        /// Shows the name of a combo box cell's item.
+        /// </summary>
+        public static void DataGridViewComboBox_CellFormatting(object sender, DataGridViewCellFormattingEventArgs e)
+        {
+            var cell = ComboBoxCell(sender, e.RowIndex, e.ColumnIndex);
+            object item = ComboBoxItem(cell, cell?.ValueMember, e.Value);
+            if (item == null)
+                return;
+            e.Value = Convert.ToString(Member(item, cell.DisplayMember));
+            e.FormattingApplied = true;
+        }
+
+        /// <summary>
+        /// Opens the list at the cell's item. Mono's grid parses the committed name as the value's
+        /// type, so there a value that is not text is edited as its text: a commit's name becomes
+        /// the key again in CellValueChanged, and a cancelled edit gets its value back.
+        /// </summary>
+        public static void DataGridViewComboBox_EditingControlShowing(object sender, DataGridViewEditingControlShowingEventArgs e)
+        {
+            var comboBox = e.Control as ComboBox;
+            var cell = ((DataGridView)sender).CurrentCell as DataGridViewComboBoxCell;
+            object value = cell?.Value;
+            if (comboBox == null || ComboBoxItem(cell, cell.ValueMember, value) == null)
+                return;
+            if (Type.GetType("Mono.Runtime") != null && !(value is string))
+            {
+                cell.Value = Convert.ToString(value);
+                comboBox.Disposed += (o, args) => { if (cell.Value is string && ComboBoxItem(cell, cell.ValueMember, cell.Value) != null) cell.Value = value; };
+            }
+            if (Convert.ToString(comboBox.SelectedValue) != Convert.ToString(value))
+                comboBox.SelectedValue = value;
+        }
+
+        /// <summary>
+        /// Gives a combo box cell that took its item's name the item's key.
+        /// </summary>
+        public static void DataGridViewComboBox_CellValueChanged(object sender, DataGridViewCellEventArgs e)
+        {
+            var cell = ComboBoxCell(sender, e.RowIndex, e.ColumnIndex);
+            if (cell == null || ComboBoxItem(cell, cell.ValueMember, cell.Value) != null)
+                return;
+            object item = ComboBoxItem(cell, cell.DisplayMember, cell.Value);
+            if (item != null)
+                cell.Value = Member(item, cell.ValueMember);
+        }
+
+        private static DataGridViewComboBoxCell ComboBoxCell(object sender, int rowIndex, int columnIndex)
+        {
+            var dataGridView = sender as DataGridView;
+            if (dataGridView == null || rowIndex < 0 || columnIndex < 0)
+                return null;
+            return dataGridView.Rows[rowIndex].Cells[columnIndex] as DataGridViewComboBoxCell;
+        }
+
+        /// <summary>
+        /// The item of the cell's data source whose member reads as the value, or null.
+        /// </summary>
+        private static object ComboBoxItem(DataGridViewComboBoxCell cell, string member, object value)
+        {
+            if (cell == null || cell.DataSource == null || string.IsNullOrEmpty(member) || value == null)
+                return null;
+            var items = cell.DataSource is IListSource ? ((IListSource)cell.DataSource).GetList() : (IList)cell.DataSource;
+            return items.Cast<object>().FirstOrDefault(item => Convert.ToString(Member(item, member)) == Convert.ToString(value));
+        }
+
+        private static object Member(object item, string member)
+        {
+            return TypeDescriptor.GetProperties(item)[member]?.GetValue(item);
         }
 
         /// <summary>

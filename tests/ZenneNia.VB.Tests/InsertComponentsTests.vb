@@ -31,12 +31,12 @@ Public Class InsertComponentsTests
     End Sub
 
     ''' <summary>The per-user rules file with one rule for the desk (a point-based family).</summary>
-    Private Shared Sub SaveRules(ByVal relatedCategory As BuiltInCategory, ByVal rule As ElementInserRulesType, Optional ByVal item As RulesConfigurationItem = Nothing)
+    Private Shared Sub SaveRules(ByVal relatedCategory As BuiltInCategory, ByVal rule As ElementInserRulesType, Optional ByVal item As RulesConfigurationItem = Nothing, Optional ByVal hostType As HostType = HostType.PointBased)
         Dim configuration As New ZenneNia.Extentions.VB.RulesConfiguration With {.Items = New List(Of RulesConfigurationItem)}
         item = If(item, New RulesConfigurationItem With {.RuleName = "Desk at windows"})
         item.RuleUID = Guid.NewGuid()
         item.RelatedCategory = relatedCategory
-        item.InsertFamilyType = HostType.PointBased
+        item.InsertFamilyType = hostType
         item.Rule = rule
         configuration.Items.Add(item)
         ApplicationData.SerializeXml(configuration, "_RulesConfiguration.xml")
@@ -46,9 +46,9 @@ Public Class InsertComponentsTests
     ''' Runs the command; act gets the insert table once it shows, while message boxes are
     ''' recorded and closed. Every form still open afterwards is closed, so no failure leaves one.
     ''' </summary>
-    Private Function Run(ByVal act As Action(Of FormElementsBidInsert), Optional ByVal selected As Integer() = Nothing) As Document
+    Private Function Run(ByVal act As Action(Of FormElementsBidInsert), Optional ByVal selected As Integer() = Nothing, Optional ByVal model As String = "insert-rules.xml") As Document
         Dim application As UIApplication = Session.CreateApplication()
-        Dim uiDocument = application.OpenAndActivateDocument(Path.Combine(RepoRoot, "stubs", "RevitHost", "samples", "insert-rules.xml"))
+        Dim uiDocument = application.OpenAndActivateDocument(Path.Combine(RepoRoot, "stubs", "RevitHost", "samples", model))
         uiDocument.Selection.SetElementIds(If(selected, {1002, 1004}).Select(Function(id) New ElementId(id)).ToList())
         Dim started As Boolean = False
         Dim boxes As New Timer With {.Interval = 100}
@@ -303,6 +303,83 @@ Public Class InsertComponentsTests
         Assert.Equal(0.75, item.Elevation, 6)
         Assert.Equal(ElementInserRulesType.LocationPoint, item.Rule)
         Assert.Equal("Desk by window", ruleName)
+    End Sub
+
+    <Fact>
+    Public Sub TheRulesFormShowsTheRulesNameAndSavesTheOneChosenFromItsListAndKeepsAnotherLeftWithoutAPick()
+        SaveRules(BuiltInCategory.OST_Windows, ElementInserRulesType.LocationPoint, New RulesConfigurationItem With {.RuleName = "Desk at windows", .LayoutRule = LayoutRule.FixedNumber})
+        Dim shown As Object = Nothing, opened As String = Nothing, chosen As Object = Nothing, node As String = Nothing
+        Dim saved As ZenneNia.Extentions.VB.RulesConfiguration = Nothing
+
+        Run(Sub(form)
+                TestModel.Answer("ConfigureRulesForm",
+                    Sub(rulesForm)
+                        Dim control = CType(rulesForm, ConfigureRulesForm).ucConfigureRules
+                        Dim grid = control.dgData
+                        ' F10 switches the grid to edit mode.
+                        GetType(Control).GetMethod("OnKeyUp", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(grid, {New KeyEventArgs(Keys.F10)})
+                        shown = grid.Rows(0).Cells("Rule").FormattedValue
+                        control.tvFilterData.Nodes(0).Expand()
+                        node = control.tvFilterData.Nodes(0).Nodes(0).Text
+                        ' The layout rule's list is left once by moving on and once with Escape.
+                        For Each leave As Action In {Sub() grid.CurrentCell = grid.Rows(0).Cells("RuleName"),
+                                                     Sub() GetType(DataGridView).GetMethod("ProcessEscapeKey", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(grid, {Keys.Escape})}
+                            grid.CurrentCell = grid.Rows(0).Cells("LayoutRule")
+                            grid.BeginEdit(True)
+                            leave()
+                        Next
+                        grid.CurrentCell = grid.Rows(0).Cells("Rule")
+                        grid.BeginEdit(True)
+                        Dim list = CType(grid.EditingControl, ComboBox)
+                        opened = list.Text
+                        list.SelectedIndex = If(list.SelectedIndex = 0, 1, 0)
+                        chosen = list.SelectedValue
+                        grid.CurrentCell = grid.Rows(0).Cells("RuleName")
+                        CType(rulesForm, ConfigureRulesForm).buttonSave.PerformClick()
+                    End Sub)
+                form.ControlInsertElements.buttonConfigureRules.PerformClick()
+                saved = ZenneNia.Extentions.VB.RulesConfiguration.Deserialize(ApplicationData.GetFileName("_RulesConfiguration.xml"))
+            End Sub)
+        TestModel.CheckAnswers()
+
+        Assert.Equal("Location point", shown)
+        Assert.Equal("Location point", opened)
+        Assert.Equal("OST_Windows", node)
+        Dim item = saved.Items.Single()
+        Assert.Equal(CType(chosen, ElementInserRulesType), item.Rule)
+        Assert.NotEqual(ElementInserRulesType.LocationPoint, item.Rule)
+        Assert.Equal(LayoutRule.FixedNumber, item.LayoutRule)
+    End Sub
+
+    <Fact>
+    Public Sub HangersWhoseConnectionTypeIsChosenFromTheRuleGridsListAreAttachedToWhatIsAbove()
+        ' Five points along each pipe, its two ends dropped; "Vertical" chosen in the rule grid's
+        ' list is kept as V, so each hanger is attached to the deck (bottom at z = 13) or, at
+        ' x = 10, to the beam (bottom at z = 11.75) above its pipe (z = 10 and 9).
+        SaveRules(BuiltInCategory.OST_PipeCurves, ElementInserRulesType.ElementsOnLineOffset,
+                  New RulesConfigurationItem With {.RuleName = "Hangers", .LayoutRule = LayoutRule.FixedNumber, .LayoutRuleValue = 5}, HostType.FaceBased)
+        Dim kept As Object = Nothing
+
+        Dim document = Run(Sub(form)
+                               Dim control = form.ControlInsertElements
+                               AddFirstTypeOf(control, "Pipe Accessories")
+                               Dim grid = control.userControlRuleParametersData.dgData
+                               Dim connectionType = grid.Rows.Cast(Of DataGridViewRow)().Single(Function(r) CStr(r.Cells("Name").Value) = "ConnectionType").Cells("Value")
+                               grid.CurrentCell = connectionType
+                               grid.BeginEdit(True)
+                               Dim list = CType(grid.EditingControl, ComboBox)
+                               list.SelectedIndex = list.FindStringExact("Vertical")
+                               grid.CurrentCell = grid.Rows(0).Cells("Value")
+                               kept = connectionType.Value
+                               ' Leaving the grid keeps its values as the rule's changes.
+                               GetType(Control).GetMethod("OnValidating", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(grid, {New System.ComponentModel.CancelEventArgs()})
+                               control.buttonInsert2Model.PerformClick()
+                               form.buttonOK.PerformClick()
+                           End Sub, {5001, 5002}, "hangers-by-rules.xml")
+
+        Assert.Equal("V", CStr(kept))
+        Dim hangers = New FilteredElementCollector(document).OfCategory(BuiltInCategory.OST_PipeAccessory).OfClass(GetType(FamilyInstance)).Cast(Of FamilyInstance)()
+        Assert.Equal({3.0, 1.75, 3.0, 4.0, 2.75, 4.0}, hangers.OrderBy(Function(h) CType(h.Location, LocationPoint).Point.Y).ThenBy(Function(h) CType(h.Location, LocationPoint).Point.X).Select(Function(h) Math.Round(h.Parameter("Distance To Deck").AsDouble(), 6)))
     End Sub
 
     Private Shared ReadOnly Property RepoRoot As String

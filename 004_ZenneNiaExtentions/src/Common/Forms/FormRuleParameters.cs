@@ -61,7 +61,7 @@ namespace ZenneNia.Extentions.Common.Forms
             buttonCancel.Click += gCancel_Click;
             dgData.CellValueChanged += dgData_CellValueChanged;
             dgData.DataBindingComplete += dgData_DataBindingComplete;
-            dgData.CellFormatting += dgData_CellFormatting;
+            TelveTor.Utilities.DgvUtils.SetComboBoxCellMembers(dgData);
             Load += fRuleParameters_Load;
 
             ClientSize = new Size(360, 268);
@@ -176,22 +176,6 @@ namespace ZenneNia.Extentions.Common.Forms
 
         protected virtual void dgData_CellValueChanged(object sender, DataGridViewCellEventArgs e)
         {
-        }
-
-        /// <summary>A choice list shows its item's name: Mono's combo cell shows the stored value itself.</summary>
-        private void dgData_CellFormatting(object sender, DataGridViewCellFormattingEventArgs e)
-        {
-            DataGridViewComboBoxCell cell = e.RowIndex < 0 ? null : dgData.Rows[e.RowIndex].Cells[e.ColumnIndex] as DataGridViewComboBoxCell;
-            if (cell == null || cell.DataSource == null)
-                return;
-            foreach (DataRowView item in cell.Items)
-            {
-                if (Convert.ToString(item[cell.ValueMember]) == Convert.ToString(e.Value))
-                {
-                    e.Value = Convert.ToString(item[cell.DisplayMember]);
-                    e.FormattingApplied = true;
-                }
-            }
         }
 
         public void OpenHelp(object sender, HelpEventArgs hlpevent)

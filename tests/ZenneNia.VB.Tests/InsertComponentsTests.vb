@@ -15,20 +15,9 @@ Imports ZenneNia.Extentions.VB
 ''' on insert-rules.xml (windows W1 1002 and W2 1004 selected, so the table lists the windows).
 ''' </summary>
 Public Class InsertComponentsTests
-    Implements IDisposable
+    Inherits TempSettingsFolderTests
 
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "vb-rules-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _savedFolder As String = ApplicationData.Folder
     Private ReadOnly _messages As New List(Of String)
-
-    Public Sub New()
-        ApplicationData.Folder = _folder
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        ApplicationData.Folder = _savedFolder
-        If Directory.Exists(_folder) Then Directory.Delete(_folder, True)
-    End Sub
 
     ''' <summary>The per-user rules file with one rule for the desk (a point-based family).</summary>
     Private Shared Sub SaveRules(ByVal relatedCategory As BuiltInCategory, ByVal rule As ElementInserRulesType, Optional ByVal item As RulesConfigurationItem = Nothing, Optional ByVal hostType As HostType = HostType.PointBased)
@@ -47,9 +36,7 @@ Public Class InsertComponentsTests
     ''' recorded and closed. Every form still open afterwards is closed, so no failure leaves one.
     ''' </summary>
     Private Function Run(ByVal act As Action(Of FormElementsBidInsert), Optional ByVal selected As Integer() = Nothing, Optional ByVal model As String = "insert-rules.xml") As Document
-        Dim application As UIApplication = Session.CreateApplication()
-        Dim uiDocument = application.OpenAndActivateDocument(Path.Combine(RepoRoot, "stubs", "RevitHost", "samples", model))
-        uiDocument.Selection.SetElementIds(If(selected, {1002, 1004}).Select(Function(id) New ElementId(id)).ToList())
+        Dim application As UIApplication = TestModel.Open(model, If(selected, {1002, 1004}))
         Dim started As Boolean = False
         Dim boxes As New Timer With {.Interval = 100}
         AddHandler boxes.Tick,
@@ -76,8 +63,7 @@ Public Class InsertComponentsTests
             End Sub
         timer.Start()
         Try
-            Dim message As String = ""
-            Call New Start.InsertComponentsCommand().Execute(Session.CreateCommandData(application), message, New ElementSet())
+            TestModel.Run(New Start.InsertComponentsCommand(), application)
         Finally
             timer.Stop()
             boxes.Stop()
@@ -86,7 +72,7 @@ Public Class InsertComponentsTests
             Next
         End Try
         Assert.True(started)
-        Return uiDocument.Document
+        Return application.ActiveUIDocument.Document
     End Function
 
     ''' <summary>Selects the first family type of the category in the components tree and moves it to the selected components.</summary>
@@ -381,10 +367,4 @@ Public Class InsertComponentsTests
         Dim hangers = New FilteredElementCollector(document).OfCategory(BuiltInCategory.OST_PipeAccessory).OfClass(GetType(FamilyInstance)).Cast(Of FamilyInstance)()
         Assert.Equal({3.0, 1.75, 3.0, 4.0, 2.75, 4.0}, hangers.OrderBy(Function(h) CType(h.Location, LocationPoint).Point.Y).ThenBy(Function(h) CType(h.Location, LocationPoint).Point.X).Select(Function(h) Math.Round(h.Parameter("Distance To Deck").AsDouble(), 6)))
     End Sub
-
-    Private Shared ReadOnly Property RepoRoot As String
-        Get
-            Return GetType(InsertComponentsTests).Assembly.GetCustomAttributes(Of AssemblyMetadataAttribute)().Single(Function(a) a.Key = "RepoRoot").Value
-        End Get
-    End Property
 End Class

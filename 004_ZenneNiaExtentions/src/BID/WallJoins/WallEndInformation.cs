@@ -213,9 +213,17 @@ namespace ZenneNia.Extentions.BID.WallJoins
                 {
                     WallEnds test =
                         Common.Controls.Modify2MenuCommands.WallJoinsPersistance.GetWallJoinInformation(w);
-                    if (test != null && test.wallEnds[joinsTo.EndType].Shortened)
+                    if (test != null)
                     {
-                        return test.wallEnds[joinsTo.EndType].GapDistance;
+                        try
+                        {
+                            if (test.wallEnds[joinsTo.EndType].Shortened)
+                                return test.wallEnds[joinsTo.EndType].GapDistance;
+                        }
+                        catch
+                        {
+
+                        }
                     }
                 }
             }

@@ -341,6 +341,8 @@ namespace ZenneNia.Extentions.BID.WallJoins
                 foreach (IdWallEndType item in this.wallEnds[endType].JoinsTo)
                 {
                     Wall wallTwo = item.GetWall(uiApp.ActiveUIDocument.Document);
+                    if (wallTwo == null)
+                        continue;
                     LocationCurve wallTwo_lCuvre = LocationUtils.GetLocationCurve(wallTwo);
 
                     // The joined wall's curve is lengthened so that the projection can land beyond
@@ -353,6 +355,8 @@ namespace ZenneNia.Extentions.BID.WallJoins
                     {
                         XYZ vectorIntersectionAndSelected = VectorUtils.GetVector(wallEndPoint, intersectionPoint);
 
+                        if (!(wallOne_lCurve.Curve is Line))
+                            return -1;
                         XYZ wall0_direction = (wallOne_lCurve.Curve as Line).Direction;
                         // The projection is accepted only when the offset from this end lies along
                         // the wall's own axis, in either direction.

@@ -218,7 +218,7 @@ namespace ZenneNia.Tests
     {
       UIApplication application = TestModel.Open("browser.xml", 911, 912, 913);
       string categoryFolder = Path.Combine(ApplicationData.Folder, TelveTor.Global.GlobalConstants.Folder_MultiConfigurations, "Windows");
-      string[] afterSave = null, afterRename = null, afterDelete = null;
+      string[] afterSave = null, afterRename = null, afterDelete = null, afterRenameToAnother = null;
 
       RunModal(application, bidData =>
       {
@@ -231,11 +231,21 @@ namespace ZenneNia.Tests
         afterRename = Directory.GetFiles(categoryFolder).Select(Path.GetFileName).OrderBy(n => n).ToArray();
         configurations.DeleteClick();
         afterDelete = Directory.GetFiles(categoryFolder).Select(Path.GetFileName).ToArray();
+        foreach (string saved in new[] { "North", "South" })
+        {
+          Answer<FormGetValue>(name => { name.SetDefaultValueString(saved); ((Button)name.AcceptButton).PerformClick(); });
+          configurations.SaveFileAs();
+        }
+        // Renaming South to North is refused with a message, and both keep their files.
+        Answer<FormGetValue>(name => { name.SetDefaultValueString("North"); ((Button)name.AcceptButton).PerformClick(); AnswerOther(message => message.Close()); });
+        configurations.RenameClick();
+        afterRenameToAnother = Directory.GetFiles(categoryFolder).Select(Path.GetFileName).OrderBy(n => n).ToArray();
       });
 
       Assert.Equal(new[] { "sg_North.xml", "sp_North.xml" }, afterSave);
       Assert.Equal(new[] { "sg_South.xml", "sp_South.xml" }, afterRename);
       Assert.Empty(afterDelete);
+      Assert.Equal(new[] { "sg_North.xml", "sg_South.xml", "sp_North.xml", "sp_South.xml" }, afterRenameToAnother);
     }
 
     [Fact]

@@ -1120,6 +1120,13 @@ namespace ZenneNia.Extentions.BIDGUI.BidDataFormMultiConfiguration
                     {
                         string dspFFN = null;
                         string dsgFFN = null;
+                        this.GetFiles(r, out dspFFN, out dsgFFN);
+                        if (File.Exists(dspFFN) && !string.Equals(r, configurationName, StringComparison.OrdinalIgnoreCase))
+                        {
+                            MessageBoxUtilities.ShowText(Localization.GetString("messageConfiguration001", r), MessageBoxIcon.Exclamation);
+                            return;
+                        }
+
                         this.GetFiles(configurationName, out dspFFN, out dsgFFN);
                         TelveTor.Utilities.InputOutputUtilities.DeleteFile(dspFFN);
                         TelveTor.Utilities.InputOutputUtilities.DeleteFile(dsgFFN);

@@ -65,10 +65,11 @@ namespace ZenneNia.Extentions.BIDGUI.Forms
 
         private void SavePosition()
         {
-            locationX = Location.X;
-            locationY = Location.Y;
-            height = Height;
-            width = Width;
+            Rectangle bounds = WindowState == FormWindowState.Normal ? Bounds : RestoreBounds;
+            locationX = bounds.X;
+            locationY = bounds.Y;
+            height = bounds.Height;
+            width = bounds.Width;
             // Read failures are swallowed so closing always goes ahead. The last stored distance
             // is kept.
             try

@@ -279,8 +279,19 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
                     }
                 }
             }
-            catch
+            catch (Exception ex)
             {
+                ProgressUtilities.Hide();
+                DebugUtils.WriteLine(" RecalculateAllFormulas()  ", ex);
+                System.Windows.Forms.MessageBox.Show(ex.Message);
+                try
+                {
+                    RefreshAllDataByUpdatingInfoAndSavedParameters();
+                }
+                catch (Exception refreshEx)
+                {
+                    DebugUtils.WriteLine(" RecalculateAllFormulas()  ", refreshEx);
+                }
             }
         }
 

@@ -411,7 +411,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
                 
 		void document_DocumentSaving(object sender, Autodesk.Revit.DB.Events.DocumentSavingEventArgs e)
 		{
-			document.Save();
+            MuiManager.WriteLogMessage("Document Saving");
 		}
 		void document_DocumentSaved(object sender, Autodesk.Revit.DB.Events.DocumentSavedEventArgs e)
 		{
@@ -419,8 +419,8 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
 		}
         private void dataGridView_CellBeginEdit(object sender, DataGridViewCellCancelEventArgs e)
         {
-            // Reads the first selected cell, not the cell at e.ColumnIndex and e.RowIndex.
-            var selectedCell = dataGridView.SelectedCells[0];
+            // Reads the cell at e.ColumnIndex and e.RowIndex.
+            var selectedCell = dataGridView[e.ColumnIndex, e.RowIndex];
             if (selectedCell.Value is List<string>)
             {
                 // List-valued string cells edit through a combo box; its text starts at the first

@@ -920,7 +920,7 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
                         bool flag = true;
                         foreach (Field field in this._filter.Fields)
                         {
-                            if (field.GroupCollection.Any(x => x == "Selected Parameters"))
+                            if (it1.Text == field.Name && field.GroupCollection.Any(x => x == "Selected Parameters"))
                             {
                                 flag = true;
                                 break;
@@ -1471,6 +1471,8 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
 
         private void btCancel_Click(object sender, System.EventArgs e)
         {
+            this._filterSelected.Fields = this.originalSelectedFields;
+            this._filterSelected.Groups = this.originalSelectedGroups;
             FindForm().Close();
         }
 

@@ -101,7 +101,7 @@ namespace ZenneNia.Extentions.Calculate.Heating
 
         /// <summary>
         /// The copy holds parsed objects and derived numbers that must not be serialized; it is
-        /// built once at load, so rows added later are absent from it.
+        /// rebuilt before positions are corrected, so rows added since load are included.
         /// </summary>
         private bool InitExtendetData()
         {
@@ -170,6 +170,7 @@ namespace ZenneNia.Extentions.Calculate.Heating
                 List<string> deletedUids = new List<string>();
                 // Works on the extended copy so room data can be written into each row as
                 // positions are corrected.
+                InitExtendetData();
                 DataTable dt = _extendetData;
 
                 foreach (DataRow dr in dt.Rows)

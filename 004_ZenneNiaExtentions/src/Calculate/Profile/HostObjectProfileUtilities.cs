@@ -203,8 +203,10 @@ namespace ZenneNia.Extentions.Calculate.Profile
                     if (layers != null)
                     {
                         //count floor center line, project start
-                        XYZ start = XYZ.Zero;
-                        // The point above the origin on the top face is the anchor for the floor
+                        Face topFace = floor.GetGeometryObjectFromReference(HostObjectUtils.GetTopFaces(floor)[0]) as Face;
+                        MeshTriangle topTriangle = topFace.Triangulate().get_Triangle(0);
+                        XYZ start = (topTriangle.get_Vertex(0) + topTriangle.get_Vertex(1) + topTriangle.get_Vertex(2)) * (1.0 / 3);
+                        // A point inside the top face is the anchor for the floor
                         // centre line.
                         XYZ proj = floor.GetVerticalProjectionPoint(start, FloorFace.Top);
                         XYZ normal = floor.GetNormalAtVerticalProjectionPoint(proj, FloorFace.Top);

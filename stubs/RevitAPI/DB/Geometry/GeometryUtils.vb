@@ -80,6 +80,18 @@ Namespace Autodesk.Revit.DB
             Next
             Return found
         End Function
+
+        ''' <summary>References to the faces of a floor or roof that are turned up.</summary>
+        Public Shared Function GetTopFaces(hostObject As HostObject) As IList(Of Reference)
+            Dim found As New List(Of Reference)
+            For Each solid In ElementGeometry.Solids(ElementGeometry.Build(hostObject, New Options With {.ComputeReferences = True}))
+                For Each face As Face In solid.Faces
+                    Dim planar = TryCast(face, PlanarFace)
+                    If planar IsNot Nothing AndAlso planar.Normal.Z > 0.000001 Then found.Add(face.Reference)
+                Next
+            Next
+            Return found
+        End Function
     End Class
 
 End Namespace

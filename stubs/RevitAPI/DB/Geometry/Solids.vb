@@ -1,4 +1,4 @@
-' Stand-in for Autodesk.Revit.DB.Solid, Face, PlanarFace, CylindricalFace, Edge and their arrays,
+' Stand-in for Autodesk.Revit.DB.Solid, Face, PlanarFace, CylindricalFace, Edge, Mesh, MeshTriangle and their arrays,
 ' GeometryElement, GeometryInstance, Options, ViewDetailLevel and Reference (Revit API, not available
 ' here). The stand-in's solids are boxes and cylinders given by a frame (local to model) and sizes:
 ' a box spans 0..SizeX, 0..SizeY, 0..SizeZ of its frame; a cylinder has its base centre at the frame
@@ -328,6 +328,49 @@ Namespace Autodesk.Revit.DB
             End If
             Return SetComparisonResult.Overlap
         End Function
+
+        ''' <summary>A fan of triangles over the points of the face's outer loop (exact for the stand-in's convex faces).</summary>
+        Public Function Triangulate() As Mesh
+            Dim points As New List(Of XYZ)
+            For Each edge As Edge In Loops.Items(0).Items
+                For Each p In edge.Tessellate()
+                    If points.Count = 0 OrElse Not p.IsAlmostEqualTo(points(points.Count - 1)) Then points.Add(p)
+                Next
+            Next
+            If points.Count > 1 AndAlso points(0).IsAlmostEqualTo(points(points.Count - 1)) Then points.RemoveAt(points.Count - 1)
+            Dim mesh As New Mesh()
+            For i = 1 To points.Count - 2
+                mesh.Triangles.Add(New MeshTriangle(points(0), points(i), points(i + 1)))
+            Next
+            Return mesh
+        End Function
+    End Class
+
+    Public Class Mesh
+        Inherits GeometryObject
+
+        Friend ReadOnly Triangles As New List(Of MeshTriangle)
+
+        Public ReadOnly Property Triangle(index As Integer) As MeshTriangle
+            Get
+                Return Triangles(index)
+            End Get
+        End Property
+    End Class
+
+    Public Class MeshTriangle
+
+        Private ReadOnly _vertices As XYZ()
+
+        Friend Sub New(ParamArray vertices As XYZ())
+            _vertices = vertices
+        End Sub
+
+        Public ReadOnly Property Vertex(index As Integer) As XYZ
+            Get
+                Return _vertices(index)
+            End Get
+        End Property
     End Class
 
     ''' <summary>A rectangle 0..Width by 0..Height along XVector and YVector from Origin, or, with a

@@ -742,6 +742,14 @@ namespace ZenneNia.Extentions.Common.Controls
             foreach (var element in elements)
             {
                 Parameter p = ParameterUtils.GetParameter(element, parameterName);
+                if ((object)p == null)
+                {
+                    var tmpType = ElementInfoUtils.GetObjectTypeAsElement(element, null);
+                    if (tmpType != null)
+                    {
+                        p = ParameterUtils.GetParameter(tmpType, parameterName);
+                    }
+                }
                 if((object)p != null)
                 {
                     ParameterUtils.SetParameterValue(p, result[tmpIndex]);

@@ -190,6 +190,7 @@ namespace ZenneNia.Extentions.Common.Controls
                         }
 
                         DataGridViewSelectedRowCollection _selectedRows2 = _mydata.dataGrid.SelectedRows;
+                        string _selectedParameterName = _selectedParameter != null ? _selectedParameter.Definition.Name : _parameterName;
 
                         foreach (DataGridViewRow _oneSelectedRow in _selectedRows2)
                         {
@@ -213,7 +214,7 @@ namespace ZenneNia.Extentions.Common.Controls
                                     // The parameter is looked up again for each element by
                                     // definition name, since a Parameter object belongs to a
                                     // single element.
-                                    _selectedParameter = ParameterUtils.GetParameter(_oneOtherRowElement, _selectedParameter.Definition.Name);
+                                    _selectedParameter = ParameterUtils.GetParameter(_oneOtherRowElement, _selectedParameterName);
 
                                     // A text target takes the displayed cell text, so the value is
                                     // copied in its formatted form and DBNull becomes an empty

@@ -921,12 +921,12 @@ namespace ZenneNia.Extentions.Common.Controls
           foreach (ListViewItem item in this.listViewFields.Items)
           {
             bool shoudDelete = true;
-            // The loop stops at the first field. If that field is in Selected Parameters, the row
-            // is marked for removal. Otherwise the row is kept only when its text matches that
-            // first field's name.
+            // The loop looks for the field whose name matches the row's text. If that field is in
+            // Selected Parameters, the row is marked for removal, otherwise the row is kept. A row
+            // with no matching field is removed.
             foreach (Field it2 in _filter.Fields)
             {
-              if (it2.GroupCollection.Any(x => x == "Selected Parameters"))
+              if (item.Text == it2.Name && it2.GroupCollection.Any(x => x == "Selected Parameters"))
               {
                 shoudDelete = true;
                 break;
@@ -1509,6 +1509,8 @@ namespace ZenneNia.Extentions.Common.Controls
 
     private void btCancel_Click(object sender, EventArgs e)
     {
+      this._filterSelected.Fields = originalSelectedFields;
+      this._filterSelected.Groups = originalSelectedGroups;
       this.FindForm().Close();
     }
 

@@ -105,6 +105,7 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
                 // Clears any sort left on the default view of the table.
                 bidBrowser._dataTable.DefaultView.Sort = "";
             }
+            bidBrowser.treeView.EndUpdate();
         }
         /// <summary>
         /// Walks the grouping fields in order and reuses a child whose tag value equals the row's

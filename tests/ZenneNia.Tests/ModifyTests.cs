@@ -307,19 +307,37 @@ namespace ZenneNia.Tests
       Assert.Equal(202, TelveTor.ElementUtils.ParameterUtils.GetParameter(document.GetElement(new ElementId(911)), "Frame Material").AsElementId().IntegerValue);
     }
 
-    [Fact]
-    public void DisallowedWallJoinsAreSavedForBothEnds()
+    [Theory]
+    [InlineData(false)]
+    [InlineData(true)]
+    public void DisallowedWallJoinsAreSavedForBothEnds(bool modeless)
     {
       UIApplication application = TestModel.Open("browser.xml", 701);
       string saved = Path.Combine(folder, "walls.xml");
       Directory.CreateDirectory(folder);
 
-      Run(application, form =>
+      if (modeless)
       {
-        Select(form, "Mark", 701);
-        MenuItem(form, "menuItemDisallowWallJoinsAtEnd").PerformClick();
-        form.buttonOK.PerformClick();
-      });
+        string message = "";
+        new ModifyModelessCommand().Execute(Session.CreateCommandData(application), ref message, new ElementSet());
+        MODIFY2_TEST form = Application.OpenForms.OfType<MODIFY2_TEST>().Single();
+        try
+        {
+          Select(form, "Mark", 701);
+          MenuItem(form, "menuItemDisallowWallJoinsAtEnd").PerformClick();
+        }
+        finally
+        {
+          form.Close();
+        }
+      }
+      else
+        Run(application, form =>
+        {
+          Select(form, "Mark", 701);
+          MenuItem(form, "menuItemDisallowWallJoinsAtEnd").PerformClick();
+          form.buttonOK.PerformClick();
+        });
       application.ActiveUIDocument.Document.SaveAs(saved);
 
       string wall = File.ReadAllLines(saved).SkipWhile(l => !l.Contains("Id=\"701\"")).First(l => l.Contains("<Location"));

@@ -374,13 +374,24 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
         public void menuItemAllowWallJoinsAtEnd_ClickTask(object sender, EventArgs e)
         {
             List<Element> selectedElements = _elementBrowser.GetSelectedElements();
-            foreach (Element m_element in selectedElements)
+            Transaction transaction = null;
+            System.Windows.Forms.Form pForm = _elementBrowser.FindForm();
+            if (!pForm.Modal) { transaction = TransactionUtilities.Start(_document, pForm.Text); }
+            try
             {
-                if (m_element is Wall)
+                foreach (Element m_element in selectedElements)
                 {
-                    WallUtils.AllowWallJoinAtEnd((m_element as Wall), 0);
-                    WallUtils.AllowWallJoinAtEnd((m_element as Wall), 1);
+                    if (m_element is Wall)
+                    {
+                        WallUtils.AllowWallJoinAtEnd((m_element as Wall), 0);
+                        WallUtils.AllowWallJoinAtEnd((m_element as Wall), 1);
+                    }
                 }
+                if (transaction != null) { TransactionUtilities.Commit(transaction); }
+            }
+            catch
+            {
+                if (transaction != null) { TransactionUtilities.RollBack(transaction); }
             }
         }
 
@@ -393,13 +404,24 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
         public void menuItemDisallowWallJoinsAtEnd_ClickTask(object sender, EventArgs e)
         {
             List<Element> selectedElements = _elementBrowser.GetSelectedElements();
-            foreach (Element m_element in selectedElements)
+            Transaction transaction = null;
+            System.Windows.Forms.Form pForm = _elementBrowser.FindForm();
+            if (!pForm.Modal) { transaction = TransactionUtilities.Start(_document, pForm.Text); }
+            try
             {
-                if (m_element is Wall)
+                foreach (Element m_element in selectedElements)
                 {
-                    WallUtils.DisallowWallJoinAtEnd((m_element as Wall), 0);
-                    WallUtils.DisallowWallJoinAtEnd((m_element as Wall), 1);
+                    if (m_element is Wall)
+                    {
+                        WallUtils.DisallowWallJoinAtEnd((m_element as Wall), 0);
+                        WallUtils.DisallowWallJoinAtEnd((m_element as Wall), 1);
+                    }
                 }
+                if (transaction != null) { TransactionUtilities.Commit(transaction); }
+            }
+            catch
+            {
+                if (transaction != null) { TransactionUtilities.RollBack(transaction); }
             }
         }
 

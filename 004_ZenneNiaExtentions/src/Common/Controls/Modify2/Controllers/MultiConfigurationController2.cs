@@ -408,7 +408,7 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
                 }
 
                 if (comboBox == null)
-                    SetSavedConfigurationItem(false);
+                    SetSavedConfigurationItem(IsLoaded);
             }
             catch (Exception e)
             {
@@ -922,6 +922,15 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
                 {
                     string dspFFN = null;
                     string dsgFFN = null;
+                    if (!string.Equals(configurationName, name, StringComparison.OrdinalIgnoreCase))
+                    {
+                        GetFiles(configurationName, out dspFFN, out dsgFFN);
+                        if (File.Exists(dspFFN))
+                        {
+                            MessageBoxUtilities.ShowText(Localization.GetString("messageConfiguration001", configurationName), MessageBoxIcon.Warning);
+                            return;
+                        }
+                    }
                     GetFiles(name, out dspFFN, out dsgFFN);
                     InputOutputUtilities.DeleteFile(dspFFN);
                     InputOutputUtilities.DeleteFile(dsgFFN);

@@ -139,9 +139,10 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
                     var t = new TreeViewTag("new", Guid.NewGuid().ToString(), "New Opening");
                     DataRow drOpeningInfo = bidBrowser.GetAditionalInfoDataRowUniqueID(bidBrowser.AdditionalInfo,
                         drUnique[GlobalConstantsBid.ColumnName_UNIQUE_ID].ToString());
-                    // This expects extra info for the row's unique ID. If there is none,
-                    // drOpeningInfo is null and this throws, which ends the whole rebuild.
-                    t.OpeningInf = drOpeningInfo[GlobalConstantsBid.ColumnName_OpeningInfo] as OpeningInfo;
+                    // This reads extra info for the row's unique ID. If there is none,
+                    // OpeningInf is left unset.
+                    if (drOpeningInfo != null)
+                        t.OpeningInf = drOpeningInfo[GlobalConstantsBid.ColumnName_OpeningInfo] as OpeningInfo;
                     node.Tag = t;
                 }
                 node.ForeColor = System.Drawing.Color.Blue;

@@ -52,9 +52,9 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers
                     // This lookup ignores case, while the groupFields check is exact. So a visible
                     // name that differs from a grouping field only in case is still added as its
                     // own column.
-                    if (dataTable.Columns.Contains(filed, true))
+                    if (dataTable.Columns.Contains(filed))
                         if (!groupFields.Contains(filed))
-                            if (!tmpTable.Columns.Contains(filed, true))
+                            if (!tmpTable.Columns.Contains(filed))
                                 tmpTable.Columns.Add(filed, dataTable.Columns[filed].DataType);
                 }
             }

@@ -169,8 +169,8 @@ namespace ZenneNia.Extentions.Common.Controls.SortMark.MultiConfig
         }
 
         /// <summary>
-        /// The old file is deleted before the new one is written. If the save then fails, the setup
-        /// exists only in memory.
+        /// The new file is written before the old one is deleted. If the save fails, the old file
+        /// is kept.
         /// </summary>
         public void Rename(DeserializedObjectFromFile<SMConfig> itemFrom, String newName)
         {
@@ -180,11 +180,15 @@ namespace ZenneNia.Extentions.Common.Controls.SortMark.MultiConfig
                 {
                     itemFrom.Item.ConfigurationName = newName;
 
-                    try { itemFrom.FileInformation.Delete(); }
-                    catch { }
-
                     string newConfigurationFile = GetFullPath(itemFrom.Item.GetConfigurationFileName());
                     itemFrom.Item.Save(newConfigurationFile);
+
+                    try
+                    {
+                        if (!String.Equals(itemFrom.FileInformation.FullName, Path.GetFullPath(newConfigurationFile), StringComparison.OrdinalIgnoreCase))
+                            itemFrom.FileInformation.Delete();
+                    }
+                    catch { }
                 }
             }
             catch { }

@@ -173,6 +173,7 @@ namespace ZenneNia.Extentions.Common.Controls.SortMark
                     if (elem.Category != null)
                     {
                         category = elem.Category;
+                        elements.Add(elem);
                     }
 
                     if (category != null)

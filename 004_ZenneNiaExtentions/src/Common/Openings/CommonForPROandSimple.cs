@@ -269,9 +269,6 @@ namespace ZenneNia.Extentions.Common.Openings
                             {
                                 dublicates.Add(elem);
                             }
-                            // Only the first pair whose host has a supported category is checked.
-                            // The loop stops there whether or not that pair was marked.
-                            break;
                         }
                     }
                     catch

@@ -68,12 +68,12 @@ namespace ZenneNia.Extentions.Common.Openings
 		}
 
 		/// <summary>
-		/// Keeps entries whose instance is null, the opposite filter to LinkedDocuments, so the two
-		/// lists don't hold the same set.
+		/// Keeps entries whose instance is not null, the same filter as LinkedDocuments, so the two
+		/// lists hold the same set.
 		/// </summary>
 		public List<DocumentInfo> LinkedDocumentsInfo
 		{
-		    get { return allDocumentsInfo.Where(x => x.instance == null).Select(y => y).ToList(); }
+		    get { return allDocumentsInfo.Where(x => x.instance != null).Select(y => y).ToList(); }
 		}
 
 		public List<Document> LinkedDocuments

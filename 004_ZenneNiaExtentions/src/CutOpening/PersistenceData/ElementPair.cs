@@ -594,10 +594,21 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                                         catch
                                         {
                                             //Normal part from AR model and round part from VV model for the same opening was intered in host wall.
+                                            openingElement = null;
                                             subtr.RollBack();
                                         }
                                     }
-                                    catch { }
+                                    catch
+                                    {
+                                        if (subtr.GetStatus() == TransactionStatus.Started)
+                                        {
+                                            subtr.RollBack();
+                                        }
+                                    }
+                                    finally
+                                    {
+                                        subtr.Dispose();
+                                    }
                                     if (openingElement != null)
                                     {
                                         try
@@ -1489,7 +1500,7 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
             if (parameter_rd != null)
             {
                 // The depth parameter receives the thickness from GetHostThickness. For roofs that
-                // value is taken from the roof level offset parameter.
+                // value is taken from the roof thickness parameter.
                 parameter_rd.Set(hostThicness);
             }
         }
@@ -1843,8 +1854,8 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
         {
             double hostThickness = 0;
             // A wall's thickness is the sum of its compound layer widths. GetCompoundStructure may
-            // return null for some wall kinds, which makes this throw.
-            if (this.HostElement.oElement is Wall)
+            // return null for some wall kinds, which leaves the thickness at 0.
+            if (this.HostElement.oElement is Wall && (this.HostElement.oElement as Wall).WallType.GetCompoundStructure() != null)
             {
                 Wall wall = this.HostElement.oElement as Wall;
                 foreach (CompoundStructureLayer layer in wall.WallType.GetCompoundStructure().GetLayers())
@@ -1927,7 +1938,7 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                 // For roofs, this value also replaces any earlier sum.
                 hostThickness =
                     ParameterUtils.GetParameterValueAsDoubleNotNullable(this.HostElement.oElement,
-                        BuiltInParameter.ROOF_LEVEL_OFFSET_PARAM);
+                        BuiltInParameter.ROOF_ATTR_THICKNESS_PARAM);
             }
 
             return hostThickness;
@@ -2244,7 +2255,7 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                 if (result == ElementChangeType.None && this.CuttingElement.oElement != null)
                 {
                     Parameter paramInsulThicknes =
-                        ParameterUtils.GetParameter(oElement, BuiltInParameter.RBS_REFERENCE_INSULATION_THICKNESS);
+                        ParameterUtils.GetParameter(this.CuttingElement.oElement, BuiltInParameter.RBS_REFERENCE_INSULATION_THICKNESS);
 
                     if (paramInsulThicknes != null && paramInsulThicknes.StorageType == StorageType.Double)
                     {
@@ -3131,7 +3142,7 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
             {
                 if (elementInfo != null && elementInfo.Element != null)
                 {
-                    return IsOpening(elementInfo.Element);
+                    return IsMepCurve(elementInfo.Element);
                 }
             }
             catch
@@ -3352,7 +3363,7 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                 if (hostChange != ElementChangeType.None)
                 {
                     // The host is always taken over from the model, whether or not undo is set.
-                    this.HostElement = new HostElement(newHostData.Element);
+                    this.HostElement = new HostElement(newHostData.HostElement);
                 }
 
                 // move element if host is different (graphics problem fix)

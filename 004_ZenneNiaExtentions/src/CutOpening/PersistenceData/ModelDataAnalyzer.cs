@@ -408,10 +408,12 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                 {
                     foreach(DocumentInfo docInfo in DocManager.AllDocumentsInfo)
                     {
-                        // The host transform is taken from the first loaded document that contains
-                        // an element with the host's Id. Element Ids can repeat across documents,
-                        // so the match is by Id only.
-                        if(oElementPair.HostElement != null && !String.IsNullOrEmpty(oElementPair.HostElement.RvtFileName) && docInfo.document != null && fromHostToCurrent == null)
+                        // The host transform is taken from the linked document whose file name
+                        // matches the host's file name and that contains an element with the
+                        // host's Id. Element Ids can repeat across documents, so the Id alone is
+                        // not enough.
+                        if(oElementPair.HostElement != null && !String.IsNullOrEmpty(oElementPair.HostElement.RvtFileName) && docInfo.document != null && docInfo.instance != null && fromHostToCurrent == null
+                            && String.Equals(System.IO.Path.GetFileNameWithoutExtension(oElementPair.HostElement.RvtFileName), System.IO.Path.GetFileNameWithoutExtension(docInfo.documentTitle), StringComparison.OrdinalIgnoreCase))
                         {
                             Element hostEl = CollectorUtils.GetElement(docInfo.document, oElementPair.HostElement.Id);
                             if(hostEl != null)
@@ -421,11 +423,14 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                         }
 
                         // The cutting element's link is matched by document title, ignoring case.
-                        // The loop stops at the first match, which can leave the host transform
-                        // unset if the host document comes later in the list.
-                        if(docInfo.instance != null && oElementPair.CuttingElement.oElement.Document.Title.ToLower() == docInfo.documentTitle.ToLower())
+                        // The first match is kept, and the loop stops only once both the link
+                        // and the host transform are found.
+                        if(currentElementDocInstance == null && docInfo.instance != null && oElementPair.CuttingElement.oElement.Document.Title.ToLower() == docInfo.documentTitle.ToLower())
                         {
                             currentElementDocInstance = docInfo.instance;
+                        }
+                        if(currentElementDocInstance != null && fromHostToCurrent != null)
+                        {
                             break;
                         }
                     }
@@ -441,19 +446,19 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                 }
             }
 
-            if(fromHostToCurrent != null)
-            {
-                // Points are first taken out of the host document's frame with the inverse
-                // transform, then into the cutting element's link frame. Swapping the two steps
-                // gives different coordinates under rotation.
-                p0 = fromHostToCurrent.Inverse.OfPoint(p0);
-                p1 = fromHostToCurrent.Inverse.OfPoint(p1);
-            }
-
             if(fromCurrentToGlobal != null)
             {
+                // Points are first taken out of the cutting element's link frame with its
+                // transform, then into the host document's frame with the inverse host
+                // transform. Swapping the two steps gives different coordinates under rotation.
                 p0 = fromCurrentToGlobal.OfPoint(p0);
                 p1 = fromCurrentToGlobal.OfPoint(p1);
+            }
+
+            if(fromHostToCurrent != null)
+            {
+                p0 = fromHostToCurrent.Inverse.OfPoint(p0);
+                p1 = fromHostToCurrent.Inverse.OfPoint(p1);
             }
 
 
@@ -464,18 +469,18 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                 InsertElements.InsertElements.MepCurveWHVectors mepCurveWHVectors = InsertElements.InsertElements.MepCurveWidthHeightVectors.GetMepCurveWHVectorsByPositiveDirection(oElementPair.CuttingElement.oElement);
                 if(mepCurveWHVectors != null && mepCurveWHVectors.WidthVector != null && mepCurveWHVectors.HeigthVector != null)
                 {
-                    if(fromHostToCurrent != null)
+                    if(fromCurrentToGlobal != null)
                     {
                         // Width and height vectors go through the same two transforms as the
                         // points, so the sizes stay aligned with the line.
-                        mepCurveWHVectors.WidthVector = fromHostToCurrent.Inverse.OfVector(mepCurveWHVectors.WidthVector);
-                        mepCurveWHVectors.HeigthVector = fromHostToCurrent.Inverse.OfVector(mepCurveWHVectors.HeigthVector);
-                    }
-
-                    if(fromCurrentToGlobal != null)
-                    {
                         mepCurveWHVectors.WidthVector = fromCurrentToGlobal.OfVector(mepCurveWHVectors.WidthVector);
                         mepCurveWHVectors.HeigthVector = fromCurrentToGlobal.OfVector(mepCurveWHVectors.HeigthVector);
+                    }
+
+                    if(fromHostToCurrent != null)
+                    {
+                        mepCurveWHVectors.WidthVector = fromHostToCurrent.Inverse.OfVector(mepCurveWHVectors.WidthVector);
+                        mepCurveWHVectors.HeigthVector = fromHostToCurrent.Inverse.OfVector(mepCurveWHVectors.HeigthVector);
                     }
 
                     oElementPair.WidthVector = new XYZPoint(mepCurveWHVectors.WidthVector);
@@ -863,9 +868,6 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                             {
                                 removeUnsupported.Add(element);
                             }
-                            // This break leaves the loop after the first pair whose host is in the
-                            // listed categories, so later pairs are never checked.
-                            break;
                         }
                     }
                 }

@@ -55,10 +55,9 @@ namespace ZenneNia.Extentions.CutOpening.TableBuilderHelper
                             // Each call assigns a fresh pseudo-identifier, so running this twice
                             // on the same table changes every row's identifier.
                             row[GlobalConstantsBid.ColumnName_COPseudoUID] = Guid.NewGuid().ToString();
-                            // This assumes AdditionalData is an ElementPair; any other tag makes
-                            // the cast yield null and the PairGuid read throws, stopping the loop
-                            // for the remaining rows.
-                            row[Constants.ColumnName_PairGuid] = (elInfo.AdditionalData as ElementPair).PairGuid;
+                            // A row whose AdditionalData is not an ElementPair gets an empty pair
+                            // identifier.
+                            row[Constants.ColumnName_PairGuid] = (elInfo.AdditionalData as ElementPair)?.PairGuid ?? (object)DBNull.Value;
                         }
                     }
                 }
@@ -124,7 +123,7 @@ namespace ZenneNia.Extentions.CutOpening.TableBuilderHelper
                         if(elInfo != null)
                         {
                             row[GlobalConstantsBid.ColumnName_COPseudoUID] = Guid.NewGuid().ToString();
-                            row[Constants.ColumnName_PairGuid] = (elInfo.AdditionalData as ElementPair).PairGuid;                            
+                            row[Constants.ColumnName_PairGuid] = (elInfo.AdditionalData as ElementPair)?.PairGuid ?? (object)DBNull.Value;
                             if(elInfo.AdditionalElement is CuttingElement)
                             {
                                 var pair = elInfo.AdditionalData as ElementPair;

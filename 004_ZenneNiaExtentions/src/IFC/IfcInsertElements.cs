@@ -304,10 +304,13 @@ namespace ZenneNia.Extentions.IFC
                                 return Autodesk.Revit.UI.Result.Succeeded;
                             }
                             FamilyInstance fi = elSelected as FamilyInstance;
-                            // A non-family-instance pick is skipped with its transaction still
-                            // open. That transaction is neither committed nor rolled back before
-                            // the next one starts.
-                            if (fi == null) continue;
+                            // A non-family-instance pick is skipped, and its transaction is
+                            // rolled back before the next one starts.
+                            if (fi == null)
+                            {
+                                tr.RollBack();
+                                continue;
+                            }
                             if (!this.InsertMepCurve(deleteSelectedElements, fi, category))
                             {
                                 tr.RollBack();

@@ -240,8 +240,8 @@ namespace ZenneNia.Extentions.InsertElements.ByCategory
 			TreeViewEventArgs e = new TreeViewEventArgs(bidBrowser.treeView.Nodes[0]);
 			bidBrowser.treeView_AfterSelect(null, e);
 
-			// With useModlessBem true and no existing _bem, _bem stays null and the next line
-			// throws.
+			// With useModlessBem true and no existing _bem, _bem stays null and no selection
+			// function is generated here.
 			if (_bem == null)
 			{
 				if (!useModlessBem)
@@ -251,7 +251,8 @@ namespace ZenneNia.Extentions.InsertElements.ByCategory
 																						pnDynamicSection);
 				}
 
-				_bem.GenerateElementSelectionFunction();
+				if (_bem != null)
+					_bem.GenerateElementSelectionFunction();
 			}
 
 			return true;

@@ -74,6 +74,7 @@ namespace ZenneNia.Extentions.InsertElements
             }
 
             List<FamilyInstance> result = new List<FamilyInstance>();
+            Document doc = vgGroupElements.Where(x => x != null).Select(x => x.Document).FirstOrDefault();
 
             // remove all elements which is not exists or deleted !!!
             foreach (FamilyInstance fi in vgGroupElements)
@@ -84,15 +85,15 @@ namespace ZenneNia.Extentions.InsertElements
                 {
                     result.Add(fi);
                 }
-                else
+                else if (fi != null)
                 {
-                    // fi is dereferenced here even on the branch that handles a null fi.
+                    // Null entries are skipped; only real instances are deleted.
                     fi.Document.DeleteElement(fi);   // Delete duplicate
                 }
             }
 
             // Delete redundant virtual grid groups
-            if (vgGroupElements.Count > 0)
+            if (doc != null)
             {
                 // Walks backwards so that RemoveAt does not shift indices still to be visited.
                 for (int i = groupIds.Count - 1; i >= 0; i--)
@@ -106,7 +107,7 @@ namespace ZenneNia.Extentions.InsertElements
                         // Id -1 is the invalid element id, so it is skipped and kept in the list.
                         if (groupId.IntegerValue != -1)
                         {
-                            vgGroupElements[0].Document.DeleteElement(groupId);
+                            doc.DeleteElement(groupId);
                             groupIds.RemoveAt(i);
                         }
                     }

@@ -173,6 +173,8 @@ namespace ZenneNia.Extentions.InsertElements.Grouping
                     // An empty GetGroup result makes MakeGroupXY generate a fresh Guid name. A
                     // missing first element is swallowed, which leaves groupID as it was.
                     groupID = GetGroup(groupElements[0].Fi);
+                    if (groupID == invalidGroup)
+                        groupID = "";
                 }
                 catch { }
                 MakeGroupXY(groupElements, fi.GetSpatialElement(), "",  bind, groupID, vgManager);

@@ -106,12 +106,11 @@ namespace ZenneNia.Extentions.InsertElements.InsertElements
         {
             try
             {
-                // Clearing DataSource raises SelectionChanged on the rules grid; the flag makes
+                // Clearing and rebinding DataSource raise SelectionChanged on the rules grid; the flag makes
                 // SetRulesSelection ignore those events so a stored choice is not overwritten.
                 _setsNull = true;
                 _dataGridViewRules.DataSource = null;
                 _dataGridViewParameters.DataSource = null;
-                _setsNull = false;
 
                 if( dataTable != null )
                 {
@@ -122,12 +121,17 @@ namespace ZenneNia.Extentions.InsertElements.InsertElements
                     _dataGridViewRules.Columns[ "RulesConfigurationItem" ].Visible = false;
                     _dataGridViewRules.Columns[ "Name" ].HeaderText = Rules_HeaderText;
 
+                    _setsNull = false;
                     SetRulesSelection();
                 }
             }
             catch( Exception ex )
             {
                 DebugUtils.WriteLine( " SetRules(DataTable dataTable)  ", ex );
+            }
+            finally
+            {
+                _setsNull = false;
             }
         }
 

@@ -91,9 +91,10 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
             foreach (SpatialElement s in foundSpatialElements)
             {
                 string spatialElementID = s.UniqueId;
-                // get_BoundingBox(null) uses model extents; the null check on the outline comes
-                // after it is built, so it never skips anything.
+                // get_BoundingBox(null) uses model extents; an unplaced or unbounded element has
+                // none and is skipped.
                 BoundingBoxXYZ bb = s.get_BoundingBox(null);
+                if (bb == null) continue;
                 Outline outline = new Outline(bb.Min, bb.Max);
                 if (outline == null) continue;
 
@@ -160,6 +161,7 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
             {
                 string spatialElementID = s.UniqueId;
                 BoundingBoxXYZ bb = s.get_BoundingBox(null);
+                if (bb == null) continue;
                 Outline outline = new Outline(bb.Min, bb.Max);
                 if (outline == null) continue;
 

@@ -31,7 +31,7 @@ namespace ZenneNia.Tests
     /// <summary>The update service, naming this latest build of the add-in's package.</summary>
     private void Serve(string latestBuild)
     {
-      server = new UpdateServer(port, new Dictionary<string, string> { { "ZenneNia", latestBuild }, { "Old", "0000_20110000" }, { "Odd", "12.5" } });
+      server = new UpdateServer(port, new Dictionary<string, string> { { "ZenneNia", latestBuild }, { "Old", "0000_20110000" }, { "Odd", "12.5" }, { "Nine", "0905_20130801" } });
     }
 
     public void Dispose()
@@ -72,6 +72,7 @@ namespace ZenneNia.Tests
     [InlineData("ZenneNia", 4, 12, 30801, true)]
     [InlineData("ZenneNia", 5, 12, 30800, true)]
     [InlineData("Old", 5, 12, 30800, false)]
+    [InlineData("Nine", 5, 9, 30801, false)]
     [InlineData("Odd", 0, 0, 0, false)]
     [InlineData("Unknown", 0, 0, 0, false)]
     public void AnUpdateIsRequiredForAHigherMinorOrBuildOnly(string package, int minor, int major, int build, bool required)

@@ -93,10 +93,10 @@ namespace ZenneNia.Extentions.VersionCheck
                             minorFull = minorVersion.ToString();
                         }
 
-                        // For example major 3, minor 5 and build 12 give "305_20112". The server
+                        // For example major 3, minor 5 and build 12 give "0305_20112". The server
                         // minor is read from characters 2-3 and the build number from character 5
                         // on, so the local string must keep the same layout.
-                        string currentPackageBuild = currentPackagePackageDefinitionVersionMajor + minorFull + "_" + (201).ToString() + currentPackagePackageVersionBuild; // added (201) t oleast structurize corectly
+                        string currentPackageBuild = currentPackagePackageDefinitionVersionMajor.ToString("00") + minorFull + "_" + (201).ToString() + currentPackagePackageVersionBuild; // added (201) t oleast structurize corectly
                         if (currentPackageBuild.Equals(latestPackageBuild) == false)
                         {
                             string minorString = latestPackageBuild.Substring(2, 2);

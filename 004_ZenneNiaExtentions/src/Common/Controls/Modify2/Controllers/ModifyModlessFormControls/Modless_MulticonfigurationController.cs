@@ -182,6 +182,12 @@ namespace ZenneNia.Extentions.Common.Controls.Modify2.Controllers.ModifyModlessF
                     {
                         String configurationFileName = null;
                         String categoryFileName = null;
+                        GetFiles(newConfigurationName, out configurationFileName, out categoryFileName);
+                        if (File.Exists(configurationFileName) && !String.Equals(newConfigurationName, oldConfigurationName, StringComparison.OrdinalIgnoreCase))
+                        {
+                            Utilities.MessageBoxUtilities.ShowText(Localization.GetString("messageConfiguration001", newConfigurationName), System.Windows.Forms.MessageBoxIcon.Exclamation);
+                            return;
+                        }
                         // The files are resolved for the old name and deleted first. Then GetFiles
                         // is called again for the new name, and the working files are copied to
                         // those paths.

@@ -20,10 +20,11 @@ Public Class zaltezaFormData
 	End Sub
 
 	Public Sub New(form As Form)
-		X = form.Location.X
-		Y = form.Location.Y
-		Height = form.Height
-		Width = form.Width
+		Dim bounds = If(form.WindowState = FormWindowState.Normal, form.Bounds, form.RestoreBounds)
+		X = bounds.X
+		Y = bounds.Y
+		Height = bounds.Height
+		Width = bounds.Width
 
 		Dim splitter = GetSplitter(form)
 		If splitter IsNot Nothing Then

@@ -210,10 +210,11 @@ namespace ZenneNia.Extentions.BID.AnalyzeQuantities
         /// </summary>
         private void FormAnalyseQuantities1_FormClosing(object sender, System.Windows.Forms.FormClosingEventArgs e)
         {
-            locationX = this.Location.X;
-            locationY = this.Location.Y;
-            height = this.Height;
-            width = this.Width;
+            System.Drawing.Rectangle bounds = this.WindowState == FormWindowState.Normal ? this.Bounds : this.RestoreBounds;
+            locationX = bounds.X;
+            locationY = bounds.Y;
+            height = bounds.Height;
+            width = bounds.Width;
         }
 
         public void CloseDataRefresh()

@@ -167,10 +167,11 @@ namespace ZenneNia.Extentions.Common.Controls
 
         private void MODIFY2_TEST_FormClosing(object sender, FormClosingEventArgs e)
         {
-            locationX = Location.X;
-            locationY = Location.Y;
-            height = Height;
-            width = Width;
+            System.Drawing.Rectangle bounds = WindowState == FormWindowState.Normal ? Bounds : RestoreBounds;
+            locationX = bounds.X;
+            locationY = bounds.Y;
+            height = bounds.Height;
+            width = bounds.Width;
             splitterDistance = elementBrowser.bidBrowser.splitContainer1.SplitterDistance;
             if (elementBrowser._bem != null && elementBrowser._bem.CheckBoxDynamicSectionBox != null && DialogResult == DialogResult.OK)
                 ElementBrowserModify2.dynamicCheckboxCheckedSessionVar = elementBrowser._bem.CheckBoxDynamicSectionBox.Checked;

@@ -15,10 +15,11 @@ namespace ZenneNia.Extentions.Common.FormSettings
 
         public FormData(Form form)
         {
-            X = form.Location.X;
-            Y = form.Location.Y;
-            Height = form.Height;
-            Width = form.Width;
+            Rectangle bounds = form.WindowState == FormWindowState.Normal ? form.Bounds : form.RestoreBounds;
+            X = bounds.X;
+            Y = bounds.Y;
+            Height = bounds.Height;
+            Width = bounds.Width;
 
             SplitContainer sc = GetSplitter(form);
             if (sc != null)

@@ -147,7 +147,7 @@ namespace ZenneNia.Extentions.BID.WallJoins
                     WallUtilities.AllowWallJoinAtEnd(wall, item.EndType);
 
                     WallEnds label = Common.Controls.Modify2MenuCommands.WallJoinsPersistance.GetWallJoinInformation(wall);
-                    if (label != null)
+                    if (label != null && label.wallEnds.ContainsKey(item.EndType))
                     {
                         label.wallEnds[item.EndType].RestoreOriginal(label.Id, uiApp, item.EndType);
                     }
@@ -171,7 +171,7 @@ namespace ZenneNia.Extentions.BID.WallJoins
                     if (wall != null)
                     {
                         WallEnds label = Common.Controls.Modify2MenuCommands.WallJoinsPersistance.GetWallJoinInformation(wall);
-                        if (label != null)
+                        if (label != null && label.wallEnds.ContainsKey(item.EndType))
                         {
                             label.wallEnds[item.EndType].RestoreOriginal(label.Id, uiApp, item.EndType);
                         }

@@ -15,7 +15,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>D1 on areas.xml: the doors and windows (two of each) in the quantity browser.</summary>
+  /// <summary>On areas.xml: the doors and windows (two of each) in the quantity browser.</summary>
   [Collection("Dialogs")]
   public class AnalyseQuantitiesTests : TempSettingsFolder
   {

@@ -16,7 +16,7 @@ using ZenneNia.Extentions.Utilities;
 namespace ZenneNia.Tests
 {
   /// <summary>
-  /// E3-E5 on areas.xml: Office 801 (window W1 out, door D1 to Meeting), Meeting 802 (window W2 and
+  /// On areas.xml: Office 801 (window W1 out, door D1 to Meeting), Meeting 802 (window W2 and
   /// door D2 out, no floor), Store 803 (no opening); the rules set in the Area settings dialog.
   /// </summary>
   [Collection("Dialogs")]

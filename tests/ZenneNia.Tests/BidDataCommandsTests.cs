@@ -17,7 +17,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>B6-B19, B21: the BID data browser's context menu commands, run on browser.xml through the BID data command.</summary>
+  /// <summary>The BID data browser's context menu commands, run on browser.xml through the BID data command.</summary>
   [Collection("Dialogs")]
   public class BidDataCommandsTests : IDisposable
   {

@@ -17,7 +17,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>B1-B5, B20: the BID data browser as its ribbon commands start it, over browser.xml (walls, doors, windows on two levels).</summary>
+  /// <summary>The BID data browser as its ribbon commands start it, over browser.xml (walls, doors, windows on two levels).</summary>
   [Collection("Dialogs")]
   public class BidDataTests : IDisposable
   {

@@ -13,7 +13,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>H4: the calculation standard chosen from the library's normatives folders, kept on Project Information.</summary>
+  /// <summary>The calculation standard chosen from the library's normatives folders, kept on Project Information.</summary>
   [Collection("Dialogs")]
   public class CalculationStandardTests : IDisposable
   {

@@ -6,7 +6,7 @@ using Xunit;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>Replacing windows by the type chosen in the category browser (jobs B10, C7), on elements.xml.</summary>
+  /// <summary>Replacing windows by the type chosen in the category browser, on elements.xml.</summary>
   public class CategoryBrowserControllerTests
   {
     private static FamilySymbol ReplaceWindow(bool keepOldDimensions)

@@ -10,7 +10,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>F7: the crossings of the pipes 5001 and 5002 with the wall 2001 of clash-tree.xml as a tree, both ways.</summary>
+  /// <summary>The crossings of the pipes 5001 and 5002 with the wall 2001 of clash-tree.xml as a tree, both ways.</summary>
   [Collection("Dialogs")]
   public class ClashTreeTests
   {

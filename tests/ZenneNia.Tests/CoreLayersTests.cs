@@ -5,7 +5,7 @@ using ZenneNia.Extentions.Calculate.Profile;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>E7: the core layers of a floor on areas.xml, whose type has two finish layers above a 200 mm core.</summary>
+  /// <summary>The core layers of a floor on areas.xml, whose type has two finish layers above a 200 mm core.</summary>
   public class CoreLayersTests
   {
     /// <summary>Floor 1101 covers the origin, 1102 stands away from it.</summary>

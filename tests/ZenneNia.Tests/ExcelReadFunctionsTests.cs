@@ -14,7 +14,7 @@ using ZenneNia.Extentions.Common.Controls.DataReader;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>Reading room/space data from an Excel file (job E8) and the message/element report it writes to (job H7).</summary>
+  /// <summary>Reading room/space data from an Excel file and the message/element report it writes to.</summary>
   public class ExcelReadFunctionsTests : IDisposable
   {
     private readonly string path = Path.Combine(Path.GetTempPath(), "rooms-" + Guid.NewGuid().ToString("N") + ".xlsx");

@@ -15,7 +15,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>H9: forms open where and as large as they were closed, with their browser's splitter.</summary>
+  /// <summary>Forms open where and as large as they were closed, with their browser's splitter.</summary>
   [Collection("Dialogs")]
   public class FormSettingsTests : IDisposable
   {

@@ -11,7 +11,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>H5: parameters recalculated from each element's stored formula, with the definitions of the project's standard.</summary>
+  /// <summary>Parameters recalculated from each element's stored formula, with the definitions of the project's standard.</summary>
   [Collection("Dialogs")]
   public class FormulaDataTests : IDisposable
   {

@@ -13,7 +13,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>C11: connection loads set on structural framing, and area boundaries drawn from lines, from the Modify browser's menu.</summary>
+  /// <summary>Connection loads set on structural framing, and area boundaries drawn from lines, from the Modify browser's menu.</summary>
   [Collection("Dialogs")]
   public class FramingConnectionsTests : TempSettingsFolder
   {

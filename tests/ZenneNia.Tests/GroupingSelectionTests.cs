@@ -11,7 +11,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>Choosing the grouping fields of a browser and their order (job C2), kept in its grouping file.</summary>
+  /// <summary>Choosing the grouping fields of a browser and their order, kept in its grouping file.</summary>
   [Collection("ApplicationData")]
   public class GroupingSelectionTests : TempSettingsFolder
   {

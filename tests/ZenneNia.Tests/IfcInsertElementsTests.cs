@@ -11,7 +11,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>G5: IFC placeholders turned into ducts and pipes from the commands.</summary>
+  /// <summary>IFC placeholders turned into ducts and pipes from the commands.</summary>
   public class IfcInsertElementsTests
   {
     /// <summary>Answers the message boxes the test's thread opens next, in order; returns their texts.</summary>

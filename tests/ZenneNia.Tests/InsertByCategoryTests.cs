@@ -15,7 +15,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>G1: radiators placed under windows by the power rule from the insert-by-category command.</summary>
+  /// <summary>Radiators placed under windows by the power rule from the insert-by-category command.</summary>
   [Collection("ApplicationData")]
   public class InsertByCategoryTests : IDisposable
   {

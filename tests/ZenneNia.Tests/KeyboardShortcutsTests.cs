@@ -11,7 +11,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>H8: the shortcuts of the user's Revit keyboard shortcuts file, per command.</summary>
+  /// <summary>The shortcuts of the user's Revit keyboard shortcuts file, per command.</summary>
   [Collection("Dialogs")]
   public class KeyboardShortcutsTests : IDisposable
   {

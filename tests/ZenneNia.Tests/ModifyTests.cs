@@ -16,7 +16,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>C1-C9: the Modify element browser, run from its commands on browser.xml.</summary>
+  /// <summary>The Modify element browser, run from its commands on browser.xml.</summary>
   [Collection("ApplicationData")]
   public class ModifyTests : IDisposable
   {

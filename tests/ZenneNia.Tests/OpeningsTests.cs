@@ -10,7 +10,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>F1-F3: openings for the pipe crossing the wall of pipe-through-wall.xml (records in extensible storage, as the storage sample's tests).</summary>
+  /// <summary>Openings for the pipe crossing the wall of pipe-through-wall.xml (records in extensible storage, as the storage sample's tests).</summary>
   [Collection("StorageSample")]
   public class OpeningsTests
   {

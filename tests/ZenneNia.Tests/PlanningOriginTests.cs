@@ -10,7 +10,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>G4: the planning-origin marker family loaded from the library from its command.</summary>
+  /// <summary>The planning-origin marker family loaded from the library from its command.</summary>
   [Collection("ApplicationData")]
   public class PlanningOriginTests : IDisposable
   {

@@ -8,7 +8,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>E6: radiators recorded under a window are moved back under it, onto the room's finish boundary.</summary>
+  /// <summary>Radiators recorded under a window are moved back under it, onto the room's finish boundary.</summary>
   public class RadiatorsUnderWindowsTests
   {
     private static Document Record(UIApplication application)

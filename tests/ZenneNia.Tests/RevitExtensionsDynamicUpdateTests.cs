@@ -9,7 +9,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>H6: the reinforcement extensions' dynamic updates switched off on Project Information.</summary>
+  /// <summary>The reinforcement extensions' dynamic updates switched off on Project Information.</summary>
   [Collection("Dialogs")]
   public class RevitExtensionsDynamicUpdateTests
   {

@@ -8,7 +8,7 @@ using ZenneNia.Extentions.Common.Controls.RoomData.HellperClasses;
 namespace ZenneNia.Tests
 {
   /// <summary>
-  /// The room wall tables the skirting rule (G9) cuts its boards with: an opening counts on the
+  /// The room wall tables the skirting rule cuts its boards with: an opening counts on the
   /// boundary segment of its wall only for the rooms it opens into.
   /// </summary>
   public class RoomWallsTests

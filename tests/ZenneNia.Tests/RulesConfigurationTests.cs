@@ -9,7 +9,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>The insert rules a family type is offered in the family-symbol browser (job G1).</summary>
+  /// <summary>The insert rules a family type is offered in the family-symbol browser.</summary>
   [Collection("ApplicationData")]
   public class RulesConfigurationTests : TempSettingsFolder
   {

@@ -13,7 +13,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>H3: the schema list, and deleting the selected schemas with their entities.</summary>
+  /// <summary>The schema list, and deleting the selected schemas with their entities.</summary>
   [Collection("Dialogs")]
   public class SchemaManagerTests
   {

@@ -11,7 +11,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>G6: the hangers grid writes each hanger's elevation above its host's level; smart hangers are brought in line with their hosts.</summary>
+  /// <summary>The hangers grid writes each hanger's elevation above its host's level; smart hangers are brought in line with their hosts.</summary>
   [Collection("Dialogs")]
   public class SmartHangersTests
   {

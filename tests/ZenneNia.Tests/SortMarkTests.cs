@@ -18,7 +18,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>B9: numbering elements with the sort-mark dialog and its saved setups; naming grid lines in sequence.</summary>
+  /// <summary>Numbering elements with the sort-mark dialog and its saved setups; naming grid lines in sequence.</summary>
   [Collection("Dialogs")]
   public class SortMarkTests : IDisposable
   {

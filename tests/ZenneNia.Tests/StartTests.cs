@@ -9,7 +9,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>A1 and H2: the host starts the add-in from its manifest and runs a ribbon command on a model.</summary>
+  /// <summary>The host starts the add-in from its manifest and runs a ribbon command on a model.</summary>
   public class StartTests
   {
     private static (int exitCode, string output) RunHost(string arguments)

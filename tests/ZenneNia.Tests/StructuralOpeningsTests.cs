@@ -14,7 +14,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>F4, F5: openings in the wall 2002 for the door and window of structural-openings.xml and the door of its link.</summary>
+  /// <summary>Openings in the wall 2002 for the door and window of structural-openings.xml and the door of its link.</summary>
   [Collection("Dialogs")]
   public class StructuralOpeningsTests
   {

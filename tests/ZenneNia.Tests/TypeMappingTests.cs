@@ -10,7 +10,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>F6: the pipe type 500 of pipe-through-wall.xml mapped to the opening type 601.</summary>
+  /// <summary>The pipe type 500 of pipe-through-wall.xml mapped to the opening type 601.</summary>
   [Collection("Dialogs")]
   public class TypeMappingTests
   {

@@ -14,7 +14,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>H1: the U-value browser on the types of the selection, or of the categories picked when nothing is selected.</summary>
+  /// <summary>The U-value browser on the types of the selection, or of the categories picked when nothing is selected.</summary>
   [Collection("Dialogs")]
   public class UValueTests : TempSettingsFolder
   {

@@ -12,7 +12,7 @@ using ZenneNia.Extentions.Start;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>A3: the version check asks the update service at the address of the add-in's settings.</summary>
+  /// <summary>The version check asks the update service at the address of the add-in's settings.</summary>
   [Collection("Dialogs")]
   public class VersionCheckTests : IDisposable
   {

@@ -19,7 +19,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>G2, G3: fixtures placed on virtual grids in a space from the commands, edited, selected and bound.</summary>
+  /// <summary>Fixtures placed on virtual grids in a space from the commands, edited, selected and bound.</summary>
   [Collection("ApplicationData")]
   public class VirtualGridTests : IDisposable
   {

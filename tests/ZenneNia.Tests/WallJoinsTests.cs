@@ -13,7 +13,7 @@ using ZenneNia.Extentions.Utilities;
 
 namespace ZenneNia.Tests
 {
-  /// <summary>E1 and E2: the wall-join gap, and wall ends disjoined with it, reversed, re-gapped and restored (rooms.xml: walls 200 mm wide).</summary>
+  /// <summary>The wall-join gap, and wall ends disjoined with it, reversed, re-gapped and restored (rooms.xml: walls 200 mm wide).</summary>
   [Collection("Dialogs")]
   public class WallJoinsTests : TempSettingsFolder
   {

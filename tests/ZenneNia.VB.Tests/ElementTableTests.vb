@@ -5,7 +5,7 @@ Imports Autodesk.Revit.UI
 Imports ZenneNia.Extentions.Utilities
 Imports ZenneNia.Extentions.VB.Start
 
-''' <summary>G8: the selected elements' category in the grouped element table, edited in place.</summary>
+''' <summary>The selected elements' category in the grouped element table, edited in place.</summary>
 Public Class ElementTableTests
     Inherits TempSettingsFolderTests
 

@@ -11,7 +11,7 @@ Imports ZenneNia.Extentions.Utilities
 Imports ZenneNia.Extentions.VB
 
 ''' <summary>
-''' G9: components inserted by rules from the insert tab that the "Insert components" command opens
+''' Components inserted by rules from the insert tab that the "Insert components" command opens
 ''' on insert-rules.xml (windows W1 1002 and W2 1004 selected, so the table lists the windows).
 ''' </summary>
 Public Class InsertComponentsTests

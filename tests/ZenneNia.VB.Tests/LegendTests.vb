@@ -6,7 +6,7 @@ Imports RevitStandIn
 Imports ZenneNia.Extentions.Utilities
 Imports ZenneNia.Extentions.VB.Start
 
-''' <summary>D3: the quantity legend arrayed from its template row in the active legend view.</summary>
+''' <summary>The quantity legend arrayed from its template row in the active legend view.</summary>
 Public Class LegendTests
     Inherits TempSettingsFolderTests
 

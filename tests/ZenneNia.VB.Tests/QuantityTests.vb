@@ -5,7 +5,7 @@ Imports Autodesk.Revit.UI
 Imports ZenneNia.Extentions.Utilities
 Imports ZenneNia.Extentions.VB.Start
 
-''' <summary>D2: the family types of the selected elements' categories counted per grouping.</summary>
+''' <summary>The family types of the selected elements' categories counted per grouping.</summary>
 Public Class QuantityTests
     Inherits TempSettingsFolderTests
 

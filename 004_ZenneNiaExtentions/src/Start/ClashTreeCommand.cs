@@ -15,7 +15,7 @@ using ZenneNia.Extentions.Utilities;
 namespace ZenneNia.Extentions.Start
 {
     /// <summary>
-    /// F7: where ducts, pipes, cable trays and conduits (the selected ones, else all of them) cross
+    /// Where ducts, pipes, cable trays and conduits (the selected ones, else all of them) cross
     /// walls, shown in the Modify browser as a clash tree: each run under its grouping fields with the
     /// walls it crosses, or (Reverse) each wall with the runs that cross it.
     /// </summary>

@@ -7,7 +7,7 @@ using ZenneNia.Extentions.WallBasedToFaceBased;
 namespace ZenneNia.Extentions.Start
 {
   /// <summary>
-  /// H2: converts the family of the selected instance from wall-hosted to face-hosted.
+  /// Converts the family of the selected instance from wall-hosted to face-hosted.
   /// </summary>
   [Transaction(TransactionMode.Manual)]
   public class ConvertToFaceBasedCommand : IExternalCommand

@@ -10,7 +10,7 @@ using ZenneNia.Extentions.Utilities;
 namespace ZenneNia.Extentions.Start
 {
     /// <summary>
-    /// H5: recalculates, for the selected elements, every parameter that the formula definitions of
+    /// Recalculates, for the selected elements, every parameter that the formula definitions of
     /// the project's calculation standard name, from each element's stored formula and values.
     /// </summary>
     [Transaction(TransactionMode.Manual)]

@@ -13,7 +13,7 @@ using ZenneNia.Extentions.MappingUtilities.Persistance;
 namespace ZenneNia.Extentions.Start
 {
     /// <summary>
-    /// F6: the types of ducts, pipes, cable trays and conduits, each mapped to the opening type
+    /// The types of ducts, pipes, cable trays and conduits, each mapped to the opening type
     /// (generic model) that is cut for it; the mapping is kept on Project Information and shown again
     /// next time.
     /// </summary>

@@ -11,7 +11,7 @@ using ZenneNia.Extentions.UValue;
 namespace ZenneNia.Extentions.Start
 {
     /// <summary>
-    /// H1: the U-value browser on the types of the selected elements (on the types of the categories
+    /// The U-value browser on the types of the selected elements (on the types of the categories
     /// chosen in its category picker when nothing is selected), grouped by category, family and type.
     /// </summary>
     [Transaction(TransactionMode.Manual)]

@@ -4,8 +4,8 @@ Imports Autodesk.Revit.UI
 
 Namespace Start
     ''' <summary>
-    ''' D2: the family types of the selected elements' categories counted per grouping; in a legend
-    ''' view the form also builds the quantity legend (D3). Kept when the form closes with OK.
+    ''' The family types of the selected elements' categories counted per grouping; in a legend
+    ''' view the form also builds the quantity legend. Kept when the form closes with OK.
     ''' </summary>
     <Transaction(TransactionMode.Manual)>
     Public Class AnalyzeQuantitiesCommand

@@ -4,7 +4,7 @@ Imports Autodesk.Revit.UI
 
 Namespace Start
     ''' <summary>
-    ''' G9: the same table opened on its insert tab, to place components by rules at the listed
+    ''' The same table opened on its insert tab, to place components by rules at the listed
     ''' elements, configure the rules and load families.
     ''' </summary>
     <Transaction(TransactionMode.Manual)>

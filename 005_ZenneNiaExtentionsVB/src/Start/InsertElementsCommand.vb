@@ -4,7 +4,7 @@ Imports Autodesk.Revit.UI
 
 Namespace Start
     ''' <summary>
-    ''' G8: the elements of the selected elements' category (or of a category the user picks) in a
+    ''' The elements of the selected elements' category (or of a category the user picks) in a
     ''' grouped table, to filter and edit. The edits are kept when the table is closed with OK.
     ''' </summary>
     <Transaction(TransactionMode.Manual)>

@@ -14,7 +14,7 @@ using MessageBoxIcon = System.Windows.Forms.MessageBoxIcon;
 namespace ZenneNia.Extentions.Common.Openings
 {
     /// <summary>
-    /// Structural openings (F4) for the modeless inspection browser: the openings recorded for windows
+    /// Structural openings for the modeless inspection browser: the openings recorded for windows
     /// and doors of the project and its links, with the changes found since they were cut, and new
     /// pairs (a window or door with a wall it should cut and no opening yet) as virtual rows. The
     /// browser shows each opening with its wall (the host rows) under the change found on it.

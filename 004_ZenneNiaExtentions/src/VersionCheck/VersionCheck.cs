@@ -72,10 +72,10 @@ namespace ZenneNia.Extentions.VersionCheck
                 if (!string.IsNullOrEmpty(latestPackageBuild))
                 {
                     // First validate the web service string
-                    string destring = @"\d\d\d\d_\d\d\d\d\d\d\d\d";
-                    Regex redex = new Regex(destring);
+                    string buildPattern = @"\d\d\d\d_\d\d\d\d\d\d\d\d";
+                    Regex buildRegex = new Regex(buildPattern);
 
-                    if (redex.IsMatch(latestPackageBuild))
+                    if (buildRegex.IsMatch(latestPackageBuild))
                     {
                         // minor version
                         int minorVersion = currentPackageVersionMinor;
@@ -85,8 +85,7 @@ namespace ZenneNia.Extentions.VersionCheck
                         // stays "12".
                         if (minorVersion < 10)
                         {
-                            int Zero = 0;
-                            minorFull = (Zero).ToString() + minorVersion.ToString();
+                            minorFull = "0" + minorVersion.ToString();
                         }
                         else
                         {
@@ -96,7 +95,7 @@ namespace ZenneNia.Extentions.VersionCheck
                         // For example major 3, minor 5 and build 12 give "0305_20112". The server
                         // minor is read from characters 2-3 and the build number from character 5
                         // on, so the local string must keep the same layout.
-                        string currentPackageBuild = currentPackagePackageDefinitionVersionMajor.ToString("00") + minorFull + "_" + (201).ToString() + currentPackagePackageVersionBuild; // added (201) t oleast structurize corectly
+                        string currentPackageBuild = currentPackagePackageDefinitionVersionMajor.ToString("00") + minorFull + "_201" + currentPackagePackageVersionBuild; // "201" is added to structure it as the server does
                         if (currentPackageBuild.Equals(latestPackageBuild) == false)
                         {
                             string minorString = latestPackageBuild.Substring(2, 2);

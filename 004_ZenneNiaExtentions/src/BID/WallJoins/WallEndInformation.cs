@@ -173,13 +173,13 @@ namespace ZenneNia.Extentions.BID.WallJoins
                 var w = joinsTo.GetWall(doc);
                 if (w != null)
                 {
-                    WallEnds test =
+                    WallEnds joinedWallEnds =
                         Common.Controls.Modify2MenuCommands.WallJoinsPersistance.GetWallJoinInformation(w);
-                    if (test != null)
+                    if (joinedWallEnds != null)
                     {
                         try
                         {
-                            if (test.wallEnds[joinsTo.EndType].Shortened)
+                            if (joinedWallEnds.wallEnds[joinsTo.EndType].Shortened)
                                 return true;
                         }
                         catch
@@ -211,14 +211,14 @@ namespace ZenneNia.Extentions.BID.WallJoins
                 var w = joinsTo.GetWall(doc);
                 if (w != null)
                 {
-                    WallEnds test =
+                    WallEnds joinedWallEnds =
                         Common.Controls.Modify2MenuCommands.WallJoinsPersistance.GetWallJoinInformation(w);
-                    if (test != null)
+                    if (joinedWallEnds != null)
                     {
                         try
                         {
-                            if (test.wallEnds[joinsTo.EndType].Shortened)
-                                return test.wallEnds[joinsTo.EndType].GapDistance;
+                            if (joinedWallEnds.wallEnds[joinsTo.EndType].Shortened)
+                                return joinedWallEnds.wallEnds[joinsTo.EndType].GapDistance;
                         }
                         catch
                         {

@@ -418,7 +418,7 @@ namespace ZenneNia.Extentions.CutOpening.PersistenceData
                             Element hostEl = CollectorUtils.GetElement(docInfo.document, oElementPair.HostElement.Id);
                             if(hostEl != null)
                             {
-                                fromHostToCurrent = docInfo.instance != null ? docInfo.instance.GetTransform() : Transform.Identity;
+                                fromHostToCurrent = docInfo.instance.GetTransform();
                             }
                         }
 

@@ -26,14 +26,16 @@ Public Class DynamicSectionBox
 
 	Public Shared Sub BoxLevelsWithSelectedElements(doc As UIDocument, filter As ElementFilterInfo, elementSet As IEnumerable(Of ElementInfo))
 
+		Dim t As Transaction = Nothing
+		Dim subT As SubTransaction = Nothing
 		Try
 			Dim view3d = TryCast(doc.Document.ActiveView, View3D)
 			If view3d Is Nothing Then Exit Sub
 
 			Dim needCommit As Boolean = False
 
-			Dim t As Transaction = New Transaction(doc.Document)
-			Dim subT As SubTransaction = New SubTransaction(doc.Document)
+			t = New Transaction(doc.Document)
+			subT = New SubTransaction(doc.Document)
 			Dim transactionState As Boolean = True
 
 			' Revit cannot start a Transaction while one is open, so a SubTransaction is used
@@ -66,7 +68,7 @@ Public Class DynamicSectionBox
 			Dim revitLevels = From el In levels Select DirectCast(el.Element, Level)
 			selectedLevels = selectedLevels.OrderBy(Function(level) level.ProjectElevation)
 			' With no selected levels, every level in the document is used.
-			If selectedLevels.Count = 0 Then selectedLevels = revitLevels
+			If selectedLevels.Count = 0 Then selectedLevels = revitLevels.OrderBy(Function(level) level.ProjectElevation)
 
 			elevationBottom = selectedLevels(0).ProjectElevation
 
@@ -111,9 +113,17 @@ Public Class DynamicSectionBox
 			End Try
 
 
-			If needCommit Then t.Commit()
 		Catch ex As Exception
 
+		Finally
+			If subT IsNot Nothing Then
+				If subT.GetStatus() = TransactionStatus.Started Then subT.RollBack()
+				subT.Dispose()
+			End If
+			If t IsNot Nothing Then
+				If t.GetStatus() = TransactionStatus.Started Then t.RollBack()
+				t.Dispose()
+			End If
 		End Try
 
 	End Sub

@@ -8,7 +8,7 @@ Friend Class ElementFilter
     Public Const emptyDataString As String = "<Empty>"
 
     Private Shared Function CompareValueWithFilter(ByVal value As String, ByVal filter As String) As Boolean
-        ' A filter that is Nothing or empty puts no constraint on the field. Otherwise a Nothing
+        ' A filter that is Nothing or empty puts no constraint on the field. Otherwise a Nothing or empty
         ' value is compared as emptyDataString, so a filter of "<Empty>" matches elements that
         ' have no value.
         If (String.IsNullOrEmpty(filter) OrElse NullToEmptyDataString(value) = NullToEmptyDataString(filter)) = False Then
@@ -349,10 +349,10 @@ Friend Class ElementFilter
     End Function
 
     ''' <summary>
-    ''' Only Nothing is replaced. An empty string is returned as it is.
+    ''' Nothing and an empty string are both replaced with emptyDataString.
     ''' </summary>
     Private Shared Function NullToEmptyDataString(ByVal input As String) As String
-        If input Is Nothing Then
+        If String.IsNullOrEmpty(input) Then
             Return emptyDataString
         End If
         Return input

@@ -32,6 +32,38 @@ Public Class QuantityTests
     End Sub
 
     <Fact>
+    Public Sub AWallWhoseMarkIsEmptyTextIsCountedUnderTheEmptyGroup()
+        ' Grouped by Mark: the selected wall 703's mark is cleared to an empty text, which groups
+        ' like no mark.
+        Dim application = TestModel.Open("house.xml", 703)
+        Dim document = application.ActiveUIDocument.Document
+        Using clear As New Transaction(document, "Clear mark")
+            clear.Start()
+            document.GetElement(New ElementId(703)).Parameter(BuiltInParameter.ALL_MODEL_MARK).Set("")
+            clear.Commit()
+        End Using
+        Dim grouping As New ZenneNia.Extentions.VB.PelreLiaSerialization.zaltezaChoosedCategories
+        grouping.AddGroupingField("Mark")
+        grouping.Serialize()
+        Dim walls As New Dictionary(Of String, Object)
+        TestModel.Answer("FormAnalyseQuantity",
+            Sub(form)
+                Dim grid = TestModel.Find(Of DataGridView)(form, "dgData")
+                Dim column = grid.Columns.Cast(Of DataGridViewColumn)().Single(Function(c) c.Name.StartsWith("Walls"))
+                For Each row As DataGridViewRow In grid.Rows
+                    walls(Convert.ToString(row.Cells(0).Value)) = row.Cells(column.Index).Value
+                Next
+                form.Close()
+            End Sub)
+
+        TestModel.Run(New AnalyzeQuantitiesCommand(), application)
+
+        TestModel.CheckAnswers()
+        ' Its row is the one of walls without a mark, whose group shows no value.
+        Assert.Equal(1, walls(""))
+    End Sub
+
+    <Fact>
     Public Sub ATreeNodeChosenKeepsTheCountColumnsOfItsRowsShown()
         Dim application = TestModel.Open("house.xml", 901, 701)
         Dim shown As New List(Of String)

@@ -110,6 +110,11 @@ Class ElementFilterControl
                     _fixedIndices.Add(index)
                 End If
             Next
+            _fixedIndices.Clear()
+            For Each fixedCategory As String In fixedCategories
+                Dim fixedItem As ListViewItem = filterLevelList.Items(fixedCategory)
+                If fixedItem IsNot Nothing Then _fixedIndices.Add(fixedItem.Index)
+            Next
         End If
 
     End Sub
@@ -188,7 +193,8 @@ Class ElementFilterControl
         ' Items are moved bottom-up so that moving one does not shift the next one still to move.
         For i As Integer = filterLevelList.SelectedItems.Count - 1 To 0 Step -1
             Dim selItem As ListViewItem = filterLevelList.SelectedItems(i)
-            If selItem.Index < filterLevelList.Items.Count - 1 Then
+            If selItem.Index < filterLevelList.Items.Count - 1 AndAlso _
+                (_fixedIndices Is Nothing OrElse Not _fixedIndices.Contains(selItem.Index + 1)) Then
                 Dim ind As Integer = selItem.Index
                 Dim item As ListViewItem = selItem
                 filterLevelList.Items.RemoveAt(ind)

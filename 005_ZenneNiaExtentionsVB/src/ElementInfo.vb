@@ -903,9 +903,11 @@ Public Class ElementInfo
             Dim value As Object
             Dim systemTypeId As ElementId
             Dim systemTypeElement As Element
-            value = ParameterUtils.GetParameterValue(_Element, BuiltInParameter.RBS_SYSTEM_CLASSIFICATION_PARAM)
-            ' The system type is resolved only when the classification parameter yields an
-            ' ElementId; other value types leave SystemType Nothing.
+            Dim systemTypeParameter As Parameter = _Element.get_Parameter(BuiltInParameter.RBS_DUCT_SYSTEM_TYPE_PARAM)
+            If systemTypeParameter Is Nothing Then systemTypeParameter = _Element.get_Parameter(BuiltInParameter.RBS_PIPING_SYSTEM_TYPE_PARAM)
+            If Not systemTypeParameter Is Nothing Then value = systemTypeParameter.AsElementId
+            ' The system type is resolved only when the duct or piping system type parameter
+            ' yields an ElementId; otherwise SystemType stays Nothing.
             If Not value Is Nothing AndAlso TypeOf value Is ElementId Then
                 systemTypeId = CType(value, ElementId)
                 systemTypeElement = CollectorUtils.GetElement(Me._Element.Document, systemTypeId)

@@ -166,7 +166,7 @@ Partial Public Class ElementInserRules
                     ' and are only intersected with boundLine below, so that segment alone limits
                     ' them.
                     If ConnectCategory = BuiltInCategory.OST_CLines Then
-                        free_listOfElements = FilteredElementCollectorUtils.GetFilteredElementCollectorByClass(doc, GetType(ReferencePlane))
+                        free_listOfElements = FilteredElementCollectorUtils.GetFilteredElementCollectorByClass(oDI.document, GetType(ReferencePlane))
 
                     End If
 

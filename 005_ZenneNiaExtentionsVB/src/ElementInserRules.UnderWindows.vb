@@ -22,8 +22,8 @@ Partial Public Class ElementInserRules
     ''' Places new radiators, or retypes those already found, for the selected window rows. It
     ''' then sets their calculated values and justifies them. It returns silently when project
     ''' information is inaccessible or display units are not metric. It shows a message when the
-    ''' document is not the active one. Any exception outside the per-item Try ends the run
-    ''' silently and skips the final save.
+    ''' document is not the active one. Any exception outside the per-item Try ends the run,
+    ''' still saves persistence and shows the error.
     ''' </summary>
     Private Sub InsetElementsUnderWindowsPower_new1(ByVal uiApp As UIApplication,
                                                ByVal oElementSet As InsertedElementData,
@@ -31,6 +31,7 @@ Partial Public Class ElementInserRules
                                                ByVal oRuleParameterSet As RuleParameterSet _
                                                , ByVal oHostType As String)
 
+        Dim rp As RadiatorParameters = Nothing
         Try
             If Not GlobalErrorHandler.IsProjectInformationAccesibile(oFamilySymbol.Document, True) Then _
                 Return
@@ -76,7 +77,7 @@ Partial Public Class ElementInserRules
                 RadiatorParameters.AddWindow(windows, oWindow)
             Next
 
-            Dim rp = New RadiatorParameters(uiApp.ActiveUIDocument.Document)
+            rp = New RadiatorParameters(uiApp.ActiveUIDocument.Document)
 
             Dim oDocumentInfo As List(Of DocumentInfo) = DocumentInfo.GetLinkedDocumentsInformation(oFamilySymbol.Document)
             rp.LinkedDocumentInformationData = oDocumentInfo
@@ -120,8 +121,8 @@ Partial Public Class ElementInserRules
             End If
 
             Dim rpTest = New RadiatorParameters(uiApp.ActiveUIDocument.Document)
-            ' With no rows, windows(0) throws. The outer Catch then ends the run without
-            ' saving persistence.
+            ' With no rows, windows(0) throws. The outer Catch then ends the run, saves
+            ' persistence and shows the error.
             If rpTest.IsRadiator(oFamilySymbol, windows(0)) Then
                 ' When the symbol is a radiator, the default power parameter replaces the
                 ' rule's choice. It is also written back into the rule set, so the XML
@@ -307,7 +308,13 @@ Partial Public Class ElementInserRules
             CType(rp.InsertedRadiatorDataPersistenceData, ProjectInfoPersistence).Serialize(False)
 
 
-        Catch
+        Catch ex As Exception
+            Try
+                If rp IsNot Nothing AndAlso rp.InsertedRadiatorDataPersistenceData IsNot Nothing Then _
+                    CType(rp.InsertedRadiatorDataPersistenceData, ProjectInfoPersistence).Serialize(False)
+            Catch
+            End Try
+            TaskDialog.Show("Radiators", ex.Message)
         End Try
     End Sub
 
@@ -628,10 +635,10 @@ Partial Public Class ElementInserRules
             End Try
 
         Catch ex As Exception
-            ' On failure, a sub-transaction still open is committed rather than rolled back,
-            ' so partial changes remain.
+            ' On failure, a sub-transaction still open is rolled back, so partial changes
+            ' are discarded.
             If oTransSub.GetStatus() = TransactionStatus.Started Then
-                oTransSub.Commit()
+                oTransSub.RollBack()
             End If
 
         End Try

@@ -20,6 +20,10 @@ Namespace Autodesk.Revit.UI
             Console.WriteLine("[" & _title & "] " & MainInstruction)
             MessageBox.Show(MainInstruction, _title)
         End Sub
+
+        Public Shared Sub Show(title As String, mainInstruction As String)
+            Call New TaskDialog(title) With {.MainInstruction = mainInstruction}.Show()
+        End Sub
     End Class
 
 End Namespace

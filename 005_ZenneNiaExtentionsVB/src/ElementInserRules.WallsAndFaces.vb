@@ -114,6 +114,7 @@ Partial Public Class ElementInserRules
                 If boundaryCurves Is Nothing Then Continue For
                 If boundaryCurves.Count = 0 Then Continue For
                 Dim fDistance As Double
+                boundaryLine = Nothing
                 For Each boundaryCurve In boundaryCurves
                     Dim oLine As Autodesk.Revit.DB.Line = CType(boundaryCurve, Autodesk.Revit.DB.Line)
                     Dim oBorderPointProjected As XYZ = ProjectionUtils.GetPointProjected(oLine, oLocationPoint.Point)
@@ -163,6 +164,7 @@ Partial Public Class ElementInserRules
 
                 If inPoint1 Is Nothing Then Continue For
 
+                oFamilyInstance = Nothing
                 If elementHostType = HostType.ByFace Then
                     InsetElementFace(uiApp, oFamilySymbol, oWall, inPoint1, spatialElement1, elevation, boundaryLine, _
                          oFamilyInstance)
@@ -214,18 +216,18 @@ Partial Public Class ElementInserRules
                                     spatialElement1, boundaryLine, offset, elevation, oFamilyInstance)
                 End If
 
-                ' The phase is read from the new instance itself. Failures while setting it are
+                ' The phase is read from the source instance. Failures while setting it are
                 ' ignored.
                 If oFamilyInstance Is Nothing = False Then
                     Dim oPhase As Phase
                     Try
-                        oPhase = PhaseUtils.GetPhase(oFamilyInstance)
+                        oPhase = PhaseUtils.GetPhase(oFamilyInstance0)
                         oFamilyInstance.Parameter(BuiltInParameter.PHASE_CREATED).Set(oPhase.Id)
                     Catch ex As Exception
 
                     End Try
                     ' The parameter name is the prefix plus the translated host type.
-                    Dim paramOffsetName As String = "gOffset " & FamilyInstanceHost.TranslateHostTypesBased(elementHostType)
+                    Dim paramOffsetName As String = "Offset " & FamilyInstanceHost.TranslateHostTypesBased(elementHostType)
                     ParameterUtils.SetParameterValue(oFamilyInstance, paramOffsetName, offset)
                     oParamValueAssigner.Change(oFamilyInstance0, oFamilyInstance, True)
                     _relatedElementsParametersChanged = True
@@ -339,6 +341,7 @@ Partial Public Class ElementInserRules
                 If boundaryCurves Is Nothing Then Continue For
                 If boundaryCurves.Count = 0 Then Continue For
                 Dim fDistance As Double
+                boundaryLine = Nothing
                 For Each boundaryCurve In boundaryCurves
                     Dim oLine As Autodesk.Revit.DB.Line = CType(boundaryCurve, Autodesk.Revit.DB.Line)
                     Dim oBorderPointProjected As XYZ = ProjectionUtils.GetPointProjected(oLine, elementPoint)
@@ -387,6 +390,7 @@ Partial Public Class ElementInserRules
 
                 If inPoint1 Is Nothing Then Continue For
 
+                oFamilyInstance = Nothing
                 ' This condition reduces to ByPoint alone.
                 If elementHostType <> HostType.ByFace AndAlso elementHostType = HostType.ByPoint Then
                     InsetElementPoint2SpatialElement(uiApp, oFamilySymbol, inPoint1, oFamilyInstance0, oWall, _

@@ -137,7 +137,9 @@ Partial Public Class ElementInserRules
         Dim startPointLineBoundery = ProjectionUtils.GetPointProjected(lineBoundery, startPoint)
         Dim endPointLineBoundery = ProjectionUtils.GetPointProjected(lineBoundery, endPoint)
 
-        If insertionPointOnLineBoundery Is Nothing Then Exit Sub
+        If insertionPointOnLineBoundery Is Nothing _
+        Or startPointLineBoundery Is Nothing _
+        Or endPointLineBoundery Is Nothing Then Exit Sub
 
         Dim relatedRoom As SpatialElement = Nothing
 
@@ -399,7 +401,10 @@ Partial Public Class ElementInserRules
                 Dim selectedPoint As XYZ = Nothing
 
                 GetSelectedFaceData(pts, False, ElementGeometryType.Ceiling, oFaces, allFaces, selectedFace, selectedPoint)
-                If selectedFace Is Nothing Or selectedPoint Is Nothing Then Exit Sub
+                If selectedFace Is Nothing Or selectedPoint Is Nothing Then
+                    trans.RollBack()
+                    Exit Sub
+                End If
 
                 Dim hostingBehavior As FamilyHostingBehavior = HostUtils.GetFamilyHostingBehavior(oFamilySymbol)
                 ' Face-hosted families are placed on the selected face. Other families are hosted

@@ -83,49 +83,54 @@ Partial Public Class ElementInserRules
         If roomCheck Is Nothing Then
             Exit Sub
         End If
-        ' This sub-transaction is neither committed nor rolled back in this method; it is handed
-        ' to CheckIfInBoundery at the end.
+        ' This sub-transaction is handed to CheckIfInBoundery at the end; if an exception occurs
+        ' while it is still open, it is rolled back here.
         Dim tr = New SubTransaction(uiApp.ActiveUIDocument.Document)
         If tr.Start = TransactionStatus.Started Then
-            oFamilyInstance = uiApp.ActiveUIDocument.Document.Create.NewFamilyInstance(point, oFamilySymbol, LevelUtils.Level(room), Autodesk.Revit.DB.Structure.StructuralType.NonStructural)
             Try
-                ' Regeneration makes the new instance's Location and FacingOrientation current
-                ' before they are read; a failure is ignored.
-                uiApp.ActiveUIDocument.Document.Regenerate()
-            Catch ex As Exception
+                oFamilyInstance = uiApp.ActiveUIDocument.Document.Create.NewFamilyInstance(point, oFamilySymbol, LevelUtils.Level(room), Autodesk.Revit.DB.Structure.StructuralType.NonStructural)
+                Try
+                    ' Regeneration makes the new instance's Location and FacingOrientation current
+                    ' before they are read; a failure is ignored.
+                    uiApp.ActiveUIDocument.Document.Regenerate()
+                Catch ex As Exception
+                End Try
+
+                ' Throws InvalidCastException if the family is not placed by a point, and that
+                ' exception leaves this method.
+                Dim locationPoint = CType(oFamilyInstance.Location, LocationPoint).Point
+                Dim translation As XYZ = New XYZ(0, 0, 1)
+                ' Vertical axis through the insertion point, so the rotation below is about Z only.
+                Dim derivedAxis As Line = LineUtils.NewLineBound(locationPoint, New XYZ(locationPoint.X, locationPoint.Y, locationPoint.Z + 10))
+                Dim orientandInsert As XYZ = oFamilyInstance.FacingOrientation.Normalize
+                Dim orientandMain As XYZ = relatedFamilyInstance.FacingOrientation.Normalize
+
+                ' If the related instance faces straight up or down (within 0.001 rad of +Z or -Z),
+                ' its facing has no direction in plan, so the wall orientation becomes the target
+                ' instead.
+                If Math.Abs(orientandMain.AngleTo(translation)) < 0.001 Or Math.Abs(Math.PI - orientandMain.AngleTo(translation)) < 0.001 Then
+                    orientandMain = wall.Orientation.Normalize
+                End If
+
+                ' Angle from the new instance's facing to the target facing, measured counterclockwise
+                ' about +Z, in the range 0 to 2π; rotating by it aligns the two in plan.
+                Dim angl As Double = orientandInsert.AngleOnPlaneTo(orientandMain, translation)
+
+                TransformationUtils.RotateElement(oFamilyInstance, derivedAxis, angl, True)
+                ' Elevation is written after the rotation, and the document is regenerated again so
+                ' the boundary check sees the final position.
+                ParameterUtils.SetParameterValue(oFamilyInstance, Autodesk.Revit.DB.BuiltInParameter.INSTANCE_ELEVATION_PARAM, elevation)
+
+                Try
+                    uiApp.ActiveUIDocument.Document.Regenerate()
+                Catch ex As Exception
+
+                End Try
+                CheckIfInBoundery(uiApp, tr, oFamilyInstance, line)
+            Catch
+                If tr.GetStatus() = TransactionStatus.Started Then tr.RollBack()
+                Throw
             End Try
-
-            ' Throws InvalidCastException if the family is not placed by a point, and that
-            ' exception leaves this method.
-            Dim locationPoint = CType(oFamilyInstance.Location, LocationPoint).Point
-            Dim translation As XYZ = New XYZ(0, 0, 1)
-            ' Vertical axis through the insertion point, so the rotation below is about Z only.
-            Dim derivedAxis As Line = LineUtils.NewLineBound(locationPoint, New XYZ(locationPoint.X, locationPoint.Y, locationPoint.Z + 10))
-            Dim orientandInsert As XYZ = oFamilyInstance.FacingOrientation.Normalize
-            Dim orientandMain As XYZ = relatedFamilyInstance.FacingOrientation.Normalize
-
-            ' If the related instance faces straight up or down (within 0.001 rad of +Z or -Z),
-            ' its facing has no direction in plan, so the wall orientation becomes the target
-            ' instead.
-            If Math.Abs(orientandMain.AngleTo(translation)) < 0.001 Or Math.Abs(Math.PI - orientandMain.AngleTo(translation)) < 0.001 Then
-                orientandMain = wall.Orientation.Normalize
-            End If
-
-            ' Angle from the new instance's facing to the target facing, measured counterclockwise
-            ' about +Z, in the range 0 to 2π; rotating by it aligns the two in plan.
-            Dim angl As Double = orientandInsert.AngleOnPlaneTo(orientandMain, translation)
-
-            TransformationUtils.RotateElement(oFamilyInstance, derivedAxis, angl, True)
-            ' Elevation is written after the rotation, and the document is regenerated again so
-            ' the boundary check sees the final position.
-            ParameterUtils.SetParameterValue(oFamilyInstance, Autodesk.Revit.DB.BuiltInParameter.INSTANCE_ELEVATION_PARAM, elevation)
-
-            Try
-                uiApp.ActiveUIDocument.Document.Regenerate()
-            Catch ex As Exception
-
-            End Try
-            CheckIfInBoundery(uiApp, tr, oFamilyInstance, line)
 
         End If
     End Sub
@@ -191,6 +196,7 @@ Partial Public Class ElementInserRules
         End If
 
         For Each item In pointsOnLine
+            oFamilyInstance = Nothing
             Try
                 Select Case hostType
                     Case Global.ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration.HostType.Face
@@ -206,7 +212,7 @@ Partial Public Class ElementInserRules
                     Case Global.ZenneNia.Extentions.InsertElements.ByCategory.RulesConfiguration.HostType.Ceiling
                         InsetElementCeiling(uiApp, oFamilySymbol, item, relatedFamilyInstance, wall, room, line, offset, elevation, oFamilyInstance)
                 End Select
-                SetParameterChanger(oFamilyInstance, relatedFamilyInstance, oElementSet, oParameterChanger, hostType, offset)
+                If oFamilyInstance IsNot Nothing Then SetParameterChanger(oFamilyInstance, relatedFamilyInstance, oElementSet, oParameterChanger, hostType, offset)
             Catch ex As Exception
                 'Продолжаем вставку элементов даже если при вставке на одну точку вызвано исключение
             End Try
@@ -281,6 +287,7 @@ Partial Public Class ElementInserRules
                         _ruleParameterSet = _controler.GetParameterSetFromRulesConfiguration(rulesConfigurationItem)
 
                         If familySymbol Is Nothing Then Continue For
+                        Dim itemsBefore As Integer = If(elemSet.Items Is Nothing, 0, elemSet.Items.Count)
                         Select Case rulesConfigurationItem.Rule
                             Case ElementInserRulesType.ElementsInWall
                                 InsetElementsElementsInWall(uiApp, _ruleParameterSet, familySymbol, elemSet, rulesConfigurationItem)
@@ -322,14 +329,16 @@ Partial Public Class ElementInserRules
                                     elemSet)
                         End Select
 
-                        ' elemSet is shared by all rows, so the group is built from every item
-                        ' placed so far, not only from this row. NewGroup failures are ignored.
+                        ' elemSet is shared by all rows, so the group is built only from the items
+                        ' placed by this row. NewGroup failures are ignored.
                         Dim useGroups = _ruleParameterSet.GetValueBoolean("Group")
                         If useGroups Then
                             Try
                                 Dim selset = New List(Of ElementId)()
+                                Dim itemIndex As Integer = 0
                                 For Each item In elemSet.Items
-                                    selset.Add(item.InsertedElement.Id)
+                                    If itemIndex >= itemsBefore Then selset.Add(item.InsertedElement.Id)
+                                    itemIndex += 1
                                 Next
                                 Dim gr = uiApp.ActiveUIDocument.Document.Create.NewGroup(selset)
                             Catch errr As Exception

@@ -184,6 +184,7 @@ Partial Public Class ElementInserRules
                             If Not MepCurveUtils.CheckUnionConnectors(newel, elm, connArray) Then
                                 TelveTor.ElementUtils.DocumentRefreshUtils.RegenerateDocument(uiApp)
                                 newel = Nothing
+                                tx.RollBack()
                                 Exit Try
                             End If
                             If newel IsNot Nothing Then

@@ -62,7 +62,7 @@ Partial Public Class ElementInserRules
         End Select
 
         Dim SEExtension_api As Double = SEExtension
-        Dim SEExtension_int As Double = SEExtension
+        Dim SEExtension_int As Double = MyUnit.CovertToAPI(SEExtension, uiApp.ActiveUIDocument.Document, UnitType.UT_Length)
         Dim linearSpacingAPI As Double = MyUnit.CovertToAPI(linearSpacing, uiApp.ActiveUIDocument.Document, UnitType.UT_Length)
 
         For Each oDataRow As DataRow In _relatedElements1.Rows

@@ -106,7 +106,7 @@ Public Class ElementVisibilityControler
     ''' <remarks>
     ''' </remarks>
     Public Sub IsolateElements(ByVal elementsToIsolate As ElementSet, ByVal view As View)
-        Dim trans As SubTransaction
+        Dim trans As SubTransaction = Nothing
         Try
 
 
@@ -152,28 +152,38 @@ Public Class ElementVisibilityControler
 
                 ' After this loop, the list and HiddenElementCount match what is really hidden in
                 ' the view.
+                Dim notHidden As New List(Of Element)
                 For Each e As Element In _hiddenElements
                     If Not e.IsHidden(view) Then
-                        _hiddenElements.Erase(e)
+                        notHidden.Add(e)
                     End If
+                Next
+                For Each e As Element In notHidden
+                    _hiddenElements.Erase(e)
                 Next
              
 
                 ' The caller's set is changed: afterwards it keeps only those of its elements that
                 ' are hidden in the view.
+                Dim notIsolated As New List(Of Element)
                 For Each e As Element In elementsToIsolate
                     If e IsNot Nothing Then
                         If Not e.IsHidden(view) Then
-                            elementsToIsolate.Erase(e)
+                            notIsolated.Add(e)
                         End If
                     End If
+                Next
+                For Each e As Element In notIsolated
+                    elementsToIsolate.Erase(e)
                 Next
                 trans.Commit()
                 DocumentRefreshUtils.RegenerateDocument(_document.Document)
                 _document.RefreshActiveView()
             End If
         Catch ex As Exception
-
+            If trans IsNot Nothing AndAlso trans.HasStarted() AndAlso Not trans.HasEnded() Then
+                trans.RollBack()
+            End If
         End Try
     End Sub
     ''' <summary>
@@ -212,14 +222,14 @@ Public Class ElementVisibilityControler
     ''' <remarks></remarks>
     Public Shared Sub SelectElementInModel(ByVal ids As IEnumerable(Of Integer), ByVal doc As Document)
         Try
-            Dim elements As New ElementSet
+            Dim elements As New List(Of Element)
 
             For Each id As Integer In ids
                 Dim element As Element = CollectorUtils.GetElement(doc, id)
-                elements.Insert(element)
+                elements.Add(element)
 
             Next id
-            SelectElementInModel(CType(elements, IEnumerable(Of Element)), doc)
+            SelectElementInModel(elements, New UIDocument(doc))
         Catch ex As Exception
 
         End Try

@@ -650,9 +650,8 @@ Friend Class FormAnalyseQuantity
 	End Sub
 
 	Private Sub RemoveFilterToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles miRemoveFilter.Click
-		' This clears the Elements view of the copy in _data, not the ElementCounts view bound to
-		' dgData.
-		Me._data.Tables("Elements").DefaultView.RowFilter = ""
+		' This clears the ElementCounts view bound to dgData.
+		Me._dataTable.DefaultView.RowFilter = ""
 
 		TelveTor.Utilities.DgvUtils.SetDataGridViewRowCount(Me.dgData, Me.labeNumberOfRowsValue)
 	End Sub

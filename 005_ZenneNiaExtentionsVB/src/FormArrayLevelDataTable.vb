@@ -145,31 +145,36 @@ Partial Friend Class FormArrayLevelDataTable
         ' element is changed.
         Dim t As SubTransaction = New SubTransaction(_core._uiApp.ActiveUIDocument.Document)
         If t.Start() = TransactionStatus.Started Then
+            Try
 
-            Dim elementIterator As System.Collections.IEnumerator = elementSet.GetEnumerator()
-            Do While elementIterator.MoveNext
-                If TypeOf elementIterator.Current Is Element Then
-                    Dim param As Parameter
-                    Dim elem As Element
-                    elem = CType(elementIterator.Current, Element)
+                Dim elementIterator As System.Collections.IEnumerator = elementSet.GetEnumerator()
+                Do While elementIterator.MoveNext
+                    If TypeOf elementIterator.Current Is Element Then
+                        Dim param As Parameter
+                        Dim elem As Element
+                        elem = CType(elementIterator.Current, Element)
 
-                    param = elem.Parameter(BuiltInParameter.LEGEND_COMPONENT)
-                    If param IsNot Nothing Then
-                        ' Only elements whose legend component resolves to an element get the new
-                        ' view.
-                        Dim component As Element = TelveTor.ElementUtils.CollectorUtils.GetElement(_core._uiApp.ActiveUIDocument.Document, param.AsElementId)
-                        If component IsNot Nothing Then
-                            Dim viewParam As Parameter = elem.Parameter(BuiltInParameter.LEGEND_COMPONENT_VIEW)
-                            If viewParam IsNot Nothing Then
-                                TelveTor.ElementUtils.ParameterUtils.SetParameterValue(viewParam, comboBoxLegenComponentViews.SelectedValue)
+                        param = elem.Parameter(BuiltInParameter.LEGEND_COMPONENT)
+                        If param IsNot Nothing Then
+                            ' Only elements whose legend component resolves to an element get the new
+                            ' view.
+                            Dim component As Element = TelveTor.ElementUtils.CollectorUtils.GetElement(_core._uiApp.ActiveUIDocument.Document, param.AsElementId)
+                            If component IsNot Nothing Then
+                                Dim viewParam As Parameter = elem.Parameter(BuiltInParameter.LEGEND_COMPONENT_VIEW)
+                                If viewParam IsNot Nothing Then
+                                    TelveTor.ElementUtils.ParameterUtils.SetParameterValue(viewParam, comboBoxLegenComponentViews.SelectedValue)
+                                End If
                             End If
                         End If
+
                     End If
+                Loop
 
-                End If
-            Loop
-
-            t.Commit()
+                t.Commit()
+            Catch
+                t.RollBack()
+                Throw
+            End Try
 
             ' Refresh so the change shows in the active view while the dialog is still open.
             _core._uiApp.ActiveUIDocument.RefreshActiveView()

@@ -47,8 +47,8 @@ Friend Class FormElementParameters : Implements F1Help
         ' Order matters: init adds the TypeMl column and binds the tables that init2 then
         ' labels, and initSystemProperties1 needs _availableParameters already set.
         Me.init()
-        Me.init2()
         Me.initSystemProperties1()
+        Me.init2()
         Me.Text = oElement.Category.Name
 
         Me.StartPosition = FormStartPosition.Manual

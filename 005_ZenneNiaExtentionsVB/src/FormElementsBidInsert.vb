@@ -438,7 +438,15 @@ Partial Class FormElementsBidInsert
                 End With
 
             Catch ex As Exception
-
+                MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Select Case dgElements.CurrentCell.Value.GetType().FullName
+                    Case "System.String"
+                        dgElements.CurrentCell.Value = _cellValueString
+                    Case "System.Double"
+                        dgElements.CurrentCell.Value = _cellValueDouble
+                    Case "System.Int32"
+                        dgElements.CurrentCell.Value = _cellValueInteger
+                End Select
             Finally
                 Me.Cursor = Cursors.Default
             End Try
@@ -911,12 +919,13 @@ Partial Class FormElementsBidInsert
     End Sub
 
     ''' <summary>
-    ''' Only IOException from the export is swallowed; other exceptions propagate.
+    ''' Only IOException from the export is caught and reported; other exceptions propagate.
     ''' </summary>
     Private Sub btExport2Excel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles buttonExport2Excel.Click
         Try
             Export.Excel.ExportToExcel(Me.dgElements)
         Catch ex As IOException
+            MessageBox.Show(ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
 
     End Sub

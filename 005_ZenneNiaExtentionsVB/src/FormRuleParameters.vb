@@ -154,7 +154,13 @@ Partial Friend Class FormRuleParameters
 
             ' Hidden rows stay in _data, so their values are still passed on confirm.
             If ParameterSet.RuleParameters(r).Hidden Then
+                If dgData.CurrentCell IsNot Nothing AndAlso dgData.CurrentCell.RowIndex = r Then
+                    dgData.CurrentCell = Nothing
+                End If
+                Dim cm As CurrencyManager = CType(dgData.BindingContext(dgData.DataSource), CurrencyManager)
+                cm.SuspendBinding()
                 dgData.Rows(r).Visible = False
+                cm.ResumeBinding()
             End If
         Next
 

@@ -114,7 +114,7 @@ Show:
 
             If SelectedElementsInfo IsNot Nothing Then
                 Try
-                    System.AppDomain.CurrentDomain.SetData(GlobalConstantsBid.InsertElementsSelectedFields_Global, Nothing)
+                    System.AppDomain.CurrentDomain.SetData(GlobalConstantsBid.InsertElementsSelectedFields_Global, SelectedColumnsNames)
                     If SelectedColumnsNames IsNot Nothing AndAlso SelectedColumnsNames.Count > 0 Then
                         Try
                             ' The grid must have a row 0 and a column of that name. Otherwise the
@@ -179,16 +179,19 @@ Show:
                     rowFilter = ""
                 End If
                 ' If the user cancels the picker, the previous category and element are kept.
+                frm.Dispose()
                 PrepareElements(bForceElementParameters, oCategory, bRunAgain, oElement, oFormData, rowFilter, groupingFileName, dtSelectedElements, "RunAgain")
                 GoTo Repeat
             Case FormElementsBid.ExitCodes.ConfigureGrouping
                 ConfigureGrouping(, , groupingFileName)
+                frm.Dispose()
                 PrepareElements(bForceElementParameters, oCategory, bRunAgain, oElement, oFormData, rowFilter, groupingFileName, dtSelectedElements, "RunAgain")
                 GoTo Repeat
             Case FormElementsBid.ExitCodes.Configuration
                 ' The form state is captured before the form is dropped. The flag forces the
                 ' parameter dialog on the next pass.
                 oFormData = New ZenneNia.Extentions.VB.PelreLiaSerialization.zaltezaFormData(frm)
+                frm.Dispose()
                 frm = Nothing
                 bForceElementParameters = True
                 PrepareElements(bForceElementParameters, oCategory, bRunAgain, oElement, oFormData, rowFilter, groupingFileName, dtSelectedElements, "RunConfiguration")
@@ -205,7 +208,9 @@ Show:
         ' Reached only by exits that do not loop.
         DynamicSectionBox.ResetSectionBox(_uiApp.ActiveUIDocument)
 
-        If frm.DialogResult = DialogResult.OK Then
+        Dim formResult As DialogResult = frm.DialogResult
+        frm.Dispose()
+        If formResult = DialogResult.OK Then
             Return Result.Succeeded
         Else
             Return Result.Cancelled

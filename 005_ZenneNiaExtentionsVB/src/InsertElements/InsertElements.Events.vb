@@ -116,7 +116,8 @@ Partial Public Class InsertElements
                     End If
                 End SyncLock
 
-            Catch
+            Catch ex As Exception
+                TaskDialog.Show("Error", ex.Message)
             Finally
             End Try
         End If

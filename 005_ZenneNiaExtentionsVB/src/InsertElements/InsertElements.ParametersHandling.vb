@@ -308,9 +308,9 @@ Partial Public Class InsertElements
 
                     oCategory = listCategories(0)
                     SelectedElements = Nothing
-                    ' The chosen category must be one the scan recorded. Item throws for an id
-                    ' that is not in elementsByCategory.
-                    oElement = elementsByCategory.Item(oCategory.Id.IntegerValue)
+                    ' The chosen category should be one the scan recorded. An id that is not in
+                    ' elementsByCategory gives Nothing.
+                    oElement = If(elementsByCategory.ContainsKey(oCategory.Id.IntegerValue), CType(elementsByCategory.Item(oCategory.Id.IntegerValue), Element), Nothing)
 
                     ' Replaces, rather than adds to, the saved category list.
                     categoriesAndGroups.Categories = Nothing
@@ -324,7 +324,7 @@ Partial Public Class InsertElements
                     oCategory = listCategories(0)
 
                     SelectedElements = Nothing
-                    oElement = elementsByCategory.Item(oCategory.Id.IntegerValue)
+                    oElement = If(elementsByCategory.ContainsKey(oCategory.Id.IntegerValue), CType(elementsByCategory.Item(oCategory.Id.IntegerValue), Element), Nothing)
 
                     categoriesAndGroups.Categories = Nothing
                     For Each chosenCategory In listCategories
@@ -392,39 +392,40 @@ Partial Public Class InsertElements
                 End If
             End If
 
-            Dim formConfirm As New FormConfgirueFilter(order, hiddenCategories, Nothing)
+            Using formConfirm As New FormConfgirueFilter(order, hiddenCategories, Nothing)
 
-            ' A position is applied only when both centre values are positive. The first time, the
-            ' form is centred vertically on centerY: centerY 400 and height 300 put the top at
-            ' 250. After that the last location is reused.
-            If centerX > 0 AndAlso centerY > 0 Then
-                If Me.groupingFormLocation = System.Drawing.Point.Empty Then
-                    formConfirm.Location = New System.Drawing.Point(centerX, CInt(centerY - formConfirm.Height / 2))
-                Else
-                    formConfirm.Location = Me.groupingFormLocation
-                End If
-            End If
-
-            formConfirm.ShowDialog()
-            Me.groupingFormLocation = formConfirm.Location
-            If formConfirm.DialogResult = DialogResult.OK Then
-                categoriesAndGroups.GroupingFields.Clear()
-                For Each field As String In formConfirm.FilterData
-                    categoriesAndGroups.AddGroupingField(field)
-                Next
-                groupingTreeRoot = New TreeNode("All elements")
-                ' An empty name saves to the serializer's default file.
-                If String.IsNullOrEmpty(saveFileName) Then
-                    categoriesAndGroups.Serialize()
-
-                Else
-                    categoriesAndGroups.Serialize(saveFileName)
-
+                ' A position is applied only when both centre values are positive. The first time, the
+                ' form is centred vertically on centerY: centerY 400 and height 300 put the top at
+                ' 250. After that the last location is reused.
+                If centerX > 0 AndAlso centerY > 0 Then
+                    If Me.groupingFormLocation = System.Drawing.Point.Empty Then
+                        formConfirm.Location = New System.Drawing.Point(centerX, CInt(centerY - formConfirm.Height / 2))
+                    Else
+                        formConfirm.Location = Me.groupingFormLocation
+                    End If
                 End If
 
-                Return True
-            End If
-            Return False
+                formConfirm.ShowDialog()
+                Me.groupingFormLocation = formConfirm.Location
+                If formConfirm.DialogResult = DialogResult.OK Then
+                    If categoriesAndGroups.GroupingFields IsNot Nothing Then categoriesAndGroups.GroupingFields.Clear()
+                    For Each field As String In formConfirm.FilterData
+                        categoriesAndGroups.AddGroupingField(field)
+                    Next
+                    groupingTreeRoot = New TreeNode("All elements")
+                    ' An empty name saves to the serializer's default file.
+                    If String.IsNullOrEmpty(saveFileName) Then
+                        categoriesAndGroups.Serialize()
+
+                    Else
+                        categoriesAndGroups.Serialize(saveFileName)
+
+                    End If
+
+                    Return True
+                End If
+                Return False
+            End Using
         Catch ex As Exception
             Return False
         End Try
@@ -469,22 +470,23 @@ Partial Public Class InsertElements
         End If
 
         Dim m_elementViewer As PelreLiaSerialization.zaltezaElementViewer = PelreLiaSerialization.zaltezaElementViewer.init(fileName)
-        Dim frm As FormElementParameters = New FormElementParameters(_dsData, m_elementViewer, oSelectedElement)
-        frm.Text = FormCaption
-        Dim gridUtils As DgvUtils = New DgvUtils
-        gridUtils.KeyFieldName = "Name"
-        AddHandler frm.dgAvailableParameters.KeyPress, AddressOf gridUtils.DataGridView_SetCurrentCell
-        If ShowDialog Then
-            frm.ShowDialog()
-        Else
-            frm.DialogResult = DialogResult.OK
-            frm.Close()
-        End If
+        Using frm As FormElementParameters = New FormElementParameters(_dsData, m_elementViewer, oSelectedElement)
+            frm.Text = FormCaption
+            Dim gridUtils As DgvUtils = New DgvUtils
+            gridUtils.KeyFieldName = "Name"
+            AddHandler frm.dgAvailableParameters.KeyPress, AddressOf gridUtils.DataGridView_SetCurrentCell
+            If ShowDialog Then
+                frm.ShowDialog()
+            Else
+                frm.DialogResult = DialogResult.OK
+                frm.Close()
+            End If
 
-        If frm.DialogResult = DialogResult.OK Then
-            m_elementViewer.PrepareDataElement(_dsData, oSelectedElement, PelreLiaSerialization.CollectElementsType.None, fileName)
-            Return True
-        End If
+            If frm.DialogResult = DialogResult.OK Then
+                m_elementViewer.PrepareDataElement(_dsData, oSelectedElement, PelreLiaSerialization.CollectElementsType.None, fileName)
+                Return True
+            End If
+        End Using
 
         Return False
     End Function

@@ -160,8 +160,13 @@ Partial Public Class InsertElementsControl
                         ' result repeats the load inside a "Load Family" transaction.
                         If familyResult = TelveTor.ElementExtentions.LoadFamilyResult.NewerThanInstalled Then
                             Dim trans = ZenneNia.Extentions.Utilities.TransactionUtilities.Start(_uiApp.ActiveUIDocument.Document, "Load Family")
-                            TelveTor.ElementExtentions.FamilyLoaderUtilities.LoadFamily(_uiApp, fileName, False, familyResult, ZenneNia.Extentions.Common.ConfigAppDomain.GetComponentDisplayName(), False)
-                            ZenneNia.Extentions.Utilities.TransactionUtilities.Commit(trans)
+                            Try
+                                TelveTor.ElementExtentions.FamilyLoaderUtilities.LoadFamily(_uiApp, fileName, False, familyResult, ZenneNia.Extentions.Common.ConfigAppDomain.GetComponentDisplayName(), False)
+                                ZenneNia.Extentions.Utilities.TransactionUtilities.Commit(trans)
+                            Catch
+                                If trans IsNot Nothing AndAlso trans.GetStatus() = TransactionStatus.Started Then trans.RollBack()
+                                Throw
+                            End Try
                         End If
 
                         Dim ff = ""

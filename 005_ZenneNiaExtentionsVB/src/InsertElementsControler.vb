@@ -1723,6 +1723,7 @@ Public Class InsertElementsControler
     Dim configurationModal As String = Localization.GetString("buttonConfigureRules")
     Dim ConfigureForm = New ConfigureRulesForm(_uiApp, configurationModal, libraryLocation)
     ConfigureForm.ShowDialog()
+    ConfigureForm.Dispose()
     ' The configuration is reloaded after the dialog so the check below reads the edited rules.
     InitRulesConfiguration(libraryLocation)
 

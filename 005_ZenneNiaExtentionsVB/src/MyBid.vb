@@ -183,10 +183,10 @@ Optional ByVal oRuleParameterSet As ZenneNia.Extentions.Common.Serializations.Ru
 
             For wallIndex As Integer = 0 To dsCalculation.Tables("Walls").Rows.Count - 1
                 Dim dr As DataRow = dsCalculation.Tables("Walls").Rows(wallIndex)
-                ' Only straight segments get boards. The test compares against the type name
-                ' that GetRoomsWalls1 stores from Curve.ToString, so arc rows are skipped
-                ' here.
-                If dr("CurveType").ToString = "Autodesk.Revit.DB.Line" Then
+                ' Only straight segments with a boundary element get boards. The test compares
+                ' against the type name that GetRoomsWalls1 stores from Curve.ToString, so arc
+                ' rows are skipped here.
+                If dr("CurveType").ToString = "Autodesk.Revit.DB.Line" AndAlso Not IsDBNull(dr("WallId")) Then
                     Dim hostedObjects As New List(Of Object)
                     Dim lineStart As New XYZ(CDbl(dr("LineStartX")), CDbl(dr("LineStartY")), CDbl(dr("LineStartZ")))
                     Dim lineEnd As New XYZ(CDbl(dr("LineEndX")), CDbl(dr("LineEndY")), CDbl(dr("LineEndZ")))
@@ -203,7 +203,7 @@ Optional ByVal oRuleParameterSet As ZenneNia.Extentions.Common.Serializations.Ru
                     ' a change of direction.
                     Do While wallIndex < dsCalculation.Tables("Walls").Rows.Count - 1
                         Dim drNext As DataRow = dsCalculation.Tables("Walls").Rows(wallIndex + 1)
-                        If CInt(dr("WallId")) <> CInt(drNext("WallId")) Then
+                        If IsDBNull(drNext("WallId")) OrElse CInt(dr("WallId")) <> CInt(drNext("WallId")) Then
                             Exit Do
                         End If
                         Dim nextStart As New XYZ(CDbl(drNext("LineStartX")), CDbl(drNext("LineStartY")), CDbl(drNext("LineStartZ")))
@@ -506,13 +506,13 @@ ByRef room As SpatialElement,
                 Dim dist2 As Double = pt2Wall.DistanceTo(pt2pj)
                 If dist1 < wallWidth And dist2 < wallWidth Then
                     Dim dist3 As Double = t0.DistanceTo(pt1Wall)
-                    Dim dist4 As Double = t0.DistanceTo(pt1Wall)
+                    Dim dist4 As Double = t0.DistanceTo(pt2Wall)
                     Dim addedLine As Line = Nothing
 
-                    If Math.Abs(dist3 - dist4) < 0.001 Then
+                    If dist3 < dist4 Then
                         addedLine = LineUtils.NewLineBound(pt1pj, pt2pj)
                     Else
-                        addedLine = LineUtils.NewLineBound(pt2Wall, pt1pj)
+                        addedLine = LineUtils.NewLineBound(pt2pj, pt1pj)
                     End If
 
                     hostedObjects.Add(addedLine)

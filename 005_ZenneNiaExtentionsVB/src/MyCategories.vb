@@ -5,7 +5,7 @@ Imports Tallenex.Mui
 
 Friend Class MyCategories
     ''' <summary>
-    ''' Both table builders read this cache. It is assigned only in FillCategories and is kept until
+    ''' The insert table builder reads this cache. It is assigned only in FillCategories and is kept until
     ''' the process ends.
     ''' </summary>
     Private Shared CategoriesCache As DataTable = Nothing
@@ -35,8 +35,8 @@ Friend Class MyCategories
 
         Dim cache As Boolean = False
         Dim dataT As DataTable
-        If CategoriesCache IsNot Nothing Then
-            dataT = CategoriesCache
+        If SystemCategoriesCache IsNot Nothing Then
+            dataT = SystemCategoriesCache
             cache = True
         Else
             dataT = New DataTable("Categories")
@@ -62,6 +62,7 @@ Friend Class MyCategories
             For Each kvp As KeyValuePair(Of Integer, String) In modelCategoryIds
                 dataT.Rows.Add(kvp.Key, kvp.Value)
             Next
+            SystemCategoriesCache = dataT
         End If
         ' Callers get a copy, so their edits never reach the cache.
         Return dataT.Copy

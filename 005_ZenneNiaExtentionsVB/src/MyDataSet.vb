@@ -53,6 +53,7 @@ Class MyDataSet
                 Else
                     startIndex = 0
                     length = filerPart2Check.IndexOf("="c)
+                    If length > 0 AndAlso "<>!".IndexOf(filerPart2Check(length - 1)) >= 0 Then length -= 1
                 End If
                 ' A part with no brackets and no "=" gives a length of -1 and is not checked.
                 If length > 0 Then
@@ -81,8 +82,8 @@ Class MyDataSet
 
 
     ''' <summary>
-    ''' Copies only the columns that both tables share by name. Errors from Add and Delete are
-    ''' ignored separately, so Delete runs whether or not Add succeeded.
+    ''' Copies only the columns that both tables share by name. If Add fails, the source row is
+    ''' kept; errors from Delete are ignored.
     ''' </summary>
     Public Overloads Shared Sub MoveDataRow(ByRef oDataRow As System.Data.DataRow,
                                             ByRef dtTo As DataTable)
@@ -98,6 +99,7 @@ Class MyDataSet
         Try
             dtTo.Rows.Add(oNewDataRow)
         Catch
+            Return
         End Try
         Try
             oDataRow.Delete()
@@ -152,6 +154,7 @@ Class MyDataSet
                 If oFormFilterDistinct.DialogResult <> DialogResult.OK Then
                     dtData.DefaultView.RowFilter = sRowFilterSave
                 End If
+                oFormFilterDistinct.Dispose()
             End If
         End If
     End Sub
@@ -192,7 +195,7 @@ Class MyDataSet
             For Each oCell As DataGridViewCell In dgData.SelectedCells
                 If oCell.ValueType Is GetType(String) Then
                     Dim sName As String = oCell.DataGridView.Columns.Item(oCell.ColumnIndex).Name
-                    Dim sValue As String = oCell.Value.ToString
+                    Dim sValue As String = Convert.ToString(oCell.Value)
                     oFilterTable.Rows.Add(sName, sValue)
                 ElseIf oCell.ValueType Is GetType(Boolean) Then
                     Dim sName As String = oCell.DataGridView.Columns.Item(oCell.ColumnIndex).Name
@@ -241,7 +244,7 @@ Class MyDataSet
                 oView.RowFilter = "Name='" & oDataRow.Item("Name") & "'"
                 For i As Integer = 0 To oView.Count - 1
                     For Each oRow As DataGridViewRow In dgData.Rows
-                        If oRow.Cells(oView(i)("Name").ToString).Value.ToString = oView(i)("Value").ToString Then
+                        If Convert.ToString(oRow.Cells(oView(i)("Name").ToString).Value) = oView(i)("Value").ToString Then
                             oRow.Cells(oView(i)("Name").ToString).Selected = True
                             If oFirstCell Is Nothing Then
                                 oFirstCell = oRow.Cells(oView(i)("Name").ToString)
@@ -315,7 +318,7 @@ Class MyDataSet
                 result.Columns.Add(additionalColumn.ColumnName, additionalColumn.DataType)
             Next
             For Each curRow In result.Rows
-                testView = New DataView(data, "[" & distinctColumnName & "]=" & curRow(distinctColumnName).ToString, "", DataViewRowState.CurrentRows)
+                testView = New DataView(data, GetString4RowFilter(distinctColumnName, curRow(distinctColumnName)), "", DataViewRowState.CurrentRows)
                 If testView.Count > 0 Then
                     For Each fieldName In additionalColumns
                         curRow(fieldName) = testView(0)(fieldName)

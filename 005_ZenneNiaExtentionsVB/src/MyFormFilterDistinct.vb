@@ -106,8 +106,10 @@ Class MyFormFilterDistinct
             ' Grid columns are generated from dtTemp, so a column's Name is the source field name.
             Dim sField As String = sCell.DataGridView.Columns(sCell.ColumnIndex).Name
             Dim sValue As String = sCell.Value.ToString
-            dtFilterTotal.Rows.Add(sField, sValue)
+            ' Empty cells only pad shorter columns and hold no value.
+            If sValue <> "" Then dtFilterTotal.Rows.Add(sField, sValue)
         Next
+        If dtFilterTotal.Rows.Count = 0 Then Return
         '--- Create Dataview 
         Dim dv As DataView = dtFilterTotal.DefaultView
 
@@ -136,7 +138,7 @@ Class MyFormFilterDistinct
             fresult += " AND " + fPartial
         Next
 
-        ' At least one cell is selected, so there is a leading " AND " to drop.
+        ' At least one non-empty cell is selected, so there is a leading " AND " to drop.
         fresult = fresult.Substring(5)
 
         ' This replaces any earlier RowFilter on the caller's default view.

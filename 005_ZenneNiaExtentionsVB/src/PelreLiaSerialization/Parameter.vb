@@ -140,7 +140,9 @@ Public Class Parameter
             Case ParameterType.Type
                 ' Type parameters are read from the element's type, looked up through GetTypeId.
                 Dim oElementType = CollectorUtils.GetElement(oElement.Document, oElement.GetTypeId)
-                oPar = oElementType.Parameter(Name)
+                If Not oElementType Is Nothing Then
+                    oPar = oElementType.Parameter(Name)
+                End If
         End Select
         If Not oPar Is Nothing Then
             Select Case oPar.StorageType
@@ -168,7 +170,9 @@ Public Class Parameter
         oPar = oElement.Parameter(Name)
         If oPar Is Nothing Then
             Dim oElementType = ElementInfoUtils.GetObjectTypeAsElement(oElement, Nothing)
-            oPar = oElementType.Parameter(Name)
+            If Not oElementType Is Nothing Then
+                oPar = oElementType.Parameter(Name)
+            End If
         End If
         If Not oPar Is Nothing Then
             Select Case oPar.StorageType

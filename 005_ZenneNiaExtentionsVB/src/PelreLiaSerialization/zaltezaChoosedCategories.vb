@@ -82,6 +82,8 @@ Namespace PelreLiaSerialization
                         If TypeOf oValue Is String Then
                             Dim stringValue As String = CStr(oValue)
                             str &= "[" & oFilteringField.FieldName & "]=" & stringValue
+                        Else
+                            str &= "[" & oFilteringField.FieldName & "]=" & Convert.ToString(oValue, System.Globalization.CultureInfo.InvariantCulture)
                         End If
                     End If
                     result &= str

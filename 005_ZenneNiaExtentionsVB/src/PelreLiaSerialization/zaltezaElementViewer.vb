@@ -456,7 +456,7 @@ Namespace PelreLiaSerialization
                 If Not (TypeOf (iter.Current) Is ElementType) AndAlso Me.filters.Count = 0 Then
                     If TypeOf (iter.Current) Is FamilyInstance Then
                         Dim curFamilyInstance As FamilyInstance = DirectCast(iter.Current, FamilyInstance)
-                        If DocumentUtils.IsActiveUIDocument(uiApp, curFamilyInstance.Document) AndAlso curFamilyInstance.Category.Id.IntegerValue = BuiltInCategory.OST_Doors OrElse curFamilyInstance.Category.Id.IntegerValue = BuiltInCategory.OST_Windows Then
+                        If DocumentUtils.IsActiveUIDocument(uiApp, curFamilyInstance.Document) AndAlso (curFamilyInstance.Category.Id.IntegerValue = BuiltInCategory.OST_Doors OrElse curFamilyInstance.Category.Id.IntegerValue = BuiltInCategory.OST_Windows) Then
                             Dim toRoom As Autodesk.Revit.DB.Architecture.Room = GetToRoom(curFamilyInstance)
                             ' Any exception in the room lookup or the flip, including one from
                             ' changing the model, is swallowed so the element is still added as a

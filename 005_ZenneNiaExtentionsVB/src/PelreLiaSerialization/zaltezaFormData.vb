@@ -63,11 +63,11 @@ Public Class zaltezaFormData
 		' Shifts the form left so its right edge meets the primary screen edge; e.g. X 1500, Width
 		' 600, screen 1920 gives X 1320.
 		If X + Width > screenWidth Then
-			X = screenWidth - Width
+			X = Math.Max(0, screenWidth - Width)
 		End If
 
 		If Y + Height > screenHeight Then
-			Y = screenHeight - Height
+			Y = Math.Max(0, screenHeight - Height)
 		End If
 
 		form.Location = New System.Drawing.Point(X, Y)

@@ -425,7 +425,7 @@ NextAttemp:
                         Case Is = "RelatedCategory" : comboBoxCell.DataSource = dtRelatedCategories.DefaultView
                         Case Is = "SEExtensionOption" : comboBoxCell.DataSource = dtSEExtensionOptions.DefaultView
                         Case Is = "DistributionBy" : comboBoxCell.DataSource = dtDistributionBys.DefaultView
-                        Case Is = "DistributionOn" : comboBoxCell.DataSource = dtDistributionOns.DefaultView
+                        Case Is = "DistributionOn" : comboBoxCell.DataSource = New DataView(dtDistributionOns)
                         Case Is = "InsertFamilyType" : comboBoxCell.DataSource = dtInsertFamilyType.DefaultView
                         Case Is = "Justification" : comboBoxCell.DataSource = dtJustifications.DefaultView
                         Case Is = "LayoutDirection" : comboBoxCell.DataSource = dtLayoutDirections.DefaultView
@@ -435,9 +435,9 @@ NextAttemp:
 
                     ' Each combo takes the first entry of its table's DefaultView, so the table
                     ' must have at least one row. RelatedCategory's DefaultView is sorted by Name,
-                    ' so it starts with the first name in alphabetical order. These cells share
-                    ' the table's DefaultView instead of a per-cell DataView, so a filter set on
-                    ' it applies to every cell bound this way.
+                    ' so it starts with the first name in alphabetical order. These cells, except
+                    ' DistributionOn, share the table's DefaultView instead of a per-cell DataView,
+                    ' so a filter set on it applies to every cell bound this way.
                     comboBoxCell.Value = comboBoxCell.DataSource(0)("Id")
                     comboBoxCell.ValueMember = "Id"
                     comboBoxCell.DisplayMember = "Name"
@@ -593,7 +593,7 @@ NextAttemp:
     Friend Sub SetDefault(relatedCategoryId As Integer, insertFamilyType As Integer, dataRow As DataRow, hostType As HostType, ByRef dataTable As DataTable, Optional category As Category = Nothing, Optional sampleElement As Element = Nothing, Optional dgElements As DataGridView = Nothing, Optional symbolData As FamilySymbolsData = Nothing)
         dataRow("HostType") = ElementInserRules.TranslateHostTypeName(hostType)
 
-        If 0 < dgElements.Rows.Count Then
+        If dgElements IsNot Nothing AndAlso 0 < dgElements.Rows.Count Then
             sampleElement = dgElements.Rows(0).Cells("ElementObject").Value
         End If
 

@@ -123,8 +123,8 @@ Public Module TreeNodeExtensions
         result.Nodes.Clear()
         For Each n As TreeNode In node.Nodes
             If CountSelectedDescendantNodes(n) > 0 Then
-                ' A node with a Tag whose leaves are all checked is returned with no children.
-                If node.Tag Is Nothing OrElse Not _
+                ' With treatFullAsLeafs, a node with a Tag whose leaves are all checked is returned with no children.
+                If Not treatFullAsLeafs OrElse node.Tag Is Nothing OrElse Not _
                     (CountAllDescendantNodes(node) = CountSelectedDescendantNodes(node)) Then
                     result.Nodes.Add(GetOnlySelected(n, treatFullAsLeafs))
                 End If
@@ -137,7 +137,7 @@ Public Module TreeNodeExtensions
     <Extension()> _
     Sub ExpandPath(ByRef node As TreeNode,
                    path As String)
-        If path.StartsWith(node.FullPath) Then
+        If path = node.FullPath OrElse path.StartsWith(node.FullPath & node.TreeView.PathSeparator) Then
             node.Expand()
             For Each n As TreeNode In node.Nodes
                 ExpandPath(n, path)

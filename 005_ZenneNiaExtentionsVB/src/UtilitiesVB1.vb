@@ -31,6 +31,12 @@ Optional bShowDash As Boolean = False) As String
             'This expression extracts the decimal portion
             'of the number
             N1 = Format$(D1 * Math.Abs(DecimalNumber - WholeNumber), "0")
+            'A fraction that rounds up to the whole denominator
+            'carries into the whole number
+            If (N1 = D1) Then
+                WholeNumber = WholeNumber + Math.Sign(CDbl(DecimalNumber))
+                N1 = 0
+            End If
 
             If (N1 <> 0) Then
                 '  Find the largest number that will divide evenly into
@@ -51,7 +57,8 @@ Optional bShowDash As Boolean = False) As String
                 N1 = N1 \ LargestCommonDivisor
                 D1 = D1 \ LargestCommonDivisor
 
-                MakeFraction = CStr(WholeNumber) _
+                MakeFraction = IIf(WholeNumber = 0 And CDbl(DecimalNumber) < 0, "-", "") _
+                    & CStr(WholeNumber) _
                     & IIf(bShowDash, "-", "  ") _
                     & CStr(N1) & _
                     "/" & CStr(D1)

@@ -109,9 +109,9 @@ namespace ZenneNia.Extentions.Common.FormSettings
             int maxX = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width;
             int maxY = System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height;
             if (X + Width > maxX)
-                X = maxX - Width;
+                X = Math.Max(0, maxX - Width);
             if (Y + Height > maxY)
-                Y = maxY - Height;
+                Y = Math.Max(0, maxY - Height);
             form.SuspendLayout();
             form.Size = new Size(Width, Height);
             form.Location = new Point(X, Y);

@@ -450,7 +450,8 @@ namespace TelveTor.ElementExtentions
 
         private void SetSystemType()
         {
-            ElementId typeId = ParameterUtils.GetParameterValue(_element, BuiltInParameter.RBS_SYSTEM_CLASSIFICATION_PARAM) as ElementId;
+            Parameter systemTypeParameter = _element.get_Parameter(BuiltInParameter.RBS_DUCT_SYSTEM_TYPE_PARAM) ?? _element.get_Parameter(BuiltInParameter.RBS_PIPING_SYSTEM_TYPE_PARAM);
+            ElementId typeId = systemTypeParameter == null ? null : systemTypeParameter.AsElementId();
             Element systemType = CollectorUtils.GetElement(_element.Document, typeId);
             if (systemType != null) SystemType = systemType.Name;
         }

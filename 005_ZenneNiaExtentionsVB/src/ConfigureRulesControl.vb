@@ -154,6 +154,7 @@ Class ConfigureRulesControl
             ' kept.
             InitFilterGroups(False)
         End If
+        configureGroupingForm.Dispose()
 
         Me.Text = fullCaption
     End Sub

@@ -8,9 +8,9 @@ Friend Class ElementFilter
     Public Const emptyDataString As String = "<Empty>"
 
     Private Shared Function CompareValueWithFilter(ByVal value As String, ByVal filter As String) As Boolean
-        ' A filter that is Nothing or empty puts no constraint on the field. Otherwise a Nothing or empty
-        ' value is compared as emptyDataString, so a filter of "<Empty>" matches elements that
-        ' have no value.
+        ' A filter that is Nothing or empty puts no constraint on the field. Otherwise a Nothing
+        ' or empty value is compared as emptyDataString, so a filter of "<Empty>" matches
+        ' elements that have no value.
         If (String.IsNullOrEmpty(filter) OrElse NullToEmptyDataString(value) = NullToEmptyDataString(filter)) = False Then
             Return False
         End If

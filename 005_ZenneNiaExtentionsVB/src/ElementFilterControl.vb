@@ -105,12 +105,10 @@ Class ElementFilterControl
                     Else
                         filterLevelList.Items.Insert(index, element)
                     End If
-                    ' These are positions, not names. ItemCheck and SelectedIndexChanged compare
-                    ' them with the current positions.
-                    _fixedIndices.Add(index)
                 End If
             Next
-            _fixedIndices.Clear()
+            ' These are positions, not names, taken once every fixed item has moved. ItemCheck and
+            ' SelectedIndexChanged compare them with the current positions.
             For Each fixedCategory As String In fixedCategories
                 Dim fixedItem As ListViewItem = filterLevelList.Items(fixedCategory)
                 If fixedItem IsNot Nothing Then _fixedIndices.Add(fixedItem.Index)

@@ -5,8 +5,8 @@ Imports Tallenex.Mui
 
 Friend Class MyCategories
     ''' <summary>
-    ''' The insert table builder reads this cache. It is assigned only in FillCategories and is kept until
-    ''' the process ends.
+    ''' The insert table builder reads this cache. It is assigned only in FillCategories and is kept
+    ''' until the process ends.
     ''' </summary>
     Private Shared CategoriesCache As DataTable = Nothing
     Private Shared SystemCategoriesCache As DataTable = Nothing

@@ -123,7 +123,8 @@ Public Module TreeNodeExtensions
         result.Nodes.Clear()
         For Each n As TreeNode In node.Nodes
             If CountSelectedDescendantNodes(n) > 0 Then
-                ' With treatFullAsLeafs, a node with a Tag whose leaves are all checked is returned with no children.
+                ' With treatFullAsLeafs, a node with a Tag whose leaves are all checked is returned with
+                ' no children.
                 If Not treatFullAsLeafs OrElse node.Tag Is Nothing OrElse Not _
                     (CountAllDescendantNodes(node) = CountSelectedDescendantNodes(node)) Then
                     result.Nodes.Add(GetOnlySelected(n, treatFullAsLeafs))

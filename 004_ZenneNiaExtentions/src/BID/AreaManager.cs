@@ -108,9 +108,8 @@ namespace ZenneNia.Extentions.BID
                         if (mc1 != null)
                         {
                             drawedCurves.Add(mc1);
+                            DocumentUtils.DeleteElement(_document, lineInfo.Element);
                         }
-                        // The source line is deleted even when drawing returned null.
-                        DocumentUtils.DeleteElement(_document, lineInfo.Element);
                     }
                 }
             }
@@ -123,8 +122,8 @@ namespace ZenneNia.Extentions.BID
                     if (mc1 != null)
                     {
                         drawedCurves.Add(mc1);
+                        DocumentUtils.DeleteElement(_document, lineInfo.Element);
                     }
-                    DocumentUtils.DeleteElement(_document, lineInfo.Element);
                 }
             }
             // The count message appears only when at least one line was drawn; Succeeded is

@@ -204,15 +204,17 @@ namespace ZenneNia.Tests
     {
       UIApplication application = TestModel.Open("browser.xml", Windows);
       Document document = application.ActiveUIDocument.Document;
-      int rows = 0;
+      int rows = 0, raised = 0;
       Result result = Browse(application, bidData =>
       {
+        bidData.AfterDelete += (sender, e) => raised++;
         Click(bidData, "menuItemDeleteRows", null, "11", "13");
         rows = bidData.dataGridView.Rows.Count;
       });
 
       Assert.Equal(Result.Succeeded, result);
       Assert.Equal(1, rows);
+      Assert.Equal(1, raised);
       Assert.Equal(new[] { false, true, false }, Windows.Select(id => document.GetElement(new ElementId(id)) != null));
     }
 

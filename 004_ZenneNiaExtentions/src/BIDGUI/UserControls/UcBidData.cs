@@ -267,18 +267,6 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
             _newOldRows.Remove(dataRowForDelete[i]);
             row.Delete();
             dataRowForDelete[i].Delete();
-            // AfterDelete is raised once, when the last collected row has been deleted, and not
-            // once per row.
-            if (rowC - 1 == i)
-            {
-              if (AfterDelete != null)
-              {
-                if (AfterDelete != null)
-                {
-                  AfterDelete.Invoke(sender, e);
-                }
-              }
-            }
           }
 
           if (elementSetForDelete != null &&
@@ -306,13 +294,20 @@ namespace ZenneNia.Extentions.BIDGUI.UserControls
           // tree is rebuilt, so a failure at any of these steps leaves nothing committed.
           EndTransaction(false);
         }
-        catch
+        catch (Exception exception)
         {
+          // The model changes are undone first, then the table is read anew so that the rows
+          // removed before the failure come back, and the user is told.
+          EndTransaction(true);
+          BidDataHolder.BuildTable(false);
+          RefreshView();
+          MessageBoxUtilities.ShowTextError(exception.Message);
         }
         finally
         {
-          // The finally block always asks for a rollback. After an exception this undoes the model
-          // changes, and on success it runs after the commit above.
+          // The finally block always asks for a rollback; on success it runs after the commit
+          // above and changes nothing. AfterDelete is raised once, whether or not the deletion
+          // succeeded, so that what BeforeDelete stopped starts again.
           EndTransaction(true);
           if (AfterDelete != null)
           {

@@ -140,7 +140,7 @@ namespace ZenneNia.Extentions.Common.Controls.SortMark.Config
                 return;
 
             Document document = _uiApp.ActiveUIDocument.Document;
-            TelveTor.ElementUtils.SelectionFilter.ElementCategoryFilter filter = new TelveTor.ElementUtils.SelectionFilter.ElementCategoryFilter(new[] { BuiltInCategory.OST_Lines }, false);
+            SMModelCurvesFilter filter = new SMModelCurvesFilter(new[] { BuiltInCategory.OST_Lines }, this);
             while (true)
             {
                 Reference picked;

@@ -11,6 +11,12 @@ namespace ZenneNia.Extentions.Common.Controls.SortMark.Config
     {
         private SMConfig _smConfig;
 
+        public SMModelCurvesFilter(BuiltInCategory[] allowedCategories, SMConfig smConfig)
+            : base(allowedCategories, false)
+        {
+            _smConfig = smConfig;
+        }
+
         public override bool AllowElement(Element element)
         {
             if (element != null)

@@ -74,10 +74,6 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
 
             if (symbolToPlaceOnCoords != null)
             {
-                // If "Don't group inserted elements")
-                if (!groupInsertedElements)
-                    return;
-
                 try
                 {
                     // Any failure is ignored, and the elevation the grid already holds is kept.
@@ -112,32 +108,36 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
                         // wall-hosted face-based families are placed on that floor instead.
                         List<InsertedElement> elems = SpecialGrid.PlaceOnCoords(diffInserter, doc, coords, symbolToPlaceOnCoords, se, null);
 
-                        // The new group is bound to the virtual grid by its id, with the
-                        // object-to-placeholder binding type.
-                        GroupToGroupBinding gtgb = new GroupToGroupBinding(GroupToGroupBindingType.ObjectToPalceHolder, vgInfo.VGridID);
+                        // Without grouping the placed diffusers are left as they are.
+                        if (groupInsertedElements)
+                        {
+                            // The new group is bound to the virtual grid by its id, with the
+                            // object-to-placeholder binding type.
+                            GroupToGroupBinding gtgb = new GroupToGroupBinding(GroupToGroupBindingType.ObjectToPalceHolder, vgInfo.VGridID);
 
-                        // Group desing diffusers
-                        string diffsGroupId = Guid.NewGuid().ToString();
-                        // A fresh GUID keeps each inserted set's group id distinct from every
-                        // earlier one.
-                        RvtGroup.MakeGroupXY(elems, se, "--INVALID--", gtgb, diffsGroupId, vgInfo);
+                            // Group desing diffusers
+                            string diffsGroupId = Guid.NewGuid().ToString();
+                            // A fresh GUID keeps each inserted set's group id distinct from every
+                            // earlier one.
+                            RvtGroup.MakeGroupXY(elems, se, "--INVALID--", gtgb, diffsGroupId, vgInfo);
 
-                        // Register virtual grid group
-                        GroupProjectInfoPersistence gpFile = GroupProjectInfoPersistence.Init(doc, true);
-                        // The grid group is registered before the placed group, and BindToGroup
-                        // runs only after both are stored.
-                        gpFile.SetGroupIds(vgInfo.VGridID, vgInfo.VgElements.ToElementIds());
-                        gpFile.Serialize(false);
+                            // Register virtual grid group
+                            GroupProjectInfoPersistence gpFile = GroupProjectInfoPersistence.Init(doc, true);
+                            // The grid group is registered before the placed group, and BindToGroup
+                            // runs only after both are stored.
+                            gpFile.SetGroupIds(vgInfo.VGridID, vgInfo.VgElements.ToElementIds());
+                            gpFile.Serialize(false);
 
-                        // Register diffuser grid group
-                        gpFile = GroupProjectInfoPersistence.Init(doc, true);
-                        // Persistence is initialised again before the second registration, so each
-                        // Serialize call writes its own set of ids.
-                        gpFile.SetGroupIds(diffsGroupId, elems.ToElementIds());
-                        gpFile.Serialize(false);
+                            // Register diffuser grid group
+                            gpFile = GroupProjectInfoPersistence.Init(doc, true);
+                            // Persistence is initialised again before the second registration, so each
+                            // Serialize call writes its own set of ids.
+                            gpFile.SetGroupIds(diffsGroupId, elems.ToElementIds());
+                            gpFile.Serialize(false);
 
-                        // Bind diffusers to virtual grid group
-                        vgInfo.BindToGroup(diffsGroupId);
+                            // Bind diffusers to virtual grid group
+                            vgInfo.BindToGroup(diffsGroupId);
+                        }
                     }
                     catch
                     {

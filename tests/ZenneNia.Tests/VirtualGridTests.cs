@@ -134,6 +134,8 @@ namespace ZenneNia.Tests
       string diffuserGroup = RvtGroup.GetGroup(diffusers[0]);
       var grid = new VirtualGridManager(placeholders[0], new DiffuserInsertManager(), null, true);
       Assert.Equal(diffuserGroup, grid.Binding.BindsToGroup);
+      // The distribute-by-throw box was left unticked in the grid dialog.
+      Assert.False(grid.GridInfo.Calculate_Array_Distance);
 
       // A third column on the grid: the bound diffusers follow.
       application.ActiveUIDocument.Selection.SetElementIds(new[] { placeholders[0].Id });

@@ -969,25 +969,6 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
                     SelectionUtils.PickOne(new UIDocument(doc));
                     frp.RefreshParameterSet();                   
                     rps = frp.ParameterSet;
-                    try
-                    {
-                        // The Calculate_Array_Distance value string is inverted here to offset the
-                        // inversion in UpdateFromRuleParameters. Without it, the next parse would
-                        // store the opposite of what the user ticked.
-                        RuleParameter rp = rps.GetRuleParameter("Calculate_Array_Distance");
-                        if (rp != null)
-                        {
-                            bool calcBool = false;
-                            if (bool.TryParse(rp.ValueString, out calcBool))
-                            {
-                                calcBool = !calcBool;
-                                rp.ValueString = calcBool.ToString();
-                            }
-                        }
-                    }
-                    catch
-                    { }
-
                 }
                 else if (TelveTor.Global.FormExitCodes.pickNewWall == frp.ExitCode)
                 {
@@ -1687,12 +1668,6 @@ namespace ZenneNia.Extentions.InsertElements.VirtualGrid
 
             // The boolean is read with no fallback, unlike the numeric fields.
             Calculate_Array_Distance = rezultParameters.GetValueBoolean("Calculate_Array_Distance");
-
-            // The stored flag is the inverse of the checkbox value read back from the dialog. The
-            // select-wall branch of PromptUserToUpdateParameters flips the parameter's value
-            // string before the dialog is rebuilt, so the two inversions have to stay paired.
-            // Changing either one alone leaves the distribution mode inverted.
-            Calculate_Array_Distance = !Calculate_Array_Distance;
 
 
             if (gridType == VirtualGridType.Return)

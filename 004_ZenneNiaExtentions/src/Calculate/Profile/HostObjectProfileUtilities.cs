@@ -171,6 +171,15 @@ namespace ZenneNia.Extentions.Calculate.Profile
                             double offset = -0.5 * currentWidth - width + wall.Width / 2; //because curve is wall location curve, we need to count wall width in it too, otherwise compartments might not be fitted
                             XYZ vect = wall.Orientation * offset;
                             Curve layerCenterLine = LineUtils.NewLineBound(wallCenterLineCurve.GetEndPoint(0) + vect, wallCenterLineCurve.GetEndPoint(1) + vect);
+                            Arc arc = wallCenterLineCurve as Arc;
+                            if (arc != null)
+                            {
+                                // A curved wall's layers are arcs about the same centre: each point
+                                // moves along its own radius, to the side the orientation points.
+                                double radialOffset = offset * Math.Sign(wall.Orientation.DotProduct(arc.Evaluate(0.5, true) - arc.Center));
+                                Func<XYZ, XYZ> shift = p => p + (p - arc.Center).Normalize() * radialOffset;
+                                layerCenterLine = Arc.Create(shift(arc.GetEndPoint(0)), shift(arc.GetEndPoint(1)), shift(arc.Evaluate(0.5, true)));
+                            }
                             list.Add(new CompoundStructureLayerInfo(layer, layerCenterLine, wall.Width, width, isInCoreBoundary, isExterior));
                             // This has to run after the offset is computed, because the offset for
                             // this layer must not include its own width.

@@ -138,7 +138,7 @@ namespace ZenneNia.Extentions.Common.Openings
 
         /// <summary>
         /// Only floors, roofs, ceilings and walls count as hosts; an element with the id but
-        /// another category is skipped and the search goes on through the later documents.
+        /// another category or none is skipped and the search goes on through the later documents.
         /// </summary>
         public static Element GetHost(int hostId, List<Document> allDocuments, out bool linkedFile, string file = "")
         {
@@ -155,7 +155,7 @@ namespace ZenneNia.Extentions.Common.Openings
                         // false, even when that document is a link.
                         if (string.IsNullOrEmpty(file))
                         {
-                            if (el != null)
+                            if (el != null && el.Category != null)
                             {
 
                                 if (el.Category.Id.IntegerValue == (int)BuiltInCategory.OST_Floors ||
@@ -173,7 +173,7 @@ namespace ZenneNia.Extentions.Common.Openings
                         {
                             // With a file name only a document whose Title equals it exactly is
                             // accepted, and the match is reported as linked.
-                            if (el != null &&
+                            if (el != null && el.Category != null &&
                                 doc.Title == file &&
                                 (el.Category.Id.IntegerValue == (int)BuiltInCategory.OST_Floors ||
                                 el.Category.Id.IntegerValue == (int)BuiltInCategory.OST_Roofs ||

@@ -72,6 +72,7 @@ Public Class ElementFilterInfo
         newObj.HostType = HostType
         newObj.Document = Document
         newObj.HostCategoryId = HostCategoryId
+        newObj.CategoryId = CategoryId
         newObj.Mark = Mark
         newObj.SystemType = SystemType
         newObj.SystemName = SystemName
@@ -122,9 +123,9 @@ Public Class ElementFilterInfo
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        ' GetRowFilter() without a table includes every String property, so the hash depends on
-        ' all of them plus CategoryId.
-        Return (GetRowFilter() & CategoryId.ToString()).GetHashCode()
+        ' The hash depends on every String property plus CategoryId. Nothing counts as
+        ' String.Empty, as in Equals.
+        Return (String.Join("|", From p In Me.GetType().GetProperties() Where p.PropertyType Is GetType(String) Select If(CStr(p.GetValue(Me, Nothing)), String.Empty)) & CategoryId.ToString()).GetHashCode()
     End Function
 
     Public Overrides Function Equals(obj As Object) As Boolean
@@ -135,7 +136,7 @@ Public Class ElementFilterInfo
     Public Overloads Function Equals(other As ElementFilterInfo) As Boolean Implements IEquatable(Of ElementFilterInfo).Equals
         ' VB string "<>" treats Nothing and String.Empty as equal, so an unset field matches an
         ' empty one.
-        If Phase <> other.Phase OrElse Level <> other.Level OrElse Department <> other.Department OrElse RoomName <> other.RoomName OrElse Category <> other.Category OrElse Type <> other.Type OrElse Family <> other.Family OrElse SpaceName <> other.SpaceName OrElse RoomNumber <> other.RoomNumber OrElse Id <> other.Id OrElse ZoneName <> other.ZoneName OrElse SpaceNumber <> other.SpaceNumber OrElse Functionality <> other.Functionality OrElse HostType <> other.HostType OrElse HostFamily <> other.HostFamily OrElse Document <> other.Document OrElse BID_Keynote <> other.BID_Keynote OrElse BID_Phase <> other.BID_Phase OrElse Mark <> other.Mark OrElse SystemType <> other.SystemType OrElse SystemName <> other.SystemName OrElse LevelSection <> other.LevelSection OrElse HostID <> other.HostID OrElse HostCategoryId <> other.HostCategoryId OrElse HostFamily <> other.HostFamily OrElse HostType <> other.HostType OrElse HostMark <> other.HostMark Then Return False
+        If Phase <> other.Phase OrElse Level <> other.Level OrElse Department <> other.Department OrElse RoomName <> other.RoomName OrElse Category <> other.Category OrElse Type <> other.Type OrElse Family <> other.Family OrElse SpaceName <> other.SpaceName OrElse RoomNumber <> other.RoomNumber OrElse Id <> other.Id OrElse ZoneName <> other.ZoneName OrElse SpaceNumber <> other.SpaceNumber OrElse Functionality <> other.Functionality OrElse HostType <> other.HostType OrElse HostFamily <> other.HostFamily OrElse Document <> other.Document OrElse BID_Keynote <> other.BID_Keynote OrElse BID_Phase <> other.BID_Phase OrElse Mark <> other.Mark OrElse SystemType <> other.SystemType OrElse SystemName <> other.SystemName OrElse LevelSection <> other.LevelSection OrElse HostID <> other.HostID OrElse HostCategoryId <> other.HostCategoryId OrElse CategoryId <> other.CategoryId OrElse HostFamily <> other.HostFamily OrElse HostType <> other.HostType OrElse HostMark <> other.HostMark Then Return False
 
         Return True
     End Function

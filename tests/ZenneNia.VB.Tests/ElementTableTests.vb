@@ -158,4 +158,16 @@ Public Class ElementTableTests
         Assert.Equal(9.8425196850393704 - 2, during.Max.Z, 6)
         Assert.Equal(before.Max.Z, view.GetSectionBox().Max.Z, 6)
     End Sub
+
+    <Fact>
+    Public Sub GroupFiltersDifferByCategoryKeepItWhenClonedAndHashAlikeWhenEqual()
+        Dim doors As New ZenneNia.Extentions.VB.ElementFilterInfo With {.CategoryId = -2000023, .Level = "Level 1"}
+        Dim walls As New ZenneNia.Extentions.VB.ElementFilterInfo With {.CategoryId = -2000011, .Level = "Level 1"}
+        Dim unset As New ZenneNia.Extentions.VB.ElementFilterInfo With {.CategoryId = -2000023, .Level = "Level 1", .Mark = String.Empty}
+
+        Assert.NotEqual(doors, walls)
+        Assert.Equal(-2000023, doors.Clone().CategoryId)
+        Assert.Equal(doors, unset)
+        Assert.Equal(doors.GetHashCode(), unset.GetHashCode())
+    End Sub
 End Class

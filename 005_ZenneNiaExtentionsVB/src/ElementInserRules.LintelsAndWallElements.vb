@@ -94,10 +94,9 @@ Partial Public Class ElementInserRules
                         currentParameter = Point_Start
                         Point_End = endPointEnd
                     ElseIf _justification = Justification.Finish Then
-                        ' A Finish single element sits on the extended end. Point_End is reset
-                        ' only so the loop bound uses the unextended end.
+                        ' A Finish single element sits on the extended end, which stays the
+                        ' loop bound.
                         currentParameter = Point_End
-                        Point_End = endPointEnd
                     End If
                 End If
                 Dim p As XYZ

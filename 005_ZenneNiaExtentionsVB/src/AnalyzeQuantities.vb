@@ -159,9 +159,10 @@ Public Class AnalyzeQuantities
         Init()
 
         ' Without grouping fields, the user must configure grouping first, and cancelling ends the
-        ' command.
+        ' command; the elements are loaded once it is configured.
         If categoriesAndGroups Is Nothing OrElse categoriesAndGroups.GroupingFields Is Nothing OrElse categoriesAndGroups.GroupingFields.Count = 0 Then
             If Not ConfigureGrouping(0, 0, "", Nothing) Then Return Result.Cancelled
+            LoadElementsFromModel()
         Else
             If categoriesAndGroups.Categories IsNot Nothing AndAlso categoriesAndGroups.Categories.Count <> 0 Then
                 If categoriesAndGroups.FilteringFields Is Nothing OrElse categoriesAndGroups.FilteringFields.Count = 0 Then
@@ -171,7 +172,7 @@ Public Class AnalyzeQuantities
             End If
         End If
 
-        If elementSetCS.Count = 0 Then
+        If elementSetCS Is Nothing OrElse elementSetCS.Count = 0 Then
             UtilitiesVB.ShowMessage("messageNoElementsOfCategoryFound", New String() {String.Join(", ", categoriesAndGroups.Categories.Select(Function(c) c.Name))})
             Return Result.Cancelled
         End If

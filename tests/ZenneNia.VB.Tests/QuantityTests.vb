@@ -64,6 +64,28 @@ Public Class QuantityTests
     End Sub
 
     <Fact>
+    Public Sub WithNoSavedGroupingTheGroupingChosenFirstCountsTheSelection()
+        Dim application = TestModel.Open("house.xml", 901, 701)
+        Call New ZenneNia.Extentions.VB.PelreLiaSerialization.zaltezaChoosedCategories().Serialize()
+        TestModel.Answer("FormConfgirueFilter",
+            Sub(form)
+                TestModel.Find(Of ListView)(form, "filterLevelList").Items("Level").Checked = True
+                TestModel.Find(Of Button)(form, "buttonOK").PerformClick()
+            End Sub)
+        Dim levels As New List(Of Object)
+        TestModel.Answer("FormAnalyseQuantity",
+            Sub(form)
+                levels = TestModel.Find(Of DataGridView)(form, "dgData").Rows.Cast(Of DataGridViewRow)().Select(Function(r) r.Cells(0).Value).ToList()
+                form.Close()
+            End Sub)
+
+        TestModel.Run(New AnalyzeQuantitiesCommand(), application)
+
+        TestModel.CheckAnswers()
+        Assert.Equal({"Level 1"}, levels)
+    End Sub
+
+    <Fact>
     Public Sub ATreeNodeChosenKeepsTheCountColumnsOfItsRowsShown()
         Dim application = TestModel.Open("house.xml", 901, 701)
         Dim shown As New List(Of String)

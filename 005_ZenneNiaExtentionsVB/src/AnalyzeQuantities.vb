@@ -837,7 +837,9 @@ Public Class AnalyzeQuantities
                             Utilities.ProgressUtilities.Hide(True)
                             oLegendBlock.Quantity.AddArrayed(oAddedSet)
                         Catch ex As Exception
+                            If Not subTran Is Nothing And subTran.GetStatus = TransactionStatus.Started Then subTran.RollBack()
                             Utilities.ProgressUtilities.Hide(True)
+                            Utilities.MessageBoxUtilities.ShowMessage1(ex.Message, MessageBoxIcon.Error, True, False)
                             If Not (fl Is Nothing) Then fl.Close()
                             Exit Sub
                         End Try

@@ -212,18 +212,20 @@ Namespace PelreLiaSerialization
         End Sub
 
         ''' <summary>
-        ''' True reads Selected, False reads Arrayed.
+        ''' True reads Selected, False reads Arrayed. UIDs no longer in the document are skipped.
         ''' </summary>
         Public Function GetElementSet(ByVal oDocument As Document, ByVal selected As Boolean) As ElementSet
 
             Dim oElementSet = New ElementSet
             If selected Then
                 For Each oUId As euid In Me.Selected
-                    oElementSet.Insert(TelveTor.ElementUtils.CollectorUtils.GetElement(oDocument, oUId.UID))
+                    Dim element As Element = TelveTor.ElementUtils.CollectorUtils.GetElement(oDocument, oUId.UID)
+                    If element IsNot Nothing Then oElementSet.Insert(element)
                 Next
             Else
                 For Each oUId As euid In Me.Arrayed
-                    oElementSet.Insert(TelveTor.ElementUtils.CollectorUtils.GetElement(oDocument, oUId.UID))
+                    Dim element As Element = TelveTor.ElementUtils.CollectorUtils.GetElement(oDocument, oUId.UID)
+                    If element IsNot Nothing Then oElementSet.Insert(element)
                 Next
             End If
             Return oElementSet

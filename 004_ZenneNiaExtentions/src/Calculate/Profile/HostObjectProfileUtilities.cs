@@ -176,9 +176,10 @@ namespace ZenneNia.Extentions.Calculate.Profile
                             {
                                 // A curved wall's layers are arcs about the same centre: each point
                                 // moves along its own radius, to the side the orientation points.
-                                double radialOffset = offset * Math.Sign(wall.Orientation.DotProduct(arc.Evaluate(0.5, true) - arc.Center));
+                                XYZ middle = arc.Evaluate(0.5, true);
+                                double radialOffset = offset * Math.Sign(wall.Orientation.DotProduct(middle - arc.Center));
                                 Func<XYZ, XYZ> shift = p => p + (p - arc.Center).Normalize() * radialOffset;
-                                layerCenterLine = Arc.Create(shift(arc.GetEndPoint(0)), shift(arc.GetEndPoint(1)), shift(arc.Evaluate(0.5, true)));
+                                layerCenterLine = Arc.Create(shift(arc.GetEndPoint(0)), shift(arc.GetEndPoint(1)), shift(middle));
                             }
                             list.Add(new CompoundStructureLayerInfo(layer, layerCenterLine, wall.Width, width, isInCoreBoundary, isExterior));
                             // This has to run after the offset is computed, because the offset for
